@@ -10,7 +10,6 @@ Partial Public Class NewAIClass
     Public RealAreaCount As Integer
 
     Private TempPowerAbove As SimpleList
-    Private Const STRATEGY_MOVEDIVIDER As Integer = 20
     Public Const ROLETRANSPORTER As Integer = 16
 
     Public LogCounter As Integer
