@@ -1,4 +1,4 @@
-Public Class DynamicCinematicsScreenClass
+Partial Public Class DynamicCinematicsScreenClass
     Inherits ScreenClass
     ''' <summary>
     ''' 9999999 means "no page". It starts the search for the smallest page and marks that the pages

@@ -106,22 +106,22 @@ Partial Public Class EventRelatedClass
 
         If Not IsNothing(bmp) Then
             Dim im As PdfSharp.Drawing.XImage
-            im = PdfSharp.Drawing.XImage.FromGdiPlusImage(bmp)
+            im = PdfImage(bmp)
             gfx.DrawImage(im, 0, 0, Page.Width.Point, Page.Height.Point)
         End If
         'write page no 1
         Dim PageNo As Int32 = 1
         Dim fonto As PdfSharp.Drawing.XPdfFontOptions = New PdfSharp.Drawing.XPdfFontOptions(PdfSharp.Pdf.PdfFontEncoding.Unicode, PdfSharp.Pdf.PdfFontEmbedding.Default)
-        Dim brusho As New PdfSharp.Drawing.XSolidBrush(Drawing.Color.Gray)
-        Dim pen As New PdfSharp.Drawing.XPen(Drawing.Color.LightGray)
+        Dim brusho As New PdfSharp.Drawing.XSolidBrush(PdfColor(Drawing.Color.Gray))
+        Dim pen As New PdfSharp.Drawing.XPen(PdfColor(Drawing.Color.LightGray))
         ' Two rectangles 2 points apart draw a double frame with 40 point side and 60 point top
         ' and bottom margins.
-        gfx.DrawRectangle(pen, New Drawing.Rectangle(40, 60, Page.Width - 80, Page.Height - 120))
-        gfx.DrawRectangle(pen, New Drawing.Rectangle(42, 62, Page.Width - 84, Page.Height - 124))
+        gfx.DrawRectangle(pen, New PdfSharp.Drawing.XRect(40, 60, Page.Width - 80, Page.Height - 120))
+        gfx.DrawRectangle(pen, New PdfSharp.Drawing.XRect(42, 62, Page.Width - 84, Page.Height - 124))
         ' The title and page number use a fixed Arial 10 in light gray on every page.
         Dim FontNumber As Int32 = game.AddDynFont("ARIAL.TTF", 10, 0, True)
-        brusho = New PdfSharp.Drawing.XSolidBrush(Drawing.Color.LightGray)
-        Dim fo As New PdfSharp.Drawing.XFont(game.DynFont(FontNumber), fonto)
+        brusho = New PdfSharp.Drawing.XSolidBrush(PdfColor(Drawing.Color.LightGray))
+        Dim fo As PdfSharp.Drawing.XFont = PdfFont(game.DynFont(FontNumber), fonto)
         gfx.DrawString(useTitle, fo, brusho, New PdfSharp.Drawing.XRect(0, 40, Page.Width, Page.Height), PdfSharp.Drawing.XStringFormats.TopCenter)
         gfx.DrawString("Page 1", fo, brusho, New PdfSharp.Drawing.XRect(0, Page.Height - 60, Page.Width, 20), PdfSharp.Drawing.XStringFormats.BottomCenter)
 
@@ -150,16 +150,16 @@ Partial Public Class EventRelatedClass
 
                 If Not IsNothing(bmp) Then
                     Dim im2 As PdfSharp.Drawing.XImage
-                    im2 = PdfSharp.Drawing.XImage.FromGdiPlusImage(bmp)
+                    im2 = PdfImage(bmp)
                     gfx.DrawImage(im2, 0, 0, Page.Width.Point, Page.Height.Point)
                 End If
 
-                pen = New PdfSharp.Drawing.XPen(Drawing.Color.LightGray)
-                gfx.DrawRectangle(pen, New Drawing.Rectangle(40, 60, Page.Width - 80, Page.Height - 120))
-                gfx.DrawRectangle(pen, New Drawing.Rectangle(42, 62, Page.Width - 84, Page.Height - 124))
+                pen = New PdfSharp.Drawing.XPen(PdfColor(Drawing.Color.LightGray))
+                gfx.DrawRectangle(pen, New PdfSharp.Drawing.XRect(40, 60, Page.Width - 80, Page.Height - 120))
+                gfx.DrawRectangle(pen, New PdfSharp.Drawing.XRect(42, 62, Page.Width - 84, Page.Height - 124))
                 FontNumber = game.AddDynFont("ARIAL.TTF", 10, 0, True)
-                brusho = New PdfSharp.Drawing.XSolidBrush(Drawing.Color.LightGray)
-                fo = New PdfSharp.Drawing.XFont(game.DynFont(FontNumber), fonto)
+                brusho = New PdfSharp.Drawing.XSolidBrush(PdfColor(Drawing.Color.LightGray))
+                fo = PdfFont(game.DynFont(FontNumber), fonto)
                 gfx.DrawString(useTitle, fo, brusho, New PdfSharp.Drawing.XRect(0, 40, Page.Width, Page.Height), PdfSharp.Drawing.XStringFormats.TopCenter)
                 gfx.DrawString("Page " + PageNo.ToString, fo, brusho, New PdfSharp.Drawing.XRect(0, Page.Height - 60, Page.Width, 20), PdfSharp.Drawing.XStringFormats.BottomCenter)
                 Elementrow = boret
@@ -182,8 +182,8 @@ Partial Public Class EventRelatedClass
                             False, dd.element(elementcounter).color.R, dd.element(elementcounter).color.G, dd.element(elementcounter).color.B, dd.element(elementcounter).color.A, False, True, False, True, False)
                     ' The font is looked up again for drawing into the PDF.
                     FontNumber = game.AddDynFont(dd.element(elementcounter).fontName, dd.element(elementcounter).fontSize, dd.element(elementcounter).fontStyle, True)
-                    fo = New PdfSharp.Drawing.XFont(game.DynFont(FontNumber), fonto)
-                    brusho = New PdfSharp.Drawing.XSolidBrush(dd.element(elementcounter).color)
+                    fo = PdfFont(game.DynFont(FontNumber), fonto)
+                    brusho = New PdfSharp.Drawing.XSolidBrush(PdfColor(dd.element(elementcounter).color))
                     For linenr As Int32 = 0 To ListObj.ListObj(0).ListCount
                         ' A line that would cross the bottom margin starts a new page. Example on
                         ' A4 (842 points) with lineHeight 12: the limit is 842 - 80 - 13.2 =
@@ -196,24 +196,24 @@ Partial Public Class EventRelatedClass
                             ' Continuation pages keep the current background image.
                             If Not IsNothing(bmp) Then
                                 Dim im2 As PdfSharp.Drawing.XImage
-                                im2 = PdfSharp.Drawing.XImage.FromGdiPlusImage(bmp)
+                                im2 = PdfImage(bmp)
                                 gfx.DrawImage(im2, 0, 0, Page.Width.Point, Page.Height.Point)
                             End If
-                            pen = New PdfSharp.Drawing.XPen(Drawing.Color.LightGray)
-                            gfx.DrawRectangle(pen, New Drawing.Rectangle(40, 60, Page.Width - 80, Page.Height - 120))
-                            gfx.DrawRectangle(pen, New Drawing.Rectangle(42, 62, Page.Width - 84, Page.Height - 124))
+                            pen = New PdfSharp.Drawing.XPen(PdfColor(Drawing.Color.LightGray))
+                            gfx.DrawRectangle(pen, New PdfSharp.Drawing.XRect(40, 60, Page.Width - 80, Page.Height - 120))
+                            gfx.DrawRectangle(pen, New PdfSharp.Drawing.XRect(42, 62, Page.Width - 84, Page.Height - 124))
 
                             FontNumber = game.AddDynFont("ARIAL.TTF", 10, 0, True)
-                            brusho = New PdfSharp.Drawing.XSolidBrush(Drawing.Color.LightGray)
-                            fo = New PdfSharp.Drawing.XFont(game.DynFont(FontNumber), fonto)
+                            brusho = New PdfSharp.Drawing.XSolidBrush(PdfColor(Drawing.Color.LightGray))
+                            fo = PdfFont(game.DynFont(FontNumber), fonto)
                             gfx.DrawString(useTitle, fo, brusho, New PdfSharp.Drawing.XRect(0, 40, Page.Width, Page.Height), PdfSharp.Drawing.XStringFormats.TopCenter)
                             gfx.DrawString("Page " + PageNo.ToString, fo, brusho, New PdfSharp.Drawing.XRect(0, Page.Height - 60, Page.Width, 20), PdfSharp.Drawing.XStringFormats.BottomCenter)
 
                             ' The header changed fo and brusho, so the element's own font and
                             ' color are restored before the line is drawn.
                             FontNumber = game.AddDynFont(dd.element(elementcounter).fontName, dd.element(elementcounter).fontSize, dd.element(elementcounter).fontStyle, True)
-                            fo = New PdfSharp.Drawing.XFont(game.DynFont(FontNumber), fonto)
-                            brusho = New PdfSharp.Drawing.XSolidBrush(dd.element(elementcounter).color)
+                            fo = PdfFont(game.DynFont(FontNumber), fonto)
+                            brusho = New PdfSharp.Drawing.XSolidBrush(PdfColor(dd.element(elementcounter).color))
                             Elementrow = boret
                         End If
                         Dim newrow As String
@@ -280,24 +280,24 @@ Partial Public Class EventRelatedClass
                         gfx = PdfSharp.Drawing.XGraphics.FromPdfPage(Page)
                         If Not IsNothing(bmp) Then
                             Dim im2 As PdfSharp.Drawing.XImage
-                            im2 = PdfSharp.Drawing.XImage.FromGdiPlusImage(bmp)
+                            im2 = PdfImage(bmp)
                             gfx.DrawImage(im2, 0, 0, Page.Width.Point, Page.Height.Point)
                         End If
 
                         PageNo += 1
-                        pen = New PdfSharp.Drawing.XPen(Drawing.Color.LightGray)
-                        gfx.DrawRectangle(pen, New Drawing.Rectangle(40, 60, Page.Width - 80, Page.Height - 120))
-                        gfx.DrawRectangle(pen, New Drawing.Rectangle(42, 62, Page.Width - 84, Page.Height - 124))
+                        pen = New PdfSharp.Drawing.XPen(PdfColor(Drawing.Color.LightGray))
+                        gfx.DrawRectangle(pen, New PdfSharp.Drawing.XRect(40, 60, Page.Width - 80, Page.Height - 120))
+                        gfx.DrawRectangle(pen, New PdfSharp.Drawing.XRect(42, 62, Page.Width - 84, Page.Height - 124))
 
                         FontNumber = game.AddDynFont("ARIAL.TTF", 10, 0, True)
-                        brusho = New PdfSharp.Drawing.XSolidBrush(Drawing.Color.LightGray)
-                        fo = New PdfSharp.Drawing.XFont(game.DynFont(FontNumber), fonto)
+                        brusho = New PdfSharp.Drawing.XSolidBrush(PdfColor(Drawing.Color.LightGray))
+                        fo = PdfFont(game.DynFont(FontNumber), fonto)
                         gfx.DrawString(useTitle, fo, brusho, New PdfSharp.Drawing.XRect(0, 40, Page.Width, Page.Height), PdfSharp.Drawing.XStringFormats.TopCenter)
                         gfx.DrawString("Page " + PageNo.ToString, fo, brusho, New PdfSharp.Drawing.XRect(0, Page.Height - 60, Page.Width, 20), PdfSharp.Drawing.XStringFormats.BottomCenter)
 
                         Elementrow = boret
                     End If
-                    Dim img As PdfSharp.Drawing.XImage = PdfSharp.Drawing.XImage.FromGdiPlusImage(BitmapStore.GetBitmap(pic, 0))
+                    Dim img As PdfSharp.Drawing.XImage = PdfImage(BitmapStore.GetBitmap(pic, 0))
                     gfx.DrawImage(img, Elementcolumn, Elementrow, picw, pich)
                     ' The next element starts directly below the picture.
                     Elementrow += pich

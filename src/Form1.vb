@@ -94,10 +94,61 @@ Partial Public Class Form1
 #End Region
 
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs)
+    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         Cursor = Cursors.WaitCursor
 
+    End Sub
+
+    Public Sub New()
+        InitializeComponent()
+        Timer1.Enabled = True
+    End Sub
+
+    ''' <summary>
+    ''' Runs on the first tick: builds the game, takes the display settings from EditObj, loads
+    ''' the graphics and shows the first screen (the intro when its art is installed).
+    ''' </summary>
+    Private Sub Startup()
+        Dim g As Graphics = CreateGraphics()
+        DrawMod.DPIx = g.DpiX
+        DrawMod.DPIy = g.DpiY
+        g.Dispose()
+        Label1.Text = "Loading 1/6"
+        Application.DoEvents()
+        Game = New GameClass
+        Game.FormRef = Me
+        DrawMod.TGame = Game
+        Label1.Text = "Loading 2/6"
+        Application.DoEvents()
+        FullScreen = Game.EditObj.FullScreen
+        windowsTxtFormPlease = Game.EditObj.windowsTxtFormPlease And Not FullScreen
+        windowsFormWidth = Game.EditObj.windowsFormWidth
+        windowsFormHeight = Game.EditObj.windowsFormHeight
+        Moveable = windowsTxtFormPlease
+        doubleSize = Game.EditObj.doubleSize And Game.EditObj.DoubleSizePercentage > 0
+        doubleModX = If(doubleSize, 100.0F / Game.EditObj.DoubleSizePercentage, 1)
+        doubleModY = doubleModX
+        Dim area As Rectangle = Screen.PrimaryScreen.Bounds
+        If windowsTxtFormPlease Then area = New Rectangle(area.X + (area.Width - windowsFormWidth) \ 2, area.Y + (area.Height - windowsFormHeight) \ 2, windowsFormWidth, windowsFormHeight)
+        Game.RealScreenWidth = area.Width
+        Game.ScreenWidth = CInt(area.Width * doubleModX)
+        Game.ScreenHeight = CInt(area.Height * doubleModY)
+        Label1.Text = "Loading 3/6"
+        Application.DoEvents()
+        Game.Data.LoadGraphics(Me)
+        If Game.ModIntroType <> 0 And IO.File.Exists(Game.AppPath & "intrographics/cin0.jpg") Then
+            Screeny = New CinematicsScreenClass(Game, Me)
+        ElseIf Game.ModIntroType <> 0 Then
+            Screeny = New FirstScreenClass2(Game, Me, True)
+        Else
+            Screeny = New FirstScreenClass(Game, Me)
+        End If
+        If Not FullScreen Then Bounds = area
+        Label1.Visible = False
+        Cursor = Cursors.Default
+        StartupPhase = 2
+        PaintScreeny()
     End Sub
 
     Protected Overrides Sub OnPaintBackground(ByVal e As System.Windows.Forms.PaintEventArgs)
@@ -155,7 +206,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub Form1_Mousedown(sender As Object, e As MouseEventArgs)
+    Private Sub Form1_Mousedown(sender As Object, e As MouseEventArgs) Handles MyBase.MouseDown
 
         If StartupPhase < 2 Then
             Exit Sub
@@ -298,7 +349,7 @@ Partial Public Class Form1
     End Sub
 
 
-    Private Sub Form1_Mouseup(sender As Object, e As MouseEventArgs)
+    Private Sub Form1_Mouseup(sender As Object, e As MouseEventArgs) Handles MyBase.MouseUp
 
         If (Not (e.Button = MouseButtons.Left) And Not (e.Button = MouseButtons.Right)) Then
             Exit Sub
@@ -414,7 +465,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub Form1_mouseleave(sender As Object, e As EventArgs)
+    Private Sub Form1_mouseleave(sender As Object, e As EventArgs) Handles MyBase.MouseLeave
 
         If StartupPhase < 2 Then
             Exit Sub
@@ -424,7 +475,7 @@ Partial Public Class Form1
 
 
     End Sub
-    Private Sub Form1_MouseMove(sender As Object, e As MouseEventArgs)
+    Private Sub Form1_MouseMove(sender As Object, e As MouseEventArgs) Handles MyBase.MouseMove
 
         CheckMouseMove = 0
         Dim tempX, tempY As Int32
@@ -501,7 +552,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub Form1_KeyPress(sender As Object, e As KeyPressEventArgs)
+    Private Sub Form1_KeyPress(sender As Object, e As KeyPressEventArgs) Handles MyBase.KeyPress
 
         ' Handled is set before the phase check, so no keystroke ever reaches a child control.
         e.Handled = True
@@ -526,7 +577,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub Form1_Keydown(sender As Object, e As KeyEventArgs)
+    Private Sub Form1_Keydown(sender As Object, e As KeyEventArgs) Handles MyBase.KeyDown
 
 
         If StartupPhase < 2 Then
@@ -607,7 +658,7 @@ Partial Public Class Form1
         Buisy = False
     End Sub
 
-    Private Sub Form1_Keyup(sender As Object, e As KeyEventArgs)
+    Private Sub Form1_Keyup(sender As Object, e As KeyEventArgs) Handles MyBase.KeyUp
 
         If StartupPhase < 2 Then
             Exit Sub
@@ -698,7 +749,7 @@ Partial Public Class Form1
         Buisy = False
 
     End Sub
-    Private Sub Form1_MouseWheel(sender As Object, e As MouseEventArgs)
+    Private Sub Form1_MouseWheel(sender As Object, e As MouseEventArgs) Handles MyBase.MouseWheel
 
         If StartupPhase < 2 Then
             Exit Sub
@@ -966,7 +1017,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub Form1_GotFocus(sender As Object, e As EventArgs)
+    Private Sub Form1_GotFocus(sender As Object, e As EventArgs) Handles MyBase.GotFocus
         hasFocus = True
         If StartupPhase < 2 Then
             Exit Sub
@@ -991,7 +1042,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub Form1_LostFocus(sender As Object, e As EventArgs)
+    Private Sub Form1_LostFocus(sender As Object, e As EventArgs) Handles MyBase.LostFocus
         hasFocus = False
         If StartupPhase < 2 Then
             Exit Sub
@@ -1108,7 +1159,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub Form1_Paint(sender As Object, e As PaintEventArgs)
+    Private Sub Form1_Paint(sender As Object, e As PaintEventArgs) Handles MyBase.Paint
 
     End Sub
 

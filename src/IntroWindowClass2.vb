@@ -1,4 +1,4 @@
-Public Class IntroWindowClass2
+Partial Public Class IntroWindowClass2
     Inherits WindowClass
     ''' <summary>
     ''' Subpart ids. 0 means the part was not created, which is why every removal checks for a value

@@ -4,7 +4,7 @@
 ''' unit orders (Round &gt; 0). Every handler returns a WindowReturnClass whose command codes and
 ''' flag are passed back to the caller.
 ''' </summary>
-Public Class MapWindowClass
+Partial Public Class MapWindowClass
     Inherits WindowClass
 
     ''' <summary>

@@ -2,7 +2,7 @@
 ''' Map window. It turns clicks and hover on the map subpart into selection, orders, editor painting
 ''' and combat animation. All shared state lives in game.EditObj.
 ''' </summary>
-Public Class MapWindowClass2
+Partial Public Class MapWindowClass2
     Inherits WindowClass
 
     Dim MapId As Integer

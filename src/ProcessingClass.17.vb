@@ -163,7 +163,7 @@ Skiprest:
                     ' With RuleVar(840) at 1, a hex that first belonged to the unit's own side or
                     ' an ally is handed back to that owner. LastReg records who held it before.
                     If game.Data.RuleVar(840) = 1 And game.Data.MapObj(map).HexObj(x, y).OrigOwner > -1 And game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.UnitObj(Unr).Regime, game.Data.MapObj(map).HexObj(x, y).OrigOwner, False) = True Then
-                        game.Data.MapObj(map).HexObj(x, y).LastReg = game.Data.MapObj(map).HexObj(x, y).Regime
+                        game.Data.MapObj(map).HexObj(x, y).LastReg(game.Data.UnitObj(Unr).Regime) = game.Data.MapObj(map).HexObj(x, y).Regime
                         game.Data.MapObj(map).HexObj(x, y).Regime = game.Data.MapObj(map).HexObj(x, y).OrigOwner
                     Else
                         ' Otherwise the hex goes to the unit's UberRegime if it has one, else to

@@ -52,7 +52,7 @@ Partial Public Class ProcessingClass
         Next
     End Sub
 
-    Public Sub PlayCardByUnit(ByVal unr As Integer, ByVal cardnr As Integer)
+    Public Function PlayCardByUnit(ByVal unr As Integer, ByVal cardnr As Integer) As TryActionCardUnitClass
         Dim x As Integer
         Dim c As Integer
         Dim cardinhandnr As Integer
@@ -101,7 +101,8 @@ Partial Public Class ProcessingClass
         For x = 0 To game.Data.UnitCounter
             game.Data.UnitObj(x).LastAP = -1
         Next
-    End Sub
+        Return New TryActionCardUnitClass With {.OK = True}
+    End Function
 
     ''' <summary>
     ''' Only the event runs: no hand slot is touched and no cost is charged.

@@ -39,6 +39,8 @@ Partial Public Class ServerClass
     Public Sub New(ByVal tgame As GameClass)
         game = tgame
         e = game.EditObj
+        baseurl = e.PbemServerUrl
+        exchangebaseurl = e.PbemServerUrl
         e.ServerLostConnect = False
         e.ServerTextBuffer = ""
         If game.EditObj.donequest = 0 Then

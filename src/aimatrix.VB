@@ -2210,7 +2210,7 @@ Public Class AIMatrix
             Next
         Next
 
-        For count = 0 To multicheck.counter
+        Do While count <= multicheck.counter
             x = multicheck.coord(count).x
             y = multicheck.coord(count).y
             If Me.Value(x, y) < max Then
@@ -2253,7 +2253,8 @@ Public Class AIMatrix
                     End If
                 Next
             End If
-        Next
+            count += 1
+        Loop
         multicheck = Nothing
     End Sub
     Public Sub ExpandAsSimplifiedSupplyRouteMatrix(ByVal MoveType As Integer, ByRef ownerMatrix As AIMatrix, ByVal OWNER As Integer, Optional ByVal IgnoreOwner As Boolean = False,
@@ -2285,7 +2286,7 @@ Public Class AIMatrix
             Next
         Next
 
-        For count = 0 To multicheck.counter
+        Do While count <= multicheck.counter
             x = multicheck.coord(count).x
             y = multicheck.coord(count).y
 
@@ -2367,7 +2368,8 @@ Public Class AIMatrix
                     End If
                 Next
             End If
-        Next
+            count += 1
+        Loop
         multicheck = Nothing
     End Sub
 
@@ -2930,7 +2932,7 @@ Public Class AIMatrix
                 End If
             Next
         Next
-        For count = 0 To multicheck.counter
+        Do While count <= multicheck.counter
             x = multicheck.coord(count).x
             y = multicheck.coord(count).y
             If ai.game.Data.Turn = map.HexObj(x, y).Regime AndAlso Me.Value(x, y) > 0 And Me.Value(x, y) < MaxValue Then
@@ -2946,7 +2948,8 @@ Public Class AIMatrix
                     End If
                 Next
             End If
-        Next
+            count += 1
+        Loop
         multicheck = Nothing
     End Sub
 
@@ -3034,7 +3037,7 @@ Public Class AIMatrix
             Next
         Next
 
-        For maincount = 0 To multicheck.counter
+        Do While maincount <= multicheck.counter
             x = multicheck.coord(maincount).x
             y = multicheck.coord(maincount).y
             If ai.game.Data.Turn = map.HexObj(x, y).Regime AndAlso Me.Value(x, y) > 0 And Me.Value(x, y) < MaxValue Then
@@ -3052,7 +3055,8 @@ Public Class AIMatrix
                     End If
                 Next
             End If
-        Next
+            maincount += 1
+        Loop
         multicheck = Nothing
     End Sub
 

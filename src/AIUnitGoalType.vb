@@ -1,0 +1,4 @@
+' UnitClass.AIUnitGoal: 0 = none.
+Public Enum AIUnitGoalType
+    DoEventAction = 1
+End Enum

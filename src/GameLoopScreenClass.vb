@@ -1,0 +1,56 @@
+''' <summary>
+''' Between turns. A turn that was being played (Data.InTurn) is ended first, which opens the next
+''' regime's turn. A human regime then gets the login/start screen of GameLoopMainWindowClass; an
+''' AI regime plays on the next tick, watched on the history screen while the AI thread runs
+''' (one human player, AI moves shown) or straight away behind this screen, which then opens again
+''' for the following regime.
+''' </summary>
+Public Class GameLoopScreenClass
+    Inherits ScreenClass
+    ''' <summary>This screen's own number (4, or 13 for the new-style one) and its history screen.</summary>
+    Protected OwnScreen As Integer = 4
+    Protected HistoryScreen As Integer = 6
+
+    Public Sub New(ByRef tgame As GameClass, ByVal tformref As Form1)
+        Me.New(tgame, tformref, New GameLoopMainWindowClass(tgame), tgame.BACKGROUND2BRADATRO)
+    End Sub
+
+    Protected Sub New(ByRef tgame As GameClass, ByVal tformref As Form1, ByVal win As GameLoopMainWindowClass, ByVal background As Integer)
+        MyBase.New(tgame, background, tformref)
+        If Game.Data.InTurn Then Game.ProcessingObj.EndTurn()
+        AddCentered(win, 1024, 768)
+        If Not Game.Data.RegimeObj(Game.Data.Turn).AI Then win.EnterTurn()
+    End Sub
+
+    Public Overrides Function HandleTimer() As ScreenReturnClass
+        Dim res As ScreenReturnClass = MyBase.HandleTimer()
+        If res.NewScreen > 0 Or Not Game.Data.RegimeObj(Game.Data.Turn).AI Or Game.Data.Winner > -1 Then Return res
+        Game.Data.InTurn = True
+        If Game.Data.UseAI = 1 And Not Game.Data.DontShowAIMove And Game.HandyFunctionsObj.GetHumanPlayers() = 1 Then
+            Game.EditObj.TempAIWatch = True
+            Game.AIRunning = True
+            Game.AIThreadRunning = True
+            Game.AIThread = New Threading.Thread(AddressOf RunAI)
+            Game.AIThread.Start()
+            res.NewScreen = HistoryScreen
+        Else
+            FormRef.Cursor = Cursors.WaitCursor
+            RunAI()
+            FormRef.Cursor = Cursors.Default
+            res.NewScreen = OwnScreen
+        End If
+        Return res
+    End Function
+
+    ''' <summary>The AI's turn for the regime in Data.Turn; AIRunning is cleared when it is done.</summary>
+    Sub RunAI()
+        If Game.Data.UseAI = 1 Then
+            Game.NewAIObj.InitAI()
+            Game.NewAIObj.ExecuteAI()
+        ElseIf Game.Data.UseAI = 2 Then
+            If IsNothing(Game.DC2AIObj) Then Game.DC2AIObj = New DC2AIClass(Game)
+            Game.DC2AIObj.ExecuteAI()
+        End If
+        Game.AIRunning = False
+    End Sub
+End Class

@@ -1,0 +1,13 @@
+''' <summary>
+''' The old editor: the whole map (MapWindowClass, whose clicks paint with EditObj's pencil in
+''' round 0) under the editor's options bar, with the commands of the simple editor.
+''' </summary>
+Public Class MainEditScreenClass
+    Inherits SimpleEditScreenClass
+
+    Public Sub New(ByRef tgame As GameClass, ByVal tformref As Form1)
+        MyBase.New(tgame, tformref)
+        WindowCommand(1, 3)
+        Wmiddle = AddWindow(New MapWindowClass(tgame, 50, 0, -2), 0, 50, ScreenWidth, ScreenHeight - 50)
+    End Sub
+End Class

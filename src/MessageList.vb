@@ -1,0 +1,3 @@
+''' <summary>The messages of a server exchange (ServerClass.Go starts a new one per command).</summary>
+Public Class MessageList
+End Class

@@ -1,0 +1,6 @@
+Public Enum PbemGameSetupPhase
+    None
+    MakingChallenge
+    Inspecting
+    PlayTurn
+End Enum

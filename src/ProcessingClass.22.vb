@@ -1,0 +1,104 @@
+Partial Public Class ProcessingClass
+
+    ''' <summary>
+    ''' Ends the turn of the regime whose turn it is and hands over to the next regime that is not
+    ''' asleep; passing the last regime starts a new Round. The new regime's turn then starts with
+    ''' the turn phases: movement penalties, conquest and recon, production, supply, AP, morale,
+    ''' entrenchment, training, reinforcement, hand cards and auto events. DidMove and the combat
+    ''' counters are cleared only after GainApReserveRules and ApToSf have read them.
+    ''' </summary>
+    Public Sub EndTurn()
+        Dim r As Integer
+        Dim startTurn As Integer = game.Data.Turn
+        game.Data.InTurn = False
+        CheckForWinner()
+        Do
+            game.Data.Turn += 1
+            If game.Data.Turn > game.Data.RegimeCounter Then
+                game.Data.Turn = 0
+                game.Data.Round += 1
+                ' The statistics are kept per round, so each regime gets a column for it.
+                For r = 0 To game.Data.RegimeCounter
+                    ReDim Preserve game.Data.RegimeObj(r).SKills(game.Data.SFTypeCounter, game.Data.Round + 1)
+                    ReDim Preserve game.Data.RegimeObj(r).SLoss(game.Data.SFTypeCounter, game.Data.Round + 1)
+                    ReDim Preserve game.Data.RegimeObj(r).SPresent(game.Data.SFTypeCounter, game.Data.Round + 1)
+                Next
+            End If
+        Loop While game.Data.RegimeObj(game.Data.Turn).Sleep And game.Data.Turn <> startTurn
+
+        r = game.Data.Turn
+        InitialAPPenalty(r, True)
+        If game.Data.RuleVar(79) = 1 Then AutoConquerNeutral(r)
+        IntialZOCConquestCheck(r)
+        SetInitialReconAndZOC(r)
+        DoAutoRecoverLocations(r)
+        LocationProduction()
+        If game.Data.RuleVar(462) > 0 Then
+            DoSupplyBaseSystem(True, False, False, False, False)
+            DoSupplyBaseSystem(False, False, False, False, True)
+            DoSupplyBaseSystem(False, True, False, False, False)
+            DoSupplyBaseSystem(False, False, True, False, False)
+            DoSupplyBaseSystem(False, False, False, True, False)
+        End If
+        If game.Data.RuleVar(403) > 0 Then
+            LIS_LocationSupply()
+            LIS_UnitSupply(False)
+        Else
+            DoSupplySystem()
+        End If
+        ApToSf()
+        GainApReserveRules(r)
+        ClearTempUnitVariables()
+        DoMorale(r)
+        DoEntrench(r)
+        DoTraining(r)
+        If game.Data.RuleVar(337) > 0 Then
+            If game.Data.RuleVar(403) > 0 Then LIS_UnitAutoReinforce() Else DoAutoReinforce()
+        End If
+        SetCapForUnitS()
+        DoDeckCards()
+        DoAutoEvents()
+        SetExtraStat(r)
+        SpottedAndIdentifiedUpdate(r)
+        CheckForWinner()
+    End Sub
+
+    ''' <summary>
+    ''' Rebuilds regnr's recon and ZOC from scratch: cleared on every hex, owned hexes get the free
+    ''' recon of RuleVar(8), then every placed unit of regnr spreads its recon and ZOC around it.
+    ''' </summary>
+    Public Sub SetInitialReconAndZOC(ByVal regnr As Integer)
+        Dim m, x, y, u As Integer
+        For m = 0 To game.Data.MapCounter
+            For x = 0 To game.Data.MapObj(m).MapWidth
+                For y = 0 To game.Data.MapObj(m).MapHeight
+                    game.Data.MapObj(m).HexObj(x, y).ReconPts(regnr) = 0
+                    game.Data.MapObj(m).HexObj(x, y).ZocPts(regnr) = 0
+                    If game.Data.MapObj(m).HexObj(x, y).Regime = regnr Then game.Data.MapObj(m).HexObj(x, y).ReconPts(regnr) = CInt(game.Data.RuleVar(8))
+                Next
+            Next
+        Next
+        For u = 0 To game.Data.UnitCounter
+            If game.Data.UnitObj(u).Regime = regnr And game.Data.UnitObj(u).X > -1 And game.Data.UnitObj(u).PreDef = -1 Then
+                game.HandyFunctionsObj.SetOnlyReconAround(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y, game.Data.UnitObj(u).Map, regnr, u)
+                game.HandyFunctionsObj.SetOnlyZOCAround(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y, game.Data.UnitObj(u).Map, regnr, u)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Writes the AddPLog buffer to logs/name.txt when event debugging (RuleVar 948) is on, and
+    ''' empties the buffer.
+    ''' </summary>
+    Public Sub WritePLog(ByVal name As String)
+        If game.Data.RuleVar(948) >= 1 And plogcounter > -1 Then
+            System.IO.Directory.CreateDirectory(game.AppPath & "logs")
+            Using sw As New System.IO.StreamWriter(game.AppPath & "logs/" & name & ".txt", False)
+                For i As Integer = 0 To plogcounter
+                    sw.WriteLine(plog(i))
+                Next
+            End Using
+        End If
+        plogcounter = -1
+    End Sub
+End Class

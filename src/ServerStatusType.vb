@@ -1,0 +1,6 @@
+Public Enum ServerStatusType
+    Sending
+    Receiving
+    Received
+    Completed
+End Enum

@@ -1,0 +1,41 @@
+''' <summary>
+''' A scripted (user defined) screen part: the DynamicData page of ttext drawn as DynamicArea
+''' draws it. A click on an option element returns the event that option runs (0 for none).
+''' </summary>
+Public Class UDSPartClass
+    Inherits DynamicArea
+
+    ''' <summary>
+    ''' talwaysBlockScrollBar, tJustCheckHeight and tUseActualWidth are DynamicArea's; the last
+    ''' three flags are passed False by every caller.
+    ''' </summary>
+    Public Sub New(ByVal tgame As GameClass, ByVal twidth As Integer, ByVal theight As Integer, ByVal tTexty As String, ByRef tbackbitmap As Bitmap, ByVal bbx As Integer, ByVal bby As Integer, ByVal talwaysBlockScrollBar As Boolean, ByVal tJustCheckHeight As Boolean, ByVal tUseActualWidth As Boolean, ByVal b11 As Boolean, ByVal b12 As Boolean, ByVal b13 As Boolean)
+        MyBase.New(tgame, Math.Max(1, twidth), Math.Max(1, theight), tTexty, tbackbitmap, bbx, bby, talwaysBlockScrollBar, tJustCheckHeight, tUseActualWidth)
+    End Sub
+
+    ''' <summary>The height the page needs (DynamicArea.DoJustCheckHeight); callers pass b False.</summary>
+    Public Overloads Function DoJustCheckHeight(ByVal b As Boolean) As Integer
+        Return DoJustCheckHeight()
+    End Function
+
+    ''' <summary>The width the page needs: the furthest right edge of its elements.</summary>
+    Public Function DoJustCheckWidth() As Integer
+        Dim dat As New DynamicData(texty)
+        Dim best As Integer = 0
+        For i As Integer = 0 To dat.elementCounter
+            best = Math.Max(best, dat.element(i).x + dat.element(i).w)
+        Next
+        Return best
+    End Function
+
+    Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer
+        If MyBase.Click(x, y, b) = -1 Then Return -1
+        Dim dat As New DynamicData(texty)
+        For i As Integer = 0 To dat.elementCounter
+            With dat.element(i)
+                If .type = DynamicType.OptionField And x >= .x And x < .x + .w And y >= .y And y < .y + .h Then Return .optionevent
+            End With
+        Next
+        Return 0
+    End Function
+End Class

@@ -1,0 +1,46 @@
+' Tests of the control parts (buttons, text fields, lists) inside the windows that use them.
+Public Class ControlsTests
+    Private Shared Function NewGame() As GameClass
+        Dim game As New GameClass()
+        DrawMod.TGame = game
+        Return game
+    End Function
+
+    <Fact>
+    Public Sub OkButtonClosesCreditsWindow()
+        Dim game As GameClass = NewGame()
+        Dim w As New ATCreditsInfoWindowClass(game)
+        ' The OK button is a TextButtonPartClass at 350, 620, 150 by 40.
+        Dim r As WindowReturnClass = w.HandleMouseClick(420, 640, 1)
+        Assert.Equal(0, r.Counter)
+        Assert.Equal(CInt(eCommandType.WindowClose), r.CommandType(0))
+    End Sub
+
+    <Fact>
+    Public Sub TypedKeysReachSelectedInputField()
+        Dim game As GameClass = NewGame()
+        Dim w As New RegisterPopup(game)
+        ' A click on the username field (80, 100, 440 by 36) selects it for typing.
+        w.HandleMouseClick(100, 110, 1)
+        game.EditObj.TextInputString = "bop" & ChrW(8) & "b"
+        w.handleTimer()
+        Assert.Equal("", game.EditObj.TextInputString)
+        Assert.Equal("bob", w.SubPartList(0).GetText())
+    End Sub
+
+    <Fact>
+    Public Sub ListClickReturnsItemData()
+        Dim game As GameClass = NewGame()
+        Dim list As New ListClass
+        list.add("first", 10)
+        list.add("second", 20, "x", "y")
+        list.add("third", 30)
+        Assert.Equal(2, list.ListCount)
+        Dim part As New ListSubPartClass(list, 5, 200, -1, game, False, "", False, True, 0, False, 50, False)
+        Assert.Equal(-1, part.GetSelect())
+        ' Without header rows, row 1 (pixels 16 to 31) holds the second item.
+        Assert.Equal(20, part.Click(20, 20))
+        Assert.Equal(20, part.GetSelect())
+        Assert.Equal(-1, part.Click(20, 70))
+    End Sub
+End Class

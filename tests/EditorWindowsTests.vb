@@ -1,0 +1,72 @@
+''' <summary>
+''' The editor and SF screen windows' main actions, driven through their own HandleMouseClick
+''' (window coordinates of their buttons and list rows) on a small scenario.
+''' </summary>
+Public Class EditorWindowsTests
+    ''' <summary>Two regimes with one people and one troop type on an 8 x 8 map, not started.</summary>
+    Private Function NewGame() As GameClass
+        Dim g As New GameClass()
+        g.Data = New DataClass(8, 8, True)
+        g.Data.AddPeople()
+        g.Data.AddRegime()
+        g.Data.AddRegime()
+        g.Data.AddSFType()
+        Return g
+    End Function
+
+    <Fact>
+    Public Sub RegimePanelAddsARegimeAndSwitchesItsAI()
+        Dim g As GameClass = NewGame()
+        Dim w As New SimpleEditRegimeWindowClass(g)
+        w.HandleMouseClick(500, 50, 1) ' Add
+        Assert.Equal(2, g.Data.RegimeCounter)
+        Dim was As Boolean = g.Data.RegimeObj(2).AI
+        w.HandleMouseClick(500, 158, 1) ' AI / human of the added, selected regime
+        Assert.Equal(Not was, g.Data.RegimeObj(2).AI)
+    End Sub
+
+    <Fact>
+    Public Sub UnitPanelRaisesAUnitOnTheSelectedHexAndGivesItToTheNextRegime()
+        Dim g As GameClass = NewGame()
+        g.Data.MapObj(0).HexObj(2, 2).Regime = 0
+        g.SelectX = 2
+        g.SelectY = 2
+        Dim w As New SimpleEditUnitWindowClass(g)
+        w.HandleMouseClick(900, 40, 1) ' New unit
+        Assert.Equal(0, g.Data.UnitCounter)
+        Assert.Equal(0, g.EditObj.UnitSelected)
+        Assert.Equal(0, g.Data.UnitObj(0).Regime)
+        Assert.Equal(0, g.Data.MapObj(0).HexObj(2, 2).UnitList(0))
+        w.HandleMouseClick(900, 176, 1) ' Next regime
+        Assert.Equal(1, g.Data.UnitObj(0).Regime)
+    End Sub
+
+    <Fact>
+    Public Sub ResearchWindowBuysTheClickedField()
+        Dim g As GameClass = NewGame()
+        g.Data.RegimeObj(0).People = 0
+        g.Data.Round = 1
+        g.Data.Turn = 0
+        g.Data.AddResearch()
+        g.Data.ResearchObj(0).PointCost(0) = 30
+        g.Data.RegimeObj(0).ResPts = 50
+        Dim w As New PlayResearchWindowClass(g, True)
+        w.HandleMouseClick(30, 74, 1) ' first field that can be researched
+        w.HandleMouseClick(40, 690, 1) ' Research
+        Assert.True(g.Data.RegimeObj(0).ResField(0))
+        Assert.Equal(20, g.Data.RegimeObj(0).ResPts)
+        Dim r As WindowReturnClass = w.HandleMouseClick(900, 730, 1) ' Close
+        Assert.Equal(3, r.CommandType(0))
+    End Sub
+
+    <Fact>
+    Public Sub EditorBarSavesTheGridPreference()
+        Dim g As GameClass = NewGame()
+        Dim was As Boolean = g.EditObj.HexRasterOn
+        Dim w As New SimpleEditOptionsWindowClass(g, Nothing, 0, 0)
+        w.HandleMouseClick(760, 25, 1) ' Grid
+        Assert.Equal(Not was, New EditClass(g.AppPath & "editobj.txt").HexRasterOn)
+        w.HandleMouseClick(760, 25, 1)
+        Assert.Equal(was, New EditClass(g.AppPath & "editobj.txt").HexRasterOn)
+    End Sub
+End Class

@@ -1,0 +1,116 @@
+''' <summary>
+''' The old-style play screen's panels that change the game: each is driven through its own
+''' HandleMouseClick (window coordinates of its buttons and list rows) on a small scenario.
+''' </summary>
+Public Class PlayWindowsTests
+    ''' <summary>One regime owning an 8 x 8 map, with a people and a troop type, in round 1.</summary>
+    Private Function NewGame() As GameClass
+        Dim g As New GameClass()
+        g.Data = New DataClass(8, 8, True)
+        g.Data.AddRegime()
+        g.Data.AddPeople()
+        g.Data.RegimeObj(0).People = 0
+        g.Data.AddSFType()
+        For x As Integer = 0 To 8
+            For y As Integer = 0 To 8
+                g.Data.MapObj(0).HexObj(x, y).Regime = 0
+            Next
+        Next
+        g.Data.Round = 1
+        g.Data.Turn = 0
+        Return g
+    End Function
+
+    Private Function AddLocation(ByVal g As GameClass, ByVal x As Integer, ByVal y As Integer) As Integer
+        g.Data.AddLocType()
+        g.Data.LocTypeObj(g.Data.LocTypeCounter).MaxProd = 100
+        g.Data.AddLoc(x, y, 0)
+        g.Data.LocObj(g.Data.LocCounter).Type = g.Data.LocTypeCounter
+        g.Data.MapObj(0).HexObj(x, y).Location = g.Data.LocCounter
+        Return g.Data.LocCounter
+    End Function
+
+    Private Function AddUnit(ByVal g As GameClass, ByVal x As Integer, ByVal y As Integer, ByVal qty As Integer) As Integer
+        Dim u As Integer = g.Data.AddUnit(x, y, 0)
+        g.Data.UnitObj(u).Regime = 0
+        If qty > 0 Then
+            Dim sf As Integer = g.Data.AddSF(u)
+            g.Data.SFObj(sf).Type = 0
+            g.Data.SFObj(sf).Qty = qty
+        End If
+        Return u
+    End Function
+
+    <Fact>
+    Public Sub ProductionPanelPutsTheClickedItemInTheSlot()
+        Dim g As GameClass = NewGame()
+        Dim loc As Integer = AddLocation(g, 2, 2)
+        g.Data.AddItemType()
+        g.EditObj.OrderLoc = loc
+        Dim w As New ProdWindowClass(g, Nothing, 0, 0, -1, -1, -1)
+        w.HandleMouseClick(450, 28, 1) ' first item of the list
+        Assert.Equal(0, g.Data.LocObj(loc).Production(0))
+        Assert.Equal(100, g.Data.LocObj(loc).ProdPercent(0))
+        w.HandleMouseClick(380, 40, 1) ' -10%
+        Assert.Equal(90, g.Data.LocObj(loc).ProdPercent(0))
+    End Sub
+
+    <Fact>
+    Public Sub TransferPanelMovesTheTroopsToTheReceivingUnit()
+        Dim g As GameClass = NewGame()
+        Dim a As Integer = AddUnit(g, 3, 3, 10)
+        Dim b As Integer = AddUnit(g, 3, 3, 0)
+        g.EditObj.OrderType = 9
+        g.EditObj.OrderUnit = a
+        Dim w As New TransferWindowClass(g, Nothing, 0, 0)
+        w.HandleMouseClick(20, 54, 1) ' the troops
+        w.HandleMouseClick(380, 54, 1) ' the receiving unit
+        Assert.Equal(b, g.EditObj.OrderTarget)
+        w.HandleMouseClick(760, 80, 1) ' Transfer all
+        Assert.Equal(-1, g.Data.UnitObj(a).SFCount)
+        Assert.Equal(0, g.Data.UnitObj(b).SFCount)
+        Assert.Equal(10, g.Data.SFObj(g.Data.UnitObj(b).SFList(0)).Qty)
+    End Sub
+
+    <Fact>
+    Public Sub ResearchWindowBuysTheClickedField()
+        Dim g As GameClass = NewGame()
+        g.Data.AddResearch()
+        g.Data.ResearchObj(0).PointCost(0) = 30
+        g.Data.RegimeObj(0).ResPts = 50
+        Dim w As New OldResearchWindowClass(g)
+        w.HandleMouseClick(30, 74, 1) ' first field that can be researched
+        w.HandleMouseClick(40, 690, 1) ' Research
+        Assert.True(g.Data.RegimeObj(0).ResField(0))
+        Assert.Equal(20, g.Data.RegimeObj(0).ResPts)
+    End Sub
+
+    <Fact>
+    Public Sub NewUnitPanelRaisesAUnitAtTheSelectedLocation()
+        Dim g As GameClass = NewGame()
+        AddLocation(g, 2, 2)
+        g.Data.RuleVar(46) = 5
+        g.Data.RegimeObj(0).ResPts = 20
+        g.SelectX = 2
+        g.SelectY = 2
+        Dim before As Integer = g.Data.UnitCounter
+        Dim w As New NewUnitWindowClass(g, Nothing, 0, 0)
+        w.HandleMouseClick(20, 50, 1) ' New unit
+        Assert.Equal(before + 1, g.Data.UnitCounter)
+        Assert.Equal(2, g.Data.UnitObj(g.Data.UnitCounter).X)
+        Assert.Equal(0, g.Data.UnitObj(g.Data.UnitCounter).Regime)
+        Assert.Equal(g.Data.UnitCounter, g.EditObj.UnitSelected)
+        Assert.Equal(15, g.Data.RegimeObj(0).ResPts)
+    End Sub
+
+    <Fact>
+    Public Sub PreferencesPanelSavesEachChange()
+        Dim g As GameClass = NewGame()
+        Dim was As Boolean = g.EditObj.CombatNumbers
+        Dim w As New PrefsWindowClass(g, Nothing, 0, 0)
+        w.HandleMouseClick(30, 95, 1) ' Combat numbers
+        Assert.Equal(Not was, New EditClass(g.AppPath & "editobj.txt").CombatNumbers)
+        w.HandleMouseClick(30, 95, 1)
+        Assert.Equal(was, New EditClass(g.AppPath & "editobj.txt").CombatNumbers)
+    End Sub
+End Class

@@ -1,0 +1,62 @@
+' Tests of the game's ServerClass against the stand-in PBEM++ server (stubs/PbemServer), started in-process
+' on a free loopback port.
+Imports System.Net
+Imports System.Net.Sockets
+
+Public Class ServerClassTests
+    Private Shared Function StartServer(ByRef url As String) As PbemServer.PbemServer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        url = "http://127.0.0.1:" & CType(probe.LocalEndpoint, IPEndPoint).Port & "/"
+        probe.Stop()
+        Dim server As New PbemServer.PbemServer(url)
+        server.Start()
+        Return server
+    End Function
+
+    Private Shared Function Run(ByVal url As String, ByVal login As String, ByVal command As ServerCommandType) As EditClass
+        Dim game As New GameClass()
+        game.EditObj.PbemServerUrl = url
+        game.EditObj.ServerCookieValue = "login=" & login & ";"
+        game.EditObj.PbemSteam = False
+        game.EditObj.PbemSerial = "1111-2222-3333-4444"
+        game.EditObj.ServerCommand = command
+        Dim client As New ServerClass(game)
+        client.Go()
+        Return game.EditObj
+    End Function
+
+    <Fact>
+    Public Sub SerialStepIsRefused()
+        Dim url As String = ""
+        Dim server As PbemServer.PbemServer = StartServer(url)
+        Try
+            Dim e As EditClass = Run(url, "alice", ServerCommandType.Initialize)
+            Assert.Equal(1, e.ServerExactErrorCode)
+            Assert.Equal(ServerSerialReplyType.SerialFailure, e.ServerSerialReply)
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RefreshListsChallengeSentByAnotherPlayer()
+        Dim url As String = ""
+        Dim server As PbemServer.PbemServer = StartServer(url)
+        Try
+            Using web As New WebClient()
+                web.Headers.Add(HttpRequestHeader.Cookie, "login=alice;")
+                web.UploadData(url & "issue_challenge.php?GameName=Duel&ChallengerSide=1&FirstPlayerSide=2&ProductID=0&ArmyName=Blue&ArmyPoints=0&ShowName=1&MiscData=m&FileSize=200", New Byte(199) {})
+            End Using
+            Dim e As EditClass = Run(url, "bob", ServerCommandType.Refresh)
+            Assert.Equal(ServerGenericReplyType.Succes, e.ServerGenericReply)
+            Assert.Equal(1, e.ServerChallengeList.Length)
+            Assert.Equal("alice", e.ServerChallengeList(0).challengerUserName)
+            Assert.Equal("Duel", e.ServerChallengeList(0).gameName)
+            Assert.Equal(2, e.ServerChallengeList(0).firstPlayerSide)
+            Assert.Empty(e.ServerRunningGameList)
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+End Class
