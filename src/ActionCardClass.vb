@@ -5,7 +5,6 @@ Imports System.Runtime.Serialization.Formatters.Binary
 ''' <summary>An action card: its texts and pictures, what playing it costs and the events it runs.</summary>
 <Serializable()> Public Class ActionCardClass
     Implements ISerializable
-    '#clone
 
     Public Title As String
     Public Text As String

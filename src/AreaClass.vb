@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Runtime.Serialization
-Imports System.Runtime.Serialization.Formatters.Binary
 
 ''' <summary>A named area: the hexes whose AreaCode(Slot) equals Code.</summary>
 <Serializable()> Public Class AreaClass

@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Runtime.Serialization
-Imports System.Runtime.Serialization.Formatters.Binary
 
 ''' <summary>The bridge type: engineering points to build one and its sprite.</summary>
 <Serializable()> Public Class BridgeClass

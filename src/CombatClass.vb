@@ -125,7 +125,7 @@ Public Class CombatClass
         With game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY)
             For i = 0 To .UnitCounter
                 u = .UnitList(i)
-                If game.Data.UnitObj(u).Regime <> AttackerRegime AndAlso game.Data.RegimeObj(AttackerRegime).RegimeRel(game.Data.UnitObj(u).Regime) = 0 AndAlso units.CheckIfPresent(u) = False Then
+                If game.HandyFunctionsObj.IsHostileNotSelf(AttackerRegime, game.Data.UnitObj(u).Regime) AndAlso units.CheckIfPresent(u) = False Then
                     If DefenderRegime = -1 Then DefenderRegime = game.Data.UnitObj(u).Regime
                     AddUnit(u, 0)
                 End If
@@ -651,15 +651,9 @@ Public Class CombatClass
             Dim n As Coordinate = game.HandyFunctionsObj.HexNeighbour(TargetX, TargetY, TargetMap, k)
             If n.onmap Then
                 With game.Data.MapObj(n.map).HexObj(n.x, n.y)
-                    If game.Data.LandscapeTypeObj(.LandscapeType).IsSea = False AndAlso (.Regime = reg OrElse .Regime = -1 OrElse game.Data.RegimeObj(reg).RegimeRel(.Regime) > 0) Then
-                        Dim free As Boolean = True
-                        For i As Integer = 0 To .UnitCounter
-                            If game.Data.UnitObj(.UnitList(i)).Regime <> reg AndAlso game.Data.RegimeObj(reg).RegimeRel(game.Data.UnitObj(.UnitList(i)).Regime) = 0 Then free = False
-                        Next
-                        If free Then
-                            MoveUnit(unr, n.x, n.y)
-                            Return True
-                        End If
+                    If game.Data.LandscapeTypeObj(.LandscapeType).IsSea = False AndAlso Not game.HandyFunctionsObj.IsHostileNotSelf(reg, .Regime) AndAlso Not game.HandyFunctionsObj.HasHostileUnits(reg, n.x, n.y, n.map) Then
+                        MoveUnit(unr, n.x, n.y)
+                        Return True
                     End If
                 End With
             End If

@@ -1450,7 +1450,7 @@ Partial Public Class CustomBitmapClass
                 NEWWIDTH = game.HandyFunctionsObj.GetStartPower(nr)
                 ' With no start power, the current figure is used, which gives a full bar. If both
                 ' are 0, the ratio is NaN and the conversion to Integer throws.
-                If NEWWIDTH = 0 Then NEWWIDTH = dblAlpha
+                If NEWWIDTH = 0 Then NEWWIDTH = Math.Max(1, dblAlpha)
 
                 oldpercentage = Int((dblAlpha / NEWWIDTH) * 100)
 
@@ -1530,7 +1530,7 @@ Partial Public Class CustomBitmapClass
                 ' Second form: one 5 px strength bar coloured by strength percent (100, 75, 50, 25
                 ' bands).
                 NEWWIDTH = game.HandyFunctionsObj.GetStartPower(nr)
-                If NEWWIDTH = 0 Then NEWWIDTH = dblAlpha
+                If NEWWIDTH = 0 Then NEWWIDTH = Math.Max(1, dblAlpha)
 
                 oldpercentage = Int((dblAlpha / NEWWIDTH) * 100)
 

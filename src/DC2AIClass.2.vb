@@ -18,7 +18,7 @@ Partial Public Class DC2AIClass
     ''' <summary>REGIME_SELF for the AI's own or allied regimes, REGIME_ENEMY for regimes at war with it, else 0.</summary>
     Public Function GetOwnerValue(ByVal regnr As Integer) As Integer
         If regnr < 0 Then Return 0
-        If GetRegime(regnr) = GetGameDataTurn() OrElse game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.Turn, regnr) Then Return REGIME_SELF
+        If game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.Turn, regnr) Then Return REGIME_SELF
         If IsEnemyRegime(regnr) Then Return REGIME_ENEMY
         Return 0
     End Function

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' The DC2-style AI (Data.UseAI = 2). It keeps the settings (VAR_*, most read from the "DC2 AI"
 ''' rule vars) and the full-map matrices the fronts, theaters and world simulation read, builds
@@ -206,11 +204,7 @@ Partial Public Class DC2AIClass
 
     ''' <summary>Writes the log to logs\DC2AI_turn_round_name.txt and empties it.</summary>
     Public Sub WriteLog(ByVal name As String)
-        Directory.CreateDirectory(game.AppPath & "logs")
-        For Each c As Char In Path.GetInvalidFileNameChars()
-            name = name.Replace(c, "_"c)
-        Next
-        File.WriteAllLines(game.AppPath & "logs/DC2AI_" & game.Data.Turn & "_" & game.Data.Round & "_" & name & ".txt", LogTxt.ToArray())
+        game.HandyFunctionsObj.WriteLogLines("DC2AI_" & game.Data.Turn & "_" & game.Data.Round & "_" & name, LogTxt, LogTxt.Count - 1)
         LogTxt.Clear()
     End Sub
 End Class

@@ -28,7 +28,7 @@ Public Class EditClass
     Public ShowMouseOver As Boolean = True
     Public mouseScreenLock As Boolean = False
     Public PrefMinimalistCounter As Boolean = False
-    Public useLeftRightClickMode As Boolean = False
+    Public useLeftRightClickMode As Boolean = True
     Public quickInterceptCombat As Boolean = False
     Public AutoCombat As Boolean = False
     Public CombatNumbers As Boolean = False
@@ -68,7 +68,7 @@ Public Class EditClass
     Public OrderBombMode As Integer
     Public TargetX As Integer = -1
     Public TargetY As Integer = -1
-    Public TargetMap As Integer = -1
+    Public TargetMap As Integer
     Public AreaX As Integer = -1
     Public AreaY As Integer = -1
     Public AreaMap As Integer = -1

@@ -5,7 +5,6 @@ Imports System.Runtime.Serialization.Formatters.Binary
 ''' <summary>A scripted event: its command lines (CommandList 0..CommandCounter) and when it runs.</summary>
 <Serializable()> Public Class EventClass
     Implements ISerializable
-    '#clone
 
     Public Name As String
     Public Id As Integer

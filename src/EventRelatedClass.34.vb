@@ -102,20 +102,13 @@ Partial Public Class EventRelatedClass
     ''' </summary>
     Public Sub ExecSetRecon2(ByVal x As Integer, ByVal y As Integer, ByVal regnr As Integer, ByVal pts As Integer, ByVal datastring As String)
         Dim map As Integer = game.EditObj.EventMap
-        Dim d, v, tx, ty As Integer
-        For tx = Math.Max(0, x - 4) To Math.Min(game.Data.MapObj(map).MapWidth, x + 4)
-            For ty = Math.Max(0, y - 4) To Math.Min(game.Data.MapObj(map).MapHeight, y + 4)
-                d = game.HandyFunctionsObj.Distance(x, y, map, tx, ty, map, 5)
-                If d <= 4 Then
-                    v = pts
-                    If d > 0 Then v = CInt(pts * game.Data.RuleVar(10 + d))
-                    With game.Data.MapObj(map).HexObj(tx, ty)
-                        If v > .ReconPts(regnr) Then .ReconPts(regnr) = v
-                        If game.Data.Turn = regnr And v > .MaxRecon Then .MaxRecon = v
-                    End With
-                End If
-            Next
-        Next
+        game.HandyFunctionsObj.ForHexesAround(x, y, map, 10, Sub(hx, hy, md)
+                                                                 Dim v As Integer = CInt(pts * md)
+                                                                 With game.Data.MapObj(map).HexObj(hx, hy)
+                                                                     If v > .ReconPts(regnr) Then .ReconPts(regnr) = v
+                                                                     If game.Data.Turn = regnr And v > .MaxRecon Then .MaxRecon = v
+                                                                 End With
+                                                             End Sub)
     End Sub
 
     ''' <summary>Sets the start date of the game, so the current date moves with it.</summary>
@@ -333,12 +326,7 @@ Partial Public Class EventRelatedClass
 
     ''' <summary>Writes the event log buffer to logs/name.txt.</summary>
     Private Sub WriteLog(ByVal name As String)
-        System.IO.Directory.CreateDirectory(game.AppPath & "logs")
-        Using sw As New System.IO.StreamWriter(game.AppPath & "logs/" & name & ".txt", False)
-            For i As Integer = 0 To logCounter
-                sw.WriteLine(logTxt(i))
-            Next
-        End Using
+        game.HandyFunctionsObj.WriteLogLines(name, logTxt, logCounter)
     End Sub
 
     ''' <summary>
@@ -347,18 +335,17 @@ Partial Public Class EventRelatedClass
     ''' </summary>
     Private Sub Profiling_Write(ByVal name As String)
         If game.Data.RuleVar(445) <> 1 Then Exit Sub
-        System.IO.Directory.CreateDirectory(game.AppPath & "logs")
-        Using sw As New System.IO.StreamWriter(game.AppPath & "logs/profile_" & name & ".txt", False)
-            Dim lists() As SimpleList = {profileExec, profileCheck, profileEvent}
-            Dim titles() As String = {"EXEC", "CHECK", "EVENT"}
-            For l As Integer = 0 To 2
-                sw.WriteLine(titles(l))
-                lists(l).ReverseSort()
-                For i As Integer = 0 To lists(l).Counter
-                    sw.WriteLine(lists(l).Id(i).ToString & vbTab & lists(l).Weight(i).ToString & " ticks" & vbTab & lists(l).Data1(i).ToString & " calls")
-                Next
+        Dim lines As New List(Of String)
+        Dim lists() As SimpleList = {profileExec, profileCheck, profileEvent}
+        Dim titles() As String = {"EXEC", "CHECK", "EVENT"}
+        For l As Integer = 0 To 2
+            lines.Add(titles(l))
+            lists(l).ReverseSort()
+            For i As Integer = 0 To lists(l).Counter
+                lines.Add(lists(l).Id(i).ToString & vbTab & lists(l).Weight(i).ToString & " ticks" & vbTab & lists(l).Data1(i).ToString & " calls")
             Next
-        End Using
+        Next
+        game.HandyFunctionsObj.WriteLogLines("profile_" & name, lines, lines.Count - 1)
     End Sub
 
     ' PDFsharp's core build takes no System.Drawing objects: these hand them over for ExecWritePDF.

@@ -13,7 +13,6 @@ Public Class GameClass
     Public ProcessingObj As ProcessingClass
     Public CustomBitmapObj As CustomBitmapClass
     Public NewAIObj As NewAIClass
-    ''' <summary>Made on first use (EventRelatedClass.9).</summary>
     Public DC2AIObj As DC2AIClass
     Public AIObj As AIClass
     Public FormRef As Form1

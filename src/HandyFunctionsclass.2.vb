@@ -66,7 +66,7 @@ Partial Public Class HandyFunctionsclass
         Return Function(cx As Integer, cy As Integer) Not InHostileZOC(regnr, cx, cy, map)
     End Function
 
-    Private Function HasHostileUnits(ByVal regnr As Integer, ByVal x As Integer, ByVal y As Integer, ByVal map As Integer) As Boolean
+    Public Function HasHostileUnits(ByVal regnr As Integer, ByVal x As Integer, ByVal y As Integer, ByVal map As Integer) As Boolean
         Dim h As HexClass = game.Data.MapObj(map).HexObj(x, y)
         For i As Integer = 0 To h.UnitCounter
             If IsHostileNotSelf(regnr, game.Data.UnitObj(h.UnitList(i)).Regime) Then Return True
@@ -163,7 +163,8 @@ Partial Public Class HandyFunctionsclass
     ''' <summary>
     ''' Movement range of unit unr from x,y: each step costs the dearest SF move type, hostile
     ''' units block, and with useZOC a hex in hostile ZOC ends the move. The budget is the lowest
-    ''' AP plus extraAP (apOverride replaces it when above -1).
+    ''' AP plus extraAP (apOverride replaces it when above -1). Moves use no fuel, so the fuel cost
+    ''' per hex (TempValueSpecial2) is all 0.
     ''' </summary>
     Public Function MakeMovePrediction(ByVal unr As Integer, ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal useZOC As Boolean, Optional ByVal f5 As Boolean = False, Optional ByVal f6 As Boolean = False, Optional ByVal f7 As Boolean = False, Optional ByVal f8 As Boolean = False, Optional ByVal extraAP As Integer = 0, Optional ByVal f10 As Boolean = False, Optional ByVal f11 As Boolean = False, Optional ByVal f12 As Boolean = False, Optional ByVal f13 As Boolean = False, Optional ByVal f14 As Boolean = False, Optional ByVal f15 As Boolean = False, Optional ByVal f16 As Boolean = False, Optional ByVal apOverride As Integer = -1, Optional ByVal f18 As Boolean = False, Optional ByVal f19 As Boolean = False) As CoordList
         Dim budget As Integer = If(apOverride > -1, apOverride, GetLowestAp(unr, False) + extraAP)
@@ -171,6 +172,7 @@ Partial Public Class HandyFunctionsclass
         Dim result As CoordList = Predict(x, y, map, budget, 9999, Function(fx, fy, tx, ty, d) UnitStepCost(unr, fx, fy, tx, ty, map, d, useZOC),
                        ZocLeave(useZOC, reg, map))
         FillTempAttack(unr, map, budget, useZOC)
+        RedimTempValueSpecial2(0)
         Return result
     End Function
 

@@ -92,7 +92,7 @@ Partial Public Class HandyFunctionsclass
     End Function
 
     ''' <summary>Calls act(hx, hy, modifier) for every hex within 4 of x,y with the distance modifier from RuleVar(baseRule + distance) (1 on the hex itself).</summary>
-    Private Sub ForHexesAround(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal baseRule As Integer, ByVal act As Action(Of Integer, Integer, Single))
+    Public Sub ForHexesAround(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal baseRule As Integer, ByVal act As Action(Of Integer, Integer, Single))
         Dim m As MapClass = game.Data.MapObj(map)
         For hx As Integer = x - 4 To x + 4
             Dim rx As Integer = hx

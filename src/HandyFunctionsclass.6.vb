@@ -122,11 +122,11 @@ Partial Public Class HandyFunctionsclass
         Return his > -1 AndAlso game.Data.HistoricalUnitObj(his).BattleGroup = 1
     End Function
 
-    ''' <summary>The historical model a regime makes battlegroups from: a model (ModelMaster) marked as battlegroup, of the regime or of none; -1 when none.</summary>
+    ''' <summary>The historical model a regime makes battlegroups from: a model (ModelMaster -1, not built from another) marked as battlegroup, of the regime or of none; -1 when none.</summary>
     Public Function GetBattlegroupTemplate(ByVal regnr As Integer) As Integer
         For i As Integer = 0 To game.Data.HistoricalUnitCounter
             With game.Data.HistoricalUnitObj(i)
-                If .ModelMaster And .BattleGroup <> 0 And (.TempRegime = regnr Or .TempRegime = -1) Then Return i
+                If .ModelMaster = -1 And .BattleGroup <> 0 And (.TempRegime = regnr Or .TempRegime = -1) Then Return i
             End With
         Next
         Return -1
@@ -193,12 +193,10 @@ Partial Public Class HandyFunctionsclass
         Return r
     End Function
 
-    ''' <summary>Production points location loc gives slot this turn: MaxProd x ProdPercent x the regime's ProdBonus, plus the slot's remainder with withRemainder.</summary>
+    ''' <summary>Production points location loc gives slot this turn: MaxProd x ProdPercent (the regime's ProdBonus is its AI speed, not production), plus the slot's remainder with withRemainder.</summary>
     Public Function GetProdPtsForLoc(ByVal loc As Integer, ByVal slot As Integer, ByVal withRemainder As Boolean) As Integer
         Dim l As LocationClass = game.Data.LocObj(loc)
-        Dim reg As Integer = game.Data.MapObj(l.Map).HexObj(l.X, l.Y).Regime
-        Dim bonus As Single = If(reg > -1, game.Data.RegimeObj(reg).ProdBonus / 100.0F, 1)
-        Dim p As Integer = CInt(game.Data.LocTypeObj(l.Type).MaxProd * l.ProdPercent(slot) / 100 * bonus)
+        Dim p As Integer = CInt(game.Data.LocTypeObj(l.Type).MaxProd * l.ProdPercent(slot) / 100)
         If withRemainder Then p += l.ProdPointRemainder(slot)
         Return p
     End Function
@@ -606,15 +604,7 @@ Partial Public Class HandyFunctionsclass
     ''' <summary>Takes the first card card out of a regime's played-cards history.</summary>
     Public Sub RemoveHistoryActionCard(ByVal regnr As Integer, ByVal card As Integer)
         Dim reg As RegimeClass = game.Data.RegimeObj(regnr)
-        For i As Integer = 0 To reg.ActionCardHistoryCounter
-            If reg.ActionCardHistory(i) = card Then
-                For j As Integer = i To reg.ActionCardHistoryCounter - 1
-                    reg.ActionCardHistory(j) = reg.ActionCardHistory(j + 1)
-                Next
-                reg.ActionCardHistoryCounter -= 1
-                Exit Sub
-            End If
-        Next
+        reg.ActionCardHistoryCounter = UnitClass.RemoveFromList(reg.ActionCardHistory, reg.ActionCardHistoryCounter, card)
     End Sub
 
     ''' <summary>Takes every copy of card out of a regime's hand.</summary>

@@ -65,7 +65,7 @@ Partial Public Class HandyFunctionsclass
         Return -1
     End Function
 
-    ''' <summary>Hex steps between two hexes (wrapping on looping maps). maxrange only caps the work callers expect.</summary>
+    ''' <summary>Hex steps between two hexes (wrapping on looping maps). The distance is worked out directly, so maxrange caps nothing.</summary>
     Public Function Distance(ByVal x1 As Integer, ByVal y1 As Integer, ByVal map1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer, ByVal map2 As Integer, Optional ByVal maxrange As Integer = 9999) As Integer
         Dim best As Integer = CubeDistance(x1, y1, x2, y2)
         If game.Data.MapObj(map1).MapLoop Then
@@ -366,6 +366,15 @@ Partial Public Class HandyFunctionsclass
         End Using
         File.Delete(s)
         File.Move(tmp, s)
+    End Sub
+
+    ''' <summary>Writes lines(0..counter) to logs\name.txt under AppPath; characters a file name cannot hold become _.</summary>
+    Public Sub WriteLogLines(ByVal name As String, ByVal lines As IList(Of String), ByVal counter As Integer)
+        Directory.CreateDirectory(game.AppPath & "logs")
+        For Each c As Char In Path.GetInvalidFileNameChars()
+            name = name.Replace(c, "_"c)
+        Next
+        File.WriteAllLines(game.AppPath & "logs/" & name & ".txt", lines.Take(counter + 1))
     End Sub
 
     ''' <summary>Replaces zip file s by its first entry.</summary>

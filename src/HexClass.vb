@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Runtime.Serialization
-Imports System.Runtime.Serialization.Formatters.Binary
 
 ''' <summary>
 ''' One hex: terrain, owner, location, the six sides (roads, rivers, bridges; index 0..5), the
@@ -161,13 +159,14 @@ Imports System.Runtime.Serialization.Formatters.Binary
         End If
     End Sub
 
-    Private Shared Sub RemoveAt(ByRef list() As Integer, ByVal nr As Integer)
+    ''' <summary>Takes entry nr out of list; the entries above move down one (a last entry is reset instead).</summary>
+    Friend Shared Sub RemoveAt(Of T)(ByRef list() As T, ByVal nr As Integer)
         Dim n As Integer = list.GetUpperBound(0)
         If nr > n Then Exit Sub
         For i As Integer = nr To n - 1
             list(i) = list(i + 1)
         Next
-        If n > 0 Then ReDim Preserve list(n - 1) Else list(0) = 0
+        If n > 0 Then ReDim Preserve list(n - 1) Else list(0) = Nothing
     End Sub
 
     ''' <summary>Last-seen data exists only for regimes 0..RegimeFullCount: others read -1 and their writes are dropped.</summary>

@@ -8,7 +8,6 @@ Imports System.Runtime.Serialization.Formatters.Binary
 ''' </summary>
 <Serializable()> Public Class HistoricalUnitClass
     Implements ISerializable
-    '#clone
 
     Public Name As String
     Public ID As Integer

@@ -5,7 +5,6 @@ Imports System.Runtime.Serialization.Formatters.Binary
 ''' <summary>Something a location can produce: a troop type (IsSFType), supply, research points or a regime slot, with its costs and requirements.</summary>
 <Serializable()> Public Class ItemTypeClass
     Implements ISerializable
-    '#clone
 
     Public Name As String
     Public ItemGroup As Integer

@@ -5,7 +5,6 @@ Imports System.Runtime.Serialization.Formatters.Binary
 ''' <summary>Where an entry came from: the library slot (-1 = not from a library) and its id there.</summary>
 <Serializable()> Public Class LibIdClass
     Implements ISerializable
-    '#clone
 
     Public libSlot As Integer
     Public id As Integer

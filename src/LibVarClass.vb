@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Runtime.Serialization
-Imports System.Runtime.Serialization.Formatters.Binary
 
 ''' <summary>
 ''' A library variable: a named value (number, text or the index of a game object) of a library,

@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Runtime.Serialization
-Imports System.Runtime.Serialization.Formatters.Binary
 
 ''' <summary>A library loaded into the scenario: its name, version and information text.</summary>
 <Serializable()> Public Class LibraryClass

@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Runtime.Serialization
-Imports System.Runtime.Serialization.Formatters.Binary
 
 ''' <summary>
 ''' A location on the map (town, airfield, port...): its type, production slots (0..3), stocks of

@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Runtime.Serialization
-Imports System.Runtime.Serialization.Formatters.Binary
 
 ''' <summary>A location type: what it costs to build and where, its supply/fuel capacity, production, structure and the sprites it puts on its hex.</summary>
 <Serializable()> Public Class LocationTypeClass

@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Runtime.Serialization
-Imports System.Runtime.Serialization.Formatters.Binary
 
 ''' <summary>One map: MapWidth+1 by MapHeight+1 hexes (bounds inclusive).</summary>
 <Serializable()> Public Class MapClass

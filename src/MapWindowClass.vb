@@ -171,6 +171,7 @@ Partial Public Class MapWindowClass
     ''' </summary>
     Public Overrides Sub DoRefresh()
         SubPartList(SubpartNr(MapId)).Paint()
+        PaintCurrentBitmap(MapId)
     End Sub
 
     ''' <summary>

@@ -32,6 +32,7 @@ Public Class MessagePopUpScreenClass
             Case 43 : AddCentered(New ArtSelectWindowClass(tgame), 680, 380)
             Case 15
                 EditObj.ServerOrderCancel = False
+                EditObj.ServerExactErrorCode = 0
                 Dim server As New ServerClass(tgame)
                 ServerThread = New Threading.Thread(AddressOf server.Go)
                 ServerThread.Start()
@@ -107,7 +108,7 @@ Public Class MessagePopUpScreenClass
         Dim g As Graphics = Graphics.FromImage(bmp)
         Dim x As Integer = (ScreenWidth - 600) \ 2, y As Integer = (ScreenHeight - 300) \ 2
         DrawMod.DrawBlock(g, x, y, 600, 300, 0, 0, 0, 255)
-        Dim s As String = EditObj.ServerTextBuffer & vbCrLf & If(ServerThread.IsAlive, "Click to cancel.", "Click to continue.")
+        Dim s As String = EditObj.ServerTextBuffer & vbCrLf & If(ServerThread.IsAlive, "Click to cancel.", ServerClass.ResultText(EditObj) & vbCrLf & vbCrLf & "Click to continue.")
         g.DrawString(s, Game.BradatroFont4, Brushes.White, New RectangleF(x + 20, y + 20, 560, 260))
         g.Dispose()
         Return bmp

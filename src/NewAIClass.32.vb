@@ -1,5 +1,3 @@
-Imports System.IO
-
 Partial Public Class NewAIClass
 
     ''' <summary>Writes LogTxt(0..LogCounter) to logs\AI_turn_round_name.txt.</summary>
@@ -14,16 +12,7 @@ Partial Public Class NewAIClass
     End Sub
 
     Private Sub WriteLogFile(ByVal name As String, ByVal lines() As String, ByVal counter As Integer)
-        If counter < 0 Then Exit Sub
-        Directory.CreateDirectory(game.AppPath & "logs")
-        For Each c As Char In Path.GetInvalidFileNameChars()
-            name = name.Replace(c, "_"c)
-        Next
-        Using sw As New StreamWriter(game.AppPath & "logs/AI_" & game.Data.Turn & "_" & game.Data.Round & "_" & name & ".txt", False)
-            For i As Integer = 0 To Math.Min(counter, lines.GetUpperBound(0))
-                sw.WriteLine(lines(i))
-            Next
-        End Using
+        If counter > -1 Then game.HandyFunctionsObj.WriteLogLines("AI_" & game.Data.Turn & "_" & game.Data.Round & "_" & name, lines, counter)
     End Sub
 
     ''' <summary>

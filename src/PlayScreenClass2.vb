@@ -3,6 +3,10 @@
 ''' (PlayExtraWindowClass2), the 320-wide RightSideBar laid over the map's right edge and, while
 ''' EditObj.SetViewMode2 asks for it, the cards tab (TabCardsWindowClass2) over the rest of the map.
 ''' Refresh commands name the windows: 12 map, 67 side bar, 68 bottom bar, 9 cards tab.
+''' The screen's own buttons sit along the top of the map, left of the side bar: the side bar's
+''' views (officer, unit, hex; the open one closes it again) and End turn, which hands the turn
+''' to the game loop (screen 13) that ends it. Where the scenario uses the left/right click
+''' movement (RuleVar 701) a left click on an own unit shows its moves (order mode 1).
 ''' </summary>
 Public Class PlayScreenClass2
     Inherits ScreenClass
@@ -10,18 +14,33 @@ Public Class PlayScreenClass2
     Dim WBottom As Integer = -1
     Dim WSide As Integer = -1
     Dim WCards As Integer = -1
+    ReadOnly ButtonText() As String = {"Officer", "Unit", "Hex", "End turn"}
+    Dim ButtonBmp(3) As Bitmap
 
     Public Sub New(ByRef tgame As GameClass, ByVal tformref As Form1)
         MyBase.New(tgame, tgame.BACKGROUND1BRADATRO, tformref)
         AllowRightMouse = True
         Game.AIThreadRunning = False
+        If Data.RuleVar(701) > 0 And EditObj.useLeftRightClickMode And EditObj.udsUnitOrderMode = 0 Then EditObj.udsUnitOrderMode = 1
         Dim h As Integer = ScreenHeight - 150
         Dim map As New MapWindowClass2(tgame, 150, 0, -2)
         WMap = AddWindow(map, 0, 0, ScreenWidth, h)
         AddBottomBar()
         WSide = AddWindow(New RightSideBar(tgame, h, map, New Rectangle(ScreenWidth - 320, 0, 320, h)), ScreenWidth - 320, 0, 320, h)
         If Game.EditObj.SetViewMode2 > 0 Then WCards = AddWindow(New TabCardsWindowClass2(tgame, map, New Rectangle(0, 0, ScreenWidth - 320, h), New Rectangle(0, 0, ScreenWidth - 320, h)), 0, 0, ScreenWidth - 320, h)
+        MakeButtons()
     End Sub
+
+    ''' <summary>The buttons' faces; the side bar view shown is marked.</summary>
+    Sub MakeButtons()
+        For i As Integer = 0 To 3
+            ButtonBmp(i) = New TextButtonPartClass(ButtonText(i), 80, "", Nothing, -1, -1, False, i + 1 = EditObj.rightSideBarMode, 26, 13, Game.BradatroFont4, True).Paint()
+        Next
+    End Sub
+
+    Function ButtonRect(ByVal i As Integer) As Rectangle
+        Return New Rectangle(ScreenWidth - 320 - (4 - i) * 84, 2, 80, 26)
+    End Function
 
     Sub AddBottomBar()
         WBottom = AddWindow(New PlayExtraWindowClass2(Game, OwnBackground, 0, ScreenHeight - 150), 0, ScreenHeight - 150, ScreenWidth, 150)
@@ -43,6 +62,19 @@ Public Class PlayScreenClass2
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
         Dim res As New ScreenReturnClass
         If QuitButton(x, y, "Are you sure you want to exit your current game?", res) Then Return res
+        For i As Integer = 0 To 3
+            If ButtonRect(i).Contains(x, y) And i = 3 Then
+                EditObj.OrderType = 0
+                res.NewScreen = 13
+                Return res
+            ElseIf ButtonRect(i).Contains(x, y) Then
+                EditObj.rightSideBarMode = If(EditObj.rightSideBarMode = i + 1, 0, i + 1)
+                MakeButtons()
+                RefreshWindow(WSide)
+                res.flag = True
+                Return res
+            End If
+        Next
         Return ClickWindows(x, y, b)
     End Function
 
@@ -52,5 +84,15 @@ Public Class PlayScreenClass2
 
     Public Overrides Function HandleTimer() As ScreenReturnClass
         Return TickWindows()
+    End Function
+
+    Public Overrides Function Paint(Optional ByVal onlyToolTip As Boolean = False) As Bitmap
+        MyBase.Paint(onlyToolTip)
+        Dim g As Graphics = Graphics.FromImage(OwnBitmap)
+        For i As Integer = 0 To 3
+            DrawMod.DrawSimple(g, ButtonBmp(i), ButtonRect(i).X, ButtonRect(i).Y)
+        Next
+        g.Dispose()
+        Return OwnBitmap
     End Function
 End Class

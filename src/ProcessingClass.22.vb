@@ -91,14 +91,7 @@ Partial Public Class ProcessingClass
     ''' empties the buffer.
     ''' </summary>
     Public Sub WritePLog(ByVal name As String)
-        If game.Data.RuleVar(948) >= 1 And plogcounter > -1 Then
-            System.IO.Directory.CreateDirectory(game.AppPath & "logs")
-            Using sw As New System.IO.StreamWriter(game.AppPath & "logs/" & name & ".txt", False)
-                For i As Integer = 0 To plogcounter
-                    sw.WriteLine(plog(i))
-                Next
-            End Using
-        End If
+        If game.Data.RuleVar(948) >= 1 And plogcounter > -1 Then game.HandyFunctionsObj.WriteLogLines(name, plog, plogcounter)
         plogcounter = -1
     End Sub
 End Class

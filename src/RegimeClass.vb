@@ -9,7 +9,6 @@ Imports System.Runtime.Serialization.Formatters.Binary
 ''' </summary>
 <Serializable()> Public Class RegimeClass
     Implements ISerializable
-    '#clone
 
     Public Name As String
     Public id As Integer
@@ -205,15 +204,8 @@ Imports System.Runtime.Serialization.Formatters.Binary
 
     ''' <summary>Drops the entries of regime nr; the entries above move down one.</summary>
     Public Sub Removeregime(ByVal nr As Integer)
-        Dim n As Integer = RegimeRel.GetUpperBound(0)
-        For i As Integer = nr To n - 1
-            RegimeRel(i) = RegimeRel(i + 1)
-            RegimeOffer(i) = RegimeOffer(i + 1)
-        Next
-        If n > 0 Then
-            ReDim Preserve RegimeRel(n - 1)
-            ReDim Preserve RegimeOffer(n - 1)
-        End If
+        HexClass.RemoveAt(RegimeRel, nr)
+        HexClass.RemoveAt(RegimeOffer, nr)
     End Sub
 
     Public Sub AddResField()
@@ -221,11 +213,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
     End Sub
 
     Public Sub RemoveResField(ByVal nr As Integer)
-        Dim n As Integer = ResField.GetUpperBound(0)
-        For i As Integer = nr To n - 1
-            ResField(i) = ResField(i + 1)
-        Next
-        If n > 0 Then ReDim Preserve ResField(n - 1)
+        HexClass.RemoveAt(ResField, nr)
     End Sub
 
     Public Sub AddMap(ByVal w As Integer, ByVal h As Integer)
@@ -239,21 +227,11 @@ Imports System.Runtime.Serialization.Formatters.Binary
     End Sub
 
     Public Sub RemoveMap(ByVal nr As Integer)
-        Dim n As Integer = HistoryForce.GetUpperBound(0)
-        For i As Integer = nr To n - 1
-            HistoryForce(i) = HistoryForce(i + 1)
-            HistorySFType(i) = HistorySFType(i + 1)
-            HistoryOwner(i) = HistoryOwner(i + 1)
-            HistoryHis(i) = HistoryHis(i + 1)
-            HistoryDepth(i) = HistoryDepth(i + 1)
-        Next
-        If n > 0 Then
-            ReDim Preserve HistoryForce(n - 1)
-            ReDim Preserve HistorySFType(n - 1)
-            ReDim Preserve HistoryOwner(n - 1)
-            ReDim Preserve HistoryHis(n - 1)
-            ReDim Preserve HistoryDepth(n - 1)
-        End If
+        HexClass.RemoveAt(HistoryForce, nr)
+        HexClass.RemoveAt(HistorySFType, nr)
+        HexClass.RemoveAt(HistoryOwner, nr)
+        HexClass.RemoveAt(HistoryHis, nr)
+        HexClass.RemoveAt(HistoryDepth, nr)
     End Sub
 
     Public Sub AddActionCard(ByVal cardnr As Integer)

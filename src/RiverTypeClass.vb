@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Runtime.Serialization
-Imports System.Runtime.Serialization.Formatters.Binary
 
 ''' <summary>A river type: move and attack penalties per move type, defence bonus, bridge cost and how deep it cuts into the height map.</summary>
 <Serializable()> Public Class RiverTypeClass

@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Runtime.Serialization
-Imports System.Runtime.Serialization.Formatters.Binary
 
 ''' <summary>A road type: what it costs to build, its traffic points and move costs overruling the terrain per move type.</summary>
 <Serializable()> Public Class RoadTypeClass

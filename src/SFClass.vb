@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Runtime.Serialization
-Imports System.Runtime.Serialization.Formatters.Binary
 
 ''' <summary>A subformation: Qty troops of SF type Type and people People, with their readiness, morale, experience, AP and entrenchment.</summary>
 <Serializable()> Public Class SFClass

@@ -9,7 +9,6 @@ Imports System.Runtime.Serialization.Formatters.Binary
 ''' </summary>
 <Serializable()> Public Class SFTypeClass
     Implements ISerializable
-    '#clone
 
     Public Name As String
     Public Description As String

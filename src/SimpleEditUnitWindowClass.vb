@@ -78,7 +78,9 @@ Public Class SimpleEditUnitWindowClass
             If game.SelectX < 0 Or game.SelectY < 0 Then
                 Msg = "Click a hex on the map first."
             Else
-                Dim res As OrderResult = game.ProcessingObj.NewUnit(game.SelectX, game.SelectY, game.EditObj.MapSelected, id = NewHQId, -1, True)
+                ' Past round 0 NewUnit takes the regime from its caller: the hex owner's.
+                Dim reg As Integer = d.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).Regime
+                Dim res As OrderResult = If(reg > -1, game.ProcessingObj.NewUnit(game.SelectX, game.SelectY, game.EditObj.MapSelected, id = NewHQId, reg, True), New OrderResult)
                 If res.OK Then game.EditObj.UnitSelected = res.Data Else Msg = "The hex needs an owner first."
             End If
         ElseIf u = -1 Then

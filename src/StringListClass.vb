@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Runtime.Serialization
-Imports System.Runtime.Serialization.Formatters.Binary
 
 ''' <summary>
 ''' A table of strings: rows 0..Length, columns 0..Width, each column with a name and the kind of

@@ -157,6 +157,13 @@ Public Class WindowClass
     Sub BlitPart(ByVal nr As Integer, ByVal bmp As Bitmap)
         If IsNothing(bmp) Then Exit Sub
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
+        ' The part goes over the background BackBitmap keeps, not over its own last look.
+        If Not IsNothing(BackBitmap) AndAlso BackBitmap.Size = OwnBitmap.Size Then
+            Dim r As New Rectangle(SubPartX(nr), SubPartY(nr), bmp.Width, bmp.Height)
+            g.CompositingMode = Drawing2D.CompositingMode.SourceCopy
+            DrawMod.DrawSimplePart2(g, BackBitmap, r, r)
+            g.CompositingMode = Drawing2D.CompositingMode.SourceOver
+        End If
         DrawMod.DrawSimple(g, bmp, SubPartX(nr), SubPartY(nr))
         g.Dispose()
     End Sub

@@ -3,70 +3,23 @@
 ''' between two regimes at war, regime 0 played by the AI: its units must move or attack.
 ''' </summary>
 Public Class AITests
-    Private Function NewGame(ByVal useAI As Integer) As GameClass
-        Dim g As New GameClass()
-        g.Data = New DataClass(12, 10, True)
+    ''' <summary>The 12 x 10 test map halved between the regimes, regime 0 played by the given AI, each with a supply source.</summary>
+    Private Function NewAIGame(ByVal useAI As Integer) As GameClass
+        Dim g As GameClass = NewGame(12, 10, 6)
         g.Data.UseAI = useAI
-        g.Data.AddSFType()
-        g.Data.AddRegime()
-        g.Data.AddRegime()
-        g.Data.RegimeObj(0).RegimeRel(1) = 0
-        g.Data.RegimeObj(1).RegimeRel(0) = 0
         g.Data.RegimeObj(0).AI = True
-        g.Data.AddPeople()
-        g.Data.RegimeObj(0).People = 0
-        g.Data.RegimeObj(1).People = 0
         g.Data.RegimeObj(0).AIConservative = 1
         g.Data.RegimeObj(1).AIConservative = 1
-        With g.Data.SFTypeObj(0)
-            .MoveType = 0
-            .PowerPts = 10
-            .AttackPower(0) = 40
-            .AttackPowerDef(0) = 40
-            .HitPoints(0) = 40
-            .HitPointsDef(0) = 40
-            .Attacks = 1
-            .KillPercent = 50
-            .RetreatPercent = 30
-        End With
-        For mt As Integer = 0 To g.Data.LandscapeTypeObj(0).MoveCost.GetUpperBound(0)
-            g.Data.LandscapeTypeObj(0).MoveCost(mt) = 10
-        Next
+        g.Data.SFTypeObj(0).PowerPts = 10
         g.Data.AddLocType()
         g.Data.LocTypeObj(0).isSupplySource = True
-        For x As Integer = 0 To 12
-            For y As Integer = 0 To 10
-                g.Data.MapObj(0).HexObj(x, y).Regime = If(x < 6, 0, 1)
-            Next
+        For Each x As Integer In {1, 11}
+            g.Data.AddLoc(x, 5, 0)
+            g.Data.LocObj(g.Data.LocCounter).Type = 0
+            g.Data.MapObj(0).HexObj(x, 5).Location = g.Data.LocCounter
+            g.Data.MapObj(0).HexObj(x, 5).VP = 10
         Next
-        AddSupplySource(g, 1, 5)
-        AddSupplySource(g, 11, 5)
-        g.Data.Round = 1
-        g.Data.Turn = 0
         Return g
-    End Function
-
-    Private Sub AddSupplySource(ByVal g As GameClass, ByVal x As Integer, ByVal y As Integer)
-        g.Data.AddLoc(x, y, 0)
-        g.Data.LocObj(g.Data.LocCounter).Type = 0
-        g.Data.MapObj(0).HexObj(x, y).Location = g.Data.LocCounter
-        g.Data.MapObj(0).HexObj(x, y).VP = 10
-    End Sub
-
-    Private Function AddTroops(ByVal g As GameClass, ByVal x As Integer, ByVal y As Integer, ByVal reg As Integer, ByVal qty As Integer) As Integer
-        Dim u As Integer = g.Data.AddUnit(x, y, 0)
-        g.Data.UnitObj(u).Regime = reg
-        g.Data.UnitObj(u).Name = "Unit " & u
-        g.Data.UnitObj(u).SupplyConsume = 100
-        Dim sf As Integer = g.Data.AddSF(u)
-        g.Data.SFObj(sf).Type = 0
-        g.Data.SFObj(sf).People = 0
-        g.Data.SFObj(sf).MoveType = -1
-        g.Data.SFObj(sf).Qty = qty
-        g.Data.SFObj(sf).Rdn = 100
-        g.Data.SFObj(sf).Mor = 100
-        g.Data.SFObj(sf).Ap = 100
-        Return u
     End Function
 
     ''' <summary>Strong AI units at the border, one in the rear, a weak enemy across; true when any AI unit moved, attacked or spent AP.</summary>
@@ -89,7 +42,7 @@ Public Class AITests
 
     <Fact>
     Public Sub NewAIPlaysATurn()
-        Dim g As GameClass = NewGame(1)
+        Dim g As GameClass = NewAIGame(1)
         Assert.True(RunTurnAndCheck(g, Sub()
                                             g.NewAIObj.InitAI()
                                             g.NewAIObj.ExecuteAI()
@@ -99,8 +52,7 @@ Public Class AITests
 
     <Fact>
     Public Sub DC2AIPlaysATurn()
-        Dim g As GameClass = NewGame(2)
-        g.DC2AIObj = New DC2AIClass(g)
+        Dim g As GameClass = NewAIGame(2)
         Assert.True(RunTurnAndCheck(g, Sub() g.DC2AIObj.ExecuteAI()))
         Assert.True(g.DC2AIObj.FrontList.Counter > -1)
     End Sub

@@ -1,14 +1,8 @@
 ' Tests of the control parts (buttons, text fields, lists) inside the windows that use them.
 Public Class ControlsTests
-    Private Shared Function NewGame() As GameClass
-        Dim game As New GameClass()
-        DrawMod.TGame = game
-        Return game
-    End Function
-
     <Fact>
     Public Sub OkButtonClosesCreditsWindow()
-        Dim game As GameClass = NewGame()
+        Dim game As New GameClass()
         Dim w As New ATCreditsInfoWindowClass(game)
         ' The OK button is a TextButtonPartClass at 350, 620, 150 by 40.
         Dim r As WindowReturnClass = w.HandleMouseClick(420, 640, 1)
@@ -18,7 +12,7 @@ Public Class ControlsTests
 
     <Fact>
     Public Sub TypedKeysReachSelectedInputField()
-        Dim game As GameClass = NewGame()
+        Dim game As New GameClass()
         Dim w As New RegisterPopup(game)
         ' A click on the username field (80, 100, 440 by 36) selects it for typing.
         w.HandleMouseClick(100, 110, 1)
@@ -30,7 +24,7 @@ Public Class ControlsTests
 
     <Fact>
     Public Sub ListClickReturnsItemData()
-        Dim game As GameClass = NewGame()
+        Dim game As New GameClass()
         Dim list As New ListClass
         list.add("first", 10)
         list.add("second", 20, "x", "y")

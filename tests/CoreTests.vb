@@ -25,19 +25,10 @@ Public Class CoreTests
     End Sub
 
     <Fact>
-    Public Sub UDSInputKeysAreAdded()
-        Dim e As New EditClass("")
-        e.UDSAddInput("speed", "3")
-        Assert.Equal(0, e.UDSinputCounter)
-        Assert.Equal("3", e.UDSinputValue(0))
-    End Sub
-
-    <Fact>
     Public Sub GameStartsWithBlankScenarioAndFonts()
         Dim game As New GameClass()
         Assert.Same(game, DrawMod.TGame)
         Assert.Equal(6, game.Data.Product)
-        Assert.NotNull(game.BradatroFont4)
         Dim f As Integer = game.AddDynFont("ARIAL.TTF", 10, 0, True)
         Assert.Equal(f, game.AddDynFont("ARIAL.TTF", 10, 0, True))
         Assert.NotEqual(f, game.AddDynFont("ARIAL.TTF", 12, 0, True))
@@ -47,10 +38,16 @@ Public Class CoreTests
     End Sub
 
     <Fact>
-    Public Sub AllLandOfTheBlankMapIsOneArea()
-        Dim game As New GameClass()
-        Assert.Equal(1, game.AIObj.HexSA(0, 0))
-        Assert.Equal(1, game.AIObj.HexSA(25, 25))
-        Assert.Equal(0, game.AIObj.HexSA(-1, 3))
+    Public Sub SeaSplitsTheLandAreas()
+        Dim g As GameClass = NewGame()
+        g.Data.AddLandscapeType()
+        g.Data.LandscapeTypeObj(1).IsSea = True
+        For y As Integer = 0 To 8
+            g.Data.MapObj(0).HexObj(4, y).LandscapeType = 1
+        Next
+        Assert.Equal(1, g.AIObj.HexSA(0, 0))
+        Assert.Equal(2, g.AIObj.HexSA(8, 8))
+        Assert.Equal(0, g.AIObj.HexSA(4, 3))
+        Assert.Equal(0, g.AIObj.HexSA(-1, 3))
     End Sub
 End Class

@@ -28,6 +28,7 @@ Public Class EditorWindowsTests
     <Fact>
     Public Sub UnitPanelRaisesAUnitOnTheSelectedHexAndGivesItToTheNextRegime()
         Dim g As GameClass = NewGame()
+        g.Data.Round = 1 ' a started scenario, as the editor opens it from the setup screen
         g.Data.MapObj(0).HexObj(2, 2).Regime = 0
         g.SelectX = 2
         g.SelectY = 2

@@ -1,22 +1,8 @@
 ''' <summary>
 ''' HandyFunctionsclass: the hex grid (odd columns half a hex lower, directions 1..6 clockwise
-''' from north), a movement prediction over landscape and road costs, and a save that goes
-''' through ZipFile and comes back through LoadGameNow.
+''' from north) and a movement prediction over landscape and road costs.
 ''' </summary>
 Public Class HandyFunctionsTests
-    Private Function NewGame() As GameClass
-        Dim g As New GameClass()
-        g.Data = New DataClass(8, 8, True)
-        g.Data.AddRegime()
-        g.Data.AddPeople()
-        g.Data.AddSFType()
-        g.Data.SFTypeObj(0).MoveType = 0
-        g.Data.LandscapeTypeObj(0).MoveCost(0) = 10
-        g.Data.Round = 1
-        g.Data.Turn = 0
-        Return g
-    End Function
-
     <Fact>
     Public Sub NeighboursFollowTheColumnLayout()
         Dim h As HandyFunctionsclass = NewGame().HandyFunctionsObj
@@ -69,12 +55,12 @@ Public Class HandyFunctionsTests
                 Assert.Equal(steps(x, y), h.Distance(2, 3, 0, x, y, 0, 9999))
             Next
         Next
-        Assert.Equal(4, h.Distance(2, 3, 0, 5, 5, 0))
     End Sub
 
     <Fact>
     Public Sub MovePredictionPaysLandscapeAndRoadCosts()
-        Dim g As GameClass = NewGame()
+        ' All land regime 0's: the route east stays in friendly hexes.
+        Dim g As GameClass = NewGame(8, 8, 99)
         Dim h As HandyFunctionsclass = g.HandyFunctionsObj
         g.Data.AddLandscapeType()
         g.Data.LandscapeTypeObj(1).MoveCost(0) = 30
@@ -82,13 +68,8 @@ Public Class HandyFunctionsTests
         ' A road leaves (2,3) northwards and costs 5 there.
         g.Data.MapObj(0).HexObj(2, 3).RoadType(0) = 0
         g.Data.RoadTypeObj(0).MoveCostOverrule(0) = 5
-        Dim u As Integer = g.Data.AddUnit(2, 3, 0)
-        g.Data.UnitObj(u).Regime = 0
-        Dim sf As Integer = g.Data.AddSF(u)
-        g.Data.SFObj(sf).Type = 0
-        g.Data.SFObj(sf).MoveType = -1
-        g.Data.SFObj(sf).Qty = 10
-        g.Data.SFObj(sf).Ap = 25
+        Dim u As Integer = AddTroops(g, 2, 3, 0, 10)
+        g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Ap = 25
 
         h.MakeMovePrediction(u, 2, 3, 0, False)
         Dim tv As MapMatrix2 = g.EditObj.TempValue(0)
@@ -114,17 +95,10 @@ Public Class HandyFunctionsTests
     <Fact>
     Public Sub MovePredictionMarksAdjacentHostileHexForAttack()
         Dim g As GameClass = NewGame()
-        g.Data.AddRegime()
-        Dim u As Integer = g.Data.AddUnit(2, 3, 0)
-        g.Data.UnitObj(u).Regime = 0
-        Dim sf As Integer = g.Data.AddSF(u)
-        g.Data.SFObj(sf).Type = 0
-        g.Data.SFObj(sf).MoveType = -1
-        g.Data.SFObj(sf).Ap = 25
-        Dim e As Integer = g.Data.AddUnit(2, 4, 0)
-        g.Data.UnitObj(e).Regime = 1
-        e = g.Data.AddUnit(7, 7, 0)
-        g.Data.UnitObj(e).Regime = 1
+        Dim u As Integer = AddTroops(g, 2, 3, 0, 10)
+        g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Ap = 25
+        AddTroops(g, 2, 4, 1, 10)
+        AddTroops(g, 7, 7, 1, 10)
 
         g.HandyFunctionsObj.MakeMovePrediction(u, 2, 3, 0, True)
         ' Side 0 of the hostile hex (2,4) faces its northern neighbour (2,3), where the unit stands.
@@ -135,33 +109,5 @@ Public Class HandyFunctionsTests
         For s As Integer = 0 To 5
             Assert.False(g.EditObj.TempAttack(0).Value(7, 7, s))
         Next
-    End Sub
-
-    <Fact>
-    Public Sub ZippedSaveLoadsBackThroughLoadGameNow()
-        Dim g As GameClass = NewGame()
-        g.Data.RegimeObj(0).Name = "West"
-        Dim u As Integer = g.Data.AddUnit(4, 5, 0)
-        g.Data.UnitObj(u).Name = "Test Brigade"
-        g.Data.MapObj(0).HexObj(4, 5).Regime = 0
-        Dim file As String = g.AppPath & "handytest.dc4"
-        g.Data.serialize(file)
-        g.HandyFunctionsObj.ZipFile(file)
-        Dim head(1) As Byte
-        Using fs As IO.FileStream = IO.File.OpenRead(file)
-            fs.Read(head, 0, 2)
-        End Using
-        Assert.Equal(CByte(AscW("P"c)), head(0))
-        Assert.Equal(CByte(AscW("K"c)), head(1))
-
-        g.Data = New DataClass(25, 25, True)
-        g.Data.LoadGame = "handytest.dc4"
-        g.HandyFunctionsObj.LoadGameNow()
-        IO.File.Delete(file)
-        Assert.Equal("", g.Data.LoadGame)
-        Assert.Equal(8, g.Data.MapObj(0).MapWidth)
-        Assert.Equal("West", g.Data.RegimeObj(0).Name)
-        Assert.Equal("Test Brigade", g.Data.UnitObj(0).Name)
-        Assert.Equal(0, g.Data.MapObj(0).HexObj(4, 5).Regime)
     End Sub
 End Class

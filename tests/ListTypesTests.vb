@@ -1,7 +1,7 @@
 ' Behaviour of the game's list types that their callers rely on.
 Public Class SimpleListTests
     <Fact>
-    Public Sub AddKeepsCopiesAndFindNrMatchesWildcards()
+    Public Sub AddFindRemoveAndClone()
         Dim sl As New SimpleList
         For i As Integer = 0 To 19
             sl.Add(i Mod 5, 1, i, 0, 0, 0, 0, True, False)
@@ -10,10 +10,18 @@ Public Class SimpleListTests
         Assert.Equal(7, sl.FindNr(2, 7, -1, -1, -1, -1))
         Assert.Equal(3, sl.FindNr(-1, 3, -1, -1, -1, -1))
         Assert.Equal(-1, sl.FindNr(9))
+        Dim c As SimpleList = sl.Clone()
+        sl.Remove(2)
+        Assert.Equal(18, sl.Counter)
+        Assert.Equal(3, sl.Id(2))
+        sl.RemoveNr(0)
+        Assert.Equal(1, sl.Id(0))
+        Assert.Equal(19, c.Counter)
+        Assert.Equal(2, c.Id(2))
     End Sub
 
     <Fact>
-    Public Sub AddWeightMergesOnIdAndDataAndRemoveWeightSubtracts()
+    Public Sub WeightsMergeSubtractAndPick()
         Dim sl As New SimpleList
         sl.AddWeight(4, 10, 1, 0, 0, 0, 0, True, False, False)
         sl.AddWeight(4, 5, 1, 0, 0, 0, 0, True, False, False)
@@ -30,19 +38,13 @@ Public Class SimpleListTests
         sl.removeWeight0orLower()
         Assert.Equal(0, sl.Counter)
         Assert.Equal(0, sl.FindWeight(4, 2, -1, -1, -1, -1))
-    End Sub
-
-    <Fact>
-    Public Sub RemoveShiftsTheRestDown()
-        Dim sl As New SimpleList
-        sl.Add(10, 1)
-        sl.Add(20, 2)
-        sl.Add(30, 3)
-        sl.Remove(20)
-        Assert.Equal(1, sl.Counter)
-        Assert.Equal(30, sl.Id(1))
-        sl.RemoveNr(0)
-        Assert.Equal(30, sl.Id(0))
+        ' A weighted random pick never lands on a slot of weight 0.
+        Dim pick As New SimpleList
+        pick.Add(1, 0)
+        pick.Add(2, 4)
+        pick.Add(3, 0)
+        Assert.Equal(1, pick.GetRandomSlotbasedOnWeightWithSeed(77))
+        Assert.Equal(2, pick.GetRandomIdbasedOnWeight())
     End Sub
 
     <Fact>
@@ -57,27 +59,6 @@ Public Class SimpleListTests
         Assert.Equal(200, sl.Data1(0))
         sl.ReverseSort()
         Assert.Equal(New Integer() {1, 3, 4, 2}, {sl.Id(0), sl.Id(1), sl.Id(2), sl.Id(3)})
-    End Sub
-
-    <Fact>
-    Public Sub CloneIsIndependent()
-        Dim sl As New SimpleList
-        sl.Add(1, 5)
-        Dim c As SimpleList = sl.Clone()
-        c.Weight(0) = 9
-        c.Add(2, 1)
-        Assert.Equal(5, sl.Weight(0))
-        Assert.Equal(0, sl.Counter)
-    End Sub
-
-    <Fact>
-    Public Sub SeededRandomSlotRepeatsAndSkipsZeroWeight()
-        Dim sl As New SimpleList
-        sl.Add(1, 0)
-        sl.Add(2, 4)
-        sl.Add(3, 0)
-        Assert.Equal(1, sl.GetRandomSlotbasedOnWeightWithSeed(77))
-        Assert.Equal(2, sl.GetRandomIdbasedOnWeight())
     End Sub
 End Class
 
@@ -97,7 +78,7 @@ Public Class OtherListTests
     End Sub
 
     <Fact>
-    Public Sub CoordListFindAndRemove()
+    Public Sub CoordListsFindAndRemove()
         Dim cl As New CoordList
         cl.AddCoord(3, 4, 0, 12, 50)
         cl.AddCoord(5, 6, 0)
@@ -108,10 +89,6 @@ Public Class OtherListTests
         cl.RemoveCoord(0)
         Assert.Equal(0, cl.FindSlot(5, 6, 0))
         Assert.Equal(1, keep.counter)
-    End Sub
-
-    <Fact>
-    Public Sub PassHexListExistsPerPassType()
         Dim p As New PassHexList
         p.AddCoord(7, 8, 2)
         Assert.True(p.Exists(7, 8, 2))

@@ -1,49 +1,7 @@
 ''' <summary>
-''' Combat, end of turn, event commands and the PDF writer on a small two-regime scenario.
+''' Combat, end of turn, event commands and the PDF writer on the small two-regime test scenario.
 ''' </summary>
 Public Class RulesTests
-    Private Function NewGame() As GameClass
-        Dim g As New GameClass()
-        g.Data = New DataClass(8, 8, True)
-        g.Data.AddPeople()
-        g.Data.AddSFType()
-        g.Data.AddRegime()
-        g.Data.AddRegime()
-        g.Data.RegimeObj(0).RegimeRel(1) = 0
-        g.Data.RegimeObj(1).RegimeRel(0) = 0
-        g.Data.RegimeObj(0).People = 0
-        g.Data.RegimeObj(1).People = 0
-        With g.Data.SFTypeObj(0)
-            .AttackPower(0) = 40
-            .AttackPowerDef(0) = 40
-            .HitPoints(0) = 40
-            .HitPointsDef(0) = 40
-            .Attacks = 1
-            .KillPercent = 50
-            .RetreatPercent = 30
-        End With
-        For x As Integer = 0 To 8
-            For y As Integer = 0 To 8
-                g.Data.MapObj(0).HexObj(x, y).Regime = If(x < 4, 0, 1)
-            Next
-        Next
-        g.Data.Round = 1
-        g.Data.Turn = 0
-        Return g
-    End Function
-
-    Private Function AddTroops(ByVal g As GameClass, ByVal x As Integer, ByVal y As Integer, ByVal reg As Integer, ByVal qty As Integer) As Integer
-        Dim u As Integer = g.Data.AddUnit(x, y, 0)
-        g.Data.UnitObj(u).Regime = reg
-        Dim sf As Integer = g.Data.AddSF(u)
-        g.Data.SFObj(sf).Type = 0
-        g.Data.SFObj(sf).Qty = qty
-        g.Data.SFObj(sf).Rdn = 100
-        g.Data.SFObj(sf).Mor = 100
-        g.Data.SFObj(sf).Ap = 100
-        Return u
-    End Function
-
     <Fact>
     Public Sub AttackResolvesWithLossesOnBothSides()
         Dim g As GameClass = NewGame()

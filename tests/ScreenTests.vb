@@ -84,6 +84,23 @@ Public Class ScreenTests
     End Sub
 
     <Fact>
+    Public Sub EndTurnOnThePlayScreenPassesTheTurnToTheNextRegime()
+        Dim f As Form1 = SetupShown()
+        Dim g As GameClass = DrawMod.TGame
+        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
+        Click(f, x0 + 860, y0 + 735) ' START
+        For turn As Integer = 0 To 1
+            Click(f, x0 + 450, y0 + 727) ' LOGIN
+            Click(f, x0 + 505, y0 + 727) ' START TURN
+            Assert.IsType(Of PlayScreenClass2)(f.Screeny)
+            Click(f, g.ScreenWidth - 360, 15) ' End turn
+            Assert.IsType(Of GameLoopScreenClass2)(f.Screeny)
+            Assert.Equal(1 - turn, g.Data.Turn)
+            Assert.Equal(1 + turn, g.Data.Round)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub SetupEditButtonOpensTheEditorAndBackReturnsToTheMenu()
         Dim f As Form1 = SetupShown()
         Dim g As GameClass = DrawMod.TGame
