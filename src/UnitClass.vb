@@ -152,9 +152,6 @@ Imports System.Runtime.Serialization.Formatters.Binary
         PreDef = -1
         HQ = -1
         LibId = New LibIdClass
-        Red = -1
-        Green = -1
-        Blue = -1
         SFCount = -1
         OnBoard = -1
         attachedTo = -1

@@ -174,6 +174,9 @@ Public Class WindowClass
             If SubPartFlag(i) Then
                 If SubPartID(i) = OverlayPartID Then BlitPart(i, SubPartList(i).PaintOverlay()) Else BlitPart(i, SubPartList(i).Paint())
                 SubPartFlag(i) = False
+            ElseIf mapframe Then
+                ' Map windows paint their map part themselves: its bitmap is copied as it stands.
+                BlitPart(i, SubPartList(i).OwnBitmap)
             End If
         Next
         Return OwnBitmap

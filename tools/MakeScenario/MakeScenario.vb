@@ -101,6 +101,8 @@ Module MakeScenario
             .CommandList(2).type = 2
         End With
 
+        ' Units move by left/right clicks on the new-look map.
+        d.RuleVar(701) = 1
         d.Round = 1
         d.Turn = 0
         d.serialize(args(0))
@@ -138,5 +140,11 @@ Module MakeScenario
         d.SFObj(sf).People = 0
         d.SFObj(sf).Qty = qty
         d.SFObj(sf).Ap = 100
+        ' The map window shows each unit's historical unit.
+        d.AddHistoricalUnit()
+        d.HistoricalUnitObj(d.HistoricalUnitCounter).Name = name
+        d.HistoricalUnitObj(d.HistoricalUnitCounter).CounterString = Left(name, 5)
+        d.HistoricalUnitObj(d.HistoricalUnitCounter).CommanderName = ""
+        d.UnitObj(u).Historical = d.HistoricalUnitCounter
     End Sub
 End Module
