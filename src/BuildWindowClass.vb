@@ -23,7 +23,9 @@ Public Class BuildWindowClass
         For Each res As Integer In lt.Research
             If res > -1 AndAlso Not game.Data.RegimeObj(game.Data.Turn).ResField(res) Then Return False
         Next
-        Return lt.PPCost <= game.Data.RegimeObj(game.Data.Turn).ResPts And lt.EPCost <= game.HandyFunctionsObj.GetUnitEP(unr)
+        ' Only a unit with engineers builds (Build shares the cost out over their points).
+        Dim ep As Integer = game.HandyFunctionsObj.GetUnitEP(unr)
+        Return lt.PPCost <= game.Data.RegimeObj(game.Data.Turn).ResPts And lt.EPCost <= ep And ep > 0
     End Function
 
     Public Overrides Sub DoRefresh()

@@ -26,9 +26,11 @@ Public Class GameLoopScreenClass
         Dim res As ScreenReturnClass = MyBase.HandleTimer()
         If res.NewScreen > 0 Or Not Game.Data.RegimeObj(Game.Data.Turn).AI Or Game.Data.Winner > -1 Then Return res
         Game.Data.InTurn = True
+        ' InitAI runs here, as it clears AIRunning when done; the thread then runs ExecuteAI.
+        If Game.Data.UseAI = 1 Then Game.NewAIObj.InitAI()
+        Game.AIRunning = True
         If Game.Data.UseAI = 1 And Not Game.Data.DontShowAIMove And Game.HandyFunctionsObj.GetHumanPlayers() = 1 Then
             Game.EditObj.TempAIWatch = True
-            Game.AIRunning = True
             Game.AIThreadRunning = True
             Game.AIThread = New Threading.Thread(AddressOf RunAI)
             Game.AIThread.Start()
@@ -42,10 +44,9 @@ Public Class GameLoopScreenClass
         Return res
     End Function
 
-    ''' <summary>The AI's turn for the regime in Data.Turn; AIRunning is cleared when it is done.</summary>
+    ''' <summary>The AI's turn for the regime in Data.Turn (after InitAI for UseAI 1); AIRunning is cleared when it is done.</summary>
     Sub RunAI()
         If Game.Data.UseAI = 1 Then
-            Game.NewAIObj.InitAI()
             Game.NewAIObj.ExecuteAI()
         ElseIf Game.Data.UseAI = 2 Then
             If IsNothing(Game.DC2AIObj) Then Game.DC2AIObj = New DC2AIClass(Game)

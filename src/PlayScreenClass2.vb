@@ -4,7 +4,7 @@
 ''' EditObj.SetViewMode2 asks for it, the cards tab (TabCardsWindowClass2) over the rest of the map.
 ''' Refresh commands name the windows: 12 map, 67 side bar, 68 bottom bar, 9 cards tab.
 ''' The screen's own buttons sit along the top of the map, left of the side bar: the side bar's
-''' views (officer, unit, hex; the open one closes it again) and End turn, which hands the turn
+''' views (officer, unit, hex; the open one closes it again), the cards tab and End turn, which hands the turn
 ''' to the game loop (screen 13) that ends it. Where the scenario uses the left/right click
 ''' movement (RuleVar 701) a left click on an own unit shows its moves (order mode 1).
 ''' </summary>
@@ -14,8 +14,8 @@ Public Class PlayScreenClass2
     Dim WBottom As Integer = -1
     Dim WSide As Integer = -1
     Dim WCards As Integer = -1
-    ReadOnly ButtonText() As String = {"Officer", "Unit", "Hex", "End turn"}
-    Dim ButtonBmp(3) As Bitmap
+    ReadOnly ButtonText() As String = {"Officer", "Unit", "Hex", "Cards", "End turn"}
+    Dim ButtonBmp(4) As Bitmap
 
     Public Sub New(ByRef tgame As GameClass, ByVal tformref As Form1)
         MyBase.New(tgame, tgame.BACKGROUND1BRADATRO, tformref)
@@ -27,19 +27,24 @@ Public Class PlayScreenClass2
         WMap = AddWindow(map, 0, 0, ScreenWidth, h)
         AddBottomBar()
         WSide = AddWindow(New RightSideBar(tgame, h, map, New Rectangle(ScreenWidth - 320, 0, 320, h)), ScreenWidth - 320, 0, 320, h)
-        If Game.EditObj.SetViewMode2 > 0 Then WCards = AddWindow(New TabCardsWindowClass2(tgame, map, New Rectangle(0, 0, ScreenWidth - 320, h), New Rectangle(0, 0, ScreenWidth - 320, h)), 0, 0, ScreenWidth - 320, h)
+        If Game.EditObj.SetViewMode2 > 0 Then AddCardsTab()
         MakeButtons()
     End Sub
 
-    ''' <summary>The buttons' faces; the side bar view shown is marked.</summary>
+    ''' <summary>The buttons' faces; the side bar view and the cards tab shown are marked.</summary>
     Sub MakeButtons()
-        For i As Integer = 0 To 3
-            ButtonBmp(i) = New TextButtonPartClass(ButtonText(i), 80, "", Nothing, -1, -1, False, i + 1 = EditObj.rightSideBarMode, 26, 13, Game.BradatroFont4, True).Paint()
+        For i As Integer = 0 To 4
+            ButtonBmp(i) = New TextButtonPartClass(ButtonText(i), 80, "", Nothing, -1, -1, False, i + 1 = EditObj.rightSideBarMode Or (i = 3 And WCards > -1), 26, 13, Game.BradatroFont4, True).Paint()
         Next
     End Sub
 
+    Sub AddCardsTab()
+        Dim r As New Rectangle(0, 0, ScreenWidth - 320, ScreenHeight - 150)
+        WCards = AddWindow(New TabCardsWindowClass2(Game, WindowList(GetNr(WMap)), r, r), 0, 0, r.Width, r.Height)
+    End Sub
+
     Function ButtonRect(ByVal i As Integer) As Rectangle
-        Return New Rectangle(ScreenWidth - 320 - (4 - i) * 84, 2, 80, 26)
+        Return New Rectangle(ScreenWidth - 320 - (5 - i) * 84, 2, 80, 26)
     End Function
 
     Sub AddBottomBar()
@@ -49,7 +54,7 @@ Public Class PlayScreenClass2
     ''' <summary>1 removes (5 bottom bar, 9 cards tab), 2 with 69 adds the bottom bar again, 4 and 7 refresh.</summary>
     Protected Overrides Sub WindowCommand(ByVal type As Integer, ByVal data As Integer)
         If type = 1 And data = 5 And WBottom > -1 Then RemoveWindow(WBottom) : WBottom = -1
-        If type = 1 And data = 9 And WCards > -1 Then RemoveWindow(WCards) : WCards = -1
+        If type = 1 And data = 9 And WCards > -1 Then RemoveWindow(WCards) : WCards = -1 : MakeButtons()
         If type = 2 And data = 69 And WBottom = -1 Then AddBottomBar()
         If type = 4 Or type = 7 Then
             If data = 12 Then RefreshWindow(WMap)
@@ -62,10 +67,17 @@ Public Class PlayScreenClass2
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
         Dim res As New ScreenReturnClass
         If QuitButton(x, y, "Are you sure you want to exit your current game?", res) Then Return res
-        For i As Integer = 0 To 3
-            If ButtonRect(i).Contains(x, y) And i = 3 Then
+        For i As Integer = 0 To 4
+            If ButtonRect(i).Contains(x, y) And i = 4 Then
                 EditObj.OrderType = 0
                 res.NewScreen = 13
+                Return res
+            ElseIf ButtonRect(i).Contains(x, y) And i = 3 Then
+                ' The tab's own close button (command 1,9) sets SetViewMode2 back to 0.
+                EditObj.SetViewMode2 = If(WCards > -1, 0, 1)
+                If WCards > -1 Then RemoveWindow(WCards) : WCards = -1 Else AddCardsTab()
+                MakeButtons()
+                res.flag = True
                 Return res
             ElseIf ButtonRect(i).Contains(x, y) Then
                 EditObj.rightSideBarMode = If(EditObj.rightSideBarMode = i + 1, 0, i + 1)
@@ -89,7 +101,7 @@ Public Class PlayScreenClass2
     Public Overrides Function Paint(Optional ByVal onlyToolTip As Boolean = False) As Bitmap
         MyBase.Paint(onlyToolTip)
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
-        For i As Integer = 0 To 3
+        For i As Integer = 0 To 4
             DrawMod.DrawSimple(g, ButtonBmp(i), ButtonRect(i).X, ButtonRect(i).Y)
         Next
         g.Dispose()
