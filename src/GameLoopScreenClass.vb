@@ -29,7 +29,7 @@ Public Class GameLoopScreenClass
         ' InitAI runs here, as it clears AIRunning when done; the thread then runs ExecuteAI.
         If Game.Data.UseAI = 1 Then Game.NewAIObj.InitAI()
         Game.AIRunning = True
-        If Game.Data.UseAI = 1 And Not Game.Data.DontShowAIMove And Game.HandyFunctionsObj.GetHumanPlayers() = 1 Then
+        If Game.Data.UseAI > 0 And Not Game.Data.DontShowAIMove And Game.HandyFunctionsObj.GetHumanPlayers() = 1 Then
             Game.EditObj.TempAIWatch = True
             Game.AIThreadRunning = True
             Game.AIThread = New Threading.Thread(AddressOf RunAI)

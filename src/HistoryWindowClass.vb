@@ -792,6 +792,7 @@ Public Class HistoryWindowClass
         ' While watching, the screen closes once the AI is done and either the next active regime
         ' is an AI or the replay reached the end. Curstep is kept in LastHistoryStep so the
         ' constructor can resume from it.
+        If HumanPlayer > -1 Then EndStep = game.HandyFunctionsObj.GetRegimeHistoryTotSteps(HumanPlayer)
         If HumanPlayer > -1 And (aiplayer = True Or Curstep >= EndStep) Then
 
             If game.AIRunning = False And game.AIThreadRunning = False Then

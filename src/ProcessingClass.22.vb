@@ -11,6 +11,7 @@ Partial Public Class ProcessingClass
         Dim r As Integer
         Dim startTurn As Integer = game.Data.Turn
         game.Data.InTurn = False
+        HistoryStart(startTurn)
         CheckForWinner()
         Do
             game.Data.Turn += 1
@@ -83,6 +84,34 @@ Partial Public Class ProcessingClass
                 game.HandyFunctionsObj.SetOnlyReconAround(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y, game.Data.UnitObj(u).Map, regnr, u)
                 game.HandyFunctionsObj.SetOnlyZOCAround(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y, game.Data.UnitObj(u).Map, regnr, u)
             End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Starts regnr's history anew as its turn ends: no steps, and the map as it sees it now
+    ''' (owner; for seen hexes the units it can see, as HistoryAddHex records them), which the
+    ''' replay (HistoryWindowClass.StartSit) starts from.
+    ''' </summary>
+    Public Sub HistoryStart(ByVal regnr As Integer)
+        Dim reg As RegimeClass = game.Data.RegimeObj(regnr)
+        reg.HistoryStepCounter = -1
+        For m As Integer = 0 To game.Data.MapCounter
+            For x As Integer = 0 To game.Data.MapObj(m).MapWidth
+                For y As Integer = 0 To game.Data.MapObj(m).MapHeight
+                    Dim h As HexClass = game.Data.MapObj(m).HexObj(x, y)
+                    reg.HistoryOwner(m).Value(x, y) = h.Regime
+                    reg.HistoryForce(m).Value(x, y) = 0 : reg.HistoryDepth(m).Value(x, y) = 0
+                    reg.HistorySFType(m).Value(x, y) = -1 : reg.HistoryHis(m).Value(x, y) = -1
+                    If game.Data.FOWOn And Not game.HandyFunctionsObj.IsAlliedOrSelf(h.Regime, regnr, False) And h.ReconPts(regnr) < game.Data.RuleVar(8) Then Continue For
+                    For i As Integer = 0 To h.UnitCounter
+                        If game.HandyFunctionsObj.CanWeSeeUnit(h.UnitList(i), regnr) > 0 Then
+                            reg.HistoryForce(m).Value(x, y) += 1 : reg.HistoryDepth(m).Value(x, y) += 1
+                            reg.HistorySFType(m).Value(x, y) = game.HandyFunctionsObj.GetLowestSpeed(h.UnitList(i))
+                            reg.HistoryHis(m).Value(x, y) = game.Data.UnitObj(h.UnitList(i)).Historical
+                        End If
+                    Next
+                Next
+            Next
         Next
     End Sub
 

@@ -3,7 +3,7 @@
 ''' like the other Simple* screens. Commands: 1 removes (3/4 the panel, 5 the map under it, 13 the
 ''' bar), 2 adds a window by its number (94 bar, 95 dashboard, 96 library, 98 map and 99 unit editor
 ''' with 12 the map under them, 100 regimes, 101 tables, 107 map dashboard, 108 map bar, 112
-''' replacements), 4 refreshes (94 bar, 20/69 panel, 12/67 map).
+''' replacements), 4 refreshes (94 bar, 20/69 panel, 12 map).
 ''' </summary>
 Public Class SimpleEditScreenClass
     Inherits ScreenClass
@@ -44,8 +44,7 @@ Public Class SimpleEditScreenClass
         ElseIf type = 4 Then
             If data = 94 Then RefreshWindow(WEditMenu)
             If data = 20 Or data = 69 Then RefreshWindow(Wmiddle)
-            ' 67 follows a click on the map: the hexes it repainted are shown (the old editor's map is the middle window).
-            If data = 12 Or data = 67 Then RefreshWindow(If(wdown > -1, wdown, Wmiddle))
+            If data = 12 Then RefreshWindow(wdown)
         End If
     End Sub
 

@@ -20,7 +20,7 @@ Public Class ScenarioTests
         Assert.Equal(5, d.UnitCounter)
         Assert.Equal("Tanks", d.SFTypeObj(d.SFObj(d.UnitObj(2).SFList(0)).Type).Name)
         Assert.Equal(1, d.UnitObj(5).Regime)
-        Assert.Equal(1, d.Round)
+        Assert.Equal(0, d.Round)
         Assert.Equal(0, d.Turn)
         Assert.Equal(0, d.EventCounter)
         d.Round = 2

@@ -9,7 +9,7 @@ Public Class ScreenTests
         GetType(Form1).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {f, e})
     End Sub
 
-    Private Shared Sub Click(ByVal f As Form1, ByVal x As Integer, ByVal y As Integer)
+    Friend Shared Sub Click(ByVal f As Form1, ByVal x As Integer, ByVal y As Integer)
         Raise(f, "Form1_Mousedown", New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
         Raise(f, "Form1_Mouseup", New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
     End Sub
@@ -19,7 +19,7 @@ Public Class ScreenTests
     End Sub
 
     ''' <summary>A started form showing the main menu (the intro cinematics skipped with Esc).</summary>
-    Private Shared Function Started() As Form1
+    Friend Shared Function Started() As Form1
         Dim f As New Form1()
         Raise(f, "Timer1_Tick", EventArgs.Empty)
         If TypeOf f.Screeny Is CinematicsScreenClass Then Key(f, Keys.Escape)

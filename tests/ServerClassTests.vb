@@ -59,4 +59,30 @@ Public Class ServerClassTests
             server.Stop()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub LoginFromThePbemMenuIsSentAndRefused()
+        Dim url As String = ""
+        Dim server As PbemServer.PbemServer = StartServer(url)
+        Try
+            Dim f As Form1 = ScreenTests.Started()
+            Dim g As GameClass = DrawMod.TGame
+            g.EditObj.PbemServerUrl = url
+            g.EditObj.PbemUserName = "alice"
+            Dim rows As Integer = 4
+            If IO.Directory.Exists(g.AppPath & "scenarios") Then rows += IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4").Length
+            ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (rows - 3) + 16) ' PBEM++
+            ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 120) \ 2) + 16) ' LOGIN
+            Assert.IsType(Of MessagePopUpScreenClass2)(f.Screeny)
+            Dim t As Date = Now.AddSeconds(10)
+            While g.EditObj.ServerExactErrorCode = 0 And Now < t
+                Threading.Thread.Sleep(50)
+            End While
+            Assert.Equal(ServerCommandType.Login, g.EditObj.ServerCommand)
+            Assert.Equal(1, g.EditObj.ServerExactErrorCode)
+            Assert.Equal(ServerAuthReplyType.AuthFailure, g.EditObj.ServerAuthReply)
+        Finally
+            server.Stop()
+        End Try
+    End Sub
 End Class

@@ -103,7 +103,8 @@ Module MakeScenario
 
         ' Units move by left/right clicks on the new-look map.
         d.RuleVar(701) = 1
-        d.Round = 1
+        ' Round 0: not started yet; the editor can still change it, and START opens round 1.
+        d.Round = 0
         d.Turn = 0
         d.serialize(args(0))
         g.HandyFunctionsObj.ZipFile(args(0))
