@@ -399,7 +399,7 @@ Partial Public Class HandyFunctionsclass
         File.Move(tmp, s)
     End Sub
 
-    ''' <summary>Loads the game named by Data.LoadGame (relative to AppPath, zipped) as the current game.</summary>
+    ''' <summary>Loads the game named by Data.LoadGame (relative to AppPath or a full path, zipped) as the current game.</summary>
     Public Sub LoadGameNow()
         Dim tmp As String = Path.GetTempFileName()
         File.Copy(Path.Combine(game.AppPath, game.Data.LoadGame), tmp, True)

@@ -90,6 +90,13 @@ Public Class HandyFunctionsTests
         h.MakeMovePrediction(u, 2, 3, 0, False, , , , , 10)
         Assert.Equal(30, g.EditObj.TempValue(0).Value(3, 3))
         Assert.Equal(2, g.EditObj.TempCameFrom(0).Value(3, 3).x)
+
+        ' The move itself follows the path and pays its 20 AP.
+        h.MakeMovePrediction(u, 2, 3, 0, False)
+        g.ProcessingObj.ExecuteMovement(u, 2, 3, 0, 4, 3, 0)
+        Assert.Equal(4, g.Data.UnitObj(u).X)
+        Assert.Equal(3, g.Data.UnitObj(u).Y)
+        Assert.Equal(5, g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Ap)
     End Sub
 
     <Fact>
