@@ -32,7 +32,7 @@ Public Class GameClass
     ''' <summary>When set, Form1 skips painting while it lacks the focus.</summary>
     Public noDrawNoFocus As Boolean
 
-    Public AppPath As String = System.AppDomain.CurrentDomain.BaseDirectory
+    Public AppPath As String = System.AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "/"
     Public AppPath_SAVEGAMES As String
     Public ModScenarioDir As String = ""
     Public ModIntroType As Integer = 1

@@ -145,13 +145,16 @@ Partial Public Class HandyFunctionsclass
         Return a
     End Function
 
-    ''' <summary>Makes TempValue, TempCameFrom and TempString exist for every map (a new game or map count leaves them unset).</summary>
+    ''' <summary>Makes TempValue, TempCameFrom, TempValue2 and TempString exist for every map (a new game or map count leaves them unset).</summary>
     Private Sub EnsureTempMatrices()
         Dim tv() As MapMatrix2 = game.EditObj.TempValue
         If IsNothing(tv) OrElse tv.GetUpperBound(0) < game.Data.MapCounter OrElse IsNothing(tv(0)) OrElse tv(0).Value.GetUpperBound(0) <> game.Data.MapObj(0).MapWidth Then RedimTempValue(9999)
         Dim cf() As MapMatrix2Coordinate = game.EditObj.TempCameFrom
         If IsNothing(cf) OrElse cf.GetUpperBound(0) < game.Data.MapCounter OrElse IsNothing(cf(0)) OrElse cf(0).Value.GetUpperBound(0) <> game.Data.MapObj(0).MapWidth Then RedimTempCameFrom()
-        ' TempString (texts the map shows for a hex while an order is given) too, empty.
+        ' TempValue2 (a move's refusal cost per hex) and TempString (texts the map shows for a hex
+        ' while an order is given) too, empty.
+        Dim t2() As MapMatrix2 = game.EditObj.TempValue2
+        If IsNothing(t2) OrElse t2.GetUpperBound(0) < game.Data.MapCounter OrElse IsNothing(t2(0)) OrElse t2(0).Value.GetUpperBound(0) <> game.Data.MapObj(0).MapWidth Then RedimTempValue2(0)
         Dim ts() As MapMatrix2String = game.EditObj.TempString
         If IsNothing(ts) OrElse ts.GetUpperBound(0) < game.Data.MapCounter OrElse IsNothing(ts(0)) OrElse ts(0).Value.GetUpperBound(0) <> game.Data.MapObj(0).MapWidth Then
             ReDim ts(game.Data.MapCounter)
@@ -402,7 +405,7 @@ Partial Public Class HandyFunctionsclass
     ''' <summary>Loads the game named by Data.LoadGame (relative to AppPath or a full path, zipped) as the current game.</summary>
     Public Sub LoadGameNow()
         Dim tmp As String = Path.GetTempFileName()
-        File.Copy(Path.Combine(game.AppPath, game.Data.LoadGame), tmp, True)
+        File.Copy(If(Path.IsPathRooted(game.Data.LoadGame), "", game.AppPath) & game.Data.LoadGame, tmp, True)
         Unzip(tmp)
         game.Data = DataClass.deserialize(tmp)
         File.Delete(tmp)

@@ -23,6 +23,8 @@ Partial Public Class ProcessingClass
                     ReDim Preserve game.Data.RegimeObj(r).SKills(game.Data.SFTypeCounter, game.Data.Round + 1)
                     ReDim Preserve game.Data.RegimeObj(r).SLoss(game.Data.SFTypeCounter, game.Data.Round + 1)
                     ReDim Preserve game.Data.RegimeObj(r).SPresent(game.Data.SFTypeCounter, game.Data.Round + 1)
+                    ReDim Preserve game.Data.RegimeObj(r).SProd(game.Data.ItemTypeCounter, game.Data.Round + 1)
+                    ReDim Preserve game.Data.RegimeObj(r).ExtraStat(2, game.Data.Round + 1)
                 Next
             End If
         Loop While game.Data.RegimeObj(game.Data.Turn).Sleep And game.Data.Turn <> startTurn

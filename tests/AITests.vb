@@ -50,6 +50,26 @@ Public Class AITests
         Assert.False(g.AIRunning)
     End Sub
 
+    ''' <summary>The game loop plays the AI regime's turn on the AI thread, watched on the history screen, which replays it and hands back to the loop.</summary>
+    <Fact>
+    Public Sub GameLoopPlaysTheAITurnOnTheHistoryScreenAndHandsBack()
+        Dim g As GameClass = NewAIGame(1)
+        g.FormRef = New Form1()
+        Dim res As ScreenReturnClass = Nothing
+        Assert.True(RunTurnAndCheck(g, Sub()
+                                            res = New GameLoopScreenClass(g, g.FormRef).HandleTimer()
+                                            Assert.Equal(6, res.NewScreen)
+                                            Dim his As New HistoryScreenClass(g)
+                                            For i As Integer = 0 To 600
+                                                res = his.HandleTimer()
+                                                If res.NewScreen > 0 Then Exit For
+                                                Threading.Thread.Sleep(50)
+                                            Next
+                                        End Sub))
+        Assert.Equal(4, res.NewScreen)
+        Assert.True(g.HandyFunctionsObj.GetRegimeHistoryTotSteps(1) > 0)
+    End Sub
+
     <Fact>
     Public Sub DC2AIPlaysATurn()
         Dim g As GameClass = NewAIGame(2)
