@@ -50,8 +50,7 @@ Public Module BitmapStore
 
     ''' <summary>Loads another file into slot nr (or a new slot when nr is not in use) and returns the id to keep.</summary>
     Public Function ReloadFile(ByVal nr As Integer, ByVal filename As String, ByVal isSystem As Boolean, ByVal isBig As Boolean, ByVal b5 As Boolean, ByVal b6 As Boolean) As Integer
-        If nr < 0 Or nr > Counter Then Return AddFile(filename, isSystem, isBig, False)
-        If IsNothing(Bmp(nr)) Then Return AddFile(filename, isSystem, isBig, False)
+        If nr < 0 Or nr > Counter OrElse IsNothing(Bmp(nr)) Then Return AddFile(filename, isSystem, isBig, False)
         DropBitmaps(nr)
         Store(nr, filename, isSystem, isBig)
         Return nr

@@ -9,7 +9,6 @@ Public Class BradatroButtonFlexPartClass
     Dim OwnText As String
     Dim colorized As Integer
     Dim otherback As Integer
-    Dim backbitmap As Bitmap
 
     Public Sub New(ByVal tbmpnr As Integer, ByVal ttext As String, ByVal tcolorized As Integer, ByVal tDescript As String, ByRef tBackbitmap As Bitmap, ByVal bbx As Integer, ByVal bby As Integer, ByVal totherback As Integer, ByVal tw As Integer, ByVal th As Integer)
         MyBase.New(tw, th)
@@ -18,12 +17,7 @@ Public Class BradatroButtonFlexPartClass
         colorized = tcolorized
         Descript = tDescript
         otherback = totherback
-        backbitmap = TextButtonPartClass.CopyBack(tBackbitmap, bbx, bby, tw, th)
-    End Sub
-
-    Public Overrides Sub SubDispose()
-        If Not IsNothing(backbitmap) Then backbitmap.Dispose()
-        backbitmap = Nothing
+        SaveBack(tBackbitmap, bbx, bby)
     End Sub
 
     Public Overrides Function Paint() As Bitmap
@@ -38,7 +32,7 @@ Public Class BradatroButtonFlexPartClass
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
         Dim w As Integer = OwnBitmap.Width
         Dim h As Integer = OwnBitmap.Height
-        TextButtonPartClass.RestoreBack(g, backbitmap)
+        RestoreBack(g)
         Dim nr As Integer
         Select Case otherback
             Case 1 : nr = If(lit, TGame.MARCBACK1B, TGame.MARCBACK1)

@@ -7,7 +7,6 @@ Public Class BradatroRadioPartClass
     Dim Checked As Boolean
     Dim colorized As Integer
     Dim gray As Boolean
-    Dim backbitmap As Bitmap
 
     Public Sub New(ByVal tcolorized As Integer, ByVal tChecked As Boolean, ByVal tDescript As String, ByRef tBackbitmap As Bitmap, ByVal bbx As Integer, ByVal bby As Integer, ByVal tGray As Boolean)
         MyBase.New(35, 35)
@@ -15,12 +14,7 @@ Public Class BradatroRadioPartClass
         Checked = tChecked
         Descript = tDescript
         gray = tGray
-        backbitmap = TextButtonPartClass.CopyBack(tBackbitmap, bbx, bby, 35, 35)
-    End Sub
-
-    Public Overrides Sub SubDispose()
-        If Not IsNothing(backbitmap) Then backbitmap.Dispose()
-        backbitmap = Nothing
+        SaveBack(tBackbitmap, bbx, bby)
     End Sub
 
     Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer
@@ -38,7 +32,7 @@ Public Class BradatroRadioPartClass
 
     Function DrawBox(ByVal lit As Boolean) As Bitmap
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
-        TextButtonPartClass.RestoreBack(g, backbitmap)
+        RestoreBack(g)
         DrawSimple(g, BitmapStore.GetBitmap(If(lit, TGame.BUTTONMARC1b, TGame.BUTTONMARC1)), 0, 0)
         If gray Or colorized = 1 Then DrawBlock(g, 0, 0, 35, 35, 0, 0, 0, 140)
         If Checked Then DrawFilledCircle(g, 10, 10, 15, 15, 255, 255, 255, 255)

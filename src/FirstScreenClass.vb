@@ -107,14 +107,19 @@ Public Class FirstScreenClass
         Return Math.Max(40, (ScreenHeight - 40 * Items.Count) \ 2) + 40 * i
     End Function
 
-    ''' <summary>Asks popup 15 to run a server command; its replies are read when the popup closes.</summary>
-    Function Ask(ByVal command As ServerCommandType, ByVal res As ScreenReturnClass) As ScreenReturnClass
-        EditObj.ServerCommand = command
-        EditObj.PopupValue = 15
-        Pending = True
+    ''' <summary>Opens the popup screen (14) showing popup nr (EditObj.PopupValue).</summary>
+    Function PopUp(ByVal nr As Integer, ByVal res As ScreenReturnClass) As ScreenReturnClass
+        EditObj.PopupValue = nr
         res.OpenPopUp = True
         res.NewScreen = 14
         Return res
+    End Function
+
+    ''' <summary>Asks popup 15 to run a server command; its replies are read when the popup closes.</summary>
+    Function Ask(ByVal command As ServerCommandType, ByVal res As ScreenReturnClass) As ScreenReturnClass
+        EditObj.ServerCommand = command
+        Pending = True
+        Return PopUp(15, res)
     End Function
 
     ''' <summary>
@@ -161,13 +166,11 @@ Public Class FirstScreenClass
             Case "QUIT"
                 FormRef.Close()
             Case "CREDITS", "REGISTER"
-                Game.EditObj.PopupValue = If(Kinds(i) = "CREDITS", 41, 40)
-                res.OpenPopUp = True
-                res.NewScreen = 14
+                PopUp(If(Kinds(i) = "CREDITS", 41, 40), res)
             Case "PBEM++", "BACK"
                 Lobby = Kinds(i) = "PBEM++"
                 ShowMenu()
-                If Lobby And EditObj.PbemUserName = "" Then Game.EditObj.PopupValue = 40 : res.OpenPopUp = True : res.NewScreen = 14
+                If Lobby And EditObj.PbemUserName = "" Then PopUp(40, res)
             Case "LOGIN"
                 Return Ask(ServerCommandType.Login, res)
             Case "REFRESH"

@@ -19,16 +19,4 @@ Public Class HistoryScreenClass
     Protected Overrides Sub WindowCommand(ByVal type As Integer, ByVal data As Integer)
         If type = 4 And data = 12 Then RefreshWindow(WMap)
     End Sub
-
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
-        Return ClickWindows(x, y, b)
-    End Function
-
-    Public Overrides Function HandleKeyPress(ByVal nr As Integer) As ScreenReturnClass
-        Return KeyWindows(nr)
-    End Function
-
-    Public Overrides Function HandleTimer() As ScreenReturnClass
-        Return TickWindows()
-    End Function
 End Class

@@ -109,9 +109,7 @@ Partial Public Class IntroWindowClass2
             s &= If(game.Data.Variants(i) > -1 AndAlso game.Data.GameSlot(game.Data.Variants(i)) > 0, "1", "0")
         Next
         For i = 0 To 7
-            If i > game.Data.RegimeCounter Then
-                s &= "0"
-            ElseIf game.Data.RegimeObj(i).AI Then
+            If i > game.Data.RegimeCounter OrElse game.Data.RegimeObj(i).AI Then
                 s &= "0"
             Else
                 s &= Trim(Str(game.Data.RegimeObj(i).PbemPlayer + 1))

@@ -22,7 +22,6 @@ Public Class ListSubPartClass
     Dim ShowPair As Boolean
     Dim DoTopAndBottom As Boolean
     Dim Bradatro As Boolean
-    Dim backbitmap As Bitmap
 
     ''' <summary>
     ''' tShowPair shows the ListValue columns in the tValueWidth pixels at the right. tBradatro
@@ -46,7 +45,7 @@ Public Class ListSubPartClass
         If IsNothing(OwnFont) Then OwnFont = If(systemfont, game.VicFont3, game.VicFont2)
         TextColor = If(Bradatro, Color.White, game.VicColor2)
         MouseOver = True
-        backbitmap = TextButtonPartClass.CopyBack(tbackbitmap, bbx, bby, OwnBitmap.Width, OwnBitmap.Height)
+        SaveBack(tbackbitmap, bbx, bby)
         ' Without a given top item the selection is centred.
         TopItem = tTop
         If tTop = 0 Then TopItem = ListSelect - ListSize \ 2
@@ -56,11 +55,6 @@ Public Class ListSubPartClass
     Sub ClampTop()
         If TopItem > ListObj.ListCount - ListSize Then TopItem = ListObj.ListCount - ListSize
         If TopItem < 0 Then TopItem = 0
-    End Sub
-
-    Public Overrides Sub SubDispose()
-        If Not IsNothing(backbitmap) Then backbitmap.Dispose()
-        backbitmap = Nothing
     End Sub
 
     Public Overrides Sub Refresh(ByVal tListObj As ListClass, ByVal tlistselect As Integer, Optional ByVal theader As String = "")
@@ -121,7 +115,7 @@ Public Class ListSubPartClass
         Dim rowsh As Integer = (ListSize + 1) * ItemSize
         Dim sw As Integer = ScrollWidth()
         ClampTop()
-        TextButtonPartClass.RestoreBack(g, backbitmap)
+        RestoreBack(g)
         DrawBlock(g, 0, TopY(), w, rowsh, game.VicColor4.R, game.VicColor4.G, game.VicColor4.B, game.VicColor4.A)
         If DoTopAndBottom And Header <> "" Then
             Dim hs As SizeF = g.MeasureString(Header, OwnFont)

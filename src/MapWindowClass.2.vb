@@ -4,10 +4,16 @@ Partial Public Class MapWindowClass
     ''' and repaint the map. Other keys do nothing here.
     ''' </summary>
     Public Overrides Function HandleKeyPress(ByVal nr As Integer, Optional ByVal fromTimer As Boolean = False) As WindowReturnClass
+        Return ScrollKey(Me, MapId, nr)
+    End Function
+
+    ''' <summary>Arrow key nr scrolls the view and the map part mapId of win; the return asks for a repaint then.</summary>
+    Friend Shared Function ScrollKey(ByVal win As WindowClass, ByVal mapId As Integer, ByVal nr As Integer) As WindowReturnClass
         Dim ret As New WindowReturnClass
-        If ScrollCorner(game, nr) Then
-            ScrollPart(SubPartList(SubpartNr(MapId)), nr)
-            SubPartFlag(SubpartNr(MapId)) = True
+        If ScrollCorner(win.game, nr) Then
+            Dim p As Integer = win.SubpartNr(mapId)
+            ScrollPart(win.SubPartList(p), nr)
+            win.SubPartFlag(p) = True
             ret.SetFlag(True)
         End If
         Return ret

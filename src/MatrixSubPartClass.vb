@@ -18,7 +18,6 @@ Public Class MatrixSubPartClass
     Dim TopRow As Integer
     Dim LeftCol As Integer
     Dim Highlight As Boolean
-    Dim backbitmap As Bitmap
 
     ''' <summary>
     ''' tFontSize sizes the cell font and tPad insets the cell text; tFirstColWidth above 0 fixes
@@ -35,13 +34,8 @@ Public Class MatrixSubPartClass
         TopRow = tTopRow
         Highlight = tHighlight
         OwnFont = New Font(game.BradatroFont4.FontFamily, tFontSize, FontStyle.Regular, GraphicsUnit.Pixel)
-        backbitmap = TextButtonPartClass.CopyBack(tbackbitmap, bbx, bby, OwnBitmap.Width, OwnBitmap.Height)
+        SaveBack(tbackbitmap, bbx, bby)
         Refresh(tListObj, tSelRow, tSelCol)
-    End Sub
-
-    Public Overrides Sub SubDispose()
-        If Not IsNothing(backbitmap) Then backbitmap.Dispose()
-        backbitmap = Nothing
     End Sub
 
     Function ColWidth(ByVal col As Integer) As Integer
@@ -104,7 +98,7 @@ Public Class MatrixSubPartClass
         Dim w As Integer = OwnBitmap.Width - 20
         Dim h As Integer = OwnBitmap.Height
         Dim line As Color = game.VicColor3
-        TextButtonPartClass.RestoreBack(g, backbitmap)
+        RestoreBack(g)
         DrawBlock(g, 0, 0, w, h, game.VicColor4.R, game.VicColor4.G, game.VicColor4.B, game.VicColor4.A)
         DrawBlockGradient2(g, 0, 0, w, RowHeight, game.BradatroCol1, game.BradatroCol2)
         For i As Integer = -1 To Rows

@@ -76,7 +76,7 @@ Public Class MessagePopUpScreenClass
         If EditObj.PopupValue = 21 Then
             ' An option runs its event; new popup text from it opens in place of this one.
             Dim ev As Integer = 0
-            If x > WindowX(0) And x < WindowX(0) + WindowW(0) And y > WindowY(0) And y < WindowY(0) + WindowH(0) Then ev = WindowList(0).SubPartList(0).Click(x - WindowX(0), y - WindowY(0), b)
+            If WindowAt(x, y) = 0 Then ev = WindowList(0).SubPartList(0).Click(x - WindowX(0), y - WindowY(0), b)
             If ev > 0 Then
                 EditObj.UDSpopupText = ""
                 Game.EventRelatedObj.DoCheckSpecificEvent(ev, 0, 0, 0, 0, 0, 0, 0, 0, False)

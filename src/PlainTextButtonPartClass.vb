@@ -6,7 +6,6 @@ Public Class PlainTextButtonPartClass
     Dim OwnText As String
     Dim OwnColor As Color
     Dim OverColor As Color
-    Dim backbitmap As Bitmap
 
     Public Sub New(ByVal trect As Rectangle, ByVal ttext As String, ByVal tcolor As Color, ByVal tOverColor As Color, ByVal tDescript As String, ByRef tbackbitmap As Bitmap, ByVal bbx As Integer, ByVal bby As Integer)
         MyBase.New(trect.Width, trect.Height)
@@ -14,12 +13,7 @@ Public Class PlainTextButtonPartClass
         OwnColor = tcolor
         OverColor = tOverColor
         Descript = tDescript
-        backbitmap = TextButtonPartClass.CopyBack(tbackbitmap, bbx, bby, trect.Width, trect.Height)
-    End Sub
-
-    Public Overrides Sub SubDispose()
-        If Not IsNothing(backbitmap) Then backbitmap.Dispose()
-        backbitmap = Nothing
+        SaveBack(tbackbitmap, bbx, bby)
     End Sub
 
     Public Overrides Function Paint() As Bitmap
@@ -32,7 +26,7 @@ Public Class PlainTextButtonPartClass
 
     Function DrawText(ByVal col As Color) As Bitmap
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
-        TextButtonPartClass.RestoreBack(g, backbitmap)
+        RestoreBack(g)
         Dim s As SizeF = g.MeasureString(OwnText, TGame.BradatroFont4)
         DrawTextColouredBradatro(g, OwnText, TGame.BradatroFont4, CInt((OwnBitmap.Width - s.Width) / 2), CInt((OwnBitmap.Height - s.Height) / 2), col, False)
         g.Dispose()

@@ -68,34 +68,25 @@ Public Class PlayScreenClass2
         Dim res As New ScreenReturnClass
         If QuitButton(x, y, "Are you sure you want to exit your current game?", res) Then Return res
         For i As Integer = 0 To 4
-            If ButtonRect(i).Contains(x, y) And i = 4 Then
+            If Not ButtonRect(i).Contains(x, y) Then Continue For
+            If i = 4 Then
                 EditObj.OrderType = 0
                 res.NewScreen = 13
                 Return res
-            ElseIf ButtonRect(i).Contains(x, y) And i = 3 Then
+            End If
+            If i = 3 Then
                 ' The tab's own close button (command 1,9) sets SetViewMode2 back to 0.
                 EditObj.SetViewMode2 = If(WCards > -1, 0, 1)
                 If WCards > -1 Then RemoveWindow(WCards) : WCards = -1 Else AddCardsTab()
-                MakeButtons()
-                res.flag = True
-                Return res
-            ElseIf ButtonRect(i).Contains(x, y) Then
+            Else
                 EditObj.rightSideBarMode = If(EditObj.rightSideBarMode = i + 1, 0, i + 1)
-                MakeButtons()
                 RefreshWindow(WSide)
-                res.flag = True
-                Return res
             End If
+            MakeButtons()
+            res.flag = True
+            Return res
         Next
         Return ClickWindows(x, y, b)
-    End Function
-
-    Public Overrides Function HandleKeyPress(ByVal nr As Integer) As ScreenReturnClass
-        Return KeyWindows(nr)
-    End Function
-
-    Public Overrides Function HandleTimer() As ScreenReturnClass
-        Return TickWindows()
     End Function
 
     Public Overrides Function Paint(Optional ByVal onlyToolTip As Boolean = False) As Bitmap

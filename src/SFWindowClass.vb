@@ -18,6 +18,7 @@ Public Class SFWindowClass
         Return l
     End Function
 
+    ''' <summary>CanEdit is cleared here, as the base constructor already refreshes before this constructor's body runs.</summary>
     Public Overrides Sub DoRefresh()
         CanEdit = False
         MyBase.DoRefresh()

@@ -41,8 +41,7 @@ Partial Public Class ScreenClass
             If x > WindowX(i) And x < WindowX(i) + WindowW(i) And y > WindowY(i) And y < WindowY(i) + WindowH(i) Then
                 Dim win As WindowClass = WindowList(i)
                 Dim wret As WindowReturnClass = win.HandleMouseClick(x - WindowX(i), y - WindowY(i), b)
-                If wret.Flag Then WindowFlag(i) = True : res.flag = True
-                If RunCommands(wret, res) Then Return res
+                If TakeReturn(i, wret, res) Then Return res
                 If IsNothing(win.LowerWindow) Or wret.NoMouseClickBelow Then Return res
             End If
         Next
@@ -80,8 +79,9 @@ Partial Public Class ScreenClass
     ''' <summary>Refreshes the window with handle id (-1 = not shown) and marks it for repaint.</summary>
     Protected Sub RefreshWindow(ByVal id As Integer)
         If id < 0 Then Exit Sub
-        WindowList(GetNr(id)).DoRefresh()
-        WindowFlag(GetNr(id)) = True
+        Dim nr As Integer = GetNr(id)
+        WindowList(nr).DoRefresh()
+        WindowFlag(nr) = True
     End Sub
 
     ''' <summary>Adds a popup window of size w x h in the middle of the screen.</summary>

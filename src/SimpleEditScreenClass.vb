@@ -53,12 +53,4 @@ Public Class SimpleEditScreenClass
         If QuitButton(x, y, "Are you sure you want to exit the editor?", res) Then Return res
         Return ClickWindows(x, y, b)
     End Function
-
-    Public Overrides Function HandleKeyPress(ByVal nr As Integer) As ScreenReturnClass
-        Return KeyWindows(nr)
-    End Function
-
-    Public Overrides Function HandleTimer() As ScreenReturnClass
-        Return TickWindows()
-    End Function
 End Class

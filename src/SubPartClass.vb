@@ -12,6 +12,8 @@ Public Class SubPartClass
     Public MouseOver As Boolean
     ''' <summary>A scroll drag is in progress; the window keeps sending moves until mouse up.</summary>
     Public Scroller As Boolean
+    ''' <summary>The window background under the part (SaveBack), painted again by RestoreBack.</summary>
+    Dim SavedBack As Bitmap
 
     Public Sub New(ByVal tw As Integer, ByVal th As Integer)
         Resize(tw, th)
@@ -29,9 +31,37 @@ Public Class SubPartClass
         g.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' Keeps a copy of the part-sized area at bbx, bby of the window bitmap the part sits on, so
+    ''' RestoreBack can put the background back on every paint. Nothing is kept without a bitmap.
+    ''' </summary>
+    Protected Sub SaveBack(ByVal tbackbitmap As Bitmap, ByVal bbx As Integer, ByVal bby As Integer)
+        If IsNothing(tbackbitmap) Then Exit Sub
+        Dim w As Integer = OwnBitmap.Width
+        Dim h As Integer = OwnBitmap.Height
+        SavedBack = New Bitmap(w, h, Imaging.PixelFormat.Format32bppPArgb)
+        SavedBack.SetResolution(DrawMod.DPIx, DrawMod.DPIy)
+        Dim g As Graphics = Graphics.FromImage(SavedBack)
+        g.CompositingMode = Drawing2D.CompositingMode.SourceCopy
+        g.DrawImage(tbackbitmap, New Rectangle(0, 0, w, h), New Rectangle(bbx, bby, w, h), GraphicsUnit.Pixel)
+        g.Dispose()
+    End Sub
+
+    ''' <summary>Puts the saved background back, or clears to transparent without one.</summary>
+    Protected Sub RestoreBack(ByVal g As Graphics)
+        If IsNothing(SavedBack) Then
+            g.Clear(Color.Transparent)
+        Else
+            g.CompositingMode = Drawing2D.CompositingMode.SourceCopy
+            DrawMod.DrawSimple(g, SavedBack, 0, 0)
+            g.CompositingMode = Drawing2D.CompositingMode.SourceOver
+        End If
+    End Sub
+
     Public Sub Dispose()
         SubDispose()
         If Not IsNothing(OwnBitmap) Then OwnBitmap.Dispose() : OwnBitmap = Nothing
+        If Not IsNothing(SavedBack) Then SavedBack.Dispose() : SavedBack = Nothing
     End Sub
 
     Public Overridable Function Paint() As Bitmap

@@ -17,7 +17,6 @@ Public Class TextAreaClass2
     Dim Shade As Boolean
     Dim Wrap As Boolean
     Dim OwnColor As Color
-    Dim backbitmap As Bitmap
 
     ''' <summary>
     ''' tNoBack leaves out the dark backing, tNoScroll the scroll bar; tTopLine is the first line
@@ -37,7 +36,7 @@ Public Class TextAreaClass2
         Wrap = tWrap
         OwnColor = Color.FromArgb(ta, tr, tg, tb)
         If ta = 0 And tr = 0 And tg = 0 And tb = 0 Then OwnColor = Color.White
-        backbitmap = TextButtonPartClass.CopyBack(tbackbitmap, bbx, bby, OwnBitmap.Width, OwnBitmap.Height)
+        SaveBack(tbackbitmap, bbx, bby)
         MouseOver = True
 
         ReDim ListObj(0)
@@ -88,11 +87,6 @@ Public Class TextAreaClass2
         If NoScroll Then Return OwnBitmap.Width
         Return OwnBitmap.Width - 20
     End Function
-
-    Public Overrides Sub SubDispose()
-        If Not IsNothing(backbitmap) Then backbitmap.Dispose()
-        backbitmap = Nothing
-    End Sub
 
     Public Overrides Function HeightUsed() As Integer
         Return (ListObj(0).ListCount + 1) * LineHeight
@@ -146,7 +140,7 @@ Public Class TextAreaClass2
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
         Dim w As Integer = OwnBitmap.Width
         Dim h As Integer = OwnBitmap.Height
-        TextButtonPartClass.RestoreBack(g, backbitmap)
+        RestoreBack(g)
         If Not NoBack Then
             DrawBlock(g, 0, 0, w, h, 0, 0, 0, 110)
             DrawRectangle(g, 0, 0, w - 1, h - 1, TGame.VicColor3.R, TGame.VicColor3.G, TGame.VicColor3.B, TGame.VicColor3.A, 1)

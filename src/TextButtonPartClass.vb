@@ -1,5 +1,3 @@
-Imports System.Drawing.Drawing2D
-
 ''' <summary>
 ''' Button with centred text (and an optional second line) on a framed gradient face. Inactive
 ''' buttons are dimmed, marked ones are red; PaintOverlay draws the lit face shown under the mouse.
@@ -17,7 +15,6 @@ Public Class TextButtonPartClass
     Dim Shade As Boolean
     Dim UseColor As Boolean
     Dim OwnColor As Color
-    Dim backbitmap As Bitmap
 
     ''' <summary>
     ''' tFontSize sizes the default font used when tfont is Nothing. tUseColor with tr, tg, tb, ta
@@ -38,38 +35,7 @@ Public Class TextButtonPartClass
         Shade = tShade
         UseColor = tUseColor
         OwnColor = Color.FromArgb(ta, tr, tg, tb)
-        backbitmap = CopyBack(tbackbitmap, bbx, bby, twidth, theight)
-    End Sub
-
-    ''' <summary>
-    ''' Copies the w by h area at bbx, bby of the window bitmap a part sits on, so the part can
-    ''' restore its background on every paint (RestoreBack). Nothing when there is no bitmap.
-    ''' </summary>
-    Friend Shared Function CopyBack(ByVal tbackbitmap As Bitmap, ByVal bbx As Integer, ByVal bby As Integer, ByVal w As Integer, ByVal h As Integer) As Bitmap
-        If IsNothing(tbackbitmap) Then Return Nothing
-        Dim bmp As New Bitmap(Math.Max(1, w), Math.Max(1, h), Imaging.PixelFormat.Format32bppPArgb)
-        bmp.SetResolution(DPIx, DPIy)
-        Dim g As Graphics = Graphics.FromImage(bmp)
-        g.CompositingMode = CompositingMode.SourceCopy
-        g.DrawImage(tbackbitmap, New Rectangle(0, 0, w, h), New Rectangle(bbx, bby, w, h), GraphicsUnit.Pixel)
-        g.Dispose()
-        Return bmp
-    End Function
-
-    ''' <summary>Puts the saved background back, or clears to transparent without one.</summary>
-    Friend Shared Sub RestoreBack(ByVal g As Graphics, ByVal backbitmap As Bitmap)
-        If IsNothing(backbitmap) Then
-            g.Clear(Color.Transparent)
-        Else
-            g.CompositingMode = CompositingMode.SourceCopy
-            DrawSimple(g, backbitmap, 0, 0)
-            g.CompositingMode = CompositingMode.SourceOver
-        End If
-    End Sub
-
-    Public Overrides Sub SubDispose()
-        If Not IsNothing(backbitmap) Then backbitmap.Dispose()
-        backbitmap = Nothing
+        SaveBack(tbackbitmap, bbx, bby)
     End Sub
 
     Public Overrides Function Paint() As Bitmap
@@ -84,7 +50,7 @@ Public Class TextButtonPartClass
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
         Dim w As Integer = OwnBitmap.Width
         Dim h As Integer = OwnBitmap.Height
-        RestoreBack(g, backbitmap)
+        RestoreBack(g)
         Dim c1 As Color = TGame.VicColor5
         Dim c2 As Color = TGame.VicColor4
         Dim frame As Color = TGame.VicColor3

@@ -51,6 +51,7 @@ Public Class PlayWindowsTests
         w.HandleMouseClick(450, 28, 1) ' first item of the list
         Assert.Equal(0, g.Data.LocObj(loc).Production(0))
         Assert.Equal(100, g.Data.LocObj(loc).ProdPercent(0))
+        Assert.Equal(100.0F, g.HandyFunctionsObj.GetEstimatedProduction(0, loc, True, False, False)) ' the slot's items this turn
         w.HandleMouseClick(380, 40, 1) ' -10%
         Assert.Equal(90, g.Data.LocObj(loc).ProdPercent(0))
     End Sub
