@@ -18,8 +18,13 @@ Public Class MapPartClass
         MouseOver = True
     End Sub
 
+    ''' <summary>The zoom drawn at: the part's own, or EditObj.Zoom when it follows that.</summary>
+    Function Zoom() As Integer
+        Return If(ZoomLevel = -2, game.EditObj.Zoom, ZoomLevel)
+    End Function
+
     Function Scale() As Single
-        Return CSng(2 ^ If(ZoomLevel = -2, game.EditObj.Zoom, ZoomLevel))
+        Return CSng(2 ^ Zoom())
     End Function
 
     Function StepW() As Integer
@@ -82,7 +87,7 @@ Public Class MapPartClass
         If x < 0 Or y < 0 Or x > mp.MapWidth Or y > mp.MapHeight Then Exit Sub
         Dim p As Point = HexPos(x, y)
         Dim w As Integer = CInt(64 * Scale())
-        game.CustomBitmapObj.DrawHex(x, y, map, False, False, False, g, p.X, p.Y, 0, If(ZoomLevel = -2, game.EditObj.Zoom, ZoomLevel))
+        game.CustomBitmapObj.DrawHex(x, y, map, False, False, False, g, p.X, p.Y, 0, Zoom())
         ' Unit counters are drawn at their own size, so only from zoom 0 up.
         If Scale() >= 1 Then
             For v As Integer = mp.HexObj(x, y).UnitCounter To 0 Step -1
@@ -94,10 +99,14 @@ Public Class MapPartClass
             Next
         End If
         If game.EditObj.OrderType = 1 AndAlso game.EditObj.TempValue(map).Value(x, y) >= 9999 Then
-            g.FillPolygon(New SolidBrush(Color.FromArgb(110, 0, 0, 0)), HexPoints(p))
+            Dim br As New SolidBrush(Color.FromArgb(110, 0, 0, 0))
+            g.FillPolygon(br, HexPoints(p))
+            br.Dispose()
         End If
         If x = game.SelectX And y = game.SelectY And map = game.EditObj.MapSelected Then
-            g.DrawPolygon(New Pen(Color.FromArgb(alpha, 255, 255, 255), 2), HexPoints(p))
+            Dim pn As New Pen(Color.FromArgb(alpha, 255, 255, 255), 2)
+            g.DrawPolygon(pn, HexPoints(p))
+            pn.Dispose()
         End If
     End Sub
 

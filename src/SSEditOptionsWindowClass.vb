@@ -7,9 +7,6 @@ Public Class SSEditOptionsWindowClass
     Inherits SimpleEditOptionsWindowClass
 
     Public Sub New(ByRef tGame As GameClass, ByRef tBack As Bitmap, ByVal bx As Integer, ByVal by As Integer)
-        MyBase.New(tGame, tBack, bx, by)
-        Captions = {"Maps", "Event pics", "Small gfx", "Tables", "Save", "Editor"}
-        Targets = {95, 122, 123, 101, SaveIt, -17}
-        DoRefresh()
+        MyBase.New(tGame, tBack, bx, by, {"Maps", "Event pics", "Small gfx", "Tables", "Save", "Editor"}, {95, 122, 123, 101, SaveIt, -17})
     End Sub
 End Class

@@ -22,12 +22,8 @@ Public Class SSEventPicsClass
         Return If(Small, game.Data.SmallPicName, game.Data.EventPicName)
     End Function
 
-    Protected Overrides Function Items() As ListClass
-        Dim l As New ListClass
-        For i As Integer = 0 To If(Small, game.Data.SmallPicCounter, game.Data.EventPicCounter)
-            l.add(i.ToString & ") " & Names()(i), i)
-        Next
-        Return l
+    Protected Overrides Function LastItem() As Integer
+        Return If(Small, game.Data.SmallPicCounter, game.Data.EventPicCounter)
     End Function
 
     Protected Overrides Function Details(ByVal nr As Integer) As String
@@ -58,7 +54,7 @@ Public Class SSEventPicsClass
         Dim f As String = PickFile()
         If f = "" Then Return Sel
         If Small Then game.Data.AddSmallPic(f) Else game.Data.AddEventPic(f)
-        Return If(Small, game.Data.SmallPicCounter, game.Data.EventPicCounter)
+        Return LastItem()
     End Function
 
     Protected Overrides Sub RemoveItem(ByVal nr As Integer)

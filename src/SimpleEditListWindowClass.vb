@@ -20,7 +20,18 @@ Public MustInherit Class SimpleEditListWindowClass
         HasBack = tHasBack
     End Sub
 
-    Protected MustOverride Function Items() As ListClass
+    ''' <summary>Index of the last thing edited (-1 when there are none).</summary>
+    Protected MustOverride Function LastItem() As Integer
+
+    ''' <summary>The list shown: each thing edited by its index and name.</summary>
+    Protected Overridable Function Items() As ListClass
+        Dim l As New ListClass
+        For i As Integer = 0 To LastItem()
+            l.add(i.ToString & ") " & ItemName(i), i)
+        Next
+        Return l
+    End Function
+
     Protected MustOverride Function Details(ByVal nr As Integer) As String
     Protected MustOverride Property ItemName(ByVal nr As Integer) As String
     ''' <summary>Adds one through the engine's routine and returns its index.</summary>

@@ -6,9 +6,6 @@ Public Class SimpleEditMapOptionsWindowClass
     Inherits SimpleEditOptionsWindowClass
 
     Public Sub New(ByRef tGame As GameClass, ByRef tBack As Bitmap, ByVal bx As Integer, ByVal by As Integer)
-        MyBase.New(tGame, tBack, bx, by)
-        Captions = {"Maps", "Replacements", "Save", "Editor"}
-        Targets = {107, 112, SaveIt, -17}
-        DoRefresh()
+        MyBase.New(tGame, tBack, bx, by, {"Maps", "Replacements", "Save", "Editor"}, {107, 112, SaveIt, -17})
     End Sub
 End Class

@@ -8,14 +8,20 @@
 Public Class SimpleEditOptionsWindowClass
     Inherits PlayPanelClass
     ''' <summary>Each button's caption and target: a window number, minus a screen number, SaveIt or GridIt.</summary>
-    Protected Captions() As String = {"Dashboard", "Regimes", "Units", "Map", "Library", "Tables", "Save", "Grid"}
-    Protected Targets() As Integer = {95, 100, 99, 98, 96, 101, SaveIt, GridIt}
+    Dim Captions() As String
+    Dim Targets() As Integer
     Protected Const SaveIt As Integer = 1
     Protected Const GridIt As Integer = 2
     Dim Ids() As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByRef tBack As Bitmap, ByVal bx As Integer, ByVal by As Integer)
+        Me.New(tGame, tBack, bx, by, {"Dashboard", "Regimes", "Units", "Map", "Library", "Tables", "Save", "Grid"}, {95, 100, 99, 98, 96, 101, SaveIt, GridIt})
+    End Sub
+
+    Protected Sub New(ByRef tGame As GameClass, ByRef tBack As Bitmap, ByVal bx As Integer, ByVal by As Integer, ByVal tCaptions() As String, ByVal tTargets() As Integer)
         MyBase.New(tGame, tGame.ScreenWidth, 50, tBack, bx, by)
+        Captions = tCaptions
+        Targets = tTargets
         DoRefresh()
     End Sub
 

@@ -11,12 +11,8 @@ Public Class SimpleEditRegimeWindowClass
         DoRefresh()
     End Sub
 
-    Protected Overrides Function Items() As ListClass
-        Dim l As New ListClass
-        For i As Integer = 0 To game.Data.RegimeCounter
-            l.add(i.ToString & ") " & game.Data.RegimeObj(i).Name, i)
-        Next
-        Return l
+    Protected Overrides Function LastItem() As Integer
+        Return game.Data.RegimeCounter
     End Function
 
     Protected Overrides Function Details(ByVal nr As Integer) As String

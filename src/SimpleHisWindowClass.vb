@@ -19,9 +19,13 @@ Public Class SimpleHisWindowClass
         DoRefresh()
     End Sub
 
+    Protected Overrides Function LastItem() As Integer
+        Return game.Data.HistoricalUnitCounter
+    End Function
+
     Protected Overrides Function Items() As ListClass
         Dim l As New ListClass
-        For i As Integer = 0 To game.Data.HistoricalUnitCounter
+        For i As Integer = 0 To LastItem()
             If game.Data.HistoricalUnitObj(i).Pool = Officers Then l.add(i.ToString & ") " & ItemName(i), i)
         Next
         Return l
@@ -46,7 +50,7 @@ Public Class SimpleHisWindowClass
 
     Protected Overrides Function AddItem() As Integer
         game.Data.AddHistoricalUnit()
-        Dim nr As Integer = game.Data.HistoricalUnitCounter
+        Dim nr As Integer = LastItem()
         game.Data.HistoricalUnitObj(nr).Pool = Officers
         ItemName(nr) = If(Officers, "New officer", "New historical unit")
         Return nr

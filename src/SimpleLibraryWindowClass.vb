@@ -12,12 +12,8 @@ Public Class SimpleLibraryWindowClass
         DoRefresh()
     End Sub
 
-    Protected Overrides Function Items() As ListClass
-        Dim l As New ListClass
-        For i As Integer = 0 To game.Data.LibraryCounter
-            l.add(i.ToString & ") " & game.Data.LibraryObj(i).name, i)
-        Next
-        Return l
+    Protected Overrides Function LastItem() As Integer
+        Return game.Data.LibraryCounter
     End Function
 
     Protected Overrides Function Details(ByVal nr As Integer) As String

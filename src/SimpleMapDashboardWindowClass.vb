@@ -10,12 +10,8 @@ Public Class SimpleMapDashboardWindowClass
         DoRefresh()
     End Sub
 
-    Protected Overrides Function Items() As ListClass
-        Dim l As New ListClass
-        For i As Integer = 0 To game.Data.MapCounter
-            l.add(i.ToString & ") " & game.Data.MapObj(i).Name, i)
-        Next
-        Return l
+    Protected Overrides Function LastItem() As Integer
+        Return game.Data.MapCounter
     End Function
 
     Protected Overrides Function Details(ByVal nr As Integer) As String

@@ -12,12 +12,8 @@ Public Class SimpleMapReplacementsWindowClass
         DoRefresh()
     End Sub
 
-    Protected Overrides Function Items() As ListClass
-        Dim l As New ListClass
-        For i As Integer = 0 To game.Data.ReinfCounter
-            l.add(i.ToString & ") " & game.Data.ReinfName(i), i)
-        Next
-        Return l
+    Protected Overrides Function LastItem() As Integer
+        Return game.Data.ReinfCounter
     End Function
 
     Protected Overrides Function Details(ByVal nr As Integer) As String

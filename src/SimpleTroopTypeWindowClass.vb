@@ -15,12 +15,8 @@ Public Class SimpleTroopTypeWindowClass
         DoRefresh()
     End Sub
 
-    Protected Overrides Function Items() As ListClass
-        Dim l As New ListClass
-        For i As Integer = 0 To game.Data.SFTypeCounter
-            l.add(i.ToString & ") " & game.Data.SFTypeObj(i).Name, i)
-        Next
-        Return l
+    Protected Overrides Function LastItem() As Integer
+        Return game.Data.SFTypeCounter
     End Function
 
     ''' <summary>The type's main values and its attack / defence against each unit group in play.</summary>
