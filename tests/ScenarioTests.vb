@@ -1,10 +1,11 @@
 ''' <summary>
 ''' The shipped scenario loads the way the main menu loads it (scenarios/ + LoadGameNow) with its
-''' regimes, units and event, and the event's message reaches Blue when Blue logs in to round 2.
+''' regimes, units and event; after a round Blue's town has produced infantry for Blue's HQ, and the
+''' event's message reaches Blue when Blue logs in to round 2.
 ''' </summary>
 Public Class ScenarioTests
     <Fact>
-    Public Sub SmallFrontLoadsWithRegimesUnitsAndEvent()
+    Public Sub SmallFrontLoadsWithRegimesUnitsProductionAndEvent()
         Dim g As New GameClass()
         ' The test host's base directory lacks the trailing separator the game's own start has.
         g.AppPath = g.AppPath.TrimEnd("/"c, "\"c) & "/"
@@ -17,12 +18,15 @@ Public Class ScenarioTests
         Assert.False(d.RegimeObj(0).AI)
         Assert.True(d.RegimeObj(1).AI)
         Assert.Equal(0, d.RegimeObj(0).RegimeRel(1))
-        Assert.Equal(5, d.UnitCounter)
+        Assert.Equal(7, d.UnitCounter)
         Assert.Equal("Tanks", d.SFTypeObj(d.SFObj(d.UnitObj(2).SFList(0)).Type).Name)
         Assert.Equal(1, d.UnitObj(5).Regime)
         Assert.Equal(0, d.Round)
         Assert.Equal(0, d.Turn)
         Assert.Equal(0, d.EventCounter)
+        g.ProcessingObj.EndTurn()
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(7, d.SFObj(d.UnitObj(6).SFList(0)).Qty)
         d.Round = 2
         g.EventRelatedObj.DoCheckEvents(4)
         Assert.Equal(0, d.RegimeObj(0).MessCounter)

@@ -2,8 +2,9 @@
 ''' Writes the scenario "Small Front" to the file named by args(0), built with the game's own
 ''' routines and saved the way the game saves (DataClass.serialize, then zipped): a 20 x 15 map of
 ''' plains, forest and hills split between Blue (human, west) and Red (AI, east) at war, a town on
-''' each side as supply source, three units a side of infantry and tanks, and an event that gives
-''' Blue a message when it logs in to round 2. The game offers it from scenarios/ in its main menu.
+''' each side as supply source that produces infantry for the side's HQ, three units a side of
+''' infantry and tanks under that HQ, and an event that gives Blue a message when it logs in to
+''' round 2. The game offers it from scenarios/ in its main menu.
 ''' Regenerate: MONO_IOMAP=all xvfb-run -a mono bin/Debug/net48/MakeScenario.exe "../../src/scenarios/Small Front.dc4"
 ''' </summary>
 Module MakeScenario
@@ -13,7 +14,7 @@ Module MakeScenario
         Dim x, y, i As Integer
         g.Data = d
         d.Name = "Small Front"
-        d.Description = "Two small armies face each other across a line of hills. Blue (you) holds the west, Red (AI) the east. Each side has a town that supplies its troops. Take the enemy town."
+        d.Description = "Two small armies face each other across a line of hills. Blue (you) holds the west, Red (AI) the east. Each side has a town that supplies its troops and trains infantry for its HQ. Take the enemy town."
 
         ' Landscape 0 is the blank scenario's own; costs and defence are per movement type and unit group.
         d.AddLandscapeType()
@@ -62,15 +63,32 @@ Module MakeScenario
         d.AddLocType()
         d.LocTypeObj(0).Name = "Town"
         d.LocTypeObj(0).isSupplySource = True
+        d.LocTypeObj(0).MaxProd = 100
+        ' The towns' first production slot makes infantry: 100 points / weight 50 = 2 a turn.
+        d.AddItemType()
+        d.ItemTypeObj(0).Name = "Infantry"
+        d.ItemTypeObj(0).IsSFType = 0
+        d.ItemTypeObj(0).ProdWeight = 50
         AddTown(d, "Westfield", 2, 7)
         AddTown(d, "Eastfield", 17, 7)
 
-        AddUnit(d, "1st Infantry", 0, 8, 5, 0, 20)
-        AddUnit(d, "2nd Infantry", 0, 8, 9, 0, 20)
-        AddUnit(d, "1st Tanks", 0, 5, 7, 1, 8)
-        AddUnit(d, "3rd Infantry", 1, 12, 5, 0, 20)
-        AddUnit(d, "4th Infantry", 1, 12, 9, 0, 20)
-        AddUnit(d, "2nd Tanks", 1, 14, 7, 1, 8)
+        AddUnit(g, "1st Infantry", 0, 8, 5, 0, 20, False)
+        AddUnit(g, "2nd Infantry", 0, 8, 9, 0, 20, False)
+        AddUnit(g, "1st Tanks", 0, 5, 7, 1, 8, False)
+        AddUnit(g, "3rd Infantry", 1, 12, 5, 0, 20, False)
+        AddUnit(g, "4th Infantry", 1, 12, 9, 0, 20, False)
+        AddUnit(g, "2nd Tanks", 1, 14, 7, 1, 8, False)
+        ' An HQ in each town (units 6 and 7) commands the side's units and receives the town's production.
+        AddUnit(g, "Blue HQ", 0, 2, 7, 0, 5, True)
+        AddUnit(g, "Red HQ", 1, 17, 7, 0, 5, True)
+        For i = 0 To 5
+            g.ProcessingObj.SetUnitHq(i, 6 + d.UnitObj(i).Regime)
+        Next
+        For i = 0 To 1
+            g.ProcessingObj.SetProdHq(i, 6 + i)
+            d.LocObj(i).Production(0) = 0
+            d.LocObj(i).ProdPercent(0) = 100
+        Next
 
         ' CHECK CheckRound() = 2 / EXEC ExecMessage(Blue, none, keep description, no picture) / ENDCHECK,
         ' run when a regime logs in (check mode 4).
@@ -131,10 +149,10 @@ Module MakeScenario
         d.MapObj(0).HexObj(x, y).VP = 10
     End Sub
 
-    Sub AddUnit(ByVal d As DataClass, ByVal name As String, ByVal reg As Integer, ByVal x As Integer, ByVal y As Integer, ByVal sftype As Integer, ByVal qty As Integer)
-        Dim u As Integer = d.AddUnit(x, y, 0)
+    Sub AddUnit(ByVal g As GameClass, ByVal name As String, ByVal reg As Integer, ByVal x As Integer, ByVal y As Integer, ByVal sftype As Integer, ByVal qty As Integer, ByVal hq As Boolean)
+        Dim d As DataClass = g.Data
+        Dim u As Integer = g.ProcessingObj.NewUnit(x, y, 0, hq, reg, True).Data
         d.UnitObj(u).Name = name
-        d.UnitObj(u).Regime = reg
         d.UnitObj(u).SupplyConsume = 100
         Dim sf As Integer = d.AddSF(u)
         d.SFObj(sf).Type = sftype
