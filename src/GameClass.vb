@@ -130,9 +130,9 @@ Public Class GameClass
         AIObj = New AIClass(Me)
     End Sub
 
-    ''' <summary>DLC nr counts as present when its folder AppPath\dlc\nr is installed.</summary>
+    ''' <summary>Whether DLC nr was bought: that is the store's answer, and without a store nothing is bought.</summary>
     Public Function CheckDLCpresent(ByVal nr As Integer) As Boolean
-        Return IO.Directory.Exists(AppPath & "dlc/" & nr.ToString)
+        Return False
     End Function
 
     Private Function FontFamilyNr(ByVal nr As Integer) As FontFamily
