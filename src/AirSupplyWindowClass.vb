@@ -21,31 +21,19 @@ Public Class AirSupplyWindowClass
     End Function
 
     Public Overrides Sub DoRefresh()
-        Dim g As Graphics = Clear()
         Dim unr As Integer = OwnUnit(game.EditObj.OrderUnit)
-        If unr > -1 Then Text(g, "Air supply from " & UnitName(unr) & " (supply " & game.Data.UnitObj(unr).Supply.ToString & ", air capacity " & game.Data.UnitObj(unr).AirCap.ToString & ")", 8, 6, game.BradatroFont4)
         Dim t As Integer = Target()
-        Text(g, If(t = -1, "Click the unit to supply on the map.", "To " & UnitName(t) & " (supply " & game.Data.UnitObj(Math.Max(0, t)).Supply.ToString & ")"), 8, 30)
-        Text(g, Msg, 8, 182)
-        g.Dispose()
+        CloseId = Frame(If(unr = -1, "", "Air supply from " & UnitName(unr) & " (supply " & game.Data.UnitObj(unr).Supply.ToString & ", air capacity " & game.Data.UnitObj(unr).AirCap.ToString & ")"), If(t = -1, "Click the unit to supply on the map.", "To " & UnitName(t) & " (supply " & game.Data.UnitObj(Math.Max(0, t)).Supply.ToString & ")"))
         For i As Integer = 0 To 2
             Ids(i) = Button("Send " & Amounts(i).ToString, 8 + i * 160, 60, 150)
         Next
-        CloseId = Button("Close", 905, 165, 110)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         Dim unr As Integer = OwnUnit(game.EditObj.OrderUnit)
         Dim nr As Integer = Array.IndexOf(Ids, id)
-        Msg = ""
         If id = CloseId Then
-            game.EditObj.OrderType = 0
-            BackToExtra(r)
-            r.AddCommand(4, 44)
+            BackToExtra(r, True)
         ElseIf nr > -1 Then
             If unr = -1 Or Target() = -1 Then
                 Msg = "Click the unit to supply on the map."
@@ -57,8 +45,5 @@ Public Class AirSupplyWindowClass
                 RefreshPlay(r)
             End If
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

@@ -29,31 +29,22 @@ Public Class BuildWindowClass
     End Function
 
     Public Overrides Sub DoRefresh()
-        Dim g As Graphics = Clear()
         Dim unr As Integer = OwnUnit(game.EditObj.UnitSelected)
         Dim types As New ListClass
         If unr = -1 OrElse game.Data.UnitObj(unr).X < 0 Then
-            Text(g, "Select one of your units on the map.", 8, 6, game.BradatroFont4)
+            CloseId = Frame("Select one of your units on the map.")
         Else
-            Text(g, "Build with " & UnitName(unr) & " (EP " & game.HandyFunctionsObj.GetUnitEP(unr).ToString & ")", 8, 6, game.BradatroFont4)
+            CloseId = Frame("Build with " & UnitName(unr) & " (EP " & game.HandyFunctionsObj.GetUnitEP(unr).ToString & ")")
             For t As Integer = 0 To game.Data.LocTypeCounter
                 If CanBuild(unr, t) Then types.add(game.Data.LocTypeObj(t).Name, t, game.Data.LocTypeObj(t).PPCost.ToString & " PP", game.Data.LocTypeObj(t).EPCost.ToString & " EP")
             Next
         End If
-        Text(g, Msg, 8, 182)
-        g.Dispose()
         ListId = List(types, 7, 8, 30, 500, LocType, "Location types", 0, 160)
         BuildId = Button("Build", 530, 30, 150)
-        CloseId = Button("Close", 905, 165, 110)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         Dim unr As Integer = OwnUnit(game.EditObj.UnitSelected)
-        Msg = ""
         If id = CloseId Then
             BackToExtra(r)
         ElseIf id = ListId And data > -1 Then
@@ -68,8 +59,5 @@ Public Class BuildWindowClass
                 RefreshPlay(r)
             End If
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

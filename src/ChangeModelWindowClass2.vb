@@ -14,11 +14,8 @@ Public Class ChangeModelWindowClass2
     End Sub
 
     Public Overrides Sub DoRefresh()
-        Dim g As Graphics = Clear()
         Dim unr As Integer = OwnUnit(game.EditObj.UnitSelected)
-        Text(g, If(unr = -1, "Select one of your units on the map.", "Upgrade troops of " & UnitName(unr)), 8, 6, game.BradatroFont4)
-        Text(g, Msg, 8, 182)
-        g.Dispose()
+        CloseId = Frame(If(unr = -1, "Select one of your units on the map.", "Upgrade troops of " & UnitName(unr)))
         Dim sfs As New ListClass
         If unr > -1 Then
             For i As Integer = 0 To game.Data.UnitObj(unr).SFCount
@@ -29,16 +26,10 @@ Public Class ChangeModelWindowClass2
         End If
         ListId = List(sfs, 7, 8, 30, 600, SF, "Troops (cost)", 0, 100)
         UpgradeId = Button("Upgrade", 630, 30, 150)
-        CloseId = Button("Close", 905, 165, 110)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         Dim unr As Integer = OwnUnit(game.EditObj.UnitSelected)
-        Msg = ""
         If id = CloseId Then
             BackToExtra(r)
         ElseIf id = ListId And data > -1 Then
@@ -55,8 +46,5 @@ Public Class ChangeModelWindowClass2
                 RefreshPlay(r)
             End If
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

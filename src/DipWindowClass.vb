@@ -16,10 +16,7 @@ Public Class DipWindowClass
     End Sub
 
     Public Overrides Sub DoRefresh()
-        Dim g As Graphics = Clear()
-        Text(g, "Diplomacy of " & game.Data.RegimeObj(game.Data.Turn).Name, 8, 6, game.BradatroFont4)
-        Text(g, Msg, 8, 182)
-        g.Dispose()
+        CloseId = Frame("Diplomacy of " & game.Data.RegimeObj(game.Data.Turn).Name)
         Dim regs As New ListClass
         Dim own As RegimeClass = game.Data.RegimeObj(game.Data.Turn)
         For r As Integer = 0 To game.Data.RegimeCounter
@@ -32,16 +29,10 @@ Public Class DipWindowClass
         WarId = Button("Declare war", 630, 30, 170)
         PeaceId = Button("Offer peace", 630, 68, 170)
         AllianceId = Button("Offer alliance", 630, 106, 170)
-        CloseId = Button("Close", 905, 165, 110)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         Dim turn As Integer = game.Data.Turn
-        Msg = ""
         If id = CloseId Then
             BackToExtra(r)
         ElseIf id = ListId And data > -1 Then
@@ -67,8 +58,5 @@ Public Class DipWindowClass
             r.AddCommand(4, 66)
             r.AddCommand(4, 12)
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

@@ -24,25 +24,16 @@ Public Class NewUnit2WindowClass
     End Function
 
     Public Overrides Sub DoRefresh()
-        Dim g As Graphics = Clear()
-        Text(g, If(OwnLocationSelected(), "New formation at " & game.HandyFunctionsObj.GetHexName(game.SelectX, game.SelectY, game.EditObj.MapSelected, True), "Select one of your locations on the map."), 8, 6, game.BradatroFont4)
-        Text(g, Msg, 8, 182)
-        g.Dispose()
+        CloseId = Frame(If(OwnLocationSelected(), "New formation at " & game.HandyFunctionsObj.GetHexName(game.SelectX, game.SelectY, game.EditObj.MapSelected, True), "Select one of your locations on the map."))
         Dim temps As New ListClass
         For h As Integer = 0 To game.Data.HistoricalUnitCounter
             If IsTemplate(h) Then temps.add(game.Data.HistoricalUnitObj(h).Name, h, game.Data.HistoricalUnitObj(h).PP.ToString & " PP")
         Next
         ListId = List(temps, 7, 8, 30, 500, His, "Formations", 0, 100)
         RaiseId = Button("Raise", 530, 30, 150)
-        CloseId = Button("Close", 905, 165, 110)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
-        Msg = ""
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         If id = CloseId Then
             BackToExtra(r)
         ElseIf id = ListId And data > -1 Then
@@ -60,8 +51,5 @@ Public Class NewUnit2WindowClass
                 RefreshPlay(r)
             End If
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

@@ -12,25 +12,12 @@ Public Class NewUnitWindowClass
     End Sub
 
     Public Overrides Sub DoRefresh()
-        Dim g As Graphics = Clear()
-        If OwnLocationSelected() Then
-            Text(g, "New unit at " & game.HandyFunctionsObj.GetHexName(game.SelectX, game.SelectY, game.EditObj.MapSelected, True), 8, 6, game.BradatroFont4)
-        Else
-            Text(g, "Select one of your locations on the map.", 8, 6, game.BradatroFont4)
-        End If
-        Text(g, Msg, 8, 182)
-        g.Dispose()
+        CloseId = Frame(If(OwnLocationSelected(), "New unit at " & game.HandyFunctionsObj.GetHexName(game.SelectX, game.SelectY, game.EditObj.MapSelected, True), "Select one of your locations on the map."))
         UnitId = Button("New unit (" & game.Data.RuleVar(46).ToString & " PP)", 8, 40, 250)
         HqId = Button("New HQ (" & game.Data.RuleVar(47).ToString & " PP)", 8, 80, 250)
-        CloseId = Button("Close", 905, 165, 110)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
-        Msg = ""
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         If id = CloseId Then
             BackToExtra(r)
         ElseIf id = UnitId Or id = HqId Then
@@ -47,8 +34,5 @@ Public Class NewUnitWindowClass
                 RefreshPlay(r)
             End If
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

@@ -14,11 +14,8 @@ Public Class OfficerPoolWindowClass
     End Sub
 
     Public Overrides Sub DoRefresh()
-        Dim g As Graphics = Clear()
         Dim hq As Integer = OwnUnit(game.EditObj.OrderUnit)
-        Text(g, If(hq = -1, "Click one of your HQs on the map.", "HQ " & UnitName(hq)), 8, 6, game.BradatroFont4)
-        Text(g, Msg, 8, 182)
-        g.Dispose()
+        CloseId = Frame(If(hq = -1, "Click one of your HQs on the map.", "HQ " & UnitName(hq)))
         Dim pool As New ListClass
         For h As Integer = 0 To game.Data.HistoricalUnitCounter
             Dim hu As HistoricalUnitClass = game.Data.HistoricalUnitObj(h)
@@ -27,20 +24,12 @@ Public Class OfficerPoolWindowClass
         ListId = List(pool, 7, 8, 30, 600, Officer, "Officer pool", 0, 300)
         RecruitId = Button("Recruit (" & game.Data.RuleVar(345).ToString & " PP)", 630, 30, 200)
         AppointId = Button("Put in command", 630, 70, 200)
-        CloseId = Button("Close", 905, 165, 110)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         Dim hq As Integer = OwnUnit(game.EditObj.OrderUnit)
-        Msg = ""
         If id = CloseId Then
-            game.EditObj.OrderType = 0
-            BackToExtra(r)
-            r.AddCommand(4, 44)
+            BackToExtra(r, True)
         ElseIf id = ListId And data > -1 Then
             Officer = data
         ElseIf id = RecruitId Then
@@ -62,8 +51,5 @@ Public Class OfficerPoolWindowClass
                 RefreshPlay(r)
             End If
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

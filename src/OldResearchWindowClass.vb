@@ -46,17 +46,10 @@ Public Class OldResearchWindowClass
         CloseId = Button("Close", 894, 720, 110)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
-        Msg = ""
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         If id = CloseId Then
             game.EditObj.OrderType = 0
             r.AddCommand(3, 3)
-            r.SetFlag(True)
-            Return r
         ElseIf (id = ListId Or id = KnownId) And data > -1 Then
             Research = data
         ElseIf id = BuyId Then
@@ -68,8 +61,5 @@ Public Class OldResearchWindowClass
                 If res.OK Then Research = -1
             End If
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

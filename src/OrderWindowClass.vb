@@ -42,11 +42,7 @@ Public Class OrderWindowClass
         CancelId = Button("Cancel", x + 550, 6, 105)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         Dim unr As Integer = OwnUnit(game.EditObj.UnitSelected)
         If id = CancelId Then
             game.EditObj.OrderType = 0
@@ -84,10 +80,7 @@ Public Class OrderWindowClass
         End If
         r.AddCommand(4, 12)
         r.AddCommand(4, 29)
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 
     ''' <summary>Run when the attack popup closes: with attackers picked the battle starts in a second.</summary>
     Sub PopUpRefresh()

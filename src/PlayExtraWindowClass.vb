@@ -27,19 +27,15 @@ Public Class PlayExtraWindowClass
         Next
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim nr As Integer = Array.IndexOf(Ids, PartAt(x, y, b, data))
-        If nr = -1 Then Return r
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
+        Dim nr As Integer = Array.IndexOf(Ids, id)
         Dim unr As Integer = OwnUnit(game.EditObj.UnitSelected)
         Select Case Panels(nr)
             Case 37
                 ' Research has a screen of its own: the SF screen shows it for OrderType 23.
                 game.EditObj.OrderType = 23
                 r.AddCommand(3, 8)
-                r.SetFlag(True)
-                Return r
+                Exit Sub
             Case 25
                 game.EditObj.OrderType = 6
                 Dim loc As Integer = SelectedLoc()
@@ -52,9 +48,7 @@ Public Class PlayExtraWindowClass
             Case 51
                 If unr = -1 Then
                     Msg = "Select the unit that sends the supply first."
-                    DoRefresh()
-                    r.SetFlag(True)
-                    Return r
+                    Exit Sub
                 End If
                 game.EditObj.OrderType = 40
                 game.EditObj.OrderUnit = unr
@@ -62,7 +56,5 @@ Public Class PlayExtraWindowClass
         r.AddCommand(1, 5)
         r.AddCommand(2, Panels(nr))
         r.AddCommand(4, 44)
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

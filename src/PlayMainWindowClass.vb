@@ -56,7 +56,6 @@ Public Class PlayMainWindowClass
         Dim data As Integer
         If PartAt(x, y, b, data) = UnitListId And data > -1 Then
             game.EditObj.UnitSelected = data
-            DoRefresh()
             r.AddCommand(4, 12)
             r.AddCommand(4, 20)
             r.AddCommand(4, 44)

@@ -25,6 +25,16 @@ Public MustInherit Class PlayPanelClass
         Return g
     End Function
 
+    ''' <summary>A bottom slot panel: title at the top, Msg at the foot, line2 below the title; returns the Close button's id.</summary>
+    Protected Function Frame(ByVal title As String, Optional ByVal line2 As String = "") As Integer
+        Dim g As Graphics = Clear()
+        Text(g, title, 8, 6, game.BradatroFont4)
+        Text(g, line2, 8, 30)
+        Text(g, Msg, 8, 182)
+        g.Dispose()
+        Return Button("Close", 905, 165, 110)
+    End Function
+
     Protected Function Button(ByVal txt As String, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, Optional ByVal marked As Boolean = False, Optional ByVal tip As String = "") As Integer
         Return AddSubPart(New TextButtonPartClass(txt, w, tip, OwnBitmap, x, y, False, marked, 28), x, y, w, 28, 1)
     End Function
@@ -69,10 +79,36 @@ Public MustInherit Class PlayPanelClass
         Return SubPartID(nr)
     End Function
 
-    ''' <summary>The bottom slot goes back to the default extra panel (PlayScreenClass 1/5, 2/20).</summary>
-    Protected Shared Sub BackToExtra(ByVal r As WindowReturnClass)
+    ''' <summary>
+    ''' Clicked for the part under x, y, with the answer to the last click cleared; then the panel
+    ''' is rebuilt.
+    ''' </summary>
+    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
+        Dim r As New WindowReturnClass
+        Dim data As Integer
+        Dim id As Integer = PartAt(x, y, b, data)
+        If id = 0 Then Return r
+        Msg = ""
+        Clicked(id, data, r)
+        DoRefresh()
+        r.SetFlag(True)
+        Return r
+    End Function
+
+    ''' <summary>The panel's answer to a click on part id (data what its Click returned), put in r.</summary>
+    Protected Overridable Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
+    End Sub
+
+    ''' <summary>
+    ''' The bottom slot goes back to the default extra panel (PlayScreenClass 1/5, 2/20); endOrder
+    ''' also ends the order given on the map and redraws the order bar.
+    ''' </summary>
+    Protected Sub BackToExtra(ByVal r As WindowReturnClass, Optional ByVal endOrder As Boolean = False)
         r.AddCommand(1, 5)
         r.AddCommand(2, 20)
+        If Not endOrder Then Exit Sub
+        game.EditObj.OrderType = 0
+        r.AddCommand(4, 44)
     End Sub
 
     ''' <summary>The panels showing the selection, the map and the order bar redraw.</summary>

@@ -38,18 +38,10 @@ Public Class PrefsWindowClass
         CloseId = Button("Close", 895, 160, 110)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
-        If id = CloseId Then
-            BackToExtra(r)
-            r.SetFlag(True)
-            Return r
-        End If
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         Dim nr As Integer = Array.IndexOf(Ids, id)
-        If nr = -1 Then Return r
+        If id = CloseId Then BackToExtra(r)
+        If nr = -1 Then Exit Sub
         With game.EditObj
             Select Case nr
                 Case 0 : .SoundOn = Not .SoundOn
@@ -66,8 +58,5 @@ Public Class PrefsWindowClass
             .Save(game.AppPath & "editobj.txt")
         End With
         If nr = 1 Then r.AddCommand(4, 12)
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

@@ -36,17 +36,12 @@ Public Class ProdFlapWindowClass
         ListId = List(locs, Math.Max(1, (OwnBitmap.Height - 20) \ 16 - 3), 10, 10, OwnBitmap.Width - 20, game.EditObj.OrderLoc, "Production", ListTop)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        If PartAt(x, y, b, data) = ListId And data > -1 Then
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
+        If id = ListId And data > -1 Then
             game.EditObj.OrderLoc = data
             game.SelectX = game.Data.LocObj(data).X
             game.SelectY = game.Data.LocObj(data).Y
             r.AddCommand(4, 25)
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

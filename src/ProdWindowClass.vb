@@ -30,22 +30,18 @@ Public Class ProdWindowClass
 
     Public Overrides Sub DoRefresh()
         If ItemListId > 0 Then ItemTop = TopOf(ItemListId)
-        Dim g As Graphics = Clear()
-        Dim l As Integer = Loc()
-        Dim items As New ListClass
-        If l = -1 Then
-            Text(g, "Click one of your producing locations on the map.", 8, 6, game.BradatroFont4)
-        Else
-            Dim lo As LocationClass = game.Data.LocObj(l)
-            Text(g, lo.Name & " (" & game.Data.LocTypeObj(lo.Type).Name & "): " & game.Data.LocTypeObj(lo.Type).MaxProd.ToString & " production points", 8, 6, game.BradatroFont4)
-            For i As Integer = 0 To game.Data.ItemTypeCounter
-                If game.HandyFunctionsObj.CanProduceItem(l, game.Data.Turn, i).result Then items.add(game.Data.ItemTypeObj(i).Name, i, game.Data.ItemTypeObj(i).ProdWeight.ToString)
-            Next
-        End If
-        Text(g, Msg, 8, 182)
-        g.Dispose()
         ItemListId = 0
-        If l = -1 Then Exit Sub
+        Dim l As Integer = Loc()
+        If l = -1 Then
+            CloseId = Frame("Click one of your producing locations on the map.")
+            Exit Sub
+        End If
+        Dim lo As LocationClass = game.Data.LocObj(l)
+        CloseId = Frame(lo.Name & " (" & game.Data.LocTypeObj(lo.Type).Name & "): " & game.Data.LocTypeObj(lo.Type).MaxProd.ToString & " production points")
+        Dim items As New ListClass
+        For i As Integer = 0 To game.Data.ItemTypeCounter
+            If game.HandyFunctionsObj.CanProduceItem(l, game.Data.Turn, i).result Then items.add(game.Data.ItemTypeObj(i).Name, i, game.Data.ItemTypeObj(i).ProdWeight.ToString)
+        Next
         For i As Integer = 0 To 3
             Dim it As Integer = game.Data.LocObj(l).Production(i)
             Dim s As String = (i + 1).ToString & ". " & If(it > -1, game.Data.ItemTypeObj(it).Name & "  " & game.Data.LocObj(l).ProdPercent(i).ToString & "%  (" & game.HandyFunctionsObj.GetEstimatedProduction(i, l, True, False, False).ToString & ")", "(empty)")
@@ -56,29 +52,23 @@ Public Class ProdWindowClass
         ClearId = Button("Clear slot", 345, 106, 80)
         FlapId = Button("All locations", 345, 144, 80, game.EditObj.ProdFlap)
         ItemListId = List(items, 9, 435, 4, 460, Item, "Items (weight)", ItemTop, 80)
-        CloseId = Button("Close", 905, 165, 110)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        Dim l As Integer = Loc()
-        If id = 0 Or l = -1 Then Return r
-        Dim lo As LocationClass = game.Data.LocObj(l)
-        Msg = ""
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         If id = CloseId Then
-            game.EditObj.OrderType = 0
             If game.EditObj.ProdFlap Then
+                game.EditObj.OrderType = 0
                 game.EditObj.ProdFlap = False
                 r.AddCommand(3, 3)
             Else
-                BackToExtra(r)
-                r.AddCommand(4, 44)
+                BackToExtra(r, True)
             End If
-            r.SetFlag(True)
-            Return r
-        ElseIf id = FlapId Then
+            Exit Sub
+        End If
+        Dim l As Integer = Loc()
+        If l = -1 Then Exit Sub
+        Dim lo As LocationClass = game.Data.LocObj(l)
+        If id = FlapId Then
             ' The screen is rebuilt with the flap (CameFrom 25), this panel keeping its lists.
             game.EditObj.ProdFlap = Not game.EditObj.ProdFlap
             game.EditObj.TempProdList1 = Slot
@@ -88,8 +78,7 @@ Public Class ProdWindowClass
             game.EditObj.OrderY = lo.Y
             game.EditObj.CameFrom = 25
             r.AddCommand(3, 3)
-            r.SetFlag(True)
-            Return r
+            Exit Sub
         ElseIf Array.IndexOf(SlotIds, id) > -1 Then
             Slot = Array.IndexOf(SlotIds, id)
         ElseIf id = ItemListId And data > -1 Then
@@ -109,11 +98,8 @@ Public Class ProdWindowClass
             lo.ProdPercent(Slot) = 0
             lo.ProdPointRemainder(Slot) = 0
         End If
-        DoRefresh()
         r.AddCommand(4, 52)
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 
     ''' <summary>The share of the location's points its four slots take together.</summary>
     Shared Function PercentUsed(ByVal lo As LocationClass) As Integer

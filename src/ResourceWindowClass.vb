@@ -6,7 +6,6 @@
 ''' </summary>
 Public Class ResourceWindowClass
     Inherits PlayPanelClass
-    Dim EndTurnId As Integer
     Dim ExtraWidth As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByVal tExtraWidth As Integer)
@@ -29,18 +28,12 @@ Public Class ResourceWindowClass
         ' Spanning the whole top, the bar also shows the screen's minimize and quit buttons.
         If ExtraWidth > 0 Then CornerButtons(g)
         g.Dispose()
-        EndTurnId = Button("End turn", OwnBitmap.Width - ExtraWidth - 130, 3, 120, False, "Ends this turn and passes to the next regime.")
+        Button("End turn", OwnBitmap.Width - ExtraWidth - 130, 3, 120, False, "Ends this turn and passes to the next regime.")
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        If PartAt(x, y, b, data) = EndTurnId And EndTurnId > 0 Then
-            ' The game loop screen ends the turn (Data.InTurn) and starts the next regime's.
-            game.EditObj.OrderType = 0
-            r.AddCommand(3, 4)
-            r.SetFlag(True)
-        End If
-        Return r
-    End Function
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
+        ' The bar's one part is End turn: the game loop screen ends the turn (Data.InTurn) and starts the next regime's.
+        game.EditObj.OrderType = 0
+        r.AddCommand(3, 4)
+    End Sub
 End Class

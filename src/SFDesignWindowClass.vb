@@ -29,10 +29,7 @@ Public Class SFDesignWindowClass
     End Function
 
     Public Overrides Sub DoRefresh()
-        Dim g As Graphics = Clear()
-        Text(g, "Troop design", 8, 6, game.BradatroFont4)
-        Text(g, Msg, 8, 182)
-        g.Dispose()
+        CloseId = Frame("Troop design")
         Dim bases As New ListClass
         Dim models As New ListClass
         For t As Integer = 0 To game.Data.SFTypeCounter
@@ -44,15 +41,9 @@ Public Class SFDesignWindowClass
         ModelListId = List(models, 7, 350, 30, 330, Model, "Our models", 0, 100)
         NewId = Button("New model", 700, 30, 160)
         ImproveId = Button("Improve model", 700, 70, 160)
-        CloseId = Button("Close", 905, 165, 110)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
-        Msg = ""
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         If id = CloseId Then
             BackToExtra(r)
         ElseIf id = BaseListId And data > -1 Then
@@ -81,8 +72,5 @@ Public Class SFDesignWindowClass
                 r.AddCommand(4, 66)
             End If
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

@@ -22,13 +22,10 @@ Public Class StrategicWindowClass
     End Function
 
     Public Overrides Sub DoRefresh()
-        Dim g As Graphics = Clear()
         Dim unr As Integer = OwnUnit(game.EditObj.OrderUnit)
         Dim s As String = "Strategic transfer of " & UnitName(unr)
         If game.EditObj.TargetX > -1 And game.EditObj.TargetY > -1 Then s = s & " to " & game.HandyFunctionsObj.GetHexName(game.EditObj.TargetX, game.EditObj.TargetY, game.EditObj.MapSelected, True) Else s = s & ": pick a carrier, then click the hex to go to."
-        Text(g, s, 8, 6, game.BradatroFont4)
-        Text(g, Msg, 8, 182)
-        g.Dispose()
+        CloseId = Frame(s)
         Dim hqs As New ListClass
         For u As Integer = 0 To game.Data.UnitCounter
             If OwnUnit(u) > -1 AndAlso game.Data.UnitObj(u).IsHQ And game.Data.UnitObj(u).X > -1 Then hqs.add(game.Data.UnitObj(u).Name, u, Cap(u, Theater).ToString)
@@ -38,21 +35,13 @@ Public Class StrategicWindowClass
             TheaterIds(t) = Button(Theaters(t), 480, 30 + t * 38, 140, t = Theater)
         Next
         GoId = Button("Transfer", 640, 30, 150)
-        CloseId = Button("Close", 905, 165, 110)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         Dim unr As Integer = OwnUnit(game.EditObj.OrderUnit)
         Dim hq As Integer = OwnUnit(game.EditObj.OrderTarget)
-        Msg = ""
         If id = CloseId Then
-            game.EditObj.OrderType = 0
-            BackToExtra(r)
-            r.AddCommand(4, 44)
+            BackToExtra(r, True)
         ElseIf id = ListId And data > -1 Then
             game.EditObj.OrderTarget = data
         ElseIf Array.IndexOf(TheaterIds, id) > -1 Then
@@ -72,12 +61,7 @@ Public Class StrategicWindowClass
                 game.EditObj.TargetY = -1
                 RefreshPlay(r)
                 BackToExtra(r)
-                r.SetFlag(True)
-                Return r
             End If
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

@@ -14,11 +14,8 @@ Public Class TransferWindowClass
     End Sub
 
     Public Overrides Sub DoRefresh()
-        Dim g As Graphics = Clear()
         Dim unr As Integer = OwnUnit(game.EditObj.OrderUnit)
-        Text(g, "Transfer from " & UnitName(unr) & " to " & UnitName(game.EditObj.OrderTarget), 8, 6, game.BradatroFont4)
-        Text(g, Msg, 8, 182)
-        g.Dispose()
+        CloseId = Frame("Transfer from " & UnitName(unr) & " to " & UnitName(game.EditObj.OrderTarget))
         Dim sfs As New ListClass
         Dim targets As New ListClass
         If unr > -1 Then
@@ -34,20 +31,12 @@ Public Class TransferWindowClass
         TargetListId = List(targets, 7, 370, 30, 350, game.EditObj.OrderTarget, "To")
         OneId = Button("Transfer 1", 740, 30, 140)
         AllId = Button("Transfer all", 740, 70, 140)
-        CloseId = Button("Close", 905, 165, 110)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         Dim unr As Integer = OwnUnit(game.EditObj.OrderUnit)
-        Msg = ""
         If id = CloseId Then
-            game.EditObj.OrderType = 0
-            BackToExtra(r)
-            r.AddCommand(4, 44)
+            BackToExtra(r, True)
         ElseIf id = SFListId And data > -1 Then
             SF = data
         ElseIf id = TargetListId And data > -1 Then
@@ -64,8 +53,5 @@ Public Class TransferWindowClass
                 RefreshPlay(r)
             End If
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

@@ -3,24 +3,6 @@
 ''' HandleMouseClick (window coordinates of its buttons and list rows) on a small scenario.
 ''' </summary>
 Public Class PlayWindowsTests
-    ''' <summary>One regime owning an 8 x 8 map, with a people and a troop type, in round 1.</summary>
-    Private Function NewGame() As GameClass
-        Dim g As New GameClass()
-        g.Data = New DataClass(8, 8, True)
-        g.Data.AddRegime()
-        g.Data.AddPeople()
-        g.Data.RegimeObj(0).People = 0
-        g.Data.AddSFType()
-        For x As Integer = 0 To 8
-            For y As Integer = 0 To 8
-                g.Data.MapObj(0).HexObj(x, y).Regime = 0
-            Next
-        Next
-        g.Data.Round = 1
-        g.Data.Turn = 0
-        Return g
-    End Function
-
     Private Function AddLocation(ByVal g As GameClass, ByVal x As Integer, ByVal y As Integer) As Integer
         g.Data.AddLocType()
         g.Data.LocTypeObj(g.Data.LocTypeCounter).MaxProd = 100
@@ -28,17 +10,6 @@ Public Class PlayWindowsTests
         g.Data.LocObj(g.Data.LocCounter).Type = g.Data.LocTypeCounter
         g.Data.MapObj(0).HexObj(x, y).Location = g.Data.LocCounter
         Return g.Data.LocCounter
-    End Function
-
-    Private Function AddUnit(ByVal g As GameClass, ByVal x As Integer, ByVal y As Integer, ByVal qty As Integer) As Integer
-        Dim u As Integer = g.Data.AddUnit(x, y, 0)
-        g.Data.UnitObj(u).Regime = 0
-        If qty > 0 Then
-            Dim sf As Integer = g.Data.AddSF(u)
-            g.Data.SFObj(sf).Type = 0
-            g.Data.SFObj(sf).Qty = qty
-        End If
-        Return u
     End Function
 
     <Fact>
@@ -59,8 +30,9 @@ Public Class PlayWindowsTests
     <Fact>
     Public Sub TransferPanelMovesTheTroopsToTheReceivingUnit()
         Dim g As GameClass = NewGame()
-        Dim a As Integer = AddUnit(g, 3, 3, 10)
-        Dim b As Integer = AddUnit(g, 3, 3, 0)
+        Dim a As Integer = AddTroops(g, 3, 3, 0, 10)
+        Dim b As Integer = g.Data.AddUnit(3, 3, 0)
+        g.Data.UnitObj(b).Regime = 0
         g.EditObj.OrderType = 9
         g.EditObj.OrderUnit = a
         Dim w As New TransferWindowClass(g, Nothing, 0, 0)
