@@ -87,6 +87,8 @@ Public Class MapPartClass
         If x < 0 Or y < 0 Or x > mp.MapWidth Or y > mp.MapHeight Then Exit Sub
         Dim p As Point = HexPos(x, y)
         Dim w As Integer = CInt(64 * Scale())
+        ' The hex is cleared as PaintAll clears the view, so its last frame and counter do not stay.
+        g.FillPolygon(Brushes.Black, HexPoints(p))
         game.CustomBitmapObj.DrawHex(x, y, map, False, False, False, g, p.X, p.Y, 0, Zoom())
         ' Unit counters are drawn at their own size, so only from zoom 0 up.
         If Scale() >= 1 Then
@@ -104,8 +106,14 @@ Public Class MapPartClass
             br.Dispose()
         End If
         If x = game.SelectX And y = game.SelectY And map = game.EditObj.MapSelected Then
-            Dim pn As New Pen(Color.FromArgb(alpha, 255, 255, 255), 2)
+            ' The frame keeps inside the hex (the clip), so clearing the hex clears it too.
+            Dim pn As New Pen(Color.FromArgb(alpha, 255, 255, 255), 4)
+            Dim hp As New Drawing2D.GraphicsPath
+            hp.AddPolygon(HexPoints(p))
+            g.SetClip(hp)
             g.DrawPolygon(pn, HexPoints(p))
+            g.ResetClip()
+            hp.Dispose()
             pn.Dispose()
         End If
     End Sub

@@ -82,6 +82,9 @@ Public Class WindowClass
             DrawMod.DrawSimplePart2(g, ScreenBitmap, New Rectangle(ScreenX, ScreenY, tw, th), New Rectangle(0, 0, tw, th))
         End If
         g.Dispose()
+        ' The clean background: parts are painted over it and a removed part's area is put back from it.
+        If Not IsNothing(BackBitmap) Then BackBitmap.Dispose()
+        BackBitmap = OwnBitmap.Clone
         FlagAll()
     End Sub
 
@@ -110,6 +113,9 @@ Public Class WindowClass
     Public Sub RemoveSubPart(ByVal tid As Integer)
         Dim nr As Integer = SubpartNr(tid)
         If nr = -1 Then Exit Sub
+        Dim g As Graphics = Graphics.FromImage(OwnBitmap)
+        RestorePartBack(g, nr, SubPartList(nr).OwnBitmap)
+        g.Dispose()
         SubPartList(nr).Dispose()
         If OverlayPartID = tid Then OverlayPartID = 0
         For i As Integer = nr To SubPartCounter - 1
@@ -158,14 +164,18 @@ Public Class WindowClass
         If IsNothing(bmp) Then Exit Sub
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
         ' The part goes over the background BackBitmap keeps, not over its own last look.
-        If Not IsNothing(BackBitmap) AndAlso BackBitmap.Size = OwnBitmap.Size Then
-            Dim r As New Rectangle(SubPartX(nr), SubPartY(nr), bmp.Width, bmp.Height)
-            g.CompositingMode = Drawing2D.CompositingMode.SourceCopy
-            DrawMod.DrawSimplePart2(g, BackBitmap, r, r)
-            g.CompositingMode = Drawing2D.CompositingMode.SourceOver
-        End If
+        RestorePartBack(g, nr, bmp)
         DrawMod.DrawSimple(g, bmp, SubPartX(nr), SubPartY(nr))
         g.Dispose()
+    End Sub
+
+    ''' <summary>Puts BackBitmap's background back on the bmp-sized area of part nr.</summary>
+    Sub RestorePartBack(ByVal g As Graphics, ByVal nr As Integer, ByVal bmp As Bitmap)
+        If IsNothing(BackBitmap) OrElse IsNothing(bmp) OrElse BackBitmap.Size <> OwnBitmap.Size Then Exit Sub
+        Dim r As New Rectangle(SubPartX(nr), SubPartY(nr), bmp.Width, bmp.Height)
+        g.CompositingMode = Drawing2D.CompositingMode.SourceCopy
+        DrawMod.DrawSimplePart2(g, BackBitmap, r, r)
+        g.CompositingMode = Drawing2D.CompositingMode.SourceOver
     End Sub
 
     ''' <summary>Redraws the flagged parts into OwnBitmap and returns it.</summary>

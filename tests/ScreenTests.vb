@@ -84,6 +84,22 @@ Public Class ScreenTests
     End Sub
 
     <Fact>
+    Public Sub ClassicGameLoopLoginClearsTheOldButtons()
+        Started()
+        Dim g As GameClass = DrawMod.TGame
+        g.Data.LoadGame = "scenarios/Small Front.dc4"
+        g.HandyFunctionsObj.LoadGameNow()
+        g.Data.RuleVar(839) = 0
+        g.Data.Round = 1
+        Dim w As New GameLoopMainWindowClass(g)
+        w.EnterTurn()
+        w.Paint()
+        w.HandleMouseClick(450, 727, 1) ' Login
+        ' Save & Quit stood at 530-630; beside the new Start Turn (455-555) the background shows again.
+        Assert.Equal(w.BackBitmap.GetPixel(600, 727), w.Paint().GetPixel(600, 727))
+    End Sub
+
+    <Fact>
     Public Sub EndTurnOnThePlayScreenPassesTheTurnToTheNextRegime()
         Dim f As Form1 = SetupShown()
         Dim g As GameClass = DrawMod.TGame
