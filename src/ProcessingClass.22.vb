@@ -1,5 +1,16 @@
 Partial Public Class ProcessingClass
 
+    ''' <summary>A copy of a per-round statistic with rows 0..rows and a column for every round so far.</summary>
+    Private Function Grown(ByVal a(,) As Integer, ByVal rows As Integer) As Integer(,)
+        Dim b(rows, game.Data.Round + 1) As Integer
+        For i As Integer = 0 To Math.Min(rows, a.GetUpperBound(0))
+            For t As Integer = 0 To Math.Min(game.Data.Round + 1, a.GetUpperBound(1))
+                b(i, t) = a(i, t)
+            Next
+        Next
+        Return b
+    End Function
+
     ''' <summary>
     ''' Ends the turn of the regime whose turn it is and hands over to the next regime that is not
     ''' asleep; passing the last regime starts a new Round. The new regime's turn then starts with
@@ -18,13 +29,16 @@ Partial Public Class ProcessingClass
             If game.Data.Turn > game.Data.RegimeCounter Then
                 game.Data.Turn = 0
                 game.Data.Round += 1
-                ' The statistics are kept per round, so each regime gets a column for it.
+                ' The statistics are kept per round, so each regime gets a column for it (and a row for
+                ' each troop and item type added before the game started).
                 For r = 0 To game.Data.RegimeCounter
-                    ReDim Preserve game.Data.RegimeObj(r).SKills(game.Data.SFTypeCounter, game.Data.Round + 1)
-                    ReDim Preserve game.Data.RegimeObj(r).SLoss(game.Data.SFTypeCounter, game.Data.Round + 1)
-                    ReDim Preserve game.Data.RegimeObj(r).SPresent(game.Data.SFTypeCounter, game.Data.Round + 1)
-                    ReDim Preserve game.Data.RegimeObj(r).SProd(game.Data.ItemTypeCounter, game.Data.Round + 1)
-                    ReDim Preserve game.Data.RegimeObj(r).ExtraStat(2, game.Data.Round + 1)
+                    With game.Data.RegimeObj(r)
+                        .SKills = Grown(.SKills, game.Data.SFTypeCounter)
+                        .SLoss = Grown(.SLoss, game.Data.SFTypeCounter)
+                        .SPresent = Grown(.SPresent, game.Data.SFTypeCounter)
+                        .SProd = Grown(.SProd, game.Data.ItemTypeCounter)
+                        .ExtraStat = Grown(.ExtraStat, .ExtraStat.GetUpperBound(0))
+                    End With
                 Next
             End If
         Loop While game.Data.RegimeObj(game.Data.Turn).Sleep And game.Data.Turn <> startTurn

@@ -34,12 +34,18 @@ Public Class RulesTests
     <Fact>
     Public Sub EndTurnPassesToNextRegimeAndThenNextRound()
         Dim g As GameClass = NewGame()
+        ' A troop type added in the editor (round 0) after the regimes gets its statistics row
+        ' when the round turns.
+        g.Data.Round = 0
+        g.Data.AddSFType()
+        g.Data.Round = 1
         g.ProcessingObj.EndTurn()
         Assert.Equal(1, g.Data.Turn)
         Assert.Equal(1, g.Data.Round)
         g.ProcessingObj.EndTurn()
         Assert.Equal(0, g.Data.Turn)
         Assert.Equal(2, g.Data.Round)
+        Assert.Equal(g.Data.SFTypeCounter, g.Data.RegimeObj(1).SKills.GetUpperBound(0))
     End Sub
 
     <Fact>
