@@ -31,11 +31,7 @@ Public Class SimpleEditDashboardWindowClass
         Next
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         Dim k As Integer = Array.IndexOf(ScreenIds, id)
         If k > -1 Then
             r.AddCommand(3, Screens(k))
@@ -46,10 +42,7 @@ Public Class SimpleEditDashboardWindowClass
         ElseIf id = DescriptionId Then
             game.Data.Description = Ask("Description:", game.Data.Description)
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 
     ''' <summary>The answer, or the old value when cancelled.</summary>
     Function Ask(ByVal question As String, ByVal old As String) As String

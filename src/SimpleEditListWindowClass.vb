@@ -81,18 +81,11 @@ Public MustInherit Class SimpleEditListWindowClass
         If HasBack Then BackId = Button("Back", OwnBitmap.Width - 130, h - 40, 120)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
-        Msg = ""
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         If id = ListId Then
             If data > -1 Then Sel = data
         ElseIf id = BackId Then
             GoBack(r)
-            r.SetFlag(True)
-            Return r
         ElseIf id = AddId Then
             Sel = AddItem()
         ElseIf Sel = -1 Then
@@ -106,8 +99,5 @@ Public MustInherit Class SimpleEditListWindowClass
         Else
             ButtonClick(id, r)
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

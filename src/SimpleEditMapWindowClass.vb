@@ -46,11 +46,7 @@ Public Class SimpleEditMapWindowClass
         FillId = Button("Fill", 530, 30, 120, e.PencilMode <> 0, "Landscape and owner fill the area instead of one hex")
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         If id = KindId And data > -1 Then
             game.EditObj.PencilType = data
             game.EditObj.PencilData1 = 0
@@ -60,8 +56,5 @@ Public Class SimpleEditMapWindowClass
         ElseIf id = FillId Then
             game.EditObj.PencilMode = If(game.EditObj.PencilMode = 0, 1, 0)
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

@@ -34,12 +34,8 @@ Public Class SimpleEditOptionsWindowClass
         Next
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim k As Integer = Array.IndexOf(Ids, PartAt(x, y, b, data))
-        If k < 0 Then Return r
-        Dim t As Integer = Targets(k)
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
+        Dim t As Integer = Targets(Array.IndexOf(Ids, id))
         If t < 0 Then
             r.AddCommand(3, -t)
         ElseIf t = SaveIt Then
@@ -59,8 +55,5 @@ Public Class SimpleEditOptionsWindowClass
             If t = 98 Or t = 99 Then r.AddCommand(2, 12)
             game.EditObj.SimpleEditWindow = t
         End If
-        DoRefresh()
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class

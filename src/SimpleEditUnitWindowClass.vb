@@ -60,14 +60,9 @@ Public Class SimpleEditUnitWindowClass
         NewId = ids(0) : NewHQId = ids(1) : RemoveId = ids(2) : NameId = ids(3) : RegimeId = ids(4) : AddTroopsId = ids(5) : RemoveTroopsId = ids(6)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim r As New WindowReturnClass
-        Dim data As Integer
-        Dim id As Integer = PartAt(x, y, b, data)
-        If id = 0 Then Return r
+    Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
         Dim d As DataClass = game.Data
         Dim u As Integer = Unit()
-        Msg = ""
         If id = UnitsId Then
             If data > -1 Then game.EditObj.UnitSelected = data : SF = -1
         ElseIf id = TroopsId Then
@@ -105,9 +100,6 @@ Public Class SimpleEditUnitWindowClass
             If SF > -1 Then d.RemoveSF(SF)
             SF = -1
         End If
-        DoRefresh()
         r.AddCommand(4, 12)
-        r.SetFlag(True)
-        Return r
-    End Function
+    End Sub
 End Class
