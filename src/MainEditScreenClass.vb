@@ -8,6 +8,9 @@ Public Class MainEditScreenClass
     Public Sub New(ByRef tgame As GameClass, ByVal tformref As Form1)
         MyBase.New(tgame, tformref)
         WindowCommand(1, 3)
+        ' The map stands where a panel would: no panel button is marked.
+        EditObj.SimpleEditWindow = 0
+        WindowCommand(4, 94)
         Wmiddle = AddWindow(New MapWindowClass(tgame, 50, 0, -2), 0, 50, ScreenWidth, ScreenHeight - 50)
     End Sub
 End Class
