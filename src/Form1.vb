@@ -114,12 +114,12 @@ Partial Public Class Form1
         DrawMod.DPIx = g.DpiX
         DrawMod.DPIy = g.DpiY
         g.Dispose()
-        Label1.Text = "Loading 1/6"
+        Label1.Text = "Loading 1/3"
         Application.DoEvents()
         Game = New GameClass
         Game.FormRef = Me
         DrawMod.TGame = Game
-        Label1.Text = "Loading 2/6"
+        Label1.Text = "Loading 2/3"
         Application.DoEvents()
         FullScreen = Game.EditObj.FullScreen
         windowsTxtFormPlease = Game.EditObj.windowsTxtFormPlease And Not FullScreen
@@ -134,7 +134,7 @@ Partial Public Class Form1
         Game.RealScreenWidth = area.Width
         Game.ScreenWidth = CInt(area.Width * doubleModX)
         Game.ScreenHeight = CInt(area.Height * doubleModY)
-        Label1.Text = "Loading 3/6"
+        Label1.Text = "Loading 3/3"
         Application.DoEvents()
         Game.Data.LoadGraphics(Me)
         If Game.ModIntroType <> 0 And IO.File.Exists(Game.AppPath & "intrographics/cin0.jpg") Then

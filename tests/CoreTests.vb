@@ -29,6 +29,8 @@ Public Class CoreTests
         Dim game As New GameClass()
         Assert.Same(game, DrawMod.TGame)
         Assert.Equal(6, game.Data.Product)
+        ' The game's art is not installed here: each picture is a blank placeholder.
+        Assert.Equal(32, BitmapStore.GetBitmap(game.BACKGROUND1BRADATRO).Width)
         Dim f As Integer = game.AddDynFont("ARIAL.TTF", 10, 0, True)
         Assert.Equal(f, game.AddDynFont("ARIAL.TTF", 10, 0, True))
         Assert.NotEqual(f, game.AddDynFont("ARIAL.TTF", 12, 0, True))
