@@ -1448,8 +1448,7 @@ Partial Public Class CustomBitmapClass
                 newcap = game.Data.RuleVar(307)
 
                 NEWWIDTH = game.HandyFunctionsObj.GetStartPower(nr)
-                ' With no start power, the current figure is used, which gives a full bar. If both
-                ' are 0, the ratio is NaN and the conversion to Integer throws.
+                ' With no start power, the current figure is used (at least 1), which gives a full bar.
                 If NEWWIDTH = 0 Then NEWWIDTH = Math.Max(1, dblAlpha)
 
                 oldpercentage = Int((dblAlpha / NEWWIDTH) * 100)

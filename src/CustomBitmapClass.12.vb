@@ -3,7 +3,7 @@ Partial Public Class CustomBitmapClass
 
     ''' <summary>
     ''' Draws hex (cx, cy) of map cmap at zoom -1 (32x24), 0 (64x48) or 1 (128x96): landscape
-    ''' sprite, special picture, height map overlay, the top unit (showUnits, unless
+    ''' sprite, special picture, height map overlay, rivers, roads and bridges, the owner's frame, the top unit (showUnits, unless
     ''' EditObj.HideUnit), the location name (showLocation), the hex name (showName) and the raster
     ''' (EditObj.HexRasterOn). A shrouded hex is black unless fullView > 0. With toG it draws there
     ''' at (tx, ty), after clearing that spot when clearFirst, and returns Nothing; otherwise it
@@ -38,7 +38,22 @@ Partial Public Class CustomBitmapClass
                     DrawHeightMap(g, cx, cy, cmap, tx, ty, zoom, forInteriorSea)
                     DrawHeightMapLate(g, cx, cy, cmap, tx, ty, zoom)
                 End If
+                ' River, road and bridge sprites are strips of six frames, one a side (0 = top, clockwise).
+                For side As Integer = 0 To 5
+                    If .RiverType(side) > -1 Then DrawHexSide(g, game.Data.RiverTypeObj(.RiverType(side)).SpriteID, side, zoom, tx, ty, w, h)
+                    If .RoadType(side) > -1 Then DrawHexSide(g, game.Data.RoadTypeObj(.RoadType(side)).SpriteID, side, zoom, tx, ty, w, h)
+                    If .Bridge(side) Then DrawHexSide(g, game.Data.BridgeObj(0).SpriteID, side, zoom, tx, ty, w, h)
+                Next
                 If Not terrainOnly Then
+                    ' The owner's colour frames the hex; the history replay (OrderType 26) shows the replayed owner.
+                    Dim owner As Integer = .Regime
+                    If game.EditObj.OrderType = 26 AndAlso cmap <= game.EditObj.HisOwner.GetUpperBound(0) AndAlso Not IsNothing(game.EditObj.HisOwner(cmap)) Then owner = game.EditObj.HisOwner(cmap).Value(cx, cy)
+                    If owner > -1 Then
+                        Dim q As Integer = w \ 4
+                        Dim pn As New Pen(Color.FromArgb(170, game.Data.RegimeObj(owner).Red, game.Data.RegimeObj(owner).Green, game.Data.RegimeObj(owner).Blue), 2)
+                        g.DrawPolygon(pn, New Point() {New Point(tx + q, ty + 1), New Point(tx + w - q, ty + 1), New Point(tx + w - 2, ty + h \ 2), New Point(tx + w - q, ty + h - 2), New Point(tx + q, ty + h - 2), New Point(tx + 1, ty + h \ 2)})
+                        pn.Dispose()
+                    End If
                     If showUnits AndAlso game.EditObj.HideUnit = 0 AndAlso .UnitCounter > -1 Then
                         DrawUnit(.UnitList(.UnitCounter), False, g, tx + (w - 38) \ 2, ty + (h - 38) \ 2)
                     End If
@@ -57,6 +72,11 @@ Partial Public Class CustomBitmapClass
         End If
         Return Nothing
     End Function
+
+    Sub DrawHexSide(ByVal g As Graphics, ByVal sprite As Integer, ByVal side As Integer, ByVal zoom As Integer, ByVal tx As Integer, ByVal ty As Integer, ByVal w As Integer, ByVal h As Integer)
+        Dim bmp As Bitmap = BitmapStore.GetBitmap(sprite, zoom)
+        DrawMod.DrawSimplePart2(g, bmp, New Rectangle(side * (bmp.Width \ 6), 0, bmp.Width \ 6, bmp.Height), New Rectangle(tx, ty, w, h))
+    End Sub
 
     ''' <summary>
     ''' (Re)makes bmp as a w x h overview of the selected map: one block per hex in the colour of

@@ -90,8 +90,12 @@ Public Class MapPartClass
         ' The hex is cleared as PaintAll clears the view, so its last frame and counter do not stay.
         g.FillPolygon(Brushes.Black, HexPoints(p))
         game.CustomBitmapObj.DrawHex(x, y, map, False, False, False, g, p.X, p.Y, 0, Zoom())
-        ' Unit counters are drawn at their own size, so only from zoom 0 up.
-        If Scale() >= 1 Then
+        ' Unit counters are drawn at their own size, so only from zoom 0 up. The history replay
+        ' (OrderType 26) draws the replayed owner's counter from EditObj.HisForce and its fellows.
+        If Scale() >= 1 AndAlso game.EditObj.OrderType = 26 AndAlso Not IsNothing(game.EditObj.HisForce) AndAlso map <= game.EditObj.HisForce.GetUpperBound(0) Then
+            If game.EditObj.HisForce(map).Value(x, y) > 0 Then DrawMod.DrawSimple(g, game.CustomBitmapObj.DrawHistoryForce(game.EditObj.HisOwner(map).Value(x, y), game.EditObj.HisForce(map).Value(x, y), game.EditObj.HisSFType(map).Value(x, y), game.EditObj.HisHis(map).Value(x, y)), p.X + (w - 38) \ 2, p.Y + (StepH() - 38) \ 2)
+            If x = game.EditObj.HisHotX And y = game.EditObj.HisHotY And map = game.EditObj.HisHotMap Then g.DrawPolygon(New Pen(Color.Red, 3), HexPoints(p))
+        ElseIf Scale() >= 1 Then
             For v As Integer = mp.HexObj(x, y).UnitCounter To 0 Step -1
                 Dim unr As Integer = mp.HexObj(x, y).UnitList(v)
                 If game.HandyFunctionsObj.CanWeSeeUnit(unr, game.Data.Turn) > 0 Then
