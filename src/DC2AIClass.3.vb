@@ -7,6 +7,8 @@
 Partial Public Class DC2AIClass
     ''' <summary>The fronts of the turn being played.</summary>
     Public FrontList As New AIFrontList
+    ''' <summary>The air, air transport and engineer (FRONTTYPE_ENGINEER) fronts, one per frontline front they serve (TargetFrontID).</summary>
+    Public AirFronts, AirTransportFronts, EngineerFronts As New AIFrontList
 
     ''' <summary>Plays the turn of the AI regime whose turn it is.</summary>
     Public Sub ExecuteAI()
@@ -158,11 +160,14 @@ Partial Public Class DC2AIClass
 
     ''' <summary>
     ''' One frontline AIFront per front id, the AI regime's units on the map in the front of their
-    ''' hex or the nearest one; units farther away (allowed as strategic reserve) form a reserve
-    ''' front aimed at the weakest front. HQs go to the front that scores best for them.
+    ''' hex or the nearest one (AIGroup = its id); units farther away (allowed as strategic reserve)
+    ''' form a reserve front aimed at the weakest front. Air units (air transports apart) and
+    ''' engineers form fronts of their own serving the nearest front. HQs go to the front that
+    ''' scores best for them.
     ''' </summary>
     Public Sub MakeFronts()
         FrontList = New AIFrontList
+        AirFronts = New AIFrontList : AirTransportFronts = New AIFrontList : EngineerFronts = New AIFrontList
         Dim fronts As Integer = frontMatrix.ReturnHighestValueInMatrix()
         For id As Integer = 1 To fronts
             FrontList.AddFront(New AIFront(Me, id) With {.FrontType = FRONTTYPE_FRONTLINE, .Stance = FRONTSTANCE_HOLD, .StartStance = FRONTSTANCE_HOLD})
@@ -172,15 +177,20 @@ Partial Public Class DC2AIClass
         Dim reach As Integer = VAR_FRONTLINE_DEPTH * 2 * CustomCalls.CustomStrategicReserveMultiplier()
         For u As Integer = 0 To game.Data.UnitCounter
             Dim un As UnitClass = game.Data.UnitObj(u)
-            If un.Regime = game.Data.Turn And un.PreDef = -1 And un.X > -1 And un.Map = 0 And Not un.IsVirtual AndAlso game.HandyFunctionsObj.HasUnitlandSF(u) And un.TempCategory <> 3 Then
-                If un.IsHQ Then
+            If un.Regime = game.Data.Turn And un.PreDef = -1 And un.X > -1 And un.Map = 0 And Not un.IsVirtual Then
+                Dim land As Boolean = game.HandyFunctionsObj.HasUnitlandSF(u) And un.TempCategory <> 3
+                Dim air As Boolean = Not land And game.HandyFunctionsObj.HasUnitAirSF(u)
+                Dim dist As Integer
+                Dim fid As Integer = NearestFront(un.X, un.Y, dist)
+                If land And un.IsHQ Then
                     hqs.add(un.AIid, u)
-                Else
-                    Dim dist As Integer
-                    Dim fid As Integer = NearestFront(un.X, un.Y, dist)
+                ElseIf air Or (land And un.TempCategory = 4) Then
+                    If fid > 0 Then KindFront(If(Not air, EngineerFronts, If(game.HandyFunctionsObj.GetUnitCarryCap(u, 2, False) > 0, AirTransportFronts, AirFronts)), fid, fronts).units.add(un.AIid, u)
+                ElseIf land Then
                     Dim f As AIFront = If(fid > 0, FrontList.FindFront(fid), Nothing)
                     If IsNothing(f) OrElse (dist > reach And CustomCalls.CustomAllowedAsStrategicReserve(u) * CustomCalls.StrategicReserveModForUnit(u) > 0) Then f = reserve
                     If un.TempCategory = 2 Then f.artUnits.add(un.AIid, u) Else f.units.add(un.AIid, u)
+                    un.AIGroup = f.FrontID
                 End If
             End If
         Next
@@ -215,6 +225,29 @@ Partial Public Class DC2AIClass
             best.orgUnits.add(hqs.AIid(h), hqs.unr(h))
         Next
     End Sub
+
+    ''' <summary>
+    ''' The front of list serving front target, made when missing: its id follows the frontline and
+    ''' reserve ids, its Coords are the served front's hexes (an engineer front's work area).
+    ''' </summary>
+    Private Function KindFront(ByVal list As AIFrontList, ByVal target As Integer, ByVal fronts As Integer) As AIFront
+        For i As Integer = 0 To list.Counter
+            If list.Front(i).TargetFrontID = target Then Return list.Front(i)
+        Next
+        Dim f As New AIFront(Me, fronts + 2 + AirFronts.Counter + AirTransportFronts.Counter + EngineerFronts.Counter + 3) With {.TargetFrontID = target}
+        If list Is EngineerFronts Then f.FrontType = FRONTTYPE_ENGINEER
+        For x As Integer = 0 To map.MapWidth
+            For y As Integer = 0 To map.MapHeight
+                If frontMatrix.Value(x, y) = target Then
+                    f.coordCount += 1
+                    ReDim Preserve f.Coords(f.coordCount)
+                    f.Coords(f.coordCount) = New Coordinate(x, y)
+                End If
+            Next
+        Next
+        list.AddFront(f)
+        Return f
+    End Function
 
     ''' <summary>The id of the front (only frontid when above -1) with the hex nearest to x,y, and that distance (9999 when none).</summary>
     Private Function NearestFront(ByVal x As Integer, ByVal y As Integer, ByRef dist As Integer, Optional ByVal frontid As Integer = -1) As Integer
@@ -298,13 +331,13 @@ Partial Public Class DC2AIClass
     End Sub
 
     ''' <summary>
-    ''' Plans and carries out the orders of one front: for a frontline front attacks (stance
-    ''' attack or hold) until no attack scores, then defence (or fallback when retreating),
-    ''' artillery and HQ moves; for the reserve front the move towards its target front.
+    ''' Plans and carries out the orders of one front: for a frontline front the attacks (stance
+    ''' attack or hold) that score better than making no move, then defence (or fallback when
+    ''' retreating) and artillery; then the air, air transport and engineer fronts serving it
+    ''' and its HQs, each with its own theater; for the reserve front the move towards its target.
     ''' </summary>
     Public Sub RunFront(ByVal front As AIFront)
         Dim t As New AITheater(Me, front, FrontList)
-        Dim pass As New PassHexList, tempPass As New PassHexList, tryPass As New PassHexList
         Dim used As New SimpleList
         If front.FrontType = FRONTTYPE_RESERVE Then
             If (front.units.counter = -1 And front.artUnits.counter = -1) Or Not CustomCalls.CustomStrategicReserveDelegateToFrontline(23) Then Exit Sub
@@ -313,8 +346,26 @@ Partial Public Class DC2AIClass
             ExecuteMoveList(t.MoveList, used)
             Exit Sub
         End If
-        If front.units.counter = -1 And front.artUnits.counter = -1 And front.orgUnits.counter = -1 Then Exit Sub
+        If front.units.counter > -1 Or front.artUnits.counter > -1 Then RunLandFront(front, t, used)
+        For Each list As AIFrontList In {AirFronts, AirTransportFronts, EngineerFronts}
+            For i As Integer = 0 To list.Counter
+                If list.Front(i).TargetFrontID = front.FrontID Then RunKindFront(list.Front(i), used)
+            Next
+        Next
+        If front.orgUnits.counter > -1 Then
+            t = New AITheater(Me, front, FrontList)
+            t.InitializeOrg()
+            t.SetOrgMove()
+            AddLog("Front " & front.FrontID & " HQs: SetOrgMove, " & (t.MoveList.Counter + 1) & " orders")
+            ExecuteMoveList(t.MoveList, used)
+        End If
+    End Sub
+
+    ''' <summary>The attacks, defence (or fallback) and artillery moves of frontline front front on theater t.</summary>
+    Private Sub RunLandFront(ByVal front As AIFront, ByVal t As AITheater, ByVal used As SimpleList)
+        Dim pass As New PassHexList, tempPass As New PassHexList, tryPass As New PassHexList
         t.Initialize(1)
+        Dim startScore As Integer = t.Score
         Dim tries As Integer
         If front.Stance >= FRONTSTANCE_HOLD And front.units.counter > -1 Then
             Do While tries < 3 * (front.units.counter + 1)
@@ -323,9 +374,17 @@ Partial Public Class DC2AIClass
                 If t.triedX = -1 Then Exit Do
                 tryPass.AddCoord(t.triedX, t.triedY, 1)
                 If t.MoveList.Counter > -1 Then
+                    ' The same theater scored without any move is the baseline an attack must beat.
+                    Dim attack As AIMoveList = t.MoveList
+                    t.MoveList = New AIMoveList
+                    t.Score = startScore
+                    t.SetScore(False, False, -2)
+                    Dim baseline As Integer = t.Score
+                    t.MoveList = attack
+                    t.Score = startScore
                     Dim why As String = t.SetScore(VAR_DEBUG_ON, True, t.triedX, t.triedY)
-                    AddLog("Front " & front.FrontID & " attack on " & t.GetRealX(t.triedX) & "," & (t.triedY + t.Top) & " scores " & t.Score & " " & why)
-                    If t.Score > 0 Then
+                    AddLog("Front " & front.FrontID & " attack on " & t.GetRealX(t.triedX) & "," & (t.triedY + t.Top) & " scores " & t.Score & " against " & baseline & " without it " & why)
+                    If t.Score > baseline Then
                         ExecuteMoveList(t.MoveList, used)
                         t.ImplementMoveList()
                     End If
@@ -354,10 +413,27 @@ Partial Public Class DC2AIClass
             t.SetDefendArtMove(pass, tempPass, tryPass, 0)
             ExecuteMoveList(t.MoveList, used)
         End If
-        If front.orgUnits.counter > -1 Then
-            t.SetOrgMove()
-            ExecuteMoveList(t.MoveList, used)
+    End Sub
+
+    ''' <summary>The moves of an air, air transport or engineer front, each by its own theater routines.</summary>
+    Private Sub RunKindFront(ByVal kf As AIFront, ByVal used As SimpleList)
+        Dim t As New AITheater(Me, kf, FrontList)
+        Dim kind As String
+        If kf.FrontType = FRONTTYPE_ENGINEER Then
+            t.InitializeEngineer()
+            t.SetEngineerMove()
+            kind = "engineers: SetEngineerMove"
+        ElseIf AirTransportFronts.GetFrontNr(kf.FrontID) > -1 Then
+            t.InitializeAirTransport()
+            t.SetAirTransportMove()
+            kind = "air transport: SetAirTransportMove"
+        Else
+            t.InitializeAir()
+            t.SetAirMove()
+            kind = "air: SetAirMove"
         End If
+        AddLog("Front " & kf.TargetFrontID & " " & kind & ", " & (t.MoveList.Counter + 1) & " orders")
+        ExecuteMoveList(t.MoveList, used)
     End Sub
 
     ''' <summary>

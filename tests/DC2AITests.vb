@@ -1,0 +1,55 @@
+''' <summary>
+''' The DC2 AI's theater kinds: on a 12 x 10 map split between two regimes at war, regime 0
+''' (played by DC2AIClass) has land units at the border, an HQ, an engineer, an air unit and an
+''' air transport; one AI turn moves each of the last four by its own theater routine.
+''' </summary>
+Public Class DC2AITests
+    ''' <summary>A unit of regime 0 at x, y of a new troop type of theater theater (0 land, 2 air); returns its number.</summary>
+    Private Function AddKind(ByVal g As GameClass, ByVal x As Integer, ByVal y As Integer, ByVal theater As Integer) As Integer
+        g.Data.AddSFType(True)
+        g.Data.SFTypeObj(g.Data.SFTypeCounter).Theater = theater
+        g.Data.SFTypeObj(g.Data.SFTypeCounter).PowerPts = 10
+        Dim u As Integer = AddTroops(g, x, y, 0, 5)
+        g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Type = g.Data.SFTypeCounter
+        Return u
+    End Function
+
+    <Fact>
+    Public Sub AITurnMovesAirEngineerAndHQByTheirOwnTheaters()
+        Dim g As GameClass = NewGame(12, 10, 6)
+        g.Data.UseAI = 2
+        g.Data.RegimeObj(0).AI = True
+        g.Data.SFTypeObj(0).PowerPts = 10
+        g.Data.AddLocType()
+        g.Data.LocTypeObj(0).isSupplySource = True
+        g.Data.AddLocType()
+        g.Data.LocTypeObj(1).IsAirfield = True
+        For Each l As Integer() In {New Integer() {1, 5, 0}, New Integer() {11, 5, 0}, New Integer() {3, 3, 1}}
+            g.Data.AddLoc(l(0), l(1), 0)
+            g.Data.LocObj(g.Data.LocCounter).Type = l(2)
+            g.Data.MapObj(0).HexObj(l(0), l(1)).Location = g.Data.LocCounter
+            g.Data.MapObj(0).HexObj(l(0), l(1)).VP = If(l(2) = 0, 10, 0)
+        Next
+        ' A road over a river without a bridge on the front line.
+        g.Data.MapObj(0).HexObj(5, 7).RoadType(1) = 0
+        g.Data.MapObj(0).HexObj(5, 7).RiverType(1) = 0
+        AddTroops(g, 5, 4, 0, 60)
+        AddTroops(g, 5, 5, 0, 60)
+        AddTroops(g, 6, 4, 1, 10)
+        Dim hq As Integer = AddTroops(g, 1, 2, 0, 5)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.SFObj(g.Data.UnitObj(hq).SFList(0)).Ap = 40
+        Dim engineer As Integer = AddKind(g, 2, 8, 0)
+        g.Data.SFTypeObj(g.Data.SFTypeCounter).AIRoleScore(5) = 100
+        Dim air As Integer = AddKind(g, 1, 1, 2)
+        Dim transport As Integer = AddKind(g, 0, 7, 2)
+        g.Data.SFTypeObj(g.Data.SFTypeCounter).CarryCap = 100
+
+        g.DC2AIObj.ExecuteAI()
+
+        Assert.Equal("5,7", g.Data.UnitObj(engineer).X & "," & g.Data.UnitObj(engineer).Y)
+        Assert.Equal("3,3", g.Data.UnitObj(air).X & "," & g.Data.UnitObj(air).Y)
+        Assert.Equal("3,3", g.Data.UnitObj(transport).X & "," & g.Data.UnitObj(transport).Y)
+        Assert.Equal("1,5", g.Data.UnitObj(hq).X & "," & g.Data.UnitObj(hq).Y)
+    End Sub
+End Class
