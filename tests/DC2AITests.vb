@@ -1,7 +1,8 @@
 ''' <summary>
 ''' The DC2 AI's theater kinds: on a 12 x 10 map split between two regimes at war, regime 0
 ''' (played by DC2AIClass) has land units at the border, an HQ, an engineer, an air unit and an
-''' air transport; one AI turn moves each of the last four by its own theater routine.
+''' air transport; one AI turn moves each of the last four by its own theater routine, and
+''' attacks where that scores better than making no move.
 ''' </summary>
 Public Class DC2AITests
     ''' <summary>A unit of regime 0 at x, y of a new troop type of theater theater (0 land, 2 air); returns its number.</summary>
@@ -33,7 +34,7 @@ Public Class DC2AITests
         ' A road over a river without a bridge on the front line.
         g.Data.MapObj(0).HexObj(5, 7).RoadType(1) = 0
         g.Data.MapObj(0).HexObj(5, 7).RiverType(1) = 0
-        AddTroops(g, 5, 4, 0, 60)
+        Dim attacker As Integer = AddTroops(g, 5, 4, 0, 60)
         AddTroops(g, 5, 5, 0, 60)
         AddTroops(g, 6, 4, 1, 10)
         Dim hq As Integer = AddTroops(g, 1, 2, 0, 5)
@@ -51,5 +52,7 @@ Public Class DC2AITests
         Assert.Equal("3,3", g.Data.UnitObj(air).X & "," & g.Data.UnitObj(air).Y)
         Assert.Equal("3,3", g.Data.UnitObj(transport).X & "," & g.Data.UnitObj(transport).Y)
         Assert.Equal("1,5", g.Data.UnitObj(hq).X & "," & g.Data.UnitObj(hq).Y)
+        ' The attack on 6,4 scores below 0 but above the same front making no move.
+        Assert.True(g.Data.UnitObj(attacker).DidAttack)
     End Sub
 End Class
