@@ -199,7 +199,10 @@ Public Class MapSelectWindowClass
                                     Dim MCounter As Integer = game.Data.RegimeObj(game.Data.Turn).MessCounter
                                     If game.EditObj.HandCard > -1 Then
                                         Dim ok As TryActionCardUnitClass = game.ProcessingObj.PlayCardByUnit(UnitSelected, game.EditObj.HandCard)
-                                    ElseIf game.EditObj.OrderType = 23 Then
+                                    ElseIf game.EditObj.OrderType = 23 Or game.EditObj.AreaMap = -1 Then
+                                        ' A card from the hand holds its hand slot in DoCardSlot (its
+                                        ' caller clears AreaMap); a conquest card holds its id and
+                                        ' names its hex in AreaMap.
                                         game.ProcessingObj.PlayCard(game.Data.Turn, game.EditObj.DoCardSlot, False)
                                     Else
                                         game.ProcessingObj.PlayCard(game.EditObj.DoCardSlot)
