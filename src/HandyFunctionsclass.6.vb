@@ -472,21 +472,21 @@ Partial Public Class HandyFunctionsclass
         Return cost <= GetUnitEP(unr)
     End Function
 
-    ''' <summary>A card played on a hex has a target: some hex held by the current regime (in area slot areaSlot with value areaValue when a slot is set).</summary>
+    ''' <summary>A card played on a hex has a target: some hex in area slot areaSlot with value areaValue (any hex when no slot is set).</summary>
     Public Function CardSelectHexTestPossible(ByVal card As Integer, ByVal areaSlot As Integer, ByVal areaValue As Integer) As Boolean
         Dim m As MapClass = game.Data.MapObj(0)
         For x As Integer = 0 To m.MapWidth
             For y As Integer = 0 To m.MapHeight
-                If m.HexObj(x, y).Regime = game.Data.Turn AndAlso (areaSlot < 0 OrElse m.HexObj(x, y).AreaCode(areaSlot) = areaValue) Then Return True
+                If areaSlot < 0 OrElse m.HexObj(x, y).AreaCode(areaSlot) = areaValue Then Return True
             Next
         Next
         Return False
     End Function
 
-    ''' <summary>A card played on a unit has a target: some placed unit of the current regime.</summary>
+    ''' <summary>A card played on a unit has a target: its pre-event (run before) marked some unit TempUnitSelectable.</summary>
     Public Function CardSelectUnitTestPossible(ByVal card As Integer) As Boolean
         For u As Integer = 0 To game.Data.UnitCounter
-            If game.Data.UnitObj(u).Regime = game.Data.Turn And game.Data.UnitObj(u).X > -1 And game.Data.UnitObj(u).PreDef = -1 Then Return True
+            If game.Data.UnitObj(u).TempUnitSelectable Then Return True
         Next
         Return False
     End Function
