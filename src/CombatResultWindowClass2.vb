@@ -569,6 +569,11 @@ Public Class CombatResultWindowClass2
         tactive2(0) = 0
         tactive2(1) = 0
 
+        ReDim StartRdn(1)
+        ReDim StartXp(1)
+        ReDim StartMor(1)
+        ReDim StartEntr(1)
+
         ' Tallies visible entries per side. An entry counts as killed before retreated before
         ' active, and killed entries are left out of the averages.
         For i = 0 To Game.TempCombat.ICounter
