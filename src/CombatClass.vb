@@ -497,8 +497,13 @@ Public Class CombatClass
             BattleEnded = If(IsRanged(), 2, 3)
         End If
         If BattleEnded > 0 Then
+            ' With the battle over, the retreats under way are complete (a stop for lack of AP is none).
             For i = 0 To ICounter
                 If BattleEnded = 1 And IList(i).IAttacker = 1 And Active(i) Then IList(i).IBreakTrough = 1
+                If IList(i).IRetreat > 0 And IList(i).IRetreatMode <> 2 And IList(i).IKilled = 0 And Not IList(i).ICapitulate Then IList(i).IRetreated = 1
+            Next
+            For u = 0 To UCounter
+                If UList(u).URetreat > 0 And UList(u).URetreatMode <> 2 Then UList(u).URetreated = 1
             Next
             game.EditObj.CombatOneSentence = "Attacker lost " & Losses(1).ToString & ", defender lost " & Losses(0).ToString & " troops."
         End If
