@@ -562,6 +562,43 @@ Public Class CombatClass
                 Next
             End If
         End If
+        ' The hex remembers this turn's attacks on it (stack points unless RuleVar 859, and the AP
+        ' penalty of RuleVar 325 per round fought with 100 stack points, at most 10 times it) and
+        ' the power points each side lost and killed there.
+        Dim stack As Integer
+        Dim lost(1) As Integer
+        For u = 0 To UCounter
+            If UList(u).Uattacker = 1 Then
+                If CombatType = 3 Or CombatType = 4 Then
+                    stack += game.HandyFunctionsObj.GetUnitartStackPts(UList(u).UNr)
+                ElseIf IsRanged() Then
+                    stack += game.HandyFunctionsObj.GetUnitairStackPts(UList(u).UNr)
+                Else
+                    stack += game.HandyFunctionsObj.GetUnitStackPts(UList(u).UNr)
+                End If
+            End If
+        Next
+        For i = 0 To ICounter
+            If IList(i).IKilled > 0 Or IList(i).ICapitulate Then lost(IList(i).IAttacker) += game.Data.SFTypeObj(IList(i).ISFType).PowerPts
+        Next
+        With game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY)
+            If game.Data.RuleVar(859) < 1 Then
+                If CombatType = 3 Or CombatType = 4 Then
+                    .BattleStackArt(AttackerRegime) += stack
+                ElseIf IsRanged() Then
+                    .BattleStackAir(AttackerRegime) += stack
+                Else
+                    .BattleStack(AttackerRegime) += stack
+                End If
+            End If
+            If Not IsRanged() Then .BattlePenalty(AttackerRegime) = CInt(Math.Min(10 * game.Data.RuleVar(325), .BattlePenalty(AttackerRegime) + game.Data.RuleVar(325) * CombatRound * stack / 100))
+            .PowerPointsLost(AttackerRegime) += lost(1)
+            .PowerPointsKilled(AttackerRegime) += lost(0)
+            If DefenderRegime > -1 Then
+                .PowerPointsLost(DefenderRegime) += lost(0)
+                .PowerPointsKilled(DefenderRegime) += lost(1)
+            End If
+        End With
         ' Survivors' averages back into the subformations.
         Dim done As New List(Of Integer)
         For i = 0 To ICounter
