@@ -643,12 +643,10 @@ Public Class CombatClass
                     If RetreatUnit(UList(u).UNr) Then UList(u).URetreated = 1 Else KillAll(u)
                 End If
             Next
+            If game.Data.LandscapeTypeObj(game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY).LandscapeType).IsSea = False Then TakeHex()
             For u = 0 To UCounter
                 If UList(u).Uattacker = 1 And UList(u).URetreat = 0 And UList(u).UDead = 0 Then MoveUnit(UList(u).UNr, TargetX, TargetY)
             Next
-            If game.Data.LandscapeTypeObj(game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY).LandscapeType).IsSea = False Then
-                game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY).Regime = AttackerRegime
-            End If
         End If
         ' Dead subformations (highest number first, removal renumbers) and empty units.
         Dim sfs As New List(Of Integer)
@@ -679,6 +677,39 @@ Public Class CombatClass
         End If
     End Sub
 
+    ''' <summary>
+    ''' The attacker takes the hex as a move into it does (ProcessingClass.ExecuteMovement): with
+    ''' RuleVar(840) it goes back to an allied original owner, else to the attacker's uber regime
+    ''' or the attacker; a location loses its HQ and production.
+    ''' </summary>
+    Private Sub TakeHex()
+        Dim h As HexClass = game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY)
+        If h.Regime = AttackerRegime Then Exit Sub
+        game.HandyFunctionsObj.UnitCausesHexOwnershipChange(AttackerRegime, TargetX, TargetY, game.Data.UnitObj(UList(0).UNr).X, game.Data.UnitObj(UList(0).UNr).Y)
+        If game.Data.RuleVar(840) = 1 And h.OrigOwner > -1 AndAlso game.HandyFunctionsObj.IsAlliedOrSelf(AttackerRegime, h.OrigOwner, False) Then
+            h.LastReg(h.Regime) = h.OrigOwner
+            h.Regime = h.OrigOwner
+        Else
+            h.Regime = If(game.Data.RegimeObj(AttackerRegime).UberRegime > -1, game.Data.RegimeObj(AttackerRegime).UberRegime, AttackerRegime)
+            If h.FuzzyBlock = 1 Then h.FuzzyBlock = 2
+        End If
+        If h.Location > -1 Then
+            With game.Data.LocObj(h.Location)
+                .HQ = -1
+                For i As Integer = 0 To 3
+                    .Production(i) = -1 : .ProdPercent(i) = 0 : .ProdPointRemainder(i) = 0
+                Next
+                If game.Data.RuleVar(898) > 0 Then .StructuralPts = 0
+                If game.Data.LocTypeObj(.Type).AutoProd > -1 Then
+                    .Production(0) = game.Data.LocTypeObj(.Type).AutoProd
+                    .ProdPercent(0) = 100
+                    game.HandyFunctionsObj.UpgradeProduction(h.Location)
+                End If
+            End With
+            game.ProcessingObj.LocationProductionPrognosis()
+        End If
+    End Sub
+
     Private Sub KillAll(ByVal u As Integer)
         For k As Integer = 0 To game.Data.UnitObj(UList(u).UNr).SFCount
             game.Data.SFObj(game.Data.UnitObj(UList(u).UNr).SFList(k)).Qty = 0
@@ -706,9 +737,11 @@ Public Class CombatClass
     Private Sub MoveUnit(ByVal unr As Integer, ByVal x As Integer, ByVal y As Integer)
         With game.Data.UnitObj(unr)
             If .X = x And .Y = y Then Exit Sub
+            Dim xold As Integer = .X, yold As Integer = .Y, mapold As Integer = .Map
             game.Data.MapObj(.Map).HexObj(.X, .Y).RemoveUnitFromList(unr)
             .X = x : .Y = y : .Map = TargetMap
             game.Data.MapObj(TargetMap).HexObj(x, y).AddUnitToList(unr)
+            game.HandyFunctionsObj.SetHexReconAndZOCUnitMoves(xold, yold, mapold, x, y, TargetMap, .Regime, unr, True, True, True, 0)
         End With
     End Sub
 End Class
