@@ -331,6 +331,12 @@ Public Class CombatClass
         att *= 1 + IList(a).IXp / 100.0F * (1 - game.Data.RuleVar(877) / 100)
         If IList(a).IAttacker = 1 Then att *= 1 + game.Data.SFObj(IList(a).ISFNr).OffMod / 100.0F Else att *= 1 + game.Data.SFObj(IList(a).ISFNr).DefMod / 100.0F
         If IList(a).IAttacker = 1 Then att *= 1 + concentricBonus
+        ' A river between the attacker and the hex takes its AttackPenalty share off (times RuleVar 5 over a bridge).
+        If IList(a).IAttacker = 1 And Not IsRanged() Then
+            Dim f As Integer = game.HandyFunctionsObj.HexFacing(TargetX, TargetY, TargetMap, game.Data.UnitObj(IList(a).IUnr).X, game.Data.UnitObj(IList(a).IUnr).Y, game.Data.UnitObj(IList(a).IUnr).Map)
+            Dim riv As Integer = If(f > 0, game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY).RiverType(f - 1), -1)
+            If riv > -1 Then att *= 1 - game.Data.RiverTypeObj(riv).AttackPenalty(ga) * If(game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY).Bridge(f - 1), game.Data.RuleVar(5), 1)
+        End If
         If isCounter Then att *= game.Data.RuleVar(If(sea, 103, 101) + If(IList(a).IAttacker = 0, 1, 0))
         If CombatType = 2 And IList(d).IAttacker = 0 And game.Data.RuleVar(108) > 0 Then att *= game.Data.RuleVar(108)
         If IList(a).IAttacker = 1 And Not IsRanged() And custom.IndividualCombatCall_HasNoEarlyCombatRoundPenalties(Me, game, a, d, isCounter, s9) = 100 Then

@@ -1,12 +1,12 @@
 Imports System.Runtime.Serialization
 
-''' <summary>A river type: move and attack penalties per move type, defence bonus, bridge cost and how deep it cuts into the height map.</summary>
+''' <summary>A river type: move penalties per move type, attack penalties (a fraction of the attack) per unit group, defence bonus, bridge cost and how deep it cuts into the height map.</summary>
 <Serializable()> Public Class RiverTypeClass
     Implements ISerializable
 
     Public Name As String
     Public MovePenalty(99) As Integer
-    Public AttackPenalty(99) As Integer
+    Public AttackPenalty(99) As Single
     Public TempDefenseBonus As Integer
     Public BridgeCostModifier As Single
     Public RiverHeight As Integer
@@ -50,7 +50,7 @@ Imports System.Runtime.Serialization
     Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
         Name = info.GetString("Name")
         MovePenalty = DirectCast(info.GetValue("MovePenalty", GetType(Integer())), Integer())
-        AttackPenalty = DirectCast(info.GetValue("AttackPenalty", GetType(Integer())), Integer())
+        AttackPenalty = DirectCast(info.GetValue("AttackPenalty", GetType(Single())), Single())
         TempDefenseBonus = info.GetInt32("TempDefenseBonus")
         BridgeCostModifier = info.GetSingle("BridgeCostModifier")
         RiverHeight = info.GetInt32("RiverHeight")
