@@ -340,8 +340,10 @@ Partial Public Class HandyFunctionsclass
         Dim r As Integer = GetMaxDirectRange(unr, 1)
         Dim d As Integer = Distance(u.X, u.Y, u.Map, target.x, target.y, u.Map)
         If d < 1 Or r < d Then Return False
-        SetTempLos(u.X, u.Y, r, False, True)
-        If game.EditObj.TempLos(0).Value(target.x, target.y) <= 0 Then Return False
+        If game.Data.RuleVar(419) > 0 Then
+            SetTempLos(u.X, u.Y, r, False, True)
+            If game.EditObj.TempLos(0).Value(target.x, target.y) <= 0 Then Return False
+        End If
         Return emptyAllowed OrElse VisibleEnemyUnitsInHex(target.x, target.y, u.Map, u.Regime, False, False, False)
     End Function
 
