@@ -331,6 +331,12 @@ Public Class CombatClass
         att *= 1 + IList(a).IXp / 100.0F * (1 - game.Data.RuleVar(877) / 100)
         If IList(a).IAttacker = 1 Then att *= 1 + game.Data.SFObj(IList(a).ISFNr).OffMod / 100.0F Else att *= 1 + game.Data.SFObj(IList(a).ISFNr).DefMod / 100.0F
         If IList(a).IAttacker = 1 Then att *= 1 + concentricBonus
+        ' A river between the attacker and the hex takes its AttackPenalty share off (times RuleVar 5 over a bridge).
+        If IList(a).IAttacker = 1 And Not IsRanged() Then
+            Dim f As Integer = game.HandyFunctionsObj.HexFacing(TargetX, TargetY, TargetMap, game.Data.UnitObj(IList(a).IUnr).X, game.Data.UnitObj(IList(a).IUnr).Y, game.Data.UnitObj(IList(a).IUnr).Map)
+            Dim riv As Integer = If(f > 0, game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY).RiverType(f - 1), -1)
+            If riv > -1 Then att *= 1 - game.Data.RiverTypeObj(riv).AttackPenalty(ga) * If(game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY).Bridge(f - 1), game.Data.RuleVar(5), 1)
+        End If
         If isCounter Then att *= game.Data.RuleVar(If(sea, 103, 101) + If(IList(a).IAttacker = 0, 1, 0))
         If CombatType = 2 And IList(d).IAttacker = 0 And game.Data.RuleVar(108) > 0 Then att *= game.Data.RuleVar(108)
         If IList(a).IAttacker = 1 And Not IsRanged() And custom.IndividualCombatCall_HasNoEarlyCombatRoundPenalties(Me, game, a, d, isCounter, s9) = 100 Then
@@ -497,8 +503,13 @@ Public Class CombatClass
             BattleEnded = If(IsRanged(), 2, 3)
         End If
         If BattleEnded > 0 Then
+            ' With the battle over, the retreats under way are complete (a stop for lack of AP is none).
             For i = 0 To ICounter
                 If BattleEnded = 1 And IList(i).IAttacker = 1 And Active(i) Then IList(i).IBreakTrough = 1
+                If IList(i).IRetreat > 0 And IList(i).IRetreatMode <> 2 And IList(i).IKilled = 0 And Not IList(i).ICapitulate Then IList(i).IRetreated = 1
+            Next
+            For u = 0 To UCounter
+                If UList(u).URetreat > 0 And UList(u).URetreatMode <> 2 Then UList(u).URetreated = 1
             Next
             game.EditObj.CombatOneSentence = "Attacker lost " & Losses(1).ToString & ", defender lost " & Losses(0).ToString & " troops."
         End If
@@ -557,6 +568,43 @@ Public Class CombatClass
                 Next
             End If
         End If
+        ' The hex remembers this turn's attacks on it (stack points unless RuleVar 859, and the AP
+        ' penalty of RuleVar 325 per round fought with 100 stack points, at most 10 times it) and
+        ' the power points each side lost and killed there.
+        Dim stack As Integer
+        Dim lost(1) As Integer
+        For u = 0 To UCounter
+            If UList(u).Uattacker = 1 Then
+                If CombatType = 3 Or CombatType = 4 Then
+                    stack += game.HandyFunctionsObj.GetUnitartStackPts(UList(u).UNr)
+                ElseIf IsRanged() Then
+                    stack += game.HandyFunctionsObj.GetUnitairStackPts(UList(u).UNr)
+                Else
+                    stack += game.HandyFunctionsObj.GetUnitStackPts(UList(u).UNr)
+                End If
+            End If
+        Next
+        For i = 0 To ICounter
+            If IList(i).IKilled > 0 Or IList(i).ICapitulate Then lost(IList(i).IAttacker) += game.Data.SFTypeObj(IList(i).ISFType).PowerPts
+        Next
+        With game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY)
+            If game.Data.RuleVar(859) < 1 Then
+                If CombatType = 3 Or CombatType = 4 Then
+                    .BattleStackArt(AttackerRegime) += stack
+                ElseIf IsRanged() Then
+                    .BattleStackAir(AttackerRegime) += stack
+                Else
+                    .BattleStack(AttackerRegime) += stack
+                End If
+            End If
+            If Not IsRanged() Then .BattlePenalty(AttackerRegime) = CInt(Math.Min(10 * game.Data.RuleVar(325), .BattlePenalty(AttackerRegime) + game.Data.RuleVar(325) * CombatRound * stack / 100))
+            .PowerPointsLost(AttackerRegime) += lost(1)
+            .PowerPointsKilled(AttackerRegime) += lost(0)
+            If DefenderRegime > -1 Then
+                .PowerPointsLost(DefenderRegime) += lost(0)
+                .PowerPointsKilled(DefenderRegime) += lost(1)
+            End If
+        End With
         ' Survivors' averages back into the subformations.
         Dim done As New List(Of Integer)
         For i = 0 To ICounter
@@ -601,12 +649,10 @@ Public Class CombatClass
                     If RetreatUnit(UList(u).UNr) Then UList(u).URetreated = 1 Else KillAll(u)
                 End If
             Next
+            If game.Data.LandscapeTypeObj(game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY).LandscapeType).IsSea = False Then TakeHex()
             For u = 0 To UCounter
                 If UList(u).Uattacker = 1 And UList(u).URetreat = 0 And UList(u).UDead = 0 Then MoveUnit(UList(u).UNr, TargetX, TargetY)
             Next
-            If game.Data.LandscapeTypeObj(game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY).LandscapeType).IsSea = False Then
-                game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY).Regime = AttackerRegime
-            End If
         End If
         ' Dead subformations (highest number first, removal renumbers) and empty units.
         Dim sfs As New List(Of Integer)
@@ -637,6 +683,39 @@ Public Class CombatClass
         End If
     End Sub
 
+    ''' <summary>
+    ''' The attacker takes the hex as a move into it does (ProcessingClass.ExecuteMovement): with
+    ''' RuleVar(840) it goes back to an allied original owner, else to the attacker's uber regime
+    ''' or the attacker; a location loses its HQ and production.
+    ''' </summary>
+    Private Sub TakeHex()
+        Dim h As HexClass = game.Data.MapObj(TargetMap).HexObj(TargetX, TargetY)
+        If h.Regime = AttackerRegime Then Exit Sub
+        game.HandyFunctionsObj.UnitCausesHexOwnershipChange(AttackerRegime, TargetX, TargetY, game.Data.UnitObj(UList(0).UNr).X, game.Data.UnitObj(UList(0).UNr).Y)
+        If game.Data.RuleVar(840) = 1 And h.OrigOwner > -1 AndAlso game.HandyFunctionsObj.IsAlliedOrSelf(AttackerRegime, h.OrigOwner, False) Then
+            h.LastReg(h.Regime) = h.OrigOwner
+            h.Regime = h.OrigOwner
+        Else
+            h.Regime = If(game.Data.RegimeObj(AttackerRegime).UberRegime > -1, game.Data.RegimeObj(AttackerRegime).UberRegime, AttackerRegime)
+            If h.FuzzyBlock = 1 Then h.FuzzyBlock = 2
+        End If
+        If h.Location > -1 Then
+            With game.Data.LocObj(h.Location)
+                .HQ = -1
+                For i As Integer = 0 To 3
+                    .Production(i) = -1 : .ProdPercent(i) = 0 : .ProdPointRemainder(i) = 0
+                Next
+                If game.Data.RuleVar(898) > 0 Then .StructuralPts = 0
+                If game.Data.LocTypeObj(.Type).AutoProd > -1 Then
+                    .Production(0) = game.Data.LocTypeObj(.Type).AutoProd
+                    .ProdPercent(0) = 100
+                    game.HandyFunctionsObj.UpgradeProduction(h.Location)
+                End If
+            End With
+            game.ProcessingObj.LocationProductionPrognosis()
+        End If
+    End Sub
+
     Private Sub KillAll(ByVal u As Integer)
         For k As Integer = 0 To game.Data.UnitObj(UList(u).UNr).SFCount
             game.Data.SFObj(game.Data.UnitObj(UList(u).UNr).SFList(k)).Qty = 0
@@ -664,9 +743,11 @@ Public Class CombatClass
     Private Sub MoveUnit(ByVal unr As Integer, ByVal x As Integer, ByVal y As Integer)
         With game.Data.UnitObj(unr)
             If .X = x And .Y = y Then Exit Sub
+            Dim xold As Integer = .X, yold As Integer = .Y, mapold As Integer = .Map
             game.Data.MapObj(.Map).HexObj(.X, .Y).RemoveUnitFromList(unr)
             .X = x : .Y = y : .Map = TargetMap
             game.Data.MapObj(TargetMap).HexObj(x, y).AddUnitToList(unr)
+            game.HandyFunctionsObj.SetHexReconAndZOCUnitMoves(xold, yold, mapold, x, y, TargetMap, .Regime, unr, True, True, True, 0)
         End With
     End Sub
 End Class
