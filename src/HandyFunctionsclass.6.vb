@@ -11,10 +11,13 @@ Partial Public Class HandyFunctionsclass
     ''' <summary>
     ''' Adds qty troops of SF type sftype and people to unit unr. An SF of the same type, people
     ''' and move type takes them in, its values becoming Qty-weighted averages; else a new SF is
-    ''' made. supply above 0 is added to the unit's supply.
+    ''' made. supplyConsume above -1 (the sending unit's SupplyConsume) is weighed into the unit's
+    ''' SupplyConsume by troop count; ep is added to the SF's EP.
     ''' </summary>
-    Public Sub AddTroops3(ByVal unr As Integer, ByVal sftype As Integer, ByVal people As Integer, ByVal qty As Integer, ByVal xp As Integer, ByVal rdn As Integer, ByVal ap As Integer, ByVal mor As Integer, ByVal supply As Integer, ByVal entrench As Integer, ByVal offMod As Integer, ByVal defMod As Integer, ByVal movetype As Integer, ByVal i13 As Integer, ByVal vigor As Integer)
+    Public Sub AddTroops3(ByVal unr As Integer, ByVal sftype As Integer, ByVal people As Integer, ByVal qty As Integer, ByVal xp As Integer, ByVal rdn As Integer, ByVal ap As Integer, ByVal mor As Integer, ByVal supplyConsume As Integer, ByVal entrench As Integer, ByVal offMod As Integer, ByVal defMod As Integer, ByVal movetype As Integer, ByVal ep As Integer, ByVal vigor As Integer)
         If qty <= 0 Or sftype < 0 Then Exit Sub
+        Dim had As Integer = CInt(SumSF(unr, Function(s) 1))
+        If supplyConsume > -1 Then game.Data.UnitObj(unr).SupplyConsume = CInt((game.Data.UnitObj(unr).SupplyConsume * had + supplyConsume * qty) / (had + qty))
         Dim sf As Integer = FindSF(unr, sftype, people, movetype)
         If sf = -1 Then
             sf = game.Data.AddSF(unr)
@@ -35,7 +38,7 @@ Partial Public Class HandyFunctionsclass
                 .Qty = t
             End With
         End If
-        If supply > 0 Then game.Data.UnitObj(unr).Supply += supply
+        game.Data.SFObj(sf).EP += ep
     End Sub
 
     ''' <summary>The unit's SF of this type and people (and move type when above -1), -1 when none.</summary>
