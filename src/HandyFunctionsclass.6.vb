@@ -50,15 +50,19 @@ Partial Public Class HandyFunctionsclass
         Return -1
     End Function
 
+    ''' <summary>The SF number RemoveTroops last removed and its type, for CanUpgradeCost (-1 = none).</summary>
+    Private removedSF As Integer = -1, removedType As Integer
+
     ''' <summary>Takes qty troops of this type and people (and move type above -1) out of unit unr; SFs left empty are removed.</summary>
     Public Sub RemoveTroops(ByVal unr As Integer, ByVal sftype As Integer, ByVal people As Integer, ByVal qty As Integer, ByVal movetype As Integer)
+        removedSF = -1
         Do While qty > 0
             Dim sf As Integer = FindSF(unr, sftype, people, movetype)
             If sf = -1 Then Exit Do
             Dim take As Integer = Math.Min(qty, game.Data.SFObj(sf).Qty)
             game.Data.SFObj(sf).Qty -= take
             qty -= take
-            If game.Data.SFObj(sf).Qty < 1 Then game.Data.RemoveSF(sf)
+            If game.Data.SFObj(sf).Qty < 1 Then removedSF = sf : removedType = sftype : game.Data.RemoveSF(sf)
         Loop
     End Sub
 
@@ -141,16 +145,23 @@ Partial Public Class HandyFunctionsclass
         Return game.Data.RuleVar(337) > 0 And u.X > -1 And (u.HQ > -1 Or u.IsHQ) And u.SOReplacementPercent > 0
     End Function
 
-    ''' <summary>The SF's type has an upgrade and the regime can pay for all its troops (or free).</summary>
+    ''' <summary>The SF's type has an upgrade and the unit's HQ (which ProcessingClass.DoUpgrade charges; none pays nothing) has the supply for all its troops (or free).</summary>
     Public Function CanUpgrade(ByVal sf As Integer, ByVal unr As Integer, ByVal free As Boolean) As Boolean
         If sf < 0 Then Return False
         If SFT(sf).UpgradeToo < 0 Then Return False
-        Return free OrElse game.Data.RegimeObj(game.Data.UnitObj(unr).Regime).ResPts >= CanUpgradeCost(sf, unr, game.Data.SFObj(sf).Qty)
+        Dim hq As Integer = game.Data.UnitObj(unr).HQ
+        Return free OrElse hq = -1 OrElse game.Data.UnitObj(hq).Supply >= CanUpgradeCost(sf, unr, game.Data.SFObj(sf).Qty)
     End Function
 
-    ''' <summary>PP cost to upgrade qty troops of the SF: the type's UpgradeCost each.</summary>
+    ''' <summary>
+    ''' Supply cost to upgrade qty troops of the SF: the type's UpgradeCost each.
+    ''' DoUpgrade asks after RemoveTroops, so an SF number RemoveTroops just removed is priced by
+    ''' the type it had.
+    ''' </summary>
     Public Function CanUpgradeCost(ByVal sf As Integer, ByVal unr As Integer, ByVal qty As Integer) As Integer
-        Return SFT(sf).UpgradeCost * qty
+        Dim t As Integer = If(sf = removedSF, removedType, game.Data.SFObj(sf).Type)
+        removedSF = -1
+        Return game.Data.SFTypeObj(t).UpgradeCost * qty
     End Function
 
     ''' <summary>Clears a location's production slots its (new) owner may not produce.</summary>

@@ -21,4 +21,30 @@ Public Class ClassicPanelsTests
         Assert.Equal(100, g.Data.UnitObj(a).Supply)
         Assert.Equal(10, g.Data.SFObj(g.Data.UnitObj(b).SFList(0)).EP)
     End Sub
+
+    <Fact>
+    Public Sub UpgradeChargesTheHQItsCostOnce()
+        Dim g As GameClass = NewGame()
+        g.Data.Round = 0 ' the guards are made in the editor
+        g.Data.AddSFType()
+        g.Data.Round = 1
+        g.Data.SFTypeObj(0).UpgradeToo = 1
+        g.Data.SFTypeObj(0).UpgradeCost = 2
+        Dim hq As Integer = AddTroops(g, 2, 2, 0, 1)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.UnitObj(hq).Supply = 30
+        Dim u As Integer = AddTroops(g, 3, 3, 0, 20)
+        g.Data.UnitObj(u).HQ = hq
+        g.EditObj.UnitSelected = u
+        Dim w As New ChangeModelWindowClass2(g, Nothing, 0, 0)
+        w.HandleMouseClick(20, 54, 1) ' the troops
+        w.HandleMouseClick(650, 40, 1) ' Upgrade: the HQ lacks the 40 supply
+        Assert.Equal(0, g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Type)
+        g.Data.UnitObj(hq).Supply = 300
+        w.HandleMouseClick(20, 54, 1)
+        w.HandleMouseClick(650, 40, 1)
+        Assert.Equal(1, g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Type)
+        Assert.Equal(20, g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Qty)
+        Assert.Equal(260, g.Data.UnitObj(hq).Supply)
+    End Sub
 End Class
