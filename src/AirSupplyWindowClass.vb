@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The air supply panel (bottom slot, OrderType 40): supply points of EditObj.OrderUnit flown to
-''' the unit selected on the map, a supply transfer (DoTransfer with SF -2) in the air theater.
+''' the unit selected on the map, a supply transfer (DoTransfer with SF -2) in the air theater
+''' that uses the sender's air capacity.
 ''' </summary>
 Public Class AirSupplyWindowClass
     Inherits PlayPanelClass
@@ -39,8 +40,10 @@ Public Class AirSupplyWindowClass
                 Msg = "Click the unit to supply on the map."
             ElseIf game.Data.UnitObj(unr).Supply < Amounts(nr) Then
                 Msg = "Not enough supply."
+            ElseIf game.Data.UnitObj(unr).AirCap <= 0 Then
+                Msg = "No air capacity left."
             Else
-                game.ProcessingObj.DoTransfer(unr, Target(), 2, -2, Amounts(nr))
+                game.ProcessingObj.DoTransfer(unr, Target(), 2, -2, Amounts(nr), , , unr)
                 Msg = Amounts(nr).ToString & " supply sent."
                 RefreshPlay(r)
             End If
