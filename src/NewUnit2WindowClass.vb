@@ -45,7 +45,7 @@ Public Class NewUnit2WindowClass
                 Msg = "Not enough political points."
             Else
                 Dim first As Integer = game.Data.UnitCounter + 1
-                game.ProcessingObj.AddNewUnitBasedOnHistorical(game.SelectX, game.SelectY, game.EditObj.MapSelected, game.Data.Turn, His)
+                game.ProcessingObj.AddNewUnitBasedOnHistorical(game.SelectX, game.SelectY, game.EditObj.MapSelected, game.Data.Turn, His, -1, -1, False, False, True)
                 If game.Data.UnitCounter >= first Then game.EditObj.UnitSelected = first : Msg = UnitName(first) & " raised."
                 His = -1
                 RefreshPlay(r)

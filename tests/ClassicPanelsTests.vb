@@ -64,4 +64,33 @@ Public Class ClassicPanelsTests
         w.HandleMouseClick(20, 70, 1)
         Assert.Equal(490, g.Data.UnitObj(a).Supply)
     End Sub
+
+    <Fact>
+    Public Sub NewFormationIsRaisedWithItsTemplatesTroops()
+        Dim g As GameClass = NewGame()
+        g.Data.AddLocType()
+        g.Data.AddLoc(2, 2, 0)
+        g.Data.MapObj(0).HexObj(2, 2).Location = 0
+        Dim model As Integer = AddTroops(g, -1, -1, 0, 10)
+        g.Data.UnitObj(model).PreDef = 5
+        g.Data.AddHistoricalUnit()
+        With g.Data.HistoricalUnitObj(0)
+            .Name = "Rifles"
+            .ModelMaster = -1
+            .TempRegime = 0
+            .SubParts(0) = 5
+            .PP = 10
+        End With
+        g.Data.RegimeObj(0).ResPts = 30
+        g.SelectX = 2
+        g.SelectY = 2
+        Dim w As New NewUnit2WindowClass(g, Nothing, 0, 0)
+        w.HandleMouseClick(20, 54, 1) ' the template
+        w.HandleMouseClick(550, 40, 1) ' Raise
+        Dim u As Integer = g.EditObj.UnitSelected
+        Assert.Equal(2, g.Data.UnitObj(u).X)
+        Assert.Equal(0, g.Data.UnitObj(u).SFCount)
+        Assert.Equal(10, g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Qty)
+        Assert.Equal(20, g.Data.RegimeObj(0).ResPts)
+    End Sub
 End Class
