@@ -93,4 +93,37 @@ Public Class ClassicPanelsTests
         Assert.Equal(10, g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Qty)
         Assert.Equal(20, g.Data.RegimeObj(0).ResPts)
     End Sub
+
+    <Fact>
+    Public Sub OrderBarChangesHQLoadsUnloadsAndDisbands()
+        Dim g As GameClass = NewGame()
+        Dim u As Integer = AddTroops(g, 3, 3, 0, 5)
+        Dim hq As Integer = AddTroops(g, 3, 3, 0, 1)
+        g.Data.UnitObj(hq).IsHQ = True
+        Dim carrier As Integer = AddTroops(g, 3, 3, 0, 1)
+        Dim w As New OrderWindowClass(g)
+        Dim right As Integer = w.OwnBitmap.Width
+        ' Unit opens the unit orders; HQ, Load and Unload wait for OK on what the map selects.
+        Dim order As Action(Of Integer, Integer) = Sub(button As Integer, target As Integer)
+                                                       g.EditObj.UnitSelected = u
+                                                       w.HandleMouseClick(right - 210, 20, 1) ' Unit
+                                                       w.HandleMouseClick(right - 900 + button * 100 + 10, 20, 1)
+                                                       g.EditObj.UnitSelected = target
+                                                       w.HandleMouseClick(right - 210, 20, 1) ' OK
+                                                   End Sub
+        order(0, hq)
+        Assert.Equal(hq, g.Data.UnitObj(u).HQ)
+        order(1, carrier)
+        Assert.Equal(carrier, g.Data.UnitObj(u).OnBoard)
+        Assert.Equal(-1, g.Data.UnitObj(u).X)
+        g.SelectX = 2
+        g.SelectY = 3
+        order(2, -1)
+        Assert.Equal(-1, g.Data.UnitObj(u).OnBoard)
+        Assert.Equal(2, g.Data.UnitObj(u).X)
+        g.EditObj.UnitSelected = u
+        w.HandleMouseClick(right - 210, 20, 1) ' Unit
+        w.HandleMouseClick(right - 190, 20, 1) ' Disband
+        Assert.Equal(1, g.Data.UnitCounter)
+    End Sub
 End Class
