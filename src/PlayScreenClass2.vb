@@ -5,7 +5,8 @@
 ''' Refresh commands name the windows: 12 map, 67 side bar, 68 bottom bar, 9 cards tab.
 ''' The screen's own buttons sit along the top of the map, left of the side bar: the side bar's
 ''' views (officer, unit, hex; the open one closes it again), the cards tab and End turn, which hands the turn
-''' to the game loop (screen 13) that ends it. Where the scenario uses the left/right click
+''' to the game loop (screen 13) that ends it, and left of them Big map, which lays the big minimap
+''' (BigMiniMapWindowClass) over the map and takes it away again. Where the scenario uses the left/right click
 ''' movement (RuleVar 701) a left click on an own unit shows its moves (order mode 1).
 ''' </summary>
 Public Class PlayScreenClass2
@@ -14,8 +15,9 @@ Public Class PlayScreenClass2
     Dim WBottom As Integer = -1
     Dim WSide As Integer = -1
     Dim WCards As Integer = -1
-    ReadOnly ButtonText() As String = {"Officer", "Unit", "Hex", "Cards", "End turn"}
-    Dim ButtonBmp(4) As Bitmap
+    Dim WBig As Integer = -1
+    ReadOnly ButtonText() As String = {"Officer", "Unit", "Hex", "Cards", "End turn", "Big map"}
+    Dim ButtonBmp(5) As Bitmap
 
     Public Sub New(ByRef tgame As GameClass, ByVal tformref As Form1)
         MyBase.New(tgame, tgame.BACKGROUND1BRADATRO, tformref)
@@ -33,8 +35,8 @@ Public Class PlayScreenClass2
 
     ''' <summary>The buttons' faces; the side bar view and the cards tab shown are marked.</summary>
     Sub MakeButtons()
-        For i As Integer = 0 To 4
-            ButtonBmp(i) = New TextButtonPartClass(ButtonText(i), 80, "", Nothing, -1, -1, False, i + 1 = EditObj.rightSideBarMode Or (i = 3 And WCards > -1), 26, 13, Game.BradatroFont4, True).Paint()
+        For i As Integer = 0 To 5
+            ButtonBmp(i) = New TextButtonPartClass(ButtonText(i), 80, "", Nothing, -1, -1, False, i + 1 = EditObj.rightSideBarMode Or (i = 3 And WCards > -1) Or (i = 5 And WBig > -1), 26, 13, Game.BradatroFont4, True).Paint()
         Next
     End Sub
 
@@ -44,7 +46,7 @@ Public Class PlayScreenClass2
     End Sub
 
     Function ButtonRect(ByVal i As Integer) As Rectangle
-        Return New Rectangle(ScreenWidth - 320 - (5 - i) * 84, 2, 80, 26)
+        Return New Rectangle(ScreenWidth - 320 - If(i = 5, 6, 5 - i) * 84, 2, 80, 26)
     End Function
 
     Sub AddBottomBar()
@@ -67,14 +69,16 @@ Public Class PlayScreenClass2
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
         Dim res As New ScreenReturnClass
         If QuitButton(x, y, "Are you sure you want to exit your current game?", res) Then Return res
-        For i As Integer = 0 To 4
+        For i As Integer = 0 To 5
             If Not ButtonRect(i).Contains(x, y) Then Continue For
             If i = 4 Then
                 EditObj.OrderType = 0
                 res.NewScreen = 13
                 Return res
             End If
-            If i = 3 Then
+            If i = 5 Then
+                If WBig > -1 Then RemoveWindow(WBig) : WBig = -1 Else WBig = AddWindow(New BigMiniMapWindowClass(Game, 150, 320), 0, 0, ScreenWidth - 320, ScreenHeight - 150)
+            ElseIf i = 3 Then
                 ' The tab's own close button (command 1,9) sets SetViewMode2 back to 0.
                 EditObj.SetViewMode2 = If(WCards > -1, 0, 1)
                 If WCards > -1 Then RemoveWindow(WCards) : WCards = -1 Else AddCardsTab()
@@ -92,7 +96,7 @@ Public Class PlayScreenClass2
     Public Overrides Function Paint(Optional ByVal onlyToolTip As Boolean = False) As Bitmap
         MyBase.Paint(onlyToolTip)
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
-        For i As Integer = 0 To 4
+        For i As Integer = 0 To 5
             DrawMod.DrawSimple(g, ButtonBmp(i), ButtonRect(i).X, ButtonRect(i).Y)
         Next
         g.Dispose()

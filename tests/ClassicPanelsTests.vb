@@ -126,4 +126,60 @@ Public Class ClassicPanelsTests
         w.HandleMouseClick(right - 190, 20, 1) ' Disband
         Assert.Equal(1, g.Data.UnitCounter)
     End Sub
+
+    ''' <summary>A started form showing the classic play screen of the small scenario, round 1.</summary>
+    Private Shared Function ClassicPlay() As Form1
+        Dim f As Form1 = ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        g.Data.LoadGame = "scenarios/Small Front.dc4"
+        g.HandyFunctionsObj.LoadGameNow()
+        g.Data.RuleVar(839) = 0
+        g.Data.Round = 1
+        f.Screeny = New PlayScreenClass(g, f)
+        Return f
+    End Function
+
+    ''' <summary>Clicks button nr of the classic bottom bar (PlayExtraWindowClass: five a row).</summary>
+    Private Shared Sub ClickBar(ByVal f As Form1, ByVal nr As Integer)
+        Dim g As GameClass = DrawMod.TGame
+        ScreenTests.Click(f, (g.ScreenWidth - 950) \ 2 + (nr Mod 5) * 190 + 20, g.ScreenHeight - 180 + (nr \ 5) * 40)
+    End Sub
+
+    <Fact>
+    Public Sub ClassicBottomBarOpensResearchDesignerTroopTypesAndBigMap()
+        Dim f As Form1 = ClassicPlay()
+        ClickBar(f, 13) ' Big map
+        Assert.NotNull(f.Screeny.GetWindow(GetType(BigMiniMapWindowClass)))
+        Assert.Null(f.Screeny.GetWindow(GetType(MapWindowClass)))
+        ClickBar(f, 13)
+        Assert.Null(f.Screeny.GetWindow(GetType(BigMiniMapWindowClass)))
+        Assert.NotNull(f.Screeny.GetWindow(GetType(MapWindowClass)))
+        ClickBar(f, 1) ' Research: the play screen's own panel, in place of the map
+        Assert.NotNull(f.Screeny.GetWindow(GetType(OldResearchWindowClass)))
+        Assert.Null(f.Screeny.GetWindow(GetType(MapWindowClass)))
+        f = ClassicPlay()
+        GetType(Form1).GetMethod("Form1_Keydown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, New Object() {f, New KeyEventArgs(Keys.R)})
+        Assert.NotNull(f.Screeny.GetWindow(GetType(OldResearchWindowClass)))
+        f = ClassicPlay()
+        ClickBar(f, 10) ' Research screen
+        Assert.IsType(Of SFScreenClass2)(f.Screeny)
+        f = ClassicPlay()
+        ClickBar(f, 11) ' Model designer
+        Assert.NotNull(f.Screeny.GetWindow(GetType(ModelDesignerWindowClass)))
+        f = ClassicPlay()
+        ClickBar(f, 12) ' Troop types
+        Assert.NotNull(f.Screeny.GetWindow(GetType(SFWindowClass)))
+    End Sub
+
+    <Fact>
+    Public Sub NewLookBigMapButtonLaysTheBigMapOverTheMap()
+        Dim f As Form1 = ClassicPlay()
+        Dim g As GameClass = DrawMod.TGame
+        g.Data.RuleVar(839) = 1
+        f.Screeny = New PlayScreenClass2(g, f)
+        ScreenTests.Click(f, g.ScreenWidth - 320 - 6 * 84 + 40, 15) ' Big map
+        Assert.NotNull(f.Screeny.GetWindow(GetType(BigMiniMapWindowClass)))
+        ScreenTests.Click(f, g.ScreenWidth - 320 - 6 * 84 + 40, 15)
+        Assert.Null(f.Screeny.GetWindow(GetType(BigMiniMapWindowClass)))
+    End Sub
 End Class
