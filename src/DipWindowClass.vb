@@ -2,13 +2,14 @@
 ''' The diplomacy panel (bottom slot, refresh 39): the other regimes with their relation (RegimeRel
 ''' 0 war, 1 peace, 2 alliance) and pending offers. War is declared at once (DeclareWar); peace or
 ''' an alliance is offered (RegimeOffer 1 or 2) and concluded (MakePeace, MakeAlliance) when the
-''' other regime has offered the same. Regimes with DipBlock set take no part.
+''' other regime has offered the same. Regimes with DipBlock set take no part. Message opens Form2
+''' (type 7) to write the chosen regime a message for its next login.
 ''' </summary>
 Public Class DipWindowClass
     Inherits PlayPanelClass
     Shared ReadOnly Relations() As String = {"War", "Peace", "Alliance"}
     Dim Regime As Integer = -1
-    Dim ListId, WarId, PeaceId, AllianceId, CloseId As Integer
+    Dim ListId, WarId, PeaceId, AllianceId, MessageId, CloseId As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByRef tBack As Bitmap, ByVal bx As Integer, ByVal by As Integer)
         MyBase.New(tGame, 1024, 200, tBack, bx, by)
@@ -29,6 +30,7 @@ Public Class DipWindowClass
         WarId = Button("Declare war", 630, 30, 170)
         PeaceId = Button("Offer peace", 630, 68, 170)
         AllianceId = Button("Offer alliance", 630, 106, 170)
+        MessageId = Button("Message", 820, 30, 170)
     End Sub
 
     Protected Overrides Sub Clicked(ByVal id As Integer, ByVal data As Integer, ByVal r As WindowReturnClass)
@@ -37,6 +39,13 @@ Public Class DipWindowClass
             BackToExtra(r)
         ElseIf id = ListId And data > -1 Then
             Regime = data
+        ElseIf id = MessageId Then
+            If Regime = -1 Then
+                Msg = "Pick a regime."
+            Else
+                Dim f As New Form2(game.FormRef)
+                f.Initialize(game.Data, 7, Regime)
+            End If
         ElseIf id = WarId Or id = PeaceId Or id = AllianceId Then
             If Regime = -1 Then
                 Msg = "Pick a regime."

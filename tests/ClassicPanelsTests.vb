@@ -182,4 +182,32 @@ Public Class ClassicPanelsTests
         ScreenTests.Click(f, g.ScreenWidth - 320 - 6 * 84 + 40, 15)
         Assert.Null(f.Screeny.GetWindow(GetType(BigMiniMapWindowClass)))
     End Sub
+
+    <Fact>
+    Public Sub DiplomacyMessageReachesTheChosenRegime()
+        Dim f As Form1 = ClassicPlay()
+        Dim g As GameClass = DrawMod.TGame
+        g.Data.Turn = 0
+        Dim before As Integer = g.Data.RegimeObj(1).MessCounter
+        Dim w As New DipWindowClass(g, Nothing, 0, 0)
+        w.HandleMouseClick(20, 54, 1) ' the first other regime
+        w.HandleMouseClick(840, 40, 1) ' Message
+        Dim f2 As Form2 = Application.OpenForms.OfType(Of Form2)().Last()
+        Assert.Equal(7, f2.type)
+        Assert.Equal(1, f2.nr)
+        f2.Controls.Find("TextBox1", True)(0).Text = "Hold the bridge"
+        ' The dialog answers with a message box: closed here as the player would.
+        Dim t As New Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               For Each o As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                   If Not TypeOf o Is Form1 And Not TypeOf o Is Form2 Then o.Close()
+                               Next
+                           End Sub
+        t.Start()
+        CType(f2.Controls.Find("Button1", True)(0), Button).PerformClick()
+        t.Dispose()
+        Assert.Equal(before + 1, g.Data.RegimeObj(1).MessCounter)
+        Assert.Contains("Hold the bridge", g.Data.RegimeObj(1).MessString(before + 1))
+        Assert.True(f.Enabled)
+    End Sub
 End Class
