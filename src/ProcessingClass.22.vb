@@ -16,12 +16,14 @@ Partial Public Class ProcessingClass
     ''' asleep; passing the last regime starts a new Round. The new regime's turn then starts with
     ''' the turn phases: movement penalties, conquest and recon, production, supply, AP, morale,
     ''' entrenchment, training, reinforcement, hand cards and auto events. DidMove and the combat
-    ''' counters are cleared only after GainApReserveRules and ApToSf have read them.
+    ''' counters are cleared only after GainApReserveRules and ApToSf have read them. The messages
+    ''' the ending regime was shown are done with; what arrives for it later shows at its next login.
     ''' </summary>
     Public Sub EndTurn()
         Dim r As Integer
         Dim startTurn As Integer = game.Data.Turn
         game.Data.InTurn = False
+        game.Data.RegimeObj(startTurn).MessCounter = -1
         HistoryStart(startTurn)
         CheckForWinner()
         Do

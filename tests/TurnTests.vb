@@ -1,0 +1,19 @@
+''' <summary>
+''' The turn as ProcessingClass.EndTurn runs it: messages, auto-move, the first turn, recon and fog,
+''' movement penalties and move prediction, on the small two-regime test scenario.
+''' </summary>
+Public Class TurnTests
+    <Fact>
+    Public Sub EndTurnClearsTheMessagesOfTheRegimeWhoseTurnEnds()
+        Dim g As GameClass = NewGame()
+        g.HandyFunctionsObj.AddMessageForAll("Round report", -1, -1, "")
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(-1, g.Data.RegimeObj(0).MessCounter)
+        Assert.Equal(0, g.Data.RegimeObj(1).MessCounter)
+        ' What arrives during the other regime's turn waits for the next login.
+        g.HandyFunctionsObj.AddMessageForOne("Attacked", 0, -1, -1, "")
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(-1, g.Data.RegimeObj(1).MessCounter)
+        Assert.Equal(0, g.Data.RegimeObj(0).MessCounter)
+    End Sub
+End Class
