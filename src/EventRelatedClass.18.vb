@@ -28,6 +28,8 @@ Partial Public Class EventRelatedClass
                 game.Data.RegimeObj(i).MesStyle(nr) = game.EditObj.MessageStyle
                 game.Data.RegimeObj(i).MesNote(nr) = game.EditObj.MessageNote
                 game.Data.RegimeObj(i).MesNote2(nr) = game.EditObj.MessageNote2
+                game.Data.RegimeObj(i).MesGroup(nr) = game.EditObj.MessageGroup
+                game.Data.RegimeObj(i).MesName(nr) = game.EditObj.MessageName
             Next
         Else
             i = regnr1
@@ -41,6 +43,8 @@ Partial Public Class EventRelatedClass
             game.Data.RegimeObj(i).MesStyle(nr) = game.EditObj.MessageStyle
             game.Data.RegimeObj(i).MesNote(nr) = game.EditObj.MessageNote
             game.Data.RegimeObj(i).MesNote2(nr) = game.EditObj.MessageNote2
+            game.Data.RegimeObj(i).MesGroup(nr) = game.EditObj.MessageGroup
+            game.Data.RegimeObj(i).MesName(nr) = game.EditObj.MessageName
             If regnr2 > -1 Then
                 i = regnr2
                 game.Data.RegimeObj(i).MessCounter += 1
@@ -53,6 +57,8 @@ Partial Public Class EventRelatedClass
                 game.Data.RegimeObj(i).MesStyle(nr) = game.EditObj.MessageStyle
                 game.Data.RegimeObj(i).MesNote(nr) = game.EditObj.MessageNote
                 game.Data.RegimeObj(i).MesNote2(nr) = game.EditObj.MessageNote2
+                game.Data.RegimeObj(i).MesGroup(nr) = game.EditObj.MessageGroup
+                game.Data.RegimeObj(i).MesName(nr) = game.EditObj.MessageName
             End If
         End If
 

@@ -16,4 +16,13 @@ Public Class TurnTests
         Assert.Equal(-1, g.Data.RegimeObj(1).MessCounter)
         Assert.Equal(0, g.Data.RegimeObj(0).MessCounter)
     End Sub
+
+    <Fact>
+    Public Sub AReportWithAnEventMessageOpens()
+        Dim g As GameClass = NewGame()
+        g.HandyFunctionsObj.AddMessageForOne("Reinforcements arrive", 0, -1, -1, "")
+        g.EditObj.FromMessage = 0
+        Dim w As New BigMessageWindowClass(g)
+        Assert.True(w.SubPartCounter > -1) ' the text and OK button
+    End Sub
 End Class
