@@ -15,7 +15,7 @@ Partial Public Class ProcessingClass
     ''' Ends the turn of the regime whose turn it is and hands over to the next regime that is not
     ''' asleep; passing the last regime starts a new Round. The new regime's turn then starts with
     ''' the turn phases: movement penalties, conquest and recon, production, supply, AP, morale,
-    ''' entrenchment, training, reinforcement, hand cards and auto events. DidMove and the combat
+    ''' entrenchment, training, reinforcement, hand cards, auto events and auto-move. DidMove and the combat
     ''' counters are cleared only after GainApReserveRules and ApToSf have read them. The messages
     ''' the ending regime was shown are done with; what arrives for it later shows at its next login.
     ''' </summary>
@@ -77,6 +77,7 @@ Partial Public Class ProcessingClass
         SetCapForUnitS()
         DoDeckCards()
         DoAutoEvents()
+        AutoMoveExecute(-1, False, True)
         SetExtraStat(r)
         SpottedAndIdentifiedUpdate(r)
         CheckForWinner()

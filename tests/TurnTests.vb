@@ -25,4 +25,19 @@ Public Class TurnTests
         Dim w As New BigMessageWindowClass(g)
         Assert.True(w.SubPartCounter > -1) ' the text and OK button
     End Sub
+
+    <Fact>
+    Public Sub AUnitSetToAutoMoveMovesAtItsTurnStart()
+        Dim g As GameClass = NewGame()
+        Dim u As Integer = AddTroops(g, 0, 3, 0, 10)
+        g.Data.AddHistoricalUnit()
+        g.Data.UnitObj(u).Historical = g.Data.HistoricalUnitCounter
+        g.Data.UnitObj(u).autoMoveX = 3
+        g.Data.UnitObj(u).autoMoveY = 3
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(0, g.Data.UnitObj(u).X) ' not in the other regime's turn
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(3, g.Data.UnitObj(u).X)
+        Assert.Equal(3, g.Data.UnitObj(u).Y)
+    End Sub
 End Class
