@@ -41,7 +41,10 @@ Partial Public Class ProcessingClass
                         .SProd = Grown(.SProd, game.Data.ItemTypeCounter)
                         .ExtraStat = Grown(.ExtraStat, .ExtraStat.GetUpperBound(0))
                     End With
+                    ' The very first turn of the game: each regime's remembered view of the map.
+                    If game.Data.Round = 1 Then SetInitialPeek(r)
                 Next
+                If game.Data.Round = 1 Then MakeInitialModels()
             End If
         Loop While game.Data.RegimeObj(game.Data.Turn).Sleep And game.Data.Turn <> startTurn
 

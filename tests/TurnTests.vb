@@ -40,4 +40,19 @@ Public Class TurnTests
         Assert.Equal(3, g.Data.UnitObj(u).X)
         Assert.Equal(3, g.Data.UnitObj(u).Y)
     End Sub
+
+    <Fact>
+    Public Sub TheFirstTurnSetsEachRegimesViewOfTheMapAndTheInitialModels()
+        Dim g As GameClass = NewGame()
+        g.Data.SFTypeObj(0).ModelInitialForAll = True
+        g.Data.Round = 0
+        g.Data.Turn = 1
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(1, g.Data.MapObj(0).HexObj(5, 5).get_LastReg(0))
+        Assert.Equal(2, g.Data.SFTypeCounter) ' a model of type 0 for each regime
+        Assert.Equal(1, g.Data.SFTypeObj(2).ModelRegime)
+        g.ProcessingObj.EndTurn()
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(2, g.Data.SFTypeCounter) ' only on the first turn
+    End Sub
 End Class
