@@ -87,8 +87,9 @@ Partial Public Class ProcessingClass
     End Sub
 
     ''' <summary>
-    ''' Rebuilds regnr's recon and ZOC from scratch: cleared on every hex, owned hexes get the free
-    ''' recon of RuleVar(8), then every placed unit of regnr spreads its recon and ZOC around it.
+    ''' Rebuilds regnr's recon and ZOC from scratch: cleared on every hex (with MaxRecon, the recon
+    ''' seen this turn, when regnr is to move), owned hexes get the free recon of RuleVar(8), then
+    ''' every placed unit of regnr spreads its recon and ZOC around it.
     ''' </summary>
     Public Sub SetInitialReconAndZOC(ByVal regnr As Integer)
         Dim m, x, y, u As Integer
@@ -97,6 +98,7 @@ Partial Public Class ProcessingClass
                 For y = 0 To game.Data.MapObj(m).MapHeight
                     game.Data.MapObj(m).HexObj(x, y).ReconPts(regnr) = 0
                     game.Data.MapObj(m).HexObj(x, y).ZocPts(regnr) = 0
+                    If regnr = game.Data.Turn Then game.Data.MapObj(m).HexObj(x, y).MaxRecon = 0
                     If game.Data.MapObj(m).HexObj(x, y).Regime = regnr Then game.Data.MapObj(m).HexObj(x, y).ReconPts(regnr) = CInt(game.Data.RuleVar(8))
                 Next
             Next

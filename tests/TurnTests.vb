@@ -55,4 +55,14 @@ Public Class TurnTests
         g.ProcessingObj.EndTurn()
         Assert.Equal(2, g.Data.SFTypeCounter) ' only on the first turn
     End Sub
+
+    <Fact>
+    Public Sub WhatOneSideSawThisTurnIsNotSeenByTheNext()
+        Dim g As GameClass = NewGame()
+        g.Data.FOWOn = True
+        Dim u As Integer = AddTroops(g, 1, 1, 0, 10)
+        g.Data.MapObj(0).HexObj(1, 1).MaxRecon = 999 ' regime 0 ran into something there
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(0, g.HandyFunctionsObj.CanWeSeeUnit(u, 1))
+    End Sub
 End Class
