@@ -109,7 +109,7 @@ Partial Public Class HandyFunctionsclass
         Next
     End Sub
 
-    ''' <summary>Raises regnr's recon around x,y to what unit unr sees from there (recon is the highest seen this turn), sharing it with allies under RuleVar(328).</summary>
+    ''' <summary>Raises regnr's recon around x,y to what unit unr sees from there (recon is the highest seen this turn), sharing it with allies under RuleVar(328); a hex seen (RuleVar(8)) is no longer shrouded.</summary>
     Public Sub SetOnlyReconAround(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal regnr As Integer, ByVal unr As Integer)
         Dim pts As Integer = UnitReconPts(unr)
         ForHexesAround(x, y, map, 10, Sub(hx, hy, md)
@@ -119,6 +119,7 @@ Partial Public Class HandyFunctionsclass
                                               If IsAlliedOrSelf(r, regnr, r <> regnr) AndAlso h.ReconPts(r) < v Then
                                                   h.ReconPts(r) = v
                                                   If r = game.Data.Turn And h.MaxRecon < v Then h.MaxRecon = v
+                                                  If v >= game.Data.RuleVar(8) Then h.FogObj(r) = 1 : h.SeenBy(r) = 1 : h.Shroude(r) = 1
                                               End If
                                           Next
                                       End Sub)

@@ -88,8 +88,8 @@ Partial Public Class ProcessingClass
 
     ''' <summary>
     ''' Rebuilds regnr's recon and ZOC from scratch: cleared on every hex (with MaxRecon, the recon
-    ''' seen this turn, when regnr is to move), owned hexes get the free recon of RuleVar(8), then
-    ''' every placed unit of regnr spreads its recon and ZOC around it.
+    ''' seen this turn, when regnr is to move), owned hexes get the free recon of RuleVar(8) and are
+    ''' unshrouded, then every placed unit of regnr spreads its recon and ZOC around it.
     ''' </summary>
     Public Sub SetInitialReconAndZOC(ByVal regnr As Integer)
         Dim m, x, y, u As Integer
@@ -100,6 +100,9 @@ Partial Public Class ProcessingClass
                     game.Data.MapObj(m).HexObj(x, y).ZocPts(regnr) = 0
                     If regnr = game.Data.Turn Then game.Data.MapObj(m).HexObj(x, y).MaxRecon = 0
                     If game.Data.MapObj(m).HexObj(x, y).Regime = regnr Then game.Data.MapObj(m).HexObj(x, y).ReconPts(regnr) = CInt(game.Data.RuleVar(8))
+                    With game.Data.MapObj(m).HexObj(x, y)
+                        If .Regime = regnr Then .FogObj(regnr) = 1 : .SeenBy(regnr) = 1 : .Shroude(regnr) = 1
+                    End With
                 Next
             Next
         Next

@@ -65,4 +65,18 @@ Public Class TurnTests
         g.ProcessingObj.EndTurn()
         Assert.Equal(0, g.HandyFunctionsObj.CanWeSeeUnit(u, 1))
     End Sub
+
+    <Fact>
+    Public Sub TheShroudLiftsWhereTheRegimeToMoveSees()
+        Dim g As GameClass = NewGame()
+        g.Data.ShrowdOn = True
+        g.Data.SFTypeObj(0).ReconPts = 1
+        AddTroops(g, 5, 3, 1, 10)
+        g.ProcessingObj.EndTurn()
+        Dim m As MapClass = g.Data.MapObj(0)
+        Assert.Equal(1, m.HexObj(7, 7).FogObj(1)) ' its own hex
+        Assert.Equal(1, m.HexObj(3, 3).FogObj(1)) ' seen by its unit
+        Assert.Equal(0, m.HexObj(0, 3).FogObj(1)) ' out of sight
+        Assert.Equal(0, m.HexObj(7, 7).FogObj(0))
+    End Sub
 End Class
