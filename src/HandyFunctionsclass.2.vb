@@ -75,9 +75,9 @@ Partial Public Class HandyFunctionsclass
     End Function
 
     ''' <summary>
-    ''' Step cost for a regime: terrain cost of the move type, plus RuleVar(4) into hostile-held
-    ''' hexes and RuleVar(323) into hostile ZOC (doubled over a river). -1 when impossible, or
-    ''' into hostile units when those block.
+    ''' Step cost for a regime: terrain cost of the move type, plus the hex's APPenalty for the
+    ''' regime (set at its turn start by InitialAPPenalty) and RuleVar(323) into hostile ZOC
+    ''' (doubled over a river). -1 when impossible, or into hostile units when those block.
     ''' </summary>
     Private Function RegimeStepCost(ByVal regnr As Integer, ByVal mt As Integer, ByVal fx As Integer, ByVal fy As Integer, ByVal tx As Integer, ByVal ty As Integer, ByVal map As Integer, ByVal dir As Integer, ByVal moveRedux As Integer, ByVal unitsBlock As Boolean, ByVal zocCosts As Boolean) As Integer
         Dim cost As Integer = TerrainStepCost(mt, fx, fy, tx, ty, map, dir)
@@ -86,7 +86,7 @@ Partial Public Class HandyFunctionsclass
         Dim ht As HexClass = game.Data.MapObj(map).HexObj(tx, ty)
         If regnr > -1 Then
             If unitsBlock AndAlso HasHostileUnits(regnr, tx, ty, map) Then Return -1
-            If IsHostileNotSelf(regnr, ht.Regime) Then cost += CInt(game.Data.RuleVar(4))
+            cost += ht.APPenalty(regnr)
             If zocCosts AndAlso game.Data.RuleVar(323) > 0 AndAlso InHostileZOC(regnr, tx, ty, map) Then
                 Dim pen As Integer = CInt(game.Data.RuleVar(323))
                 If game.Data.MapObj(map).HexObj(fx, fy).RiverType(dir - 1) > -1 Then pen *= 2

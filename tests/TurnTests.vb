@@ -79,4 +79,18 @@ Public Class TurnTests
         Assert.Equal(0, m.HexObj(0, 3).FogObj(1)) ' out of sight
         Assert.Equal(0, m.HexObj(7, 7).FogObj(0))
     End Sub
+
+    <Fact>
+    Public Sub MovesPayTheAPPenaltySetAtTheTurnStart()
+        Dim g As GameClass = NewGame()
+        g.Data.RuleVar(4) = 20
+        g.Data.MapObj(0).HexObj(2, 3).Regime = -1 ' neutral land also costs the penalty
+        Dim u As Integer = AddTroops(g, 3, 3, 0, 10)
+        g.ProcessingObj.EndTurn()
+        g.ProcessingObj.EndTurn()
+        g.HandyFunctionsObj.MakeMovePrediction(u, 3, 3, 0, False)
+        Assert.Equal(10, g.EditObj.TempValue(0).Value(3, 4)) ' own hex
+        Assert.Equal(30, g.EditObj.TempValue(0).Value(2, 3))
+        Assert.Equal(30, g.EditObj.TempValue(0).Value(4, 3))
+    End Sub
 End Class
