@@ -162,26 +162,29 @@ Partial Public Class HandyFunctionsclass
 
     ''' <summary>
     ''' Movement range of unit unr from x,y: each step costs the dearest SF move type, hostile
-    ''' units block, and with useZOC a hex in hostile ZOC ends the move. The budget is the lowest
-    ''' AP plus extraAP (apOverride replaces it when above -1). Moves use no fuel, so the fuel cost
-    ''' per hex (TempValueSpecial2) is all 0.
+    ''' units block, and with useZOC a hex in hostile ZOC ends the move; with f10 (the new-look
+    ''' map's and the DC2 AI's moves) an HQ keeps out of hostile-held hexes. The budget is the
+    ''' lowest AP plus extraAP (apOverride replaces it when above -1). TempValueSpecial2 gets the
+    ''' fuel each reached hex costs (FillTempFuel).
     ''' </summary>
     Public Function MakeMovePrediction(ByVal unr As Integer, ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal useZOC As Boolean, Optional ByVal f5 As Boolean = False, Optional ByVal f6 As Boolean = False, Optional ByVal f7 As Boolean = False, Optional ByVal f8 As Boolean = False, Optional ByVal extraAP As Integer = 0, Optional ByVal f10 As Boolean = False, Optional ByVal f11 As Boolean = False, Optional ByVal f12 As Boolean = False, Optional ByVal f13 As Boolean = False, Optional ByVal f14 As Boolean = False, Optional ByVal f15 As Boolean = False, Optional ByVal f16 As Boolean = False, Optional ByVal apOverride As Integer = -1, Optional ByVal f18 As Boolean = False, Optional ByVal f19 As Boolean = False) As CoordList
         Dim budget As Integer = If(apOverride > -1, apOverride, GetLowestAp(unr, False) + extraAP)
         Dim reg As Integer = game.Data.UnitObj(unr).Regime
-        Dim result As CoordList = Predict(x, y, map, budget, 9999, Function(fx, fy, tx, ty, d) UnitStepCost(unr, fx, fy, tx, ty, map, d, useZOC),
+        Dim hqOut As Boolean = f10 And game.Data.UnitObj(unr).IsHQ
+        Dim result As CoordList = Predict(x, y, map, budget, 9999, Function(fx, fy, tx, ty, d) If(hqOut AndAlso IsHostileNotSelf(reg, game.Data.MapObj(map).HexObj(tx, ty).Regime), -1, UnitStepCost(unr, fx, fy, tx, ty, map, d, useZOC)),
                        ZocLeave(useZOC, reg, map))
         FillTempAttack(unr, map, budget, useZOC)
-        RedimTempValueSpecial2(0)
+        FillTempFuel(unr, map, result)
         Return result
     End Function
 
-    ''' <summary>As MakeMovePrediction, with the hexes marked in blocked not enterable and maxCost capping the budget.</summary>
+    ''' <summary>As MakeMovePrediction (without fuel), with the hexes marked in blocked not enterable and maxCost capping the budget.</summary>
     Public Function MakeMovePrediction3(ByVal unr As Integer, ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal useZOC As Boolean, ByVal f5 As Boolean, ByVal f6 As Boolean, ByVal f7 As Boolean, ByVal f8 As Boolean, ByVal extraAP As Integer, ByVal f10 As Boolean, ByVal f11 As Boolean, ByVal f12 As Boolean, ByVal f13 As Boolean, ByVal f14 As Boolean, ByVal f15 As Boolean, ByVal f16 As Boolean, ByVal apOverride As Integer, ByVal role As Integer, ByVal blocked As MapMatrix2Boolean, ByVal maxCost As Integer, ByVal extraCost As MapMatrix2) As CoordList
         Dim budget As Integer = Math.Min(maxCost, If(apOverride > -1, apOverride, GetLowestAp(unr, False) + extraAP))
         Dim reg As Integer = game.Data.UnitObj(unr).Regime
         Dim result As CoordList = Predict(x, y, map, budget, 9999, Function(fx, fy, tx, ty, d)
                                                      If Not IsNothing(blocked) AndAlso blocked.Value(tx, ty) Then Return -1
+                                                     If f10 AndAlso game.Data.UnitObj(unr).IsHQ AndAlso IsHostileNotSelf(reg, game.Data.MapObj(map).HexObj(tx, ty).Regime) Then Return -1
                                                      Dim c As Integer = UnitStepCost(unr, fx, fy, tx, ty, map, d, useZOC)
                                                      If c >= 0 AndAlso Not IsNothing(extraCost) Then c += extraCost.Value(tx, ty)
                                                      Return c
@@ -189,6 +192,44 @@ Partial Public Class HandyFunctionsclass
         FillTempAttack(unr, map, budget, useZOC)
         Return result
     End Function
+
+    ''' <summary>
+    ''' After a prediction for unr: TempValueSpecial2(map) gets the fuel a move to each reached hex
+    ''' burns, as ExecuteMovement burns it: every SF using fuel (also of transported units; not a
+    ''' theater 2 SF in a unit with navy) takes FuelForMove per 10 of its own AP costs along the
+    ''' path (theater 2 at half), at least FuelForMove, times its Qty. None to the free-combat hex.
+    ''' </summary>
+    Private Sub FillTempFuel(ByVal unr As Integer, ByVal map As Integer, ByVal reached As CoordList)
+        RedimTempValueSpecial2(0)
+        Dim u As UnitClass = game.Data.UnitObj(unr)
+        Dim sfs As New List(Of Integer)
+        For t As Integer = -1 To u.TransportCounter
+            Dim tu As Integer = If(t = -1, unr, u.TransportList(t))
+            For i As Integer = 0 To game.Data.UnitObj(tu).SFCount
+                Dim st As SFTypeClass = game.Data.SFTypeObj(game.Data.SFObj(game.Data.UnitObj(tu).SFList(i)).Type)
+                If st.FuelForMove > 0 And st.FuelRegimeVar > -1 And Not (st.Theater = 2 AndAlso HasUnitNavySF(tu)) Then sfs.Add(game.Data.UnitObj(tu).SFList(i))
+            Next
+        Next
+        If sfs.Count = 0 Then Exit Sub
+        Dim w(sfs.Count - 1, game.Data.MapObj(map).MapWidth, game.Data.MapObj(map).MapHeight) As Integer
+        ' Reached hexes come in the order they were settled, so a hex's came-from is done before it.
+        For i As Integer = 1 To reached.counter
+            Dim c As Coordinate = reached.coord(i)
+            Dim p As Coordinate = game.EditObj.TempCameFrom(map).Value(c.x, c.y)
+            Dim fuel As Integer = 0
+            For s As Integer = 0 To sfs.Count - 1
+                Dim st As SFTypeClass = game.Data.SFTypeObj(game.Data.SFObj(sfs(s)).Type)
+                Dim sc As Integer = RegimeTraceCost(u.Regime, st.MoveType, p.x, p.y, c.x, c.y, map, HexFacing(p.x, p.y, map, c.x, c.y, map), False, False, True, st.MoveRedux, 1.0F)
+                If st.Theater = 2 Then sc = CInt(sc / 2)
+                If sc < 0 Or sc > 4000 Then sc = 0
+                w(s, c.x, c.y) = w(s, p.x, p.y) + sc
+                Dim re As Integer = CInt(st.FuelForMove * (w(s, c.x, c.y) / 10))
+                If st.FuelForMove > re And w(s, c.x, c.y) > 0 Then re = st.FuelForMove
+                fuel += re * game.Data.SFObj(sfs(s)).Qty
+            Next
+            If Not (u.FreeCombatX = c.x And u.FreeCombatY = c.y) Then game.EditObj.TempValueSpecial2(map).Value(c.x, c.y) = fuel
+        Next
+    End Sub
 
     ''' <summary>
     ''' After a prediction for unr: TempAttack(map).Value(x,y,s) is set on each hex with hostile
@@ -229,7 +270,7 @@ Partial Public Class HandyFunctionsclass
             End If
         Next
         For Each g As Integer In group
-            MakeMovePrediction(g, game.Data.UnitObj(g).X, game.Data.UnitObj(g).Y, map, useZOC, , , , , extraAP, , , , , , , , apOverride)
+            MakeMovePrediction(g, game.Data.UnitObj(g).X, game.Data.UnitObj(g).Y, map, useZOC, , , , , extraAP, f10, , , , , , , apOverride)
             For i As Integer = 0 To m.MapWidth
                 For j As Integer = 0 To m.MapHeight
                     worst(i, j) = Math.Max(worst(i, j), game.EditObj.TempValue(map).Value(i, j))
@@ -237,7 +278,7 @@ Partial Public Class HandyFunctionsclass
             Next
         Next
         ' The last prediction was for a group member; redo unr's own so TempCameFrom is its path.
-        MakeMovePrediction(unr, x, y, map, useZOC, , , , , extraAP, , , , , , , , apOverride)
+        MakeMovePrediction(unr, x, y, map, useZOC, , , , , extraAP, f10, , , , , , , apOverride)
         Dim result As New CoordList
         result.AddCoord(x, y, map)
         For i As Integer = 0 To m.MapWidth

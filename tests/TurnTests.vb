@@ -93,4 +93,30 @@ Public Class TurnTests
         Assert.Equal(30, g.EditObj.TempValue(0).Value(2, 3))
         Assert.Equal(30, g.EditObj.TempValue(0).Value(4, 3))
     End Sub
+
+    <Fact>
+    Public Sub MovePredictionShowsTheFuelTheMoveBurns()
+        Dim g As GameClass = NewGame()
+        g.Data.SFTypeObj(0).FuelForMove = 2
+        g.Data.SFTypeObj(0).FuelRegimeVar = 0
+        g.Data.RegimeObj(0).RegimeSlot(0) = 1000
+        Dim u As Integer = AddTroops(g, 1, 3, 0, 10)
+        g.HandyFunctionsObj.MakeMovePrediction(u, 1, 3, 0, True)
+        Dim fuel As Integer = g.EditObj.TempValueSpecial2(0).Value(3, 3)
+        Assert.Equal(40, fuel) ' 2 per 10 AP of two steps, for 10 troops
+        g.ProcessingObj.ExecuteMovement(u, 1, 3, 0, 3, 3, 0)
+        Assert.Equal(1000 - fuel, g.Data.RegimeObj(0).RegimeSlot(0))
+    End Sub
+
+    <Fact>
+    Public Sub WithF10AnHQKeepsOutOfHostileHexes()
+        Dim g As GameClass = NewGame()
+        Dim hq As Integer = AddTroops(g, 3, 3, 0, 10)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.HandyFunctionsObj.MakeMovePrediction(hq, 3, 3, 0, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1, False, False)
+        Assert.Equal(9999, g.EditObj.TempValue(0).Value(4, 3))
+        Assert.Equal(10, g.EditObj.TempValue(0).Value(2, 3))
+        g.HandyFunctionsObj.MakeMovePrediction(hq, 3, 3, 0, True) ' the old-look map's move
+        Assert.Equal(10, g.EditObj.TempValue(0).Value(4, 3))
+    End Sub
 End Class
