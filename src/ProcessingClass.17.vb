@@ -161,9 +161,10 @@ Skiprest:
             If game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.UnitObj(Unr).Regime, game.Data.MapObj(map).HexObj(x, y).Regime, False) = False Then
                 If game.Data.MapObj(map).HexObj(x, y).UnitCounter < 0 Then
                     ' With RuleVar(840) at 1, a hex that first belonged to the unit's own side or
-                    ' an ally is handed back to that owner. LastReg records who held it before.
+                    ' an ally is handed back to that owner. LastReg is indexed by the owner from
+                    ' before the change, as in ExecuteMovement.
                     If game.Data.RuleVar(840) = 1 And game.Data.MapObj(map).HexObj(x, y).OrigOwner > -1 And game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.UnitObj(Unr).Regime, game.Data.MapObj(map).HexObj(x, y).OrigOwner, False) = True Then
-                        game.Data.MapObj(map).HexObj(x, y).LastReg(game.Data.UnitObj(Unr).Regime) = game.Data.MapObj(map).HexObj(x, y).Regime
+                        game.Data.MapObj(map).HexObj(x, y).LastReg(game.Data.MapObj(map).HexObj(x, y).Regime) = game.Data.MapObj(map).HexObj(x, y).Regime
                         game.Data.MapObj(map).HexObj(x, y).Regime = game.Data.MapObj(map).HexObj(x, y).OrigOwner
                     Else
                         ' Otherwise the hex goes to the unit's UberRegime if it has one, else to

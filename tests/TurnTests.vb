@@ -119,4 +119,22 @@ Public Class TurnTests
         g.HandyFunctionsObj.MakeMovePrediction(hq, 3, 3, 0, True) ' the old-look map's move
         Assert.Equal(10, g.EditObj.TempValue(0).Value(4, 3))
     End Sub
+
+    <Fact>
+    Public Sub LandingOnAHexHandedBackRecordsItInTheFormerOwnersLastReg()
+        Dim g As GameClass = NewGame()
+        g.Data.RuleVar(840) = 1
+        g.Data.MapObj(0).HexObj(4, 3).OrigOwner = 0
+        Dim ship As Integer = AddTroops(g, 3, 3, 0, 1)
+        Dim u As Integer = AddTroops(g, 3, 3, 0, 10)
+        g.Data.MapObj(0).HexObj(3, 3).RemoveUnitFromList(u)
+        g.Data.UnitObj(u).X = -1
+        g.Data.UnitObj(u).OnBoard = ship
+        g.Data.UnitObj(ship).AddPassenger(u)
+        g.ProcessingObj.unLoadUnit(u, ship, 4, 3, 0)
+        Dim h As HexClass = g.Data.MapObj(0).HexObj(4, 3)
+        Assert.Equal(0, h.Regime)
+        Assert.Equal(1, h.get_LastReg(1))
+        Assert.Equal(-1, h.get_LastReg(0))
+    End Sub
 End Class
