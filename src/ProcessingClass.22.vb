@@ -15,13 +15,15 @@ Partial Public Class ProcessingClass
     ''' Ends the turn of the regime whose turn it is and hands over to the next regime that is not
     ''' asleep; passing the last regime starts a new Round. The new regime's turn then starts with
     ''' the turn phases: movement penalties, conquest and recon, production, supply, AP, morale,
-    ''' entrenchment, training, reinforcement, hand cards and auto events. DidMove and the combat
-    ''' counters are cleared only after GainApReserveRules and ApToSf have read them.
+    ''' entrenchment, training, reinforcement, hand cards, auto events and auto-move. DidMove and the combat
+    ''' counters are cleared only after GainApReserveRules and ApToSf have read them. The messages
+    ''' the ending regime was shown are done with; what arrives for it later shows at its next login.
     ''' </summary>
     Public Sub EndTurn()
         Dim r As Integer
         Dim startTurn As Integer = game.Data.Turn
         game.Data.InTurn = False
+        game.Data.RegimeObj(startTurn).MessCounter = -1
         HistoryStart(startTurn)
         CheckForWinner()
         Do
@@ -39,7 +41,10 @@ Partial Public Class ProcessingClass
                         .SProd = Grown(.SProd, game.Data.ItemTypeCounter)
                         .ExtraStat = Grown(.ExtraStat, .ExtraStat.GetUpperBound(0))
                     End With
+                    ' The very first turn of the game: each regime's remembered view of the map.
+                    If game.Data.Round = 1 Then SetInitialPeek(r)
                 Next
+                If game.Data.Round = 1 Then MakeInitialModels()
             End If
         Loop While game.Data.RegimeObj(game.Data.Turn).Sleep And game.Data.Turn <> startTurn
 
@@ -75,14 +80,16 @@ Partial Public Class ProcessingClass
         SetCapForUnitS()
         DoDeckCards()
         DoAutoEvents()
+        AutoMoveExecute(-1, False, True)
         SetExtraStat(r)
         SpottedAndIdentifiedUpdate(r)
         CheckForWinner()
     End Sub
 
     ''' <summary>
-    ''' Rebuilds regnr's recon and ZOC from scratch: cleared on every hex, owned hexes get the free
-    ''' recon of RuleVar(8), then every placed unit of regnr spreads its recon and ZOC around it.
+    ''' Rebuilds regnr's recon and ZOC from scratch: cleared on every hex (with MaxRecon, the recon
+    ''' seen this turn, when regnr is to move), owned hexes get the free recon of RuleVar(8) and are
+    ''' unshrouded, then every placed unit of regnr spreads its recon and ZOC around it.
     ''' </summary>
     Public Sub SetInitialReconAndZOC(ByVal regnr As Integer)
         Dim m, x, y, u As Integer
@@ -91,7 +98,11 @@ Partial Public Class ProcessingClass
                 For y = 0 To game.Data.MapObj(m).MapHeight
                     game.Data.MapObj(m).HexObj(x, y).ReconPts(regnr) = 0
                     game.Data.MapObj(m).HexObj(x, y).ZocPts(regnr) = 0
+                    If regnr = game.Data.Turn Then game.Data.MapObj(m).HexObj(x, y).MaxRecon = 0
                     If game.Data.MapObj(m).HexObj(x, y).Regime = regnr Then game.Data.MapObj(m).HexObj(x, y).ReconPts(regnr) = CInt(game.Data.RuleVar(8))
+                    With game.Data.MapObj(m).HexObj(x, y)
+                        If .Regime = regnr Then .FogObj(regnr) = 1 : .SeenBy(regnr) = 1 : .Shroude(regnr) = 1
+                    End With
                 Next
             Next
         Next

@@ -1,0 +1,140 @@
+''' <summary>
+''' The turn as ProcessingClass.EndTurn runs it: messages, auto-move, the first turn, recon and fog,
+''' movement penalties and move prediction, on the small two-regime test scenario.
+''' </summary>
+Public Class TurnTests
+    <Fact>
+    Public Sub EndTurnClearsTheMessagesOfTheRegimeWhoseTurnEnds()
+        Dim g As GameClass = NewGame()
+        g.HandyFunctionsObj.AddMessageForAll("Round report", -1, -1, "")
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(-1, g.Data.RegimeObj(0).MessCounter)
+        Assert.Equal(0, g.Data.RegimeObj(1).MessCounter)
+        ' What arrives during the other regime's turn waits for the next login.
+        g.HandyFunctionsObj.AddMessageForOne("Attacked", 0, -1, -1, "")
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(-1, g.Data.RegimeObj(1).MessCounter)
+        Assert.Equal(0, g.Data.RegimeObj(0).MessCounter)
+    End Sub
+
+    <Fact>
+    Public Sub AReportWithAnEventMessageOpens()
+        Dim g As GameClass = NewGame()
+        g.HandyFunctionsObj.AddMessageForOne("Reinforcements arrive", 0, -1, -1, "")
+        g.EditObj.FromMessage = 0
+        Dim w As New BigMessageWindowClass(g)
+        Assert.True(w.SubPartCounter > -1) ' the text and OK button
+    End Sub
+
+    <Fact>
+    Public Sub AUnitSetToAutoMoveMovesAtItsTurnStart()
+        Dim g As GameClass = NewGame()
+        Dim u As Integer = AddTroops(g, 0, 3, 0, 10)
+        g.Data.AddHistoricalUnit()
+        g.Data.UnitObj(u).Historical = g.Data.HistoricalUnitCounter
+        g.Data.UnitObj(u).autoMoveX = 3
+        g.Data.UnitObj(u).autoMoveY = 3
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(0, g.Data.UnitObj(u).X) ' not in the other regime's turn
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(3, g.Data.UnitObj(u).X)
+        Assert.Equal(3, g.Data.UnitObj(u).Y)
+    End Sub
+
+    <Fact>
+    Public Sub TheFirstTurnSetsEachRegimesViewOfTheMapAndTheInitialModels()
+        Dim g As GameClass = NewGame()
+        g.Data.SFTypeObj(0).ModelInitialForAll = True
+        g.Data.Round = 0
+        g.Data.Turn = 1
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(1, g.Data.MapObj(0).HexObj(5, 5).get_LastReg(0))
+        Assert.Equal(2, g.Data.SFTypeCounter) ' a model of type 0 for each regime
+        Assert.Equal(1, g.Data.SFTypeObj(2).ModelRegime)
+        g.ProcessingObj.EndTurn()
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(2, g.Data.SFTypeCounter) ' only on the first turn
+    End Sub
+
+    <Fact>
+    Public Sub WhatOneSideSawThisTurnIsNotSeenByTheNext()
+        Dim g As GameClass = NewGame()
+        g.Data.FOWOn = True
+        Dim u As Integer = AddTroops(g, 1, 1, 0, 10)
+        g.Data.MapObj(0).HexObj(1, 1).MaxRecon = 999 ' regime 0 ran into something there
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(0, g.HandyFunctionsObj.CanWeSeeUnit(u, 1))
+    End Sub
+
+    <Fact>
+    Public Sub TheShroudLiftsWhereTheRegimeToMoveSees()
+        Dim g As GameClass = NewGame()
+        g.Data.ShrowdOn = True
+        g.Data.SFTypeObj(0).ReconPts = 1
+        AddTroops(g, 5, 3, 1, 10)
+        g.ProcessingObj.EndTurn()
+        Dim m As MapClass = g.Data.MapObj(0)
+        Assert.Equal(1, m.HexObj(7, 7).FogObj(1)) ' its own hex
+        Assert.Equal(1, m.HexObj(3, 3).FogObj(1)) ' seen by its unit
+        Assert.Equal(0, m.HexObj(0, 3).FogObj(1)) ' out of sight
+        Assert.Equal(0, m.HexObj(7, 7).FogObj(0))
+    End Sub
+
+    <Fact>
+    Public Sub MovesPayTheAPPenaltySetAtTheTurnStart()
+        Dim g As GameClass = NewGame()
+        g.Data.RuleVar(4) = 20
+        g.Data.MapObj(0).HexObj(2, 3).Regime = -1 ' neutral land also costs the penalty
+        Dim u As Integer = AddTroops(g, 3, 3, 0, 10)
+        g.ProcessingObj.EndTurn()
+        g.ProcessingObj.EndTurn()
+        g.HandyFunctionsObj.MakeMovePrediction(u, 3, 3, 0, False)
+        Assert.Equal(10, g.EditObj.TempValue(0).Value(3, 4)) ' own hex
+        Assert.Equal(30, g.EditObj.TempValue(0).Value(2, 3))
+        Assert.Equal(30, g.EditObj.TempValue(0).Value(4, 3))
+    End Sub
+
+    <Fact>
+    Public Sub MovePredictionShowsTheFuelTheMoveBurns()
+        Dim g As GameClass = NewGame()
+        g.Data.SFTypeObj(0).FuelForMove = 2
+        g.Data.SFTypeObj(0).FuelRegimeVar = 0
+        g.Data.RegimeObj(0).RegimeSlot(0) = 1000
+        Dim u As Integer = AddTroops(g, 1, 3, 0, 10)
+        g.HandyFunctionsObj.MakeMovePrediction(u, 1, 3, 0, True)
+        Dim fuel As Integer = g.EditObj.TempValueSpecial2(0).Value(3, 3)
+        Assert.Equal(40, fuel) ' 2 per 10 AP of two steps, for 10 troops
+        g.ProcessingObj.ExecuteMovement(u, 1, 3, 0, 3, 3, 0)
+        Assert.Equal(1000 - fuel, g.Data.RegimeObj(0).RegimeSlot(0))
+    End Sub
+
+    <Fact>
+    Public Sub WithF10AnHQKeepsOutOfHostileHexes()
+        Dim g As GameClass = NewGame()
+        Dim hq As Integer = AddTroops(g, 3, 3, 0, 10)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.HandyFunctionsObj.MakeMovePrediction(hq, 3, 3, 0, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1, False, False)
+        Assert.Equal(9999, g.EditObj.TempValue(0).Value(4, 3))
+        Assert.Equal(10, g.EditObj.TempValue(0).Value(2, 3))
+        g.HandyFunctionsObj.MakeMovePrediction(hq, 3, 3, 0, True) ' the old-look map's move
+        Assert.Equal(10, g.EditObj.TempValue(0).Value(4, 3))
+    End Sub
+
+    <Fact>
+    Public Sub LandingOnAHexHandedBackRecordsItInTheFormerOwnersLastReg()
+        Dim g As GameClass = NewGame()
+        g.Data.RuleVar(840) = 1
+        g.Data.MapObj(0).HexObj(4, 3).OrigOwner = 0
+        Dim ship As Integer = AddTroops(g, 3, 3, 0, 1)
+        Dim u As Integer = AddTroops(g, 3, 3, 0, 10)
+        g.Data.MapObj(0).HexObj(3, 3).RemoveUnitFromList(u)
+        g.Data.UnitObj(u).X = -1
+        g.Data.UnitObj(u).OnBoard = ship
+        g.Data.UnitObj(ship).AddPassenger(u)
+        g.ProcessingObj.unLoadUnit(u, ship, 4, 3, 0)
+        Dim h As HexClass = g.Data.MapObj(0).HexObj(4, 3)
+        Assert.Equal(0, h.Regime)
+        Assert.Equal(1, h.get_LastReg(1))
+        Assert.Equal(-1, h.get_LastReg(0))
+    End Sub
+End Class
