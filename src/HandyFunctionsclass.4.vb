@@ -44,6 +44,7 @@ Partial Public Class HandyFunctionsclass
 
     ''' <summary>Power points (PowerPts x Qty) of the unit; noAir leaves air SFs out, withPassengers adds the units it carries.</summary>
     Public Function GetPowerPtsAbsolute(ByVal unr As Integer, ByVal noAir As Boolean, ByVal withPassengers As Boolean) As Integer
+        If unr < 0 Then Return 0
         Dim tot As Integer = CInt(SumSF(unr, Function(sf) SFT(sf).PowerPts, Function(sf) Not (noAir AndAlso IsAirSF(sf))))
         If withPassengers Then
             For i As Integer = 0 To game.Data.UnitObj(unr).TransportCounter

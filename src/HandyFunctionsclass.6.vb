@@ -126,7 +126,7 @@ Partial Public Class HandyFunctionsclass
     Public Function GetBattlegroupTemplate(ByVal regnr As Integer) As Integer
         For i As Integer = 0 To game.Data.HistoricalUnitCounter
             With game.Data.HistoricalUnitObj(i)
-                If .ModelMaster = -1 And .BattleGroup <> 0 And (.TempRegime = regnr Or .TempRegime = -1) Then Return i
+                If .ModelMaster = -1 And .BattleGroup = 1 And (.TempRegime = regnr Or .TempRegime = -1) Then Return i
             End With
         Next
         Return -1
@@ -384,17 +384,17 @@ Partial Public Class HandyFunctionsclass
     '--------------------------------------------------------------------- map clicks and markers
 
     ''' <summary>
-    ''' The unit a click on hex x,y selects: the first unit the current regime can see, or with
-    ''' nextUnit the one after the selected unit (wrapping); -1 when there is none.
+    ''' The unit a click on hex x,y selects: with newHex (the click moved to this hex) the first unit
+    ''' the current regime can see, else the one after the selected unit (wrapping); -1 when there is none.
     ''' </summary>
-    Public Function ClickOnHexGivesUnit(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal nextUnit As Boolean, ByVal button As Integer, ByVal px As Integer, ByVal py As Integer, Optional ByVal f7 As Boolean = False, Optional ByVal f8 As Boolean = False) As Integer
+    Public Function ClickOnHexGivesUnit(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal newHex As Boolean, ByVal button As Integer, ByVal px As Integer, ByVal py As Integer, Optional ByVal f7 As Boolean = False, Optional ByVal f8 As Boolean = False) As Integer
         Dim h As HexClass = game.Data.MapObj(map).HexObj(x, y)
         Dim seen As New List(Of Integer)
         For i As Integer = 0 To h.UnitCounter
             If CanWeSeeUnit(h.UnitList(i), game.Data.Turn) > 0 Then seen.Add(h.UnitList(i))
         Next
         If seen.Count = 0 Then Return -1
-        If nextUnit Then
+        If Not newHex Then
             Dim k As Integer = seen.IndexOf(game.EditObj.UnitSelected)
             If k > -1 Then Return seen((k + 1) Mod seen.Count)
         End If

@@ -33,7 +33,7 @@ Partial Public Class ScreenClass
 
     ''' <summary>
     ''' The topmost window under the point takes the click. A window laid over another (it has a
-    ''' LowerWindow) lets the click through unless it sets NoMouseClickBelow.
+    ''' LowerWindow) lets the click through unless it sets NoMouseClickBelow or its flag (it handled it).
     ''' </summary>
     Protected Function ClickWindows(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
         Dim res As New ScreenReturnClass
@@ -42,7 +42,7 @@ Partial Public Class ScreenClass
                 Dim win As WindowClass = WindowList(i)
                 Dim wret As WindowReturnClass = win.HandleMouseClick(x - WindowX(i), y - WindowY(i), b)
                 If TakeReturn(i, wret, res) Then Return res
-                If IsNothing(win.LowerWindow) Or wret.NoMouseClickBelow Then Return res
+                If IsNothing(win.LowerWindow) Or wret.NoMouseClickBelow Or wret.Flag Then Return res
             End If
         Next
         Return res

@@ -1,0 +1,90 @@
+Imports System.Reflection
+
+''' <summary>
+''' The new-look play screen's popups and the clicks around them, driven through Form1's own
+''' handlers on a small scenario (TestGame.NewGame) put into a started game.
+''' </summary>
+Public Class PopupTests
+    ''' <summary>A started form showing the play screen over the scenario g; the map's corner at 0,0.</summary>
+    Private Shared Function PlayShown(ByVal t As GameClass) As Form1
+        Dim f As Form1 = ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        g.Data = t.Data
+        g.Data.RuleVar(839) = 1
+        f.Screeny = New PlayScreenClass2(g, f)
+        g.CornerX = 0
+        g.CornerY = 0
+        Return f
+    End Function
+
+    ''' <summary>The screen position of hex x, y on the play screen's map (zoom 0, corner 0,0).</summary>
+    Private Shared Function HexAt(ByVal x As Integer, ByVal y As Integer) As Point
+        Return New Point(x * 53 + 26, y * 48 + (x Mod 2) * 24 + 24)
+    End Function
+
+    Private Shared Function Field(ByVal o As Object, ByVal name As String) As Integer
+        Return CInt(o.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(o))
+    End Function
+
+    ''' <summary>The screen position of the middle of window win's sub-part with handle id.</summary>
+    Private Shared Function PartAt(ByVal s As ScreenClass, ByVal win As WindowClass, ByVal id As Integer) As Point
+        Dim w As Integer = Array.IndexOf(s.WindowList, win), p As Integer = win.SubpartNr(id)
+        Return New Point(s.WindowX(w) + win.SubPartX(p) + win.SubPartW(p) \ 2, s.WindowY(w) + win.SubPartY(p) + win.SubPartH(p) \ 2)
+    End Function
+
+    Private Shared Sub ClickAt(ByVal f As Form1, ByVal p As Point)
+        ScreenTests.Click(f, p.X, p.Y)
+    End Sub
+
+    <Fact>
+    Public Sub ClicksOnAHexWithTwoUnitsSelectEachInTurnAndASideBarClickKeepsTheSelection()
+        Dim t As GameClass = NewGame(40, 30) ' the side bar lies over hexes
+        Dim a As Integer = AddTroops(t, 2, 2, 0, 10)
+        Dim b As Integer = AddTroops(t, 2, 2, 0, 10)
+        Dim f As Form1 = PlayShown(t)
+        Dim g As GameClass = DrawMod.TGame
+        ClickAt(f, HexAt(2, 2))
+        Assert.Equal(a, g.EditObj.UnitSelected)
+        ClickAt(f, HexAt(2, 2))
+        Assert.Equal(b, g.EditObj.UnitSelected)
+        ClickAt(f, HexAt(2, 2))
+        Assert.Equal(a, g.EditObj.UnitSelected)
+        ' A section of the side bar opens; the map underneath does not take the click.
+        Dim side As RightSideBar = CType(f.Screeny.GetWindow(GetType(RightSideBar)), RightSideBar)
+        ClickAt(f, New Point(g.ScreenWidth - 320 - 3 * 84 + 40, 15)) ' Hex
+        Dim was As Boolean = g.EditObj.Dc4_RightWindow_Expand1
+        ClickAt(f, PartAt(f.Screeny, side, Field(side, "expand1id")))
+        Assert.NotEqual(was, g.EditObj.Dc4_RightWindow_Expand1)
+        Assert.Equal(a, g.EditObj.UnitSelected)
+    End Sub
+
+    <Fact>
+    Public Sub BattlegroupTransferMakesANewGroupHoldingTheMovedTroops()
+        Dim g As GameClass = NewGame()
+        Dim a As Integer = AddTroops(g, 2, 2, 0, 10)
+        g.Data.SFTypeObj(0).PowerPts = 1
+        g.Data.RuleVar(477) = 100 ' a group's most power
+        g.Data.AddHistoricalUnit() ' the battlegroup template
+        g.Data.HistoricalUnitObj(0).Name = "Battlegroup"
+        g.Data.HistoricalUnitObj(0).BattleGroup = 1
+        g.Data.AddHistoricalUnit() ' the unit's own formation
+        g.Data.HistoricalUnitObj(1).Name = "1st Division"
+        g.Data.HistoricalUnitObj(1).TempRegime = 0
+        g.Data.UnitObj(a).Historical = 1
+        g.EditObj.UnitSelected = a
+        g.SelectX = 2
+        g.SelectY = 2
+        Dim w As New BattlegroupWindowClass(g)
+        Dim m As Integer = Array.IndexOf(w.MouseData2, -2)
+        w.HandleMouseClick(w.MouseRect(m).X + 5, w.MouseRect(m).Y + 5, 1) ' New Battlegroup
+        Dim s As Integer = w.SubpartNr(CType(w.GetType().GetField("SlidersId", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(w), Integer())(0))
+        w.HandleMouseClick(w.SubPartX(s) + w.SubPartW(s) - 2, w.SubPartY(s) + 30, 1) ' all of the troops
+        Dim p As Integer = w.SubpartNr(Field(w, "transferid"))
+        w.HandleMouseClick(w.SubPartX(p) + 10, w.SubPartY(p) + 10, 1)
+        Dim u As UnitClass = g.Data.UnitObj(g.Data.UnitCounter)
+        Assert.True(g.HandyFunctionsObj.CheckIsBattlegroup(g.Data.UnitCounter))
+        Assert.DoesNotContain("1st Division", u.Name)
+        Assert.Equal(0, u.SFCount)
+        Assert.Equal(10, g.Data.SFObj(u.SFList(0)).Qty)
+    End Sub
+End Class
