@@ -87,4 +87,113 @@ Public Class PopupTests
         Assert.Equal(0, u.SFCount)
         Assert.Equal(10, g.Data.SFObj(u.SFList(0)).Qty)
     End Sub
+
+    ''' <summary>Selects the unit at x, y, shows the side bar's unit view and clicks its button in the field named button.</summary>
+    Private Shared Sub SideBarButton(ByVal f As Form1, ByVal x As Integer, ByVal y As Integer, ByVal button As String)
+        Dim g As GameClass = DrawMod.TGame
+        ClickAt(f, HexAt(x, y))
+        ClickAt(f, New Point(g.ScreenWidth - 320 - 4 * 84 + 40, 15)) ' Unit
+        Dim side As RightSideBar = CType(f.Screeny.GetWindow(GetType(RightSideBar)), RightSideBar)
+        ClickAt(f, PartAt(f.Screeny, side, Field(side, button)))
+    End Sub
+
+    ''' <summary>The popup's window (the popup screen shown), checked to be a PopupOrderWindowClass.</summary>
+    Private Shared Function Popup(ByVal f As Form1) As PopupOrderWindowClass
+        Assert.IsType(Of MessagePopUpScreenClass2)(f.Screeny)
+        Return Assert.IsType(Of PopupOrderWindowClass)(f.Screeny.WindowList(0))
+    End Function
+
+    ''' <summary>Clicks the k-th choice of the popup shown.</summary>
+    Private Shared Sub ClickRow(ByVal f As Form1, ByVal k As Integer)
+        Dim w As PopupOrderWindowClass = Popup(f)
+        Dim rows As List(Of Integer) = CType(w.GetType().GetField("RowId", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(w), List(Of Integer))
+        ClickAt(f, PartAt(f.Screeny, w, rows(k)))
+    End Sub
+
+    Private Shared Sub CloseButton(ByVal f As Form1)
+        Dim w As PopupOrderWindowClass = Popup(f)
+        ClickAt(f, PartAt(f.Screeny, w, Field(w, "CloseId")))
+    End Sub
+
+    <Fact>
+    Public Sub TransportPopupLoadsAUnitOnTheCarrier()
+        Dim t As GameClass = NewGame()
+        t.Data.RuleVar(474) = 1 ' transport on
+        t.Data.SFTypeObj(0).Theater = 2 ' air troops that carry
+        t.Data.SFTypeObj(0).CarryCap = 100
+        Dim carrier As Integer = AddTroops(t, 2, 2, 0, 1)
+        Dim p As Integer = AddTroops(t, 2, 2, 0, 10)
+        Dim f As Form1 = PlayShown(t)
+        SideBarButton(f, 2, 2, "TransportButtonId")
+        ClickRow(f, 0) ' Load Unit 1
+        Assert.Equal(carrier, DrawMod.TGame.Data.UnitObj(p).OnBoard)
+        Assert.Equal(-1, DrawMod.TGame.Data.UnitObj(p).X)
+        CloseButton(f)
+        Assert.IsType(Of PlayScreenClass2)(f.Screeny)
+    End Sub
+
+    <Fact>
+    Public Sub HqPopupPutsTheUnitUnderTheChosenHq()
+        Dim t As GameClass = NewGame()
+        Dim a As Integer = AddTroops(t, 2, 2, 0, 10)
+        Dim hq As Integer = AddTroops(t, 1, 1, 0, 10)
+        t.Data.UnitObj(hq).IsHQ = True
+        Dim f As Form1 = PlayShown(t)
+        SideBarButton(f, 2, 2, "HqUnitButtonId")
+        ClickRow(f, 0)
+        Assert.Equal(hq, DrawMod.TGame.Data.UnitObj(a).HQ)
+    End Sub
+
+    <Fact>
+    Public Sub AutoMovePopupSetsTheDestinationPickedOnItsMap()
+        Dim t As GameClass = NewGame()
+        t.Data.RuleVar(83) = 1 ' auto-move on
+        Dim a As Integer = AddTroops(t, 2, 2, 0, 10)
+        Dim f As Form1 = PlayShown(t)
+        SideBarButton(f, 2, 2, "autoMoveButtonId")
+        Dim w As PopupOrderWindowClass = Popup(f)
+        Dim m As Point = PartAt(f.Screeny, w, Field(w, "MapId"))
+        Dim hx As Point = HexAt(3, 1)
+        ClickAt(f, New Point(m.X - 220 + hx.X, m.Y - 280 + hx.Y)) ' the map's hex 3,1
+        ClickRow(f, 0) ' Move to 3,1
+        Assert.Equal(3, DrawMod.TGame.Data.UnitObj(a).autoMoveX)
+        Assert.Equal(1, DrawMod.TGame.Data.UnitObj(a).autoMoveY)
+    End Sub
+
+    <Fact>
+    Public Sub CombatDetailOpensOverTheEndedBattleAndGoesBackWithoutFightingAgain()
+        Dim t As GameClass = NewGame()
+        Dim a As Integer = AddTroops(t, 3, 3, 0, 10)
+        AddTroops(t, 4, 3, 1, 2)
+        Dim f As Form1 = PlayShown(t)
+        Dim g As GameClass = DrawMod.TGame
+        ' The attack as the attack popup leaves it, its start time passed.
+        g.EditObj.TempUnitList = New UnitList
+        g.EditObj.TempUnitList.add(a)
+        g.EditObj.OrderType = 2
+        g.EditObj.TargetX = 4
+        g.EditObj.TargetY = 3
+        g.EditObj.TargetMap = 0
+        g.EditObj.BattleTimerActive = True
+        g.EditObj.BattleTimer = Date.Now.AddSeconds(-1)
+        Tick(f)
+        Dim w As CombatResultWindowClass2 = Assert.IsType(Of CombatResultWindowClass2)(f.Screeny.WindowList(0))
+        For i As Integer = 1 To 50
+            If g.TempCombat.BattleEnded > 0 Then Exit For
+            ClickAt(f, PartAt(f.Screeny, w, Field(w, "roundId")))
+        Next
+        Dim battle As CombatClass = g.TempCombat
+        ClickAt(f, PartAt(f.Screeny, w, Field(w, "detailid")))
+        Popup(f)
+        Tick(f)
+        Popup(f)
+        Assert.False(g.EditObj.BattleTimerActive)
+        CloseButton(f) ' Back
+        Assert.IsType(Of CombatResultWindowClass2)(f.Screeny.WindowList(0))
+        Assert.Same(battle, g.TempCombat)
+    End Sub
+
+    Private Shared Sub Tick(ByVal f As Form1)
+        GetType(Form1).GetMethod("Timer1_Tick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {f, EventArgs.Empty})
+    End Sub
 End Class
