@@ -196,4 +196,35 @@ Public Class PopupTests
     Private Shared Sub Tick(ByVal f As Form1)
         GetType(Form1).GetMethod("Timer1_Tick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {f, EventArgs.Empty})
     End Sub
+
+    <Fact>
+    Public Sub BlowBridgePopupAsksForConfirmationThenTheBridgeIsGoneAndTheResultShows()
+        Dim t As GameClass = NewGame()
+        Dim a As Integer = AddTroops(t, 2, 2, 0, 10)
+        t.Data.SFTypeObj(0).BlowBridgePts = 10
+        t.Data.RuleVar(7) = 0 ' a bridge with no defence
+        Dim n As Coordinate = t.HandyFunctionsObj.HexNeighbour(2, 2, 0, 1)
+        t.Data.MapObj(0).HexObj(2, 2).RiverType(0) = 0
+        t.Data.MapObj(0).HexObj(2, 2).Bridge(0) = True
+        t.Data.MapObj(0).HexObj(n.x, n.y).RiverType(3) = 0
+        t.Data.MapObj(0).HexObj(n.x, n.y).Bridge(3) = True
+        Dim f As Form1 = PlayShown(t)
+        SideBarButton(f, 2, 2, "BlowBridgeButtonId")
+        Dim answered As Boolean = False
+        Dim ok As New Timer With {.Interval = 50}
+        AddHandler ok.Tick, Sub()
+                                For Each frm As Form In Application.OpenForms
+                                    If TypeOf frm Is Form3 Then answered = True : frm.DialogResult = DialogResult.OK : Exit For
+                                Next
+                            End Sub
+        ok.Start()
+        ClickRow(f, 0) ' the bridge to n
+        ok.Stop()
+        Assert.True(answered)
+        Assert.False(DrawMod.TGame.Data.MapObj(0).HexObj(2, 2).Bridge(0))
+        Assert.False(DrawMod.TGame.Data.MapObj(0).HexObj(n.x, n.y).Bridge(3))
+        Tick(f) ' the side bar takes up the outcome
+        Assert.Equal(5, DrawMod.TGame.EditObj.PopupValue)
+        Popup(f)
+    End Sub
 End Class
