@@ -4,8 +4,9 @@
 ''' 7 combat (CombatResultWindowClass2), 10 question (FlexMessageWindowClass), 22 attack
 ''' (CombatSelectWindowClass), 27 battlegroup (BattlegroupWindowClass), 40 PBEM++ registration
 ''' (RegisterPopup), 41 credits, 42 message (ATFlexMessageWindowClass), 43 ranged-attack firers
-''' (ArtSelectWindowClass); 5 bridge/road result, 8 combat detail, 26 transport, 31 HQ change, 32 blow
-''' bridge, 33 build road or bridge and 35 auto-move (PopupOrderWindowClass); 15 runs EditObj.ServerCommand on a worker thread and shows its progress,
+''' (ArtSelectWindowClass); 2 card, 3 unit for a card, 4 officer, 5 bridge/road result, 6 troop type,
+''' 8 combat detail, 14 back to research, 26 transport, 30 attackers on the map, 31 HQ change, 32
+''' blow bridge, 33 build road or bridge and 35 auto-move (PopupOrderWindowClass); 15 runs EditObj.ServerCommand on a worker thread and shows its progress,
 ''' 21 shows EditObj.UDSpopupText. A value with no window closes again on the first tick.
 ''' </summary>
 Public Class MessagePopUpScreenClass
@@ -31,7 +32,7 @@ Public Class MessagePopUpScreenClass
             Case 41 : AddCentered(New ATCreditsInfoWindowClass(tgame), 880, 680)
             Case 42 : AddCentered(New ATFlexMessageWindowClass(tgame), 800, 200)
             Case 43 : AddCentered(New ArtSelectWindowClass(tgame), 680, 380)
-            Case 5, 8, 26, 31, 32, 33, 35 : AddCentered(New PopupOrderWindowClass(tgame, EditObj.PopupValue, tformref), PopupOrderWindowClass.W, PopupOrderWindowClass.H)
+            Case 2 To 6, 8, 14, 26, 30 To 33, 35 : AddCentered(New PopupOrderWindowClass(tgame, EditObj.PopupValue, tformref), PopupOrderWindowClass.W, PopupOrderWindowClass.H)
             Case 15
                 EditObj.ServerOrderCancel = False
                 EditObj.ServerExactErrorCode = 0

@@ -4,7 +4,8 @@
 ''' choice carries out its order through ProcessingClass and either closes the popup or shows
 ''' what came of it. Where the order needs a hex, a map on the left picks it (game.SelectX/Y,
 ''' put back on closing). Close and Esc leave without an order; the combat detail (8) goes back to
-''' the combat window (7) instead, so the battle is not fought again.
+''' the combat window (7) instead, so the battle is not fought again, and the choice of attackers
+''' (30) back to the attack (22).
 ''' </summary>
 Public Class PopupOrderWindowClass
     Inherits WindowClass
@@ -23,6 +24,9 @@ Public Class PopupOrderWindowClass
     ''' <summary>What the chosen order answered; once set, only it and Close are shown.</summary>
     Dim Outcome As String
     Dim tSelectX, tSelectY, tCornerX, tCornerY As Integer
+    ''' <summary>The popup the chosen order goes on to (-1: none, the popup closes).</summary>
+    Dim NextPopup As Integer = -1
+    Dim Picture As Bitmap
     Dim FormRef As Form1
 
     Public Sub New(ByRef tGame As GameClass, ByVal tKind As Integer, ByVal tformref As Form1)
@@ -32,7 +36,7 @@ Public Class PopupOrderWindowClass
         Unr = game.EditObj.UnitSelected
         tSelectX = game.SelectX : tSelectY = game.SelectY
         tCornerX = game.CornerX : tCornerY = game.CornerY
-        UsesMap = (Kind = 26 Or Kind = 35) And Unr > -1
+        UsesMap = (Kind = 26 Or Kind = 35 Or Kind = 30) And Unr > -1
         If UsesMap Then
             game.CornerX = Math.Max(0, game.Data.UnitObj(Unr).X - 4)
             game.CornerY = Math.Max(0, game.Data.UnitObj(Unr).Y - 4)
@@ -40,7 +44,7 @@ Public Class PopupOrderWindowClass
         View()
     End Sub
 
-    ''' <summary>Adds a choice: its button shows text, and action carries it out (Nothing: close).</summary>
+    ''' <summary>Adds a choice: its button shows text, and action carries it out (answering Nothing: close; "": stay).</summary>
     Sub AddRow(ByVal text As String, ByVal action As Func(Of String))
         RowText.Add(text)
         RowAction.Add(action)
@@ -138,6 +142,57 @@ Public Class PopupOrderWindowClass
                     If n.onmap AndAlso game.EditObj.TempValue(u.Map).Value(n.x, n.y) = 0 Then AddRow("Toward " & n.x & "," & n.y, Function() Confirm(36, u.X, u.Y, u.Map, n))
                 Next
                 game.HandyFunctionsObj.RedimTempValue(9999)
+            Case 2
+                Dim card As Integer = game.EditObj.HandCard
+                Title = d.ActionCardObj(card).Title
+                Picture = game.CustomBitmapObj.DrawActionCard(card)
+                Lines.Add("Cost: " & d.ActionCardObj(card).PPCost & " PP (you have " & d.RegimeObj(d.Turn).ResPts & ")")
+                If d.RegimeObj(d.Turn).ResPts >= d.ActionCardObj(card).PPCost Then AddRow("Play the card", AddressOf PlayHandCard)
+            Case 3
+                Title = "Pick the unit the card is played on"
+                For i As Integer = 0 To d.UnitCounter
+                    Dim target As Integer = i
+                    If d.UnitObj(i).TempUnitSelectable And d.UnitObj(i).X > -1 Then AddRow(d.UnitObj(i).Name & " at " & d.UnitObj(i).X & "," & d.UnitObj(i).Y, Function() PlayOnUnit(target))
+                Next
+            Case 4
+                Dim his As Integer = d.UnitObj(Unr).Historical
+                Title = d.UnitObj(Unr).Name
+                If his > -1 Then
+                    With d.HistoricalUnitObj(his)
+                        If .CommanderName <> "" Then Lines.Add("Commander: " & .CommanderName)
+                        Lines.Add("Experience " & .Xp & ", combat " & .CombatMod & ", morale " & .MoraleMod & ", staff " & .StaffSize)
+                        For i As Integer = 0 To .HandCardCounter
+                            Dim card As Integer = .HandCard(i)
+                            AddRow(d.ActionCardObj(card).Title, Function()
+                                                                     game.EditObj.HandCard = card
+                                                                     NextPopup = 2
+                                                                     Return Nothing
+                                                                 End Function)
+                        Next
+                    End With
+                End If
+            Case 6
+                Dim t As SFTypeClass = d.SFTypeObj(d.SFObj(d.UnitObj(Unr).SFList(Math.Max(0, game.EditObj.SFSelected))).Type)
+                Title = t.Name
+                For Each s As String In t.Description.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)
+                    Do While s.Length > 110
+                        Dim cut As Integer = s.LastIndexOf(" "c, 110)
+                        If cut < 1 Then cut = 110
+                        Lines.Add(s.Substring(0, cut))
+                        s = s.Substring(cut).TrimStart()
+                    Loop
+                    Lines.Add(s)
+                Next
+            Case 14
+                Title = "Research"
+                Lines.Add("Back to research.")
+            Case 30
+                Title = "Pick the units that attack"
+                Lines.Add("Click a unit, or its hex on the map.")
+                For i As Integer = 0 To d.UnitCounter
+                    Dim a As Integer = i
+                    If d.UnitObj(i).TempUnitSelectable Then AddRow(If(game.EditObj.TempUnitList.CheckIfPresent(a), "Leave out ", "Attack with ") & d.UnitObj(a).Name, Function() ToggleAttacker(a))
+                Next
             Case 5
                 Title = "Result"
                 Dim win As WindowClass = game.EditObj.form3windowClass
@@ -150,6 +205,64 @@ Public Class PopupOrderWindowClass
     Function Result(ByVal r As OrderResult, ByVal ok As String) As String
         If r.OK Then Return ok
         Return If(r.ErrorString = "", "Not possible.", r.ErrorString)
+    End Function
+
+    ''' <summary>
+    ''' Plays the officer's card (EditObj.HandCard) of Unr: a card for a hex or a unit first runs
+    ''' its pre-event and goes on to the hex (1) or unit (3) choice; any other is played at once.
+    ''' </summary>
+    Function PlayHandCard() As String
+        Dim card As Integer = game.EditObj.HandCard
+        Dim c As ActionCardClass = game.Data.ActionCardObj(card)
+        If c.AreaSlot > -1 Then
+            game.ProcessingObj.PlayCardPreEvent(card)
+            game.EditObj.AreaSlot = c.AreaSlot
+            game.EditObj.AreaValue = c.AreaValue
+            NextPopup = 1
+        ElseIf c.UnitSelect Then
+            game.ProcessingObj.PlayCardPreEvent(card)
+            NextPopup = 3
+        Else
+            Dim mess As Integer = game.Data.RegimeObj(game.Data.Turn).MessCounter
+            game.ProcessingObj.PlayCardByUnit(Unr, card)
+            game.EditObj.HandCard = -1
+            MessagesPopup(mess)
+        End If
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Plays the card waiting for a unit on target: an officer's card (HandCard) through
+    ''' PlayCardByUnit, else the card of DoCardSlot as MapSelectWindowClass plays it.
+    ''' </summary>
+    Function PlayOnUnit(ByVal target As Integer) As String
+        Dim mess As Integer = game.Data.RegimeObj(game.Data.Turn).MessCounter
+        game.EditObj.UnitSelected = target
+        If game.EditObj.HandCard > -1 Then
+            game.ProcessingObj.PlayCardByUnit(Unr, game.EditObj.HandCard)
+        ElseIf game.EditObj.OrderType = 23 Or game.EditObj.AreaMap = -1 Then
+            game.ProcessingObj.PlayCard(game.Data.Turn, game.EditObj.DoCardSlot, False)
+        Else
+            game.ProcessingObj.PlayCard(game.EditObj.DoCardSlot)
+        End If
+        game.EditObj.HandCard = -1
+        game.EditObj.DoCardSlot = -1
+        MessagesPopup(mess)
+        Return Nothing
+    End Function
+
+    ''' <summary>Messages the card added (beyond count mess) are shown next (popup 0).</summary>
+    Sub MessagesPopup(ByVal mess As Integer)
+        If game.Data.RegimeObj(game.Data.Turn).MessCounter > mess Then
+            game.EditObj.FromMessage = game.Data.RegimeObj(game.Data.Turn).MessCounter
+            NextPopup = 0
+        End If
+    End Sub
+
+    ''' <summary>Puts unit a in the attack (EditObj.TempUnitList) or takes it out.</summary>
+    Function ToggleAttacker(ByVal a As Integer) As String
+        If game.EditObj.TempUnitList.CheckIfPresent(a) Then game.EditObj.TempUnitList.remove(a) Else game.EditObj.TempUnitList.add(a)
+        Return ""
     End Function
 
     ''' <summary>
@@ -185,6 +298,7 @@ Public Class PopupOrderWindowClass
             DrawMod.DrawTextColouredBradatro(g, s, game.BradatroFont5, x, y, Color.LightGray, False)
             y += 18
         Next
+        If Not IsNothing(Picture) Then DrawMod.DrawScaled(g, Picture, W - 300, 50, 267, 400)
         g.Dispose()
         y += 10
         For i As Integer = 0 To RowText.Count - 1
@@ -193,7 +307,7 @@ Public Class PopupOrderWindowClass
             y += 34
         Next
         If UsesMap And IsNothing(Outcome) Then MapId = AddSubPart(New MapPartClass(440, 560, game), 20, 50, 440, 560)
-        CloseId = AddSubPart(New TextButtonPartClass(If(Kind = 8, "Back", "Close"), 150, "", OwnBitmap, W - 170, H - 55, False, False, 35, 13), W - 170, H - 55, 150, 35, 1)
+        CloseId = AddSubPart(New TextButtonPartClass(If(Kind = 8 Or Kind = 30, "Back", "Close"), 150, "", OwnBitmap, W - 170, H - 55, False, False, 35, 13), W - 170, H - 55, 150, 35, 1)
     End Sub
 
     ''' <summary>Closes the popup (the combat detail goes back to the combat window), the selection put back.</summary>
@@ -203,8 +317,10 @@ Public Class PopupOrderWindowClass
             game.SelectX = tSelectX : game.SelectY = tSelectY
             game.CornerX = tCornerX : game.CornerY = tCornerY
         End If
-        If Kind = 8 Then
-            game.EditObj.PopupValue = 7
+        If Kind = 8 Then NextPopup = 7
+        If Kind = 30 Then NextPopup = 22
+        If NextPopup > -1 Then
+            game.EditObj.PopupValue = NextPopup
             r.AddCommand(5, 14)
         Else
             r.AddCommand(6, 0)
@@ -221,6 +337,12 @@ Public Class PopupOrderWindowClass
                 If SubPartID(i) = MapId Then
                     Dim c As Coordinate = SubPartList(i).ClickMap(x - SubPartX(i), y - SubPartY(i))
                     If c.onmap Then game.SelectX = c.x : game.SelectY = c.y
+                    If c.onmap And Kind = 30 Then
+                        Dim h As HexClass = game.Data.MapObj(c.map).HexObj(c.x, c.y)
+                        For u As Integer = 0 To h.UnitCounter
+                            If game.Data.UnitObj(h.UnitList(u)).TempUnitSelectable Then ToggleAttacker(h.UnitList(u))
+                        Next
+                    End If
                     View()
                     r.SetFlag(True)
                     Return r
@@ -229,6 +351,7 @@ Public Class PopupOrderWindowClass
                 If k > -1 Then
                     Outcome = RowAction(k)()
                     If IsNothing(Outcome) Then Return CloseReturn()
+                    If Outcome = "" Then Outcome = Nothing
                     If UsesMap Then game.SelectX = tSelectX : game.SelectY = tSelectY
                     View()
                     r.SetFlag(True)

@@ -227,4 +227,62 @@ Public Class PopupTests
         Assert.Equal(5, DrawMod.TGame.EditObj.PopupValue)
         Popup(f)
     End Sub
+
+    ''' <summary>An officer (the HQ at 2,2) holding card 0 in hand, which costs 5 of the regime's 20 PP.</summary>
+    Private Shared Function OfficerWithACard() As GameClass
+        Dim t As GameClass = NewGame()
+        Dim hq As Integer = AddTroops(t, 2, 2, 0, 10)
+        t.Data.UnitObj(hq).IsHQ = True
+        t.Data.AddHistoricalUnit()
+        t.Data.UnitObj(hq).Historical = 0
+        t.Data.HistoricalUnitObj(0).CommanderName = "Officer"
+        t.Data.AddActionCard()
+        t.Data.ActionCardObj(0).PPCost = 5
+        t.Data.HistoricalUnitObj(0).HandCardCounter = 0
+        t.Data.HistoricalUnitObj(0).HandCard(0) = 0
+        t.Data.RegimeObj(0).ResPts = 20
+        Return t
+    End Function
+
+    <Fact>
+    Public Sub OfficerPopupShowsTheHandAndACardPlayedFromItIsPaidAndLeavesTheHand()
+        Dim f As Form1 = PlayShown(OfficerWithACard())
+        Dim g As GameClass = DrawMod.TGame
+        ClickAt(f, HexAt(2, 2))
+        ClickAt(f, New Point(g.ScreenWidth - 320 - 5 * 84 + 40, 15)) ' Officer
+        Dim side As RightSideBar = CType(f.Screeny.GetWindow(GetType(RightSideBar)), RightSideBar)
+        Dim m As Integer = Array.IndexOf(side.MouseData, 50) ' the portrait
+        Dim w As Integer = Array.IndexOf(f.Screeny.WindowList, side)
+        ClickAt(f, New Point(f.Screeny.WindowX(w) + side.MouseRect(m).X + 5, f.Screeny.WindowY(w) + side.MouseRect(m).Y + 5))
+        Assert.Equal(4, g.EditObj.PopupValue)
+        ClickRow(f, 0) ' the card
+        Assert.Equal(2, g.EditObj.PopupValue)
+        ClickRow(f, 0) ' Play the card
+        Assert.IsType(Of PlayScreenClass2)(f.Screeny)
+        Assert.Equal(15, g.Data.RegimeObj(0).ResPts)
+        Assert.Equal(-1, g.Data.HistoricalUnitObj(0).HandCardCounter)
+    End Sub
+
+    <Fact>
+    Public Sub UnitCardPopupListsTheMarkedUnitsAndPlaysTheCardOnTheOnePicked()
+        Dim t As GameClass = OfficerWithACard()
+        t.Data.ActionCardObj(0).UnitSelect = True
+        Dim other As Integer = AddTroops(t, 1, 1, 0, 10)
+        AddTroops(t, 1, 2, 0, 10) ' not marked
+        Dim f As Form1 = PlayShown(t)
+        Dim g As GameClass = DrawMod.TGame
+        ' As the card's pre-event leaves it: one unit marked, the card waiting in HandCard.
+        g.Data.UnitObj(other).TempUnitSelectable = True
+        g.EditObj.UnitSelected = 0
+        g.EditObj.HandCard = 0
+        g.EditObj.PopupValue = 3
+        f.StoredScreeny = f.Screeny
+        f.Screeny = New MessagePopUpScreenClass2(g, f)
+        Dim w As PopupOrderWindowClass = Popup(f)
+        Assert.Single(CType(w.GetType().GetField("RowId", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(w), List(Of Integer)))
+        ClickRow(f, 0)
+        Assert.Equal(other, g.EditObj.UnitSelected)
+        Assert.Equal(15, g.Data.RegimeObj(0).ResPts)
+        Assert.Equal(-1, g.Data.HistoricalUnitObj(0).HandCardCounter)
+    End Sub
 End Class
