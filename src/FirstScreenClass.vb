@@ -164,6 +164,7 @@ Public Class FirstScreenClass
         Dim d As Integer = RowData(i)
         Select Case Kinds(i)
             Case "QUIT"
+                res.flag = False
                 FormRef.Close()
             Case "CREDITS", "REGISTER"
                 PopUp(If(Kinds(i) = "CREDITS", 41, 40), res)
