@@ -13,4 +13,10 @@ Public Class MainEditScreenClass
         WindowCommand(4, 94)
         Wmiddle = AddWindow(New MapWindowClass(tgame, 50, 0, -2), 0, 50, ScreenWidth, ScreenHeight - 50)
     End Sub
+
+    ''' <summary>While the map fills the middle (no panel marked), the bar's map refresh (4/12) is for it.</summary>
+    Protected Overrides Sub WindowCommand(ByVal type As Integer, ByVal data As Integer)
+        If type = 4 And data = 12 And EditObj.SimpleEditWindow = 0 Then RefreshWindow(Wmiddle) : Exit Sub
+        MyBase.WindowCommand(type, data)
+    End Sub
 End Class

@@ -14,4 +14,20 @@ Public Class EventsAndScreensTests
         ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (rows - 1) + 16) ' QUIT
         Assert.True(f.IsDisposed)
     End Sub
+
+    <Fact>
+    Public Sub OldEditorGridButtonRepaintsTheMapInTheMiddle()
+        Dim f As Form1 = ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        g.Data.LoadGame = "scenarios/Small Front.dc4"
+        g.HandyFunctionsObj.LoadGameNow()
+        Dim s As New MainEditScreenClass(g, f)
+        Dim map As SubPartClass = Array.Find(s.GetWindow(GetType(MapWindowClass)).SubPartList, Function(p) TypeOf p Is MapPartClass)
+        s.Paint()
+        map.OwnBitmap.SetPixel(200, 200, Color.White) ' a mark the map's repaint covers
+        s.HandleMouseClick(10 + 7 * 104 + 50, 25, 1) ' Grid
+        Dim after As Color = s.Paint().GetPixel(200, 250)
+        s.HandleMouseClick(10 + 7 * 104 + 50, 25, 1) ' Grid back as it was
+        Assert.NotEqual(Color.White.ToArgb(), after.ToArgb())
+    End Sub
 End Class
