@@ -5,6 +5,17 @@ Imports System.Reflection
 ''' dialogs the play and editor screens open, and quitting from the main menu.
 ''' </summary>
 Public Class EventsAndScreensTests
+    ''' <summary>The main menu with the setup of scenarios/name opened from its row.</summary>
+    Private Shared Function SetupOf(ByVal name As String) As Form1
+        Dim f As Form1 = ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        Dim files() As String = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4")
+        Dim row As Integer = Array.IndexOf(files, IO.Path.Combine(g.AppPath & "scenarios", name))
+        Dim rows As Integer = files.Length + 4
+        ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * row + 16)
+        Return f
+    End Function
+
     <Fact>
     Public Sub QuitOnTheMainMenuClosesTheFormWithoutRepaintingIt()
         Dim f As Form1 = ScreenTests.Started()
@@ -29,5 +40,13 @@ Public Class EventsAndScreensTests
         Dim after As Color = s.Paint().GetPixel(200, 250)
         s.HandleMouseClick(10 + 7 * 104 + 50, 25, 1) ' Grid back as it was
         Assert.NotEqual(Color.White.ToArgb(), after.ToArgb())
+    End Sub
+
+    <Fact>
+    Public Sub ShippedScenarioOpensTheSimpleEditorFromItsSetup()
+        Dim f As Form1 = SetupOf("Small Front.dc4")
+        Dim g As GameClass = DrawMod.TGame
+        ScreenTests.Click(f, (g.ScreenWidth - 1024) \ 2 + 310, (g.ScreenHeight - 768) \ 2 + 735) ' SIMPLE EDITOR
+        Assert.IsType(Of SimpleEditScreenClass)(f.Screeny)
     End Sub
 End Class

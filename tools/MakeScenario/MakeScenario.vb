@@ -4,7 +4,7 @@
 ''' plains, forest and hills split between Blue (human, west) and Red (AI, east) at war, a town on
 ''' each side as supply source that produces infantry for the side's HQ, three units a side of
 ''' infantry and tanks under that HQ, and an event that gives Blue a message when it logs in to
-''' round 2. The game offers it from scenarios/ in its main menu.
+''' round 2. The game offers it from scenarios/ in its main menu, with its simple editor.
 ''' Regenerate: MONO_IOMAP=all xvfb-run -a mono bin/Debug/net48/MakeScenario.exe "../../src/scenarios/Small Front.dc4"
 ''' </summary>
 Module MakeScenario
@@ -121,6 +121,8 @@ Module MakeScenario
 
         ' Units move by left/right clicks on the new-look map.
         d.RuleVar(701) = 1
+        ' The main menu's SIMPLE EDITOR is open for it.
+        d.SimpleEditor = True
         ' Round 0: not started yet; the editor can still change it, and START opens round 1.
         d.Round = 0
         d.Turn = 0
