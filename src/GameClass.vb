@@ -117,6 +117,10 @@ Public Class GameClass
     Public Sub New()
         DrawMod.TGame = Me
         AppPath_SAVEGAMES = AppPath & "savegames/"
+        ' The folders the game writes into (PDF reports, logs, saves, scenarios) exist from the start.
+        For Each folder As String In {"documentation", "logs", "savegames", "scenarios"}
+            IO.Directory.CreateDirectory(AppPath & folder)
+        Next
         EditObj = New EditClass(AppPath & "editobj.txt")
         LoadFonts()
         LoadSystemGraphics()

@@ -49,4 +49,15 @@ Public Class EventsAndScreensTests
         ScreenTests.Click(f, (g.ScreenWidth - 1024) \ 2 + 310, (g.ScreenHeight - 768) \ 2 + 735) ' SIMPLE EDITOR
         Assert.IsType(Of SimpleEditScreenClass)(f.Screeny)
     End Sub
+
+    <Fact>
+    Public Sub PdfEventWritesIntoTheDocumentationFolderOfAFreshCopy()
+        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "/documentation"
+        If IO.Directory.Exists(dir) Then IO.Directory.Delete(dir, True)
+        ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        Assert.True(IO.Directory.Exists(dir)) ' else the event would stop on its failure message
+        g.EventRelatedObj.DoExec(0, 257, "", "freshcopy", "Report", "0", "")
+        Assert.True(IO.File.Exists(dir & "/freshcopy.pdf"))
+    End Sub
 End Class
