@@ -1445,6 +1445,36 @@ Partial Public Class DataClass
 
         ExecTypeNames(359) = "ExecModifyUnitFuel" : ExecTypeVarCount(359) = 4 : ExecTypeVarName(359, 1) = "Regime (-1=none)" : ExecTypeVarName(359, 2) = "Specific Unit (-1=none)" : ExecTypeVarName(359, 3) = "Modifier % (100=keep same, 50=half, 200=double)" : ExecTypeVarName(359, 4) = "Modifier absolute (0=nill, -x , +x )"
         ExecCategory(359) = 8 : ExecDesc(359) = "Increases or decreases Fuel of the unit. cannot go over max fuel reserves"
+        ExecTypeNames(264) = "ExecSetUDStabText" : ExecTypeVarCount(264) = 1 : ExecTypeVarName(264, 1) = "Tab text" : ExecCategory(264) = 10
+        ExecTypeNames(265) = "ExecKeyAddNumeric" : ExecTypeVarCount(265) = 3 : ExecTypeVarName(265, 1) = "StringListID#" : ExecTypeVarName(265, 2) = "Key Name" : ExecTypeVarName(265, 3) = "Value to be added" : ExecCategory(265) = 16
+        ExecTypeNames(266) = "ExecSetUDSpopupText" : ExecTypeVarCount(266) = 2 : ExecTypeVarName(266, 1) = "Popup text" : ExecTypeVarName(266, 2) = "Popup mode" : ExecCategory(266) = 10
+        ExecTypeNames(267) = "ExecSetInterfaceCue" : ExecTypeVarCount(267) = 1 : ExecTypeVarName(267, 1) = "Cue #" : ExecCategory(267) = 10
+        ExecTypeNames(268) = "ExecNewMapSize" : ExecTypeVarCount(268) = 3 : ExecTypeVarName(268, 1) = "Width" : ExecTypeVarName(268, 2) = "Height" : ExecTypeVarName(268, 3) = "Maploop (0=no,1=yes)" : ExecCategory(268) = 10
+        ExecTypeNames(269) = "ExecCopyHextoArea" : ExecTypeVarCount(269) = 3 : ExecTypeVarName(269, 1) = "Library name" : ExecTypeVarName(269, 2) = "Hex libvar name" : ExecTypeVarName(269, 3) = "Area slot#" : ExecCategory(269) = 4
+        ExecTypeNames(270) = "ExecCopyAreaToHex" : ExecTypeVarCount(270) = 3 : ExecTypeVarName(270, 1) = "Area slot#" : ExecTypeVarName(270, 2) = "Library name" : ExecTypeVarName(270, 3) = "Hex libvar name" : ExecCategory(270) = 4
+        ExecTypeNames(271) = "ExecCopyAreaToArea" : ExecTypeVarCount(271) = 4 : ExecTypeVarName(271, 1) = "From area slot#" : ExecTypeVarName(271, 2) = "To area slot#" : ExecTypeVarName(271, 3) = "Condition area slot# (-1=none)" : ExecTypeVarName(271, 4) = "Condition value" : ExecCategory(271) = 4
+        ExecTypeNames(272) = "ExecAreaSet" : ExecTypeVarCount(272) = 4 : ExecTypeVarName(272, 1) = "Target area slot#" : ExecTypeVarName(272, 2) = "Value" : ExecTypeVarName(272, 3) = "Condition area slot# (-1=none)" : ExecTypeVarName(272, 4) = "Condition value" : ExecCategory(272) = 4
+        ExecTypeNames(273) = "ExecAreaAdd" : ExecTypeVarCount(273) = 4 : ExecTypeVarName(273, 1) = "Target area slot#" : ExecTypeVarName(273, 2) = "Value to be added" : ExecTypeVarName(273, 3) = "Condition area slot# (-1=none)" : ExecTypeVarName(273, 4) = "Condition value" : ExecCategory(273) = 4
+        ExecTypeNames(274) = "ExecAreaExpand" : ExecTypeVarCount(274) = 4 : ExecTypeVarName(274, 1) = "Source area slot#" : ExecTypeVarName(274, 2) = "Modifier (+1)" : ExecTypeVarName(274, 3) = "Condition area slot# (-1=none, -2=random)" : ExecTypeVarName(274, 4) = "Condition value" : ExecCategory(274) = 4
+        ExecTypeNames(275) = "ExecAreaRangeChange" : ExecTypeVarCount(275) = 4 : ExecTypeVarName(275, 1) = "Target area slot#" : ExecTypeVarName(275, 2) = "Min value" : ExecTypeVarName(275, 3) = "Max value" : ExecTypeVarName(275, 4) = "New value" : ExecCategory(275) = 4
+        ExecTypeNames(276) = "ExecAreaToStringlist" : ExecTypeVarCount(276) = 2 : ExecTypeVarName(276, 1) = "Area slot#" : ExecTypeVarName(276, 2) = "StringListID#" : ExecCategory(276) = 4
+        ExecTypeNames(277) = "ExecAreaFindBorders" : ExecTypeVarCount(277) = 4 : ExecTypeVarName(277, 1) = "Area slot#" : ExecTypeVarName(277, 2) = "Source value" : ExecTypeVarName(277, 3) = "Target value" : ExecTypeVarName(277, 4) = "Mode" : ExecCategory(277) = 4
+        ExecTypeNames(278) = "ExecScreenshot" : ExecTypeVarCount(278) = 2 : ExecTypeVarName(278, 1) = "Area slot#" : ExecTypeVarName(278, 2) = "Filename" : ExecCategory(278) = 4
+        ExecTypeNames(280) = "ExecSetStringListQuick" : ExecTypeVarCount(280) = 4 : ExecTypeVarName(280, 1) = "StringListID#" : ExecTypeVarName(280, 2) = "Col0 value" : ExecTypeVarName(280, 3) = "Column #" : ExecTypeVarName(280, 4) = "New Value" : ExecCategory(280) = 16
+        ExecTypeNames(281) = "ExecAreaJoin" : ExecTypeVarCount(281) = 2 : ExecTypeVarName(281, 1) = "Target area slot#" : ExecTypeVarName(281, 2) = "Area slot# joined in" : ExecCategory(281) = 4
+        ExecTypeNames(282) = "ExecAreaBlur" : ExecTypeVarCount(282) = 2 : ExecTypeVarName(282, 1) = "Area slot#" : ExecTypeVarName(282, 2) = "Passes" : ExecCategory(282) = 4
+        ExecTypeNames(284) = "ExecAreaBlur2" : ExecTypeVarCount(284) = 2 : ExecTypeVarName(284, 1) = "Area slot#" : ExecTypeVarName(284, 2) = "Passes" : ExecCategory(284) = 4
+        ExecTypeNames(285) = "ExecAreaDivide" : ExecTypeVarCount(285) = 4 : ExecTypeVarName(285, 1) = "Target area slot#" : ExecTypeVarName(285, 2) = "Divide by" : ExecTypeVarName(285, 3) = "Condition area slot# (-1=none)" : ExecTypeVarName(285, 4) = "Condition value" : ExecCategory(285) = 4
+        ExecTypeNames(288) = "ExecSetShrowd" : ExecTypeVarCount(288) = 1 : ExecTypeVarName(288, 1) = "Mode (0=off, 1/2=FOW+shrowd, 3=+peek, 4=FOW only, 11/12=passwords on/off, 21/22=PBEM on/off)" : ExecCategory(288) = 10
+        ExecTypeNames(289) = "ExecAreaMinMax" : ExecTypeVarCount(289) = 3 : ExecTypeVarName(289, 1) = "Target area slot#" : ExecTypeVarName(289, 2) = "Min" : ExecTypeVarName(289, 3) = "Max" : ExecCategory(289) = 4
+        ExecTypeNames(305) = "ExecSetUDSbottomText" : ExecTypeVarCount(305) = 1 : ExecTypeVarName(305, 1) = "Bottom text" : ExecCategory(305) = 10
+        ExecTypeNames(308) = "ExecSetLocationItem" : ExecTypeVarCount(308) = 4 : ExecTypeVarName(308, 1) = "Location slot#" : ExecTypeVarName(308, 2) = "Item type#" : ExecTypeVarName(308, 3) = "Qty" : ExecTypeVarName(308, 4) = "Mode (0=add,1=set,2=only if new)" : ExecCategory(308) = 15
+        ExecTypeNames(309) = "ExecSetUnitItem" : ExecTypeVarCount(309) = 4 : ExecTypeVarName(309, 1) = "Unit slot#" : ExecTypeVarName(309, 2) = "Item type#" : ExecTypeVarName(309, 3) = "Qty" : ExecTypeVarName(309, 4) = "Mode (0=add,1=set,2=only if new)" : ExecCategory(309) = 8
+        ExecTypeNames(312) = "ExecClearLIS" : ExecTypeVarCount(312) = 1 : ExecTypeVarName(312, 1) = "Location slot#" : ExecCategory(312) = 15
+        ExecTypeNames(313) = "ExecSetLIS" : ExecTypeVarCount(313) = 3 : ExecTypeVarName(313, 1) = "Location slot#" : ExecTypeVarName(313, 2) = "Item type#" : ExecTypeVarName(313, 3) = "Points" : ExecCategory(313) = 15
+        ExecTypeNames(314) = "ExecSetLISfreeAP" : ExecTypeVarCount(314) = 3 : ExecTypeVarName(314, 1) = "Location slot#" : ExecTypeVarName(314, 2) = "Item type#" : ExecTypeVarName(314, 3) = "Free AP" : ExecCategory(314) = 15
+        ExecTypeNames(349) = "ExecSuperImposeMessage" : ExecTypeVarCount(349) = 2 : ExecTypeVarName(349, 1) = "Text 1" : ExecTypeVarName(349, 2) = "Text 2" : ExecCategory(349) = 3
+
         ' The last assignment to ExecTypeCount is the one left after this method returns. 359 is
         ' the highest command slot written here, so any command added above it needs this value
         ' raised.

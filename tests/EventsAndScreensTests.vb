@@ -16,6 +16,17 @@ Public Class EventsAndScreensTests
         Return f
     End Function
 
+    ''' <summary>Sets event line nr to exec code with the arguments given (numbers, else texts).</summary>
+    Private Shared Sub ExecLine(ByVal ev As EventClass, ByVal nr As Integer, ByVal code As Integer, ByVal ParamArray args() As String)
+        ev.CommandList(nr) = New CommandClass(0)
+        ev.CommandList(nr).type = 3
+        ev.CommandList(nr).Data(0, 1) = code.ToString
+        For i As Integer = 0 To args.GetUpperBound(0)
+            ev.CommandList(nr).Data(0, 4 + 3 * i) = If(IsNumeric(args(i)), "4", "8")
+            ev.CommandList(nr).Data(0, 5 + 3 * i) = args(i)
+        Next
+    End Sub
+
     <Fact>
     Public Sub QuitOnTheMainMenuClosesTheFormWithoutRepaintingIt()
         Dim f As Form1 = ScreenTests.Started()
@@ -59,5 +70,24 @@ Public Class EventsAndScreensTests
         Assert.True(IO.Directory.Exists(dir)) ' else the event would stop on its failure message
         g.EventRelatedObj.DoExec(0, 257, "", "freshcopy", "Report", "0", "")
         Assert.True(IO.File.Exists(dir & "/freshcopy.pdf"))
+    End Sub
+
+    <Fact>
+    Public Sub EventCommandsActOnTheArgumentsTheEventGives()
+        Dim g As GameClass = NewGame()
+        g.Data.AddLocType()
+        g.Data.AddLoc(2, 2, 0)
+        g.Data.AddEvent()
+        Dim ev As EventClass = g.Data.EventObj(0)
+        ev.CommandCounter = 2
+        ReDim ev.CommandList(2)
+        ExecLine(ev, 0, 272, "3", "7", "-1", "0") ' ExecAreaSet: area slot 3 to 7 on every hex
+        ExecLine(ev, 1, 313, "0", "2", "25") ' ExecSetLIS: location 0 sends 25 of item 2
+        ExecLine(ev, 2, 266, "Reinforcements", "1") ' ExecSetUDSpopupText
+        g.EventRelatedObj.DoCheckSpecificEvent(0)
+        Assert.Equal(7, g.Data.MapObj(0).HexObj(5, 5).AreaCode(3))
+        Assert.Equal(25, g.Data.LocObj(0).tempLIS.Weight(g.Data.LocObj(0).tempLIS.FindNr(2)))
+        Assert.Equal("Reinforcements", g.EditObj.UDSpopupText)
+        Assert.Equal(1, g.EditObj.UDSpopupMode)
     End Sub
 End Class
