@@ -960,7 +960,7 @@ Public Class GameLoopMainWindowClass
                                             If game.Data.RuleVar(839) = 0 Then
                                                 ReturnObject.AddCommand(3, 3)
                                             Else
-                                                ReturnObject.AddCommand(3, 11)
+                                                ReturnObject.AddCommand(3, If(game.Data.RuleVar(971) > 0, 22, 11))
                                             End If
                                         End If
                                         ReturnObject.SetFlag(True)
@@ -992,7 +992,7 @@ Public Class GameLoopMainWindowClass
                                         If game.Data.RuleVar(839) = 0 Then
                                             ReturnObject.AddCommand(3, 3)
                                         Else
-                                            ReturnObject.AddCommand(3, 11)
+                                            ReturnObject.AddCommand(3, If(game.Data.RuleVar(971) > 0, 22, 11))
                                         End If
 
                                     End If
@@ -1032,7 +1032,7 @@ Public Class GameLoopMainWindowClass
                                         If game.Data.RuleVar(839) = 0 Then
                                             ReturnObject.AddCommand(3, 3)
                                         Else
-                                            ReturnObject.AddCommand(3, 11)
+                                            ReturnObject.AddCommand(3, If(game.Data.RuleVar(971) > 0, 22, 11))
                                         End If
                                     End If
 

@@ -5,7 +5,8 @@
 ''' Refresh commands name the windows: 12 map, 67 side bar, 68 bottom bar, 9 cards tab.
 ''' The screen's own buttons sit along the top of the map, left of the side bar: the side bar's
 ''' views (officer, unit, hex; the open one closes it again), the cards tab and End turn, which hands the turn
-''' to the game loop (screen 13) that ends it. Where the scenario uses the left/right click
+''' to the game loop (screen 13) that ends it; left of them the screens that return here (event
+''' report, statistics, management, random screen). Where the scenario uses the left/right click
 ''' movement (RuleVar 701) a left click on an own unit shows its moves (order mode 1).
 ''' </summary>
 Public Class PlayScreenClass2
@@ -16,6 +17,12 @@ Public Class PlayScreenClass2
     Dim WCards As Integer = -1
     ReadOnly ButtonText() As String = {"Officer", "Unit", "Hex", "Cards", "End turn"}
     Dim ButtonBmp(4) As Bitmap
+    ''' <summary>
+    ''' The screens the buttons left of those open: the event report (7) and the statistics (9), and
+    ''' the management (24) and random (23) screens where the scenario names them (RuleVar 441, 442).
+    ''' </summary>
+    Dim Screens As New List(Of Integer)
+    Dim ScreenBmp As New List(Of Bitmap)
 
     Public Sub New(ByRef tgame As GameClass, ByVal tformref As Form1)
         MyBase.New(tgame, tgame.BACKGROUND1BRADATRO, tformref)
@@ -29,6 +36,11 @@ Public Class PlayScreenClass2
         WSide = AddWindow(New RightSideBar(tgame, h, map, New Rectangle(ScreenWidth - 320, 0, 320, h)), ScreenWidth - 320, 0, 320, h)
         If Game.EditObj.SetViewMode2 > 0 Then AddCardsTab()
         MakeButtons()
+        For Each nr As Integer In {7, 9, 24, 23}
+            If (nr = 24 And Data.RuleVar(441) < 1) Or (nr = 23 And Data.RuleVar(442) < 1) Then Continue For
+            Screens.Add(nr)
+            ScreenBmp.Add(New TextButtonPartClass(If(nr = 7, "Report", If(nr = 9, "Stats", If(nr = 24, "Manage", "Random"))), 80, "", Nothing, -1, -1, False, False, 26, 13, Game.BradatroFont4, True).Paint())
+        Next
     End Sub
 
     ''' <summary>The buttons' faces; the side bar view and the cards tab shown are marked.</summary>
@@ -43,6 +55,7 @@ Public Class PlayScreenClass2
         WCards = AddWindow(New TabCardsWindowClass2(Game, WindowList(GetNr(WMap)), r, r), 0, 0, r.Width, r.Height)
     End Sub
 
+    ''' <summary>The place of button i; the screen buttons k are at -1 - k, left of Officer.</summary>
     Function ButtonRect(ByVal i As Integer) As Rectangle
         Return New Rectangle(ScreenWidth - 320 - (5 - i) * 84, 2, 80, 26)
     End Function
@@ -67,6 +80,12 @@ Public Class PlayScreenClass2
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
         Dim res As New ScreenReturnClass
         If QuitButton(x, y, "Are you sure you want to exit your current game?", res) Then Return res
+        For k As Integer = 0 To Screens.Count - 1
+            If Not ButtonRect(-1 - k).Contains(x, y) Then Continue For
+            EditObj.FromMessage = Data.RegimeObj(Data.Turn).MessCounter
+            res.NewScreen = Screens(k)
+            Return res
+        Next
         For i As Integer = 0 To 4
             If Not ButtonRect(i).Contains(x, y) Then Continue For
             If i = 4 Then
@@ -94,6 +113,9 @@ Public Class PlayScreenClass2
         Dim g As Graphics = Graphics.FromImage(OwnBitmap)
         For i As Integer = 0 To 4
             DrawMod.DrawSimple(g, ButtonBmp(i), ButtonRect(i).X, ButtonRect(i).Y)
+        Next
+        For k As Integer = 0 To Screens.Count - 1
+            DrawMod.DrawSimple(g, ScreenBmp(k), ButtonRect(-1 - k).X, ButtonRect(-1 - k).Y)
         Next
         g.Dispose()
         Return OwnBitmap

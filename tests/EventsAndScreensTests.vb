@@ -5,6 +5,10 @@ Imports System.Reflection
 ''' dialogs the play and editor screens open, and quitting from the main menu.
 ''' </summary>
 Public Class EventsAndScreensTests
+    Private Shared Sub Key(ByVal f As Form1, ByVal k As Keys)
+        GetType(Form1).GetMethod("Form1_Keydown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {f, New KeyEventArgs(k)})
+    End Sub
+
     ''' <summary>The main menu with the setup of scenarios/name opened from its row.</summary>
     Private Shared Function SetupOf(ByVal name As String) As Form1
         Dim f As Form1 = ScreenTests.Started()
@@ -89,5 +93,43 @@ Public Class EventsAndScreensTests
         Assert.Equal(25, g.Data.LocObj(0).tempLIS.Weight(g.Data.LocObj(0).tempLIS.FindNr(2)))
         Assert.Equal("Reinforcements", g.EditObj.UDSpopupText)
         Assert.Equal(1, g.EditObj.UDSpopupMode)
+    End Sub
+
+    <Fact>
+    Public Sub PlayOpensTheScreensTheScenarioAsksForAndEachGoesBack()
+        Dim d As GameClass = NewGame()
+        d.Data.RuleVar(839) = 1
+        d.Data.Round = 0
+        d.Data.AddEvent()
+        d.Data.AddEvent()
+        d.Data.AddStringList()
+        With d.Data.StringListObj(0)
+            For c As Integer = 0 To 3
+                .AddCol(c, "Col " & c)
+            Next
+            .AddRowWithData("1", "0", "", "0") ' a cinematics page; as a management tab, event 0's page
+        End With
+        d.Data.RuleVar(971) = d.Data.StringListObj(0).ID
+        d.Data.RuleVar(441) = d.Data.StringListObj(0).ID
+        d.Data.RuleVar(442) = 1
+        d.Data.serialize(d.AppPath & "scenarios/screens19.dc4")
+        d.HandyFunctionsObj.ZipFile(d.AppPath & "scenarios/screens19.dc4")
+        Dim f As Form1 = SetupOf("screens19.dc4")
+        Dim g As GameClass = DrawMod.TGame
+        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
+        ScreenTests.Click(f, x0 + 860, y0 + 735) ' START
+        ScreenTests.Click(f, x0 + 450, y0 + 727) ' LOGIN
+        ScreenTests.Click(f, x0 + 505, y0 + 727) ' START TURN
+        Assert.IsType(Of DynamicCinematicsScreenClass)(f.Screeny)
+        ScreenTests.Click(f, 10, 10) ' past the only page
+        Assert.IsType(Of PlayScreenClass2)(f.Screeny)
+        Dim kinds() As Type = {GetType(EventScreenClass), GetType(StatsScreenClass), GetType(ManagementScreenClass), GetType(RandomScreenClass2)}
+        For k As Integer = 0 To 3
+            ScreenTests.Click(f, g.ScreenWidth - 320 - (6 + k) * 84 + 40, 15) ' Report, Stats, Manage, Random
+            Assert.IsType(kinds(k), f.Screeny)
+            Key(f, Keys.Escape)
+            Assert.IsType(Of PlayScreenClass2)(f.Screeny)
+        Next
+        IO.File.Delete(g.AppPath & "scenarios/screens19.dc4")
     End Sub
 End Class
