@@ -35,6 +35,12 @@ Public MustInherit Class PlayPanelClass
         Return Button("Close", 905, 165, 110)
     End Function
 
+    ''' <summary>Opens the long-text dialog (Form2) of type on thing nr; its OK keeps the text and refreshes the screen.</summary>
+    Protected Sub EditText(ByVal type As Integer, ByVal nr As Integer)
+        Dim f As New Form2(game.FormRef)
+        f.Initialize(game.Data, type, nr)
+    End Sub
+
     Protected Function Button(ByVal txt As String, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, Optional ByVal marked As Boolean = False, Optional ByVal tip As String = "") As Integer
         Return AddSubPart(New TextButtonPartClass(txt, w, tip, OwnBitmap, x, y, False, marked, 28), x, y, w, 28, 1)
     End Function

@@ -40,7 +40,7 @@ Public Class SimpleEditDashboardWindowClass
         ElseIf id = DesignerId Then
             game.Data.Designer = Ask("Designer:", game.Data.Designer)
         ElseIf id = DescriptionId Then
-            game.Data.Description = Ask("Description:", game.Data.Description)
+            EditText(2, 0)
         End If
     End Sub
 

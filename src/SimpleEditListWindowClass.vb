@@ -10,6 +10,9 @@ Public MustInherit Class SimpleEditListWindowClass
     Protected Title As String
     ''' <summary>False shows the list and details only (no Add, Remove, Name).</summary>
     Protected CanEdit As Boolean = True
+    ''' <summary>The Form2 type that edits the selected one's long text (0: none); its button is Description.</summary>
+    Protected TextType As Integer
+    Dim TextId As Integer
     Dim HasBack As Boolean
     Dim BtnY As Integer
 
@@ -77,6 +80,7 @@ Public MustInherit Class SimpleEditListWindowClass
             RemoveId = NextButton("Remove")
             NameId = NextButton("Name")
         End If
+        If TextType > 0 Then TextId = NextButton("Description")
         AddButtons()
         If HasBack Then BackId = Button("Back", OwnBitmap.Width - 130, h - 40, 120)
     End Sub
@@ -96,6 +100,8 @@ Public MustInherit Class SimpleEditListWindowClass
         ElseIf id = NameId Then
             Dim s As String = InputBox("Name:", Title, ItemName(Sel))
             If s <> "" Then ItemName(Sel) = s
+        ElseIf id = TextId And TextType > 0 Then
+            EditText(TextType, Sel)
         Else
             ButtonClick(id, r)
         End If

@@ -43,6 +43,9 @@ Partial Public Class SimpleEditTableWindowClass
                             RefreshCellInfo()
                             Tabby()
                         End If
+                    Case text1id
+                        Dim f As New Form2(game.FormRef)
+                        f.Initialize(game.Data, 12, strId)
                     Case switchId
                         mode = If(mode = 1, 2, 1)
                         DoStuff()

@@ -16,6 +16,7 @@ Public Class SimpleHisWindowClass
     Protected Sub New(ByRef tGame As GameClass, ByVal tOfficers As Boolean)
         MyBase.New(tGame, If(tOfficers, "Officers", "Historical units"), tGame.ScreenWidth, tGame.ScreenHeight, True)
         Officers = tOfficers
+        TextType = 6
         DoRefresh()
     End Sub
 

@@ -50,8 +50,7 @@ Public Class SimpleLibraryWindowClass
         If id = VersionId Then
             lib1.version = AskNumber("Version:", lib1.version)
         ElseIf id = InfoId Then
-            Dim s As String = InputBox("Information:", Title, lib1.information)
-            If s <> "" Then lib1.information = s
+            EditText(13, Sel)
         End If
     End Sub
 End Class

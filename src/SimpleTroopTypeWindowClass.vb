@@ -12,6 +12,7 @@ Public Class SimpleTroopTypeWindowClass
 
     Protected Sub New(ByRef tGame As GameClass, ByVal tw As Integer, ByVal th As Integer)
         MyBase.New(tGame, "Troop types", tw, th, True)
+        TextType = 1
         DoRefresh()
     End Sub
 

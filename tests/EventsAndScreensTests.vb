@@ -132,4 +132,25 @@ Public Class EventsAndScreensTests
         Next
         IO.File.Delete(g.AppPath & "scenarios/screens19.dc4")
     End Sub
+
+    <Fact>
+    Public Sub DescriptionEditedInTheLongTextDialogIsKeptInTheSavedScenario()
+        Dim f As Form1 = SetupOf("Small Front.dc4")
+        Dim g As GameClass = DrawMod.TGame
+        ScreenTests.Click(f, (g.ScreenWidth - 1024) \ 2 + 310, (g.ScreenHeight - 768) \ 2 + 735) ' SIMPLE EDITOR
+        ScreenTests.Click(f, 100, 50 + 198) ' the dashboard's Troop types
+        ScreenTests.Click(f, 520, 54) ' Add
+        ScreenTests.Click(f, 520, 162) ' Description of the added one
+        Dim dialog As Form2 = Application.OpenForms.OfType(Of Form2)().Last()
+        dialog.Controls.OfType(Of TextBox)().First().Text = "Hold the hills."
+        dialog.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
+        Assert.True(f.Enabled)
+        Dim fn As String = g.AppPath & "scenarios/described19.dc4"
+        g.Data.serialize(fn)
+        g.HandyFunctionsObj.ZipFile(fn)
+        g.Data.LoadGame = "scenarios/described19.dc4"
+        g.HandyFunctionsObj.LoadGameNow()
+        IO.File.Delete(fn)
+        Assert.Equal("Hold the hills.", g.Data.SFTypeObj(g.Data.SFTypeCounter).Description)
+    End Sub
 End Class
