@@ -164,8 +164,14 @@ Public Class FirstScreenClass
         Dim d As Integer = RowData(i)
         Select Case Kinds(i)
             Case "QUIT"
-                res.flag = False
-                FormRef.Close()
+                ' The form closes once the program is idle: closed within the click, its quit message
+                ' would be taken by the click handler's DoEvents and the program would go on running.
+                Dim quit As EventHandler = Nothing
+                quit = Sub()
+                           RemoveHandler Application.Idle, quit
+                           FormRef.Close()
+                       End Sub
+                AddHandler Application.Idle, quit
             Case "CREDITS", "REGISTER"
                 PopUp(If(Kinds(i) = "CREDITS", 41, 40), res)
             Case "PBEM++", "BACK"

@@ -32,12 +32,13 @@ Public Class EventsAndScreensTests
     End Sub
 
     <Fact>
-    Public Sub QuitOnTheMainMenuClosesTheFormWithoutRepaintingIt()
+    Public Sub QuitOnTheMainMenuClosesTheFormOnceIdle()
         Dim f As Form1 = ScreenTests.Started()
         Dim g As GameClass = DrawMod.TGame
         Dim rows As Integer = 4
         If IO.Directory.Exists(g.AppPath & "scenarios") Then rows += IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4").Length
         ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (rows - 1) + 16) ' QUIT
+        Application.RaiseIdle(EventArgs.Empty)
         Assert.True(f.IsDisposed)
     End Sub
 
