@@ -1,0 +1,157 @@
+Imports System.Reflection
+
+''' <summary>
+''' Event commands with their arguments, the folders the program writes into, the screens and
+''' dialogs the play and editor screens open, and quitting from the main menu.
+''' </summary>
+Public Class EventsAndScreensTests
+    Private Shared Sub Key(ByVal f As Form1, ByVal k As Keys)
+        GetType(Form1).GetMethod("Form1_Keydown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {f, New KeyEventArgs(k)})
+    End Sub
+
+    ''' <summary>The main menu with the setup of scenarios/name opened from its row.</summary>
+    Private Shared Function SetupOf(ByVal name As String) As Form1
+        Dim f As Form1 = ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        Dim files() As String = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4")
+        Dim row As Integer = Array.IndexOf(files, IO.Path.Combine(g.AppPath & "scenarios", name))
+        Dim rows As Integer = files.Length + 4
+        ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * row + 16)
+        Return f
+    End Function
+
+    ''' <summary>Sets event line nr to exec code with the arguments given (numbers, else texts).</summary>
+    Private Shared Sub ExecLine(ByVal ev As EventClass, ByVal nr As Integer, ByVal code As Integer, ByVal ParamArray args() As String)
+        ev.CommandList(nr) = New CommandClass(0)
+        ev.CommandList(nr).type = 3
+        ev.CommandList(nr).Data(0, 1) = code.ToString
+        For i As Integer = 0 To args.GetUpperBound(0)
+            ev.CommandList(nr).Data(0, 4 + 3 * i) = If(IsNumeric(args(i)), "4", "8")
+            ev.CommandList(nr).Data(0, 5 + 3 * i) = args(i)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub QuitOnTheMainMenuClosesTheFormOnceIdle()
+        Dim f As Form1 = ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        Dim rows As Integer = 4
+        If IO.Directory.Exists(g.AppPath & "scenarios") Then rows += IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4").Length
+        ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (rows - 1) + 16) ' QUIT
+        Application.RaiseIdle(EventArgs.Empty)
+        Assert.True(f.IsDisposed)
+    End Sub
+
+    <Fact>
+    Public Sub OldEditorGridButtonRepaintsTheMapInTheMiddle()
+        Dim f As Form1 = ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        g.Data.LoadGame = "scenarios/Small Front.dc4"
+        g.HandyFunctionsObj.LoadGameNow()
+        Dim s As New MainEditScreenClass(g, f)
+        Dim map As SubPartClass = Array.Find(s.GetWindow(GetType(MapWindowClass)).SubPartList, Function(p) TypeOf p Is MapPartClass)
+        s.Paint()
+        map.OwnBitmap.SetPixel(200, 200, Color.White) ' a mark the map's repaint covers
+        s.HandleMouseClick(10 + 7 * 104 + 50, 25, 1) ' Grid
+        Dim after As Color = s.Paint().GetPixel(200, 250)
+        s.HandleMouseClick(10 + 7 * 104 + 50, 25, 1) ' Grid back as it was
+        Assert.NotEqual(Color.White.ToArgb(), after.ToArgb())
+    End Sub
+
+    <Fact>
+    Public Sub ShippedScenarioOpensTheSimpleEditorFromItsSetup()
+        Dim f As Form1 = SetupOf("Small Front.dc4")
+        Dim g As GameClass = DrawMod.TGame
+        ScreenTests.Click(f, (g.ScreenWidth - 1024) \ 2 + 310, (g.ScreenHeight - 768) \ 2 + 735) ' SIMPLE EDITOR
+        Assert.IsType(Of SimpleEditScreenClass)(f.Screeny)
+    End Sub
+
+    <Fact>
+    Public Sub PdfEventWritesIntoTheDocumentationFolderOfAFreshCopy()
+        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "/documentation"
+        If IO.Directory.Exists(dir) Then IO.Directory.Delete(dir, True)
+        ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        Assert.True(IO.Directory.Exists(dir)) ' else the event would stop on its failure message
+        g.EventRelatedObj.DoExec(0, 257, "", "freshcopy", "Report", "0", "")
+        Assert.True(IO.File.Exists(dir & "/freshcopy.pdf"))
+    End Sub
+
+    <Fact>
+    Public Sub EventCommandsActOnTheArgumentsTheEventGives()
+        Dim g As GameClass = NewGame()
+        g.Data.AddLocType()
+        g.Data.AddLoc(2, 2, 0)
+        g.Data.AddEvent()
+        Dim ev As EventClass = g.Data.EventObj(0)
+        ev.CommandCounter = 2
+        ReDim ev.CommandList(2)
+        ExecLine(ev, 0, 272, "3", "7", "-1", "0") ' ExecAreaSet: area slot 3 to 7 on every hex
+        ExecLine(ev, 1, 313, "0", "2", "25") ' ExecSetLIS: location 0 sends 25 of item 2
+        ExecLine(ev, 2, 266, "Reinforcements", "1") ' ExecSetUDSpopupText
+        g.EventRelatedObj.DoCheckSpecificEvent(0)
+        Assert.Equal(7, g.Data.MapObj(0).HexObj(5, 5).AreaCode(3))
+        Assert.Equal(25, g.Data.LocObj(0).tempLIS.Weight(g.Data.LocObj(0).tempLIS.FindNr(2)))
+        Assert.Equal("Reinforcements", g.EditObj.UDSpopupText)
+        Assert.Equal(1, g.EditObj.UDSpopupMode)
+    End Sub
+
+    <Fact>
+    Public Sub PlayOpensTheScreensTheScenarioAsksForAndEachGoesBack()
+        Dim d As GameClass = NewGame()
+        d.Data.RuleVar(839) = 1
+        d.Data.Round = 0
+        d.Data.AddEvent()
+        d.Data.AddEvent()
+        d.Data.AddStringList()
+        With d.Data.StringListObj(0)
+            For c As Integer = 0 To 3
+                .AddCol(c, "Col " & c)
+            Next
+            .AddRowWithData("1", "0", "", "0") ' a cinematics page; as a management tab, event 0's page
+        End With
+        d.Data.RuleVar(971) = d.Data.StringListObj(0).ID
+        d.Data.RuleVar(441) = d.Data.StringListObj(0).ID
+        d.Data.RuleVar(442) = 1
+        d.Data.serialize(d.AppPath & "scenarios/screens19.dc4")
+        d.HandyFunctionsObj.ZipFile(d.AppPath & "scenarios/screens19.dc4")
+        Dim f As Form1 = SetupOf("screens19.dc4")
+        Dim g As GameClass = DrawMod.TGame
+        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
+        ScreenTests.Click(f, x0 + 860, y0 + 735) ' START
+        ScreenTests.Click(f, x0 + 450, y0 + 727) ' LOGIN
+        ScreenTests.Click(f, x0 + 505, y0 + 727) ' START TURN
+        Assert.IsType(Of DynamicCinematicsScreenClass)(f.Screeny)
+        ScreenTests.Click(f, 10, 10) ' past the only page
+        Assert.IsType(Of PlayScreenClass2)(f.Screeny)
+        Dim kinds() As Type = {GetType(EventScreenClass), GetType(StatsScreenClass), GetType(ManagementScreenClass), GetType(RandomScreenClass2)}
+        For k As Integer = 0 To 3
+            ScreenTests.Click(f, g.ScreenWidth - 320 - (7 + k) * 84 + 40, 15) ' Report, Stats, Manage, Random
+            Assert.IsType(kinds(k), f.Screeny)
+            Key(f, Keys.Escape)
+            Assert.IsType(Of PlayScreenClass2)(f.Screeny)
+        Next
+        IO.File.Delete(g.AppPath & "scenarios/screens19.dc4")
+    End Sub
+
+    <Fact>
+    Public Sub DescriptionEditedInTheLongTextDialogIsKeptInTheSavedScenario()
+        Dim f As Form1 = SetupOf("Small Front.dc4")
+        Dim g As GameClass = DrawMod.TGame
+        ScreenTests.Click(f, (g.ScreenWidth - 1024) \ 2 + 310, (g.ScreenHeight - 768) \ 2 + 735) ' SIMPLE EDITOR
+        ScreenTests.Click(f, 100, 50 + 198) ' the dashboard's Troop types
+        ScreenTests.Click(f, 520, 54) ' Add
+        ScreenTests.Click(f, 520, 162) ' Description of the added one
+        Dim dialog As Form2 = Application.OpenForms.OfType(Of Form2)().Last()
+        dialog.Controls.OfType(Of TextBox)().First().Text = "Hold the hills."
+        dialog.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
+        Assert.True(f.Enabled)
+        Dim fn As String = g.AppPath & "scenarios/described19.dc4"
+        g.Data.serialize(fn)
+        g.HandyFunctionsObj.ZipFile(fn)
+        g.Data.LoadGame = "scenarios/described19.dc4"
+        g.HandyFunctionsObj.LoadGameNow()
+        IO.File.Delete(fn)
+        Assert.Equal("Hold the hills.", g.Data.SFTypeObj(g.Data.SFTypeCounter).Description)
+    End Sub
+End Class
