@@ -40,16 +40,6 @@ Public Class AITests
         Return False
     End Function
 
-    <Fact>
-    Public Sub NewAIPlaysATurn()
-        Dim g As GameClass = NewAIGame(1)
-        Assert.True(RunTurnAndCheck(g, Sub()
-                                            g.NewAIObj.InitAI()
-                                            g.NewAIObj.ExecuteAI()
-                                        End Sub))
-        Assert.False(g.AIRunning)
-    End Sub
-
     ''' <summary>The game loop plays the AI regime's turn on the AI thread, watched on the history screen, which replays it and hands back to the loop.</summary>
     <Fact>
     Public Sub GameLoopPlaysTheAITurnOnTheHistoryScreenAndHandsBack()

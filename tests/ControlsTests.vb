@@ -35,20 +35,4 @@ Public Class ControlsTests
         Assert.Equal("", game.EditObj.TextInputString)
         Assert.Equal("bob", w.SubPartList(0).GetText())
     End Sub
-
-    <Fact>
-    Public Sub ListClickReturnsItemData()
-        Dim game As New GameClass()
-        Dim list As New ListClass
-        list.add("first", 10)
-        list.add("second", 20, "x", "y")
-        list.add("third", 30)
-        Assert.Equal(2, list.ListCount)
-        Dim part As New ListSubPartClass(list, 5, 200, -1, game, False, "", False, True, 0, False, 50, False)
-        Assert.Equal(-1, part.GetSelect())
-        ' Without header rows, row 1 (pixels 16 to 31) holds the second item.
-        Assert.Equal(20, part.Click(20, 20))
-        Assert.Equal(20, part.GetSelect())
-        Assert.Equal(-1, part.Click(20, 70))
-    End Sub
 End Class

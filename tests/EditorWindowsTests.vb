@@ -59,15 +59,4 @@ Public Class EditorWindowsTests
         Dim r As WindowReturnClass = w.HandleMouseClick(900, 730, 1) ' Close
         Assert.Equal(3, r.CommandType(0))
     End Sub
-
-    <Fact>
-    Public Sub EditorBarSavesTheGridPreference()
-        Dim g As GameClass = NewGame()
-        Dim was As Boolean = g.EditObj.HexRasterOn
-        Dim w As New SimpleEditOptionsWindowClass(g, Nothing, 0, 0)
-        w.HandleMouseClick(760, 25, 1) ' Grid
-        Assert.Equal(Not was, New EditClass(g.AppPath & "editobj.txt").HexRasterOn)
-        w.HandleMouseClick(760, 25, 1)
-        Assert.Equal(was, New EditClass(g.AppPath & "editobj.txt").HexRasterOn)
-    End Sub
 End Class

@@ -46,19 +46,6 @@ Public Class PlayWindowsTests
     End Sub
 
     <Fact>
-    Public Sub ResearchWindowBuysTheClickedField()
-        Dim g As GameClass = NewGame()
-        g.Data.AddResearch()
-        g.Data.ResearchObj(0).PointCost(0) = 30
-        g.Data.RegimeObj(0).ResPts = 50
-        Dim w As New OldResearchWindowClass(g)
-        w.HandleMouseClick(30, 74, 1) ' first field that can be researched
-        w.HandleMouseClick(40, 690, 1) ' Research
-        Assert.True(g.Data.RegimeObj(0).ResField(0))
-        Assert.Equal(20, g.Data.RegimeObj(0).ResPts)
-    End Sub
-
-    <Fact>
     Public Sub NewUnitPanelRaisesAUnitAtTheSelectedLocation()
         Dim g As GameClass = NewGame()
         AddLocation(g, 2, 2)

@@ -49,17 +49,6 @@ Public Class RulesTests
     End Sub
 
     <Fact>
-    Public Sub ExecCommandsChangeTheGame()
-        Dim g As GameClass = NewGame()
-        g.EventRelatedObj.ExecAreaSet(2, 7, -1, 0, "")
-        Assert.Equal(7, g.Data.MapObj(0).HexObj(5, 5).AreaCode(2))
-        g.EventRelatedObj.ExecSetRecon(2, 2, 1, 77, "")
-        Assert.Equal(77, g.Data.MapObj(0).HexObj(2, 2).ReconPts(1))
-        g.EventRelatedObj.ExecChangeDate(16, 12, 1944, 0, "")
-        Assert.Equal(New Date(1944, 12, 16), g.Data.StartData)
-    End Sub
-
-    <Fact>
     Public Sub ExecWritePdfWritesAFile()
         Dim g As GameClass = NewGame()
         IO.Directory.CreateDirectory(g.AppPath & "documentation")

@@ -93,9 +93,9 @@ Public Class ScreenTests
         g.Data.Round = 1
         Dim w As New GameLoopMainWindowClass(g)
         w.EnterTurn()
-        w.Paint()
+        ' Save & Quit stands at 530-630; after login, beside the new Start Turn (455-555), the background shows again.
+        Assert.NotEqual(w.BackBitmap.GetPixel(600, 727), w.Paint().GetPixel(600, 727))
         w.HandleMouseClick(450, 727, 1) ' Login
-        ' Save & Quit stood at 530-630; beside the new Start Turn (455-555) the background shows again.
         Assert.Equal(w.BackBitmap.GetPixel(600, 727), w.Paint().GetPixel(600, 727))
     End Sub
 

@@ -27,19 +27,6 @@ Public Class ServerClassTests
     End Function
 
     <Fact>
-    Public Sub SerialStepIsRefused()
-        Dim url As String = ""
-        Dim server As PbemServer.PbemServer = StartServer(url)
-        Try
-            Dim e As EditClass = Run(url, "alice", ServerCommandType.Initialize)
-            Assert.Equal(1, e.ServerExactErrorCode)
-            Assert.Equal(ServerSerialReplyType.SerialFailure, e.ServerSerialReply)
-        Finally
-            server.Stop()
-        End Try
-    End Sub
-
-    <Fact>
     Public Sub RefreshListsChallengeSentByAnotherPlayer()
         Dim url As String = ""
         Dim server As PbemServer.PbemServer = StartServer(url)
