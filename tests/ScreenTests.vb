@@ -9,9 +9,9 @@ Public Class ScreenTests
         GetType(Form1).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {f, e})
     End Sub
 
-    Friend Shared Sub Click(ByVal f As Form1, ByVal x As Integer, ByVal y As Integer)
-        Raise(f, "Form1_Mousedown", New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
-        Raise(f, "Form1_Mouseup", New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
+    Friend Shared Sub Click(ByVal f As Form1, ByVal x As Integer, ByVal y As Integer, Optional ByVal button As MouseButtons = MouseButtons.Left)
+        Raise(f, "Form1_Mousedown", New MouseEventArgs(button, 1, x, y, 0))
+        Raise(f, "Form1_Mouseup", New MouseEventArgs(button, 1, x, y, 0))
     End Sub
 
     Private Shared Sub Key(ByVal f As Form1, ByVal k As Keys)
@@ -26,23 +26,12 @@ Public Class ScreenTests
         Return f
     End Function
 
-    ''' <summary>Writes a small two-sided scenario (new look, not started) to scenarios/ and returns its file name.</summary>
-    Private Shared Function WriteScenario() As String
-        Dim g As New GameClass()
-        g.Data = New DataClass(8, 8, True)
-        g.Data.AddRegime()
-        g.Data.AddRegime()
-        g.Data.AddPeople()
-        g.Data.AddSFType()
-        g.Data.RegimeObj(0).People = 0
-        g.Data.RegimeObj(1).People = 0
+    ''' <summary>Writes TestGame's two-sided scenario (new look, not started), changed by change, to scenarios/ and returns its file name.</summary>
+    Private Shared Function WriteScenario(Optional ByVal change As Action(Of GameClass) = Nothing) As String
+        Dim g As GameClass = NewGame()
         g.Data.RuleVar(839) = 1
         g.Data.Round = 0
-        For x As Integer = 0 To 8
-            For y As Integer = 0 To 8
-                g.Data.MapObj(0).HexObj(x, y).Regime = If(x < 4, 0, 1)
-            Next
-        Next
+        If Not IsNothing(change) Then change(g)
         IO.Directory.CreateDirectory(g.AppPath & "scenarios")
         Dim name As String = "screentest.dc4"
         g.Data.serialize(g.AppPath & "scenarios/" & name)
@@ -51,8 +40,8 @@ Public Class ScreenTests
     End Function
 
     ''' <summary>Opens the setup of the scenario written by WriteScenario from the main menu.</summary>
-    Private Shared Function SetupShown() As Form1
-        Dim name As String = WriteScenario()
+    Private Shared Function SetupShown(Optional ByVal change As Action(Of GameClass) = Nothing) As Form1
+        Dim name As String = WriteScenario(change)
         Dim f As Form1 = Started()
         Dim g As GameClass = DrawMod.TGame
         Dim files() As String = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4")
@@ -141,4 +130,99 @@ Public Class ScreenTests
         Key(f, Keys.Escape)
         Assert.IsType(Of FirstScreenClass2)(f.Screeny)
     End Sub
+    ''' <summary>Clicks the middle of hex x, y on the new-look play screen's map.</summary>
+    Private Shared Sub ClickHex(ByVal f As Form1, ByVal x As Integer, ByVal y As Integer, Optional ByVal button As MouseButtons = MouseButtons.Left)
+        Dim m As MapPartClass = f.Screeny.GetWindow(GetType(MapWindowClass2)).SubPartList(0)
+        Dim p As Point = m.HexPos(x, y)
+        Click(f, p.X + m.StepW() \ 2, p.Y + m.StepH() \ 2, button)
+    End Sub
+
+    ''' <summary>Regime 0's unit (with its historical unit, as the map's orders need) at 1, 2; moves by left/right clicks.</summary>
+    Private Shared Sub AddUnit(ByVal g As GameClass)
+        g.Data.RuleVar(701) = 1
+        AddTroops(g, 1, 2, 0, 10)
+        g.Data.AddHistoricalUnit()
+        g.Data.UnitObj(0).Historical = 0
+    End Sub
+
+    <Fact>
+    Public Sub ClicksOnTheMapMoveTheSelectedUnit()
+        Dim f As Form1 = SetupShown(AddressOf AddUnit)
+        Dim g As GameClass = DrawMod.TGame
+        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
+        Click(f, x0 + 860, y0 + 735) ' START
+        Click(f, x0 + 450, y0 + 727) ' LOGIN
+        Click(f, x0 + 505, y0 + 727) ' START TURN
+        ClickHex(f, 1, 2) ' select
+        Assert.Equal(0, g.EditObj.UnitSelected)
+        ClickHex(f, 2, 2, MouseButtons.Right) ' move there
+        Assert.Equal(2, g.Data.UnitObj(0).X)
+        Assert.Equal(2, g.Data.UnitObj(0).Y)
+        Assert.Equal(90, g.Data.SFObj(g.Data.UnitObj(0).SFList(0)).Ap)
+    End Sub
+
+    <Fact>
+    Public Sub SaveAndQuitKeepsTheGameWhichLoadGameOpensAgain()
+        Dim f As Form1 = SetupShown(AddressOf AddUnit)
+        Dim g As GameClass = DrawMod.TGame
+        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
+        Click(f, x0 + 860, y0 + 735) ' START
+        Click(f, x0 + 450, y0 + 727) ' LOGIN
+        Click(f, x0 + 505, y0 + 727) ' START TURN
+        Click(f, g.ScreenWidth - 360, 15) ' End turn: regime 1's turn in the game loop
+        Dim fn As String = g.AppPath_SAVEGAMES & "screentest-save.dc4"
+        IO.Directory.CreateDirectory(g.AppPath_SAVEGAMES)
+        IO.File.Delete(fn)
+        AnswerFileDialog(fn)
+        Click(f, x0 + 580, y0 + 727) ' SAVE + QUIT
+        Assert.IsType(Of FirstScreenClass2)(f.Screeny)
+        Assert.Equal(-1, g.Data.UnitCounter)
+        Dim rows As Integer = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4").Length
+        AnswerFileDialog(fn)
+        Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * (rows + 4)) \ 2) + 40 * rows + 16) ' LOAD GAME
+        Assert.IsType(Of GameLoopScreenClass2)(f.Screeny)
+        Assert.Equal(1, g.Data.Round)
+        Assert.Equal(1, g.Data.Turn)
+        Assert.Equal(0, g.Data.UnitCounter)
+        Assert.Equal(1, g.Data.UnitObj(0).X)
+        Assert.Equal(10, g.Data.SFObj(g.Data.UnitObj(0).SFList(0)).Qty)
+    End Sub
+
+    ''' <summary>The timer that answers file dialogs for the running test.</summary>
+    Private Shared Answerer As Timer
+
+    ''' <summary>
+    ''' Answers the next file dialog with file name fn: a timer ticks in the dialog's modal loop, types fn and
+    ''' presses Save or Open. Any other window that opens in a modal loop after that is closed, so no test waits on it.
+    ''' </summary>
+    Private Shared Sub AnswerFileDialog(ByVal fn As String)
+        If Not IsNothing(Answerer) Then Answerer.Dispose()
+        Dim answered As Boolean = False
+        Answerer = New Timer With {.Interval = 50}
+        AddHandler Answerer.Tick, Sub()
+                                      For Each fm As Form In Application.OpenForms.Cast(Of Form).Where(Function(o) Not TypeOf o Is Form1).ToList()
+                                          Dim all As List(Of Control) = AllControls(fm)
+                                          Dim box As ComboBox = all.OfType(Of ComboBox).FirstOrDefault(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown)
+                                          Dim ok As Button = all.OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Save" Or b.Text.Replace("&", "") = "Open")
+                                          If answered Or IsNothing(box) Or IsNothing(ok) Then
+                                              fm.Close()
+                                          Else
+                                              answered = True
+                                              box.Text = fn
+                                              fm.BeginInvoke(New Action(AddressOf ok.PerformClick))
+                                          End If
+                                      Next
+                                  End Sub
+        Answerer.Start()
+    End Sub
+
+    Private Shared Function AllControls(ByVal c As Control) As List(Of Control)
+        Dim l As New List(Of Control)
+        For Each ch As Control In c.Controls
+            l.Add(ch)
+            l.AddRange(AllControls(ch))
+        Next
+        Return l
+    End Function
+
 End Class
