@@ -106,6 +106,35 @@ Public Class ScreenTests
     End Sub
 
     <Fact>
+    Public Sub LoginInTheGameLoopRunsTheScenariosLoginEvent()
+        Dim f As Form1 = SetupShown(Sub(sg)
+                                        ' EXEC ExecMessage(regime 0, none, keep description, no picture), checked at login (mode 4).
+                                        sg.Data.AddEvent()
+                                        With sg.Data.EventObj(0)
+                                            .CheckMode = 4
+                                            .CommandCounter = 0
+                                            ReDim .CommandList(0)
+                                            .CommandList(0) = New CommandClass(0)
+                                            .CommandList(0).type = 3
+                                            .CommandList(0).Data(0, 1) = "11"
+                                            Dim vals() As String = {"0", "-1", "0", "-1"}
+                                            For i As Integer = 0 To 3
+                                                .CommandList(0).Data(0, 4 + 3 * i) = "4"
+                                                .CommandList(0).Data(0, 5 + 3 * i) = vals(i)
+                                            Next
+                                            .CommandList(0).DataString = "Reinforcements are near."
+                                        End With
+                                    End Sub)
+        Dim g As GameClass = DrawMod.TGame
+        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
+        Click(f, x0 + 860, y0 + 735) ' START
+        Assert.Equal(-1, g.Data.RegimeObj(0).MessCounter)
+        Click(f, x0 + 450, y0 + 727) ' LOGIN
+        Assert.Equal(0, g.Data.RegimeObj(0).MessCounter)
+        Assert.Equal("Reinforcements are near.", g.Data.RegimeObj(0).MessString(0))
+    End Sub
+
+    <Fact>
     Public Sub SetupEditButtonOpensTheEditorAndBackReturnsToTheMenu()
         Dim f As Form1 = SetupShown()
         Dim g As GameClass = DrawMod.TGame
