@@ -159,11 +159,16 @@ Public Class ScreenTests
         Key(f, Keys.Escape)
         Assert.IsType(Of FirstScreenClass2)(f.Screeny)
     End Sub
-    ''' <summary>Clicks the middle of hex x, y on the new-look play screen's map.</summary>
+    ''' <summary>Clicks the middle of hex x, y on the screen's map.</summary>
     Private Shared Sub ClickHex(ByVal f As Form1, ByVal x As Integer, ByVal y As Integer, Optional ByVal button As MouseButtons = MouseButtons.Left)
-        Dim m As MapPartClass = f.Screeny.GetWindow(GetType(MapWindowClass2)).SubPartList(0)
-        Dim p As Point = m.HexPos(x, y)
-        Click(f, p.X + m.StepW() \ 2, p.Y + m.StepH() \ 2, button)
+        Dim s As ScreenClass = f.Screeny
+        For i As Integer = 0 To s.WindowCounter
+            If TypeOf s.WindowList(i) Is MapWindowClass Or TypeOf s.WindowList(i) Is MapWindowClass2 Then
+                Dim m As MapPartClass = s.WindowList(i).SubPartList(0)
+                Dim p As Point = m.HexPos(x, y)
+                Click(f, s.WindowX(i) + p.X + m.StepW() \ 2, s.WindowY(i) + p.Y + m.StepH() \ 2, button)
+            End If
+        Next
     End Sub
 
     ''' <summary>Regime 0's unit (with its historical unit, as the map's orders need) at 1, 2; moves by left/right clicks.</summary>
@@ -215,6 +220,82 @@ Public Class ScreenTests
         Assert.Equal(0, g.Data.UnitCounter)
         Assert.Equal(1, g.Data.UnitObj(0).X)
         Assert.Equal(10, g.Data.SFObj(g.Data.UnitObj(0).SFList(0)).Qty)
+    End Sub
+
+    ''' <summary>Opens the setup of TestGame's scenario and clicks EDIT, or SIMPLE EDITOR (which the scenario allows).</summary>
+    Private Shared Function EditorShown(ByVal simple As Boolean) As Form1
+        Dim f As Form1 = SetupShown(Sub(sg) sg.Data.SimpleEditor = simple)
+        Dim g As GameClass = DrawMod.TGame
+        Click(f, (g.ScreenWidth - 1024) \ 2 + If(simple, 310, 175), (g.ScreenHeight - 768) \ 2 + 735)
+        Return f
+    End Function
+
+    ''' <summary>Clicks the editor bar's Save button at x, answers its dialog, and loads the file it saved.</summary>
+    Private Shared Function SavedAndLoaded(ByVal f As Form1, ByVal x As Integer) As DataClass
+        Dim g As GameClass = DrawMod.TGame
+        Dim fn As String = g.AppPath_SAVEGAMES & "editortest.dc4"
+        IO.Directory.CreateDirectory(g.AppPath_SAVEGAMES)
+        IO.File.Delete(fn)
+        AnswerFileDialog(fn)
+        Click(f, x, 25) ' Save
+        g.Data.LoadGame = fn
+        g.HandyFunctionsObj.LoadGameNow()
+        Return g.Data
+    End Function
+
+    <Fact>
+    Public Sub OldEditorPaintsAHexOwnerThatTheSavedScenarioKeeps()
+        Dim f As Form1 = EditorShown(False)
+        Assert.IsType(Of MainEditScreenClass)(f.Screeny)
+        Click(f, 370, 25) ' Map: its pencil panel, the map below it
+        Click(f, 60, 50 + 30 + 16 + 3 * 16 + 8) ' pencil Owner (row 3); the first choice is regime 0
+        ClickHex(f, 6, 2)
+        Assert.Equal(0, SavedAndLoaded(f, 684).MapObj(0).HexObj(6, 2).Regime)
+    End Sub
+
+    <Fact>
+    Public Sub TroopTypeEditorAddsATypeThatTheSavedScenarioKeeps()
+        Dim f As Form1 = EditorShown(True)
+        Dim g As GameClass = DrawMod.TGame
+        Click(f, 100, 50 + 184 + 14) ' Troop types
+        Assert.IsType(Of SimpleTroopTypeScreenClass)(f.Screeny)
+        Click(f, 520, 54) ' Add
+        Click(f, g.ScreenWidth - 70, g.ScreenHeight - 26) ' Back
+        Assert.IsType(Of SimpleEditScreenClass)(f.Screeny)
+        Dim d As DataClass = SavedAndLoaded(f, 684)
+        Assert.Equal(1, d.SFTypeCounter)
+        Assert.Equal("New troop type", d.SFTypeObj(1).Name)
+    End Sub
+
+    <Fact>
+    Public Sub HistoricalUnitEditorAddsAUnitThatTheSavedScenarioKeeps()
+        Dim f As Form1 = EditorShown(True)
+        Dim g As GameClass = DrawMod.TGame
+        Click(f, 100, 50 + 220 + 14) ' Historical units
+        Assert.IsType(Of SimpleHisScreenClass)(f.Screeny)
+        Click(f, 520, 54) ' Add
+        Click(f, g.ScreenWidth - 70, g.ScreenHeight - 26) ' Back
+        Dim d As DataClass = SavedAndLoaded(f, 684)
+        Assert.Equal(0, d.HistoricalUnitCounter)
+        Assert.Equal("New historical unit", d.HistoricalUnitObj(0).Name)
+    End Sub
+
+    <Fact>
+    Public Sub SSEditorAddsAnEventPictureThatTheSavedScenarioKeeps()
+        Dim f As Form1 = EditorShown(True)
+        Dim g As GameClass = DrawMod.TGame
+        IO.Directory.CreateDirectory(g.AppPath & "graphics")
+        Using bmp As New Bitmap(4, 4)
+            bmp.Save(g.AppPath & "graphics/screentest.png", Imaging.ImageFormat.Png)
+        End Using
+        Click(f, 100, 50 + 328 + 14) ' Graphics
+        Assert.IsType(Of SS_ScreenClass)(f.Screeny)
+        Click(f, 164, 25) ' Event pics
+        AnswerFileDialog(g.AppPath & "graphics/screentest.png")
+        Click(f, 520, 50 + 54) ' Add
+        Dim d As DataClass = SavedAndLoaded(f, 476)
+        Assert.Equal(0, d.EventPicCounter)
+        Assert.Equal("screentest.png", d.EventPicName(0))
     End Sub
 
     ''' <summary>The timer that answers file dialogs for the running test.</summary>
