@@ -222,6 +222,25 @@ Public Class ScreenTests
         Assert.Equal(10, g.Data.SFObj(g.Data.UnitObj(0).SFList(0)).Qty)
     End Sub
 
+    <Fact>
+    Public Sub ClassicPlayScreenSidePanelSelectsTheClickedUnit()
+        Dim f As Form1 = SetupShown(Sub(sg)
+                                        sg.Data.RuleVar(839) = 0
+                                        AddTroops(sg, 1, 2, 0, 10)
+                                        AddTroops(sg, 1, 2, 0, 10)
+                                    End Sub)
+        Dim g As GameClass = DrawMod.TGame
+        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
+        Click(f, x0 + 860, y0 + 735) ' START
+        Click(f, x0 + 450, y0 + 727) ' LOGIN
+        Click(f, x0 + 505, y0 + 727) ' START TURN
+        Assert.IsType(Of PlayScreenClass)(f.Screeny)
+        ClickHex(f, 1, 2)
+        Assert.Equal(0, g.EditObj.UnitSelected)
+        Click(f, g.ScreenWidth - 170, 86 + 16 + 16 + 8) ' the side panel's second unit
+        Assert.Equal(1, g.EditObj.UnitSelected)
+    End Sub
+
     ''' <summary>Opens the setup of TestGame's scenario and clicks EDIT, or SIMPLE EDITOR (which the scenario allows).</summary>
     Private Shared Function EditorShown(ByVal simple As Boolean) As Form1
         Dim f As Form1 = SetupShown(Sub(sg) sg.Data.SimpleEditor = simple)
