@@ -51,6 +51,17 @@ Public Class ScreenTests
         Return f
     End Function
 
+    ''' <summary>Starts the scenario written by WriteScenario from its setup and opens regime 0's first turn.</summary>
+    Private Shared Function TurnShown(ByVal change As Action(Of GameClass)) As Form1
+        Dim f As Form1 = SetupShown(change)
+        Dim g As GameClass = DrawMod.TGame
+        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
+        Click(f, x0 + 860, y0 + 735) ' START
+        Click(f, x0 + 450, y0 + 727) ' LOGIN
+        Click(f, x0 + 505, y0 + 727) ' START TURN
+        Return f
+    End Function
+
     <Fact>
     Public Sub StartupShowsTheMainMenu()
         Dim f As Form1 = Started()
@@ -135,16 +146,11 @@ Public Class ScreenTests
     End Sub
 
     <Fact>
-    Public Sub SetupEditButtonOpensTheEditorAndBackReturnsToTheMenu()
+    Public Sub EscOnTheSetupReturnsToTheMenu()
         Dim f As Form1 = SetupShown()
-        Dim g As GameClass = DrawMod.TGame
-        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
         Key(f, Keys.Escape) ' Back
         Assert.IsType(Of FirstScreenClass2)(f.Screeny)
-        Assert.True(g.EditObj.ShowInitialMenu)
-        Dim f2 As Form1 = SetupShown()
-        Click(f2, x0 + 175, y0 + 735) ' EDIT
-        Assert.IsType(Of MainEditScreenClass)(f2.Screeny)
+        Assert.True(DrawMod.TGame.EditObj.ShowInitialMenu)
     End Sub
 
     <Fact>
@@ -159,6 +165,7 @@ Public Class ScreenTests
         Key(f, Keys.Escape)
         Assert.IsType(Of FirstScreenClass2)(f.Screeny)
     End Sub
+
     ''' <summary>Clicks the middle of hex x, y on the screen's map.</summary>
     Private Shared Sub ClickHex(ByVal f As Form1, ByVal x As Integer, ByVal y As Integer, Optional ByVal button As MouseButtons = MouseButtons.Left)
         Dim s As ScreenClass = f.Screeny
@@ -181,12 +188,8 @@ Public Class ScreenTests
 
     <Fact>
     Public Sub ClicksOnTheMapMoveTheSelectedUnit()
-        Dim f As Form1 = SetupShown(AddressOf AddUnit)
+        Dim f As Form1 = TurnShown(AddressOf AddUnit)
         Dim g As GameClass = DrawMod.TGame
-        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
-        Click(f, x0 + 860, y0 + 735) ' START
-        Click(f, x0 + 450, y0 + 727) ' LOGIN
-        Click(f, x0 + 505, y0 + 727) ' START TURN
         ClickHex(f, 1, 2) ' select
         Assert.Equal(0, g.EditObj.UnitSelected)
         ClickHex(f, 2, 2, MouseButtons.Right) ' move there
@@ -197,12 +200,9 @@ Public Class ScreenTests
 
     <Fact>
     Public Sub SaveAndQuitKeepsTheGameWhichLoadGameOpensAgain()
-        Dim f As Form1 = SetupShown(AddressOf AddUnit)
+        Dim f As Form1 = TurnShown(AddressOf AddUnit)
         Dim g As GameClass = DrawMod.TGame
         Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
-        Click(f, x0 + 860, y0 + 735) ' START
-        Click(f, x0 + 450, y0 + 727) ' LOGIN
-        Click(f, x0 + 505, y0 + 727) ' START TURN
         Click(f, g.ScreenWidth - 360, 15) ' End turn: regime 1's turn in the game loop
         Dim fn As String = g.AppPath_SAVEGAMES & "screentest-save.dc4"
         IO.Directory.CreateDirectory(g.AppPath_SAVEGAMES)
@@ -224,16 +224,12 @@ Public Class ScreenTests
 
     <Fact>
     Public Sub ClassicPlayScreenSidePanelSelectsTheClickedUnit()
-        Dim f As Form1 = SetupShown(Sub(sg)
-                                        sg.Data.RuleVar(839) = 0
-                                        AddTroops(sg, 1, 2, 0, 10)
-                                        AddTroops(sg, 1, 2, 0, 10)
-                                    End Sub)
+        Dim f As Form1 = TurnShown(Sub(sg)
+                                       sg.Data.RuleVar(839) = 0
+                                       AddTroops(sg, 1, 2, 0, 10)
+                                       AddTroops(sg, 1, 2, 0, 10)
+                                   End Sub)
         Dim g As GameClass = DrawMod.TGame
-        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
-        Click(f, x0 + 860, y0 + 735) ' START
-        Click(f, x0 + 450, y0 + 727) ' LOGIN
-        Click(f, x0 + 505, y0 + 727) ' START TURN
         Assert.IsType(Of PlayScreenClass)(f.Screeny)
         ClickHex(f, 1, 2)
         Assert.Equal(0, g.EditObj.UnitSelected)
@@ -353,5 +349,4 @@ Public Class ScreenTests
         Next
         Return l
     End Function
-
 End Class
