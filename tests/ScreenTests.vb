@@ -9,9 +9,9 @@ Public Class ScreenTests
         GetType(Form1).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {f, e})
     End Sub
 
-    Friend Shared Sub Click(ByVal f As Form1, ByVal x As Integer, ByVal y As Integer)
-        Raise(f, "Form1_Mousedown", New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
-        Raise(f, "Form1_Mouseup", New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
+    Friend Shared Sub Click(ByVal f As Form1, ByVal x As Integer, ByVal y As Integer, Optional ByVal button As MouseButtons = MouseButtons.Left)
+        Raise(f, "Form1_Mousedown", New MouseEventArgs(button, 1, x, y, 0))
+        Raise(f, "Form1_Mouseup", New MouseEventArgs(button, 1, x, y, 0))
     End Sub
 
     Private Shared Sub Key(ByVal f As Form1, ByVal k As Keys)
@@ -26,23 +26,12 @@ Public Class ScreenTests
         Return f
     End Function
 
-    ''' <summary>Writes a small two-sided scenario (new look, not started) to scenarios/ and returns its file name.</summary>
-    Private Shared Function WriteScenario() As String
-        Dim g As New GameClass()
-        g.Data = New DataClass(8, 8, True)
-        g.Data.AddRegime()
-        g.Data.AddRegime()
-        g.Data.AddPeople()
-        g.Data.AddSFType()
-        g.Data.RegimeObj(0).People = 0
-        g.Data.RegimeObj(1).People = 0
+    ''' <summary>Writes TestGame's two-sided scenario (new look, not started), changed by change, to scenarios/ and returns its file name.</summary>
+    Private Shared Function WriteScenario(Optional ByVal change As Action(Of GameClass) = Nothing) As String
+        Dim g As GameClass = NewGame()
         g.Data.RuleVar(839) = 1
         g.Data.Round = 0
-        For x As Integer = 0 To 8
-            For y As Integer = 0 To 8
-                g.Data.MapObj(0).HexObj(x, y).Regime = If(x < 4, 0, 1)
-            Next
-        Next
+        If Not IsNothing(change) Then change(g)
         IO.Directory.CreateDirectory(g.AppPath & "scenarios")
         Dim name As String = "screentest.dc4"
         g.Data.serialize(g.AppPath & "scenarios/" & name)
@@ -51,14 +40,25 @@ Public Class ScreenTests
     End Function
 
     ''' <summary>Opens the setup of the scenario written by WriteScenario from the main menu.</summary>
-    Private Shared Function SetupShown() As Form1
-        Dim name As String = WriteScenario()
+    Private Shared Function SetupShown(Optional ByVal change As Action(Of GameClass) = Nothing) As Form1
+        Dim name As String = WriteScenario(change)
         Dim f As Form1 = Started()
         Dim g As GameClass = DrawMod.TGame
         Dim files() As String = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4")
         Dim row As Integer = Array.IndexOf(files, IO.Path.Combine(g.AppPath & "scenarios", name))
         Dim rows As Integer = files.Length + 4
         Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * row + 16)
+        Return f
+    End Function
+
+    ''' <summary>Starts the scenario written by WriteScenario from its setup and opens regime 0's first turn.</summary>
+    Private Shared Function TurnShown(ByVal change As Action(Of GameClass)) As Form1
+        Dim f As Form1 = SetupShown(change)
+        Dim g As GameClass = DrawMod.TGame
+        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
+        Click(f, x0 + 860, y0 + 735) ' START
+        Click(f, x0 + 450, y0 + 727) ' LOGIN
+        Click(f, x0 + 505, y0 + 727) ' START TURN
         Return f
     End Function
 
@@ -93,9 +93,9 @@ Public Class ScreenTests
         g.Data.Round = 1
         Dim w As New GameLoopMainWindowClass(g)
         w.EnterTurn()
-        w.Paint()
+        ' Save & Quit stands at 530-630; after login, beside the new Start Turn (455-555), the background shows again.
+        Assert.NotEqual(w.BackBitmap.GetPixel(600, 727), w.Paint().GetPixel(600, 727))
         w.HandleMouseClick(450, 727, 1) ' Login
-        ' Save & Quit stood at 530-630; beside the new Start Turn (455-555) the background shows again.
         Assert.Equal(w.BackBitmap.GetPixel(600, 727), w.Paint().GetPixel(600, 727))
     End Sub
 
@@ -117,16 +117,40 @@ Public Class ScreenTests
     End Sub
 
     <Fact>
-    Public Sub SetupEditButtonOpensTheEditorAndBackReturnsToTheMenu()
-        Dim f As Form1 = SetupShown()
+    Public Sub LoginInTheGameLoopRunsTheScenariosLoginEvent()
+        Dim f As Form1 = SetupShown(Sub(sg)
+                                        ' EXEC ExecMessage(regime 0, none, keep description, no picture), checked at login (mode 4).
+                                        sg.Data.AddEvent()
+                                        With sg.Data.EventObj(0)
+                                            .CheckMode = 4
+                                            .CommandCounter = 0
+                                            ReDim .CommandList(0)
+                                            .CommandList(0) = New CommandClass(0)
+                                            .CommandList(0).type = 3
+                                            .CommandList(0).Data(0, 1) = "11"
+                                            Dim vals() As String = {"0", "-1", "0", "-1"}
+                                            For i As Integer = 0 To 3
+                                                .CommandList(0).Data(0, 4 + 3 * i) = "4"
+                                                .CommandList(0).Data(0, 5 + 3 * i) = vals(i)
+                                            Next
+                                            .CommandList(0).DataString = "Reinforcements are near."
+                                        End With
+                                    End Sub)
         Dim g As GameClass = DrawMod.TGame
         Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
+        Click(f, x0 + 860, y0 + 735) ' START
+        Assert.Equal(-1, g.Data.RegimeObj(0).MessCounter)
+        Click(f, x0 + 450, y0 + 727) ' LOGIN
+        Assert.Equal(0, g.Data.RegimeObj(0).MessCounter)
+        Assert.Equal("Reinforcements are near.", g.Data.RegimeObj(0).MessString(0))
+    End Sub
+
+    <Fact>
+    Public Sub EscOnTheSetupReturnsToTheMenu()
+        Dim f As Form1 = SetupShown()
         Key(f, Keys.Escape) ' Back
         Assert.IsType(Of FirstScreenClass2)(f.Screeny)
-        Assert.True(g.EditObj.ShowInitialMenu)
-        Dim f2 As Form1 = SetupShown()
-        Click(f2, x0 + 175, y0 + 735) ' EDIT
-        Assert.IsType(Of MainEditScreenClass)(f2.Screeny)
+        Assert.True(DrawMod.TGame.EditObj.ShowInitialMenu)
     End Sub
 
     <Fact>
@@ -141,4 +165,188 @@ Public Class ScreenTests
         Key(f, Keys.Escape)
         Assert.IsType(Of FirstScreenClass2)(f.Screeny)
     End Sub
+
+    ''' <summary>Clicks the middle of hex x, y on the screen's map.</summary>
+    Private Shared Sub ClickHex(ByVal f As Form1, ByVal x As Integer, ByVal y As Integer, Optional ByVal button As MouseButtons = MouseButtons.Left)
+        Dim s As ScreenClass = f.Screeny
+        For i As Integer = 0 To s.WindowCounter
+            If TypeOf s.WindowList(i) Is MapWindowClass Or TypeOf s.WindowList(i) Is MapWindowClass2 Then
+                Dim m As MapPartClass = s.WindowList(i).SubPartList(0)
+                Dim p As Point = m.HexPos(x, y)
+                Click(f, s.WindowX(i) + p.X + m.StepW() \ 2, s.WindowY(i) + p.Y + m.StepH() \ 2, button)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>Regime 0's unit (with its historical unit, as the map's orders need) at 1, 2; moves by left/right clicks.</summary>
+    Private Shared Sub AddUnit(ByVal g As GameClass)
+        g.Data.RuleVar(701) = 1
+        AddTroops(g, 1, 2, 0, 10)
+        g.Data.AddHistoricalUnit()
+        g.Data.UnitObj(0).Historical = 0
+    End Sub
+
+    <Fact>
+    Public Sub ClicksOnTheMapMoveTheSelectedUnit()
+        Dim f As Form1 = TurnShown(AddressOf AddUnit)
+        Dim g As GameClass = DrawMod.TGame
+        ClickHex(f, 1, 2) ' select
+        Assert.Equal(0, g.EditObj.UnitSelected)
+        ClickHex(f, 2, 2, MouseButtons.Right) ' move there
+        Assert.Equal(2, g.Data.UnitObj(0).X)
+        Assert.Equal(2, g.Data.UnitObj(0).Y)
+        Assert.Equal(90, g.Data.SFObj(g.Data.UnitObj(0).SFList(0)).Ap)
+    End Sub
+
+    <Fact>
+    Public Sub SaveAndQuitKeepsTheGameWhichLoadGameOpensAgain()
+        Dim f As Form1 = TurnShown(AddressOf AddUnit)
+        Dim g As GameClass = DrawMod.TGame
+        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
+        Click(f, g.ScreenWidth - 360, 15) ' End turn: regime 1's turn in the game loop
+        Dim fn As String = g.AppPath_SAVEGAMES & "screentest-save.dc4"
+        IO.Directory.CreateDirectory(g.AppPath_SAVEGAMES)
+        IO.File.Delete(fn)
+        AnswerFileDialog(fn)
+        Click(f, x0 + 580, y0 + 727) ' SAVE + QUIT
+        Assert.IsType(Of FirstScreenClass2)(f.Screeny)
+        Assert.Equal(-1, g.Data.UnitCounter)
+        Dim rows As Integer = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4").Length
+        AnswerFileDialog(fn)
+        Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * (rows + 4)) \ 2) + 40 * rows + 16) ' LOAD GAME
+        Assert.IsType(Of GameLoopScreenClass2)(f.Screeny)
+        Assert.Equal(1, g.Data.Round)
+        Assert.Equal(1, g.Data.Turn)
+        Assert.Equal(0, g.Data.UnitCounter)
+        Assert.Equal(1, g.Data.UnitObj(0).X)
+        Assert.Equal(10, g.Data.SFObj(g.Data.UnitObj(0).SFList(0)).Qty)
+    End Sub
+
+    <Fact>
+    Public Sub ClassicPlayScreenSidePanelSelectsTheClickedUnit()
+        Dim f As Form1 = TurnShown(Sub(sg)
+                                       sg.Data.RuleVar(839) = 0
+                                       AddTroops(sg, 1, 2, 0, 10)
+                                       AddTroops(sg, 1, 2, 0, 10)
+                                   End Sub)
+        Dim g As GameClass = DrawMod.TGame
+        Assert.IsType(Of PlayScreenClass)(f.Screeny)
+        ClickHex(f, 1, 2)
+        Assert.Equal(0, g.EditObj.UnitSelected)
+        Click(f, g.ScreenWidth - 170, 86 + 16 + 16 + 8) ' the side panel's second unit
+        Assert.Equal(1, g.EditObj.UnitSelected)
+    End Sub
+
+    ''' <summary>Opens the setup of TestGame's scenario and clicks EDIT, or SIMPLE EDITOR (which the scenario allows).</summary>
+    Private Shared Function EditorShown(ByVal simple As Boolean) As Form1
+        Dim f As Form1 = SetupShown(Sub(sg) sg.Data.SimpleEditor = simple)
+        Dim g As GameClass = DrawMod.TGame
+        Click(f, (g.ScreenWidth - 1024) \ 2 + If(simple, 310, 175), (g.ScreenHeight - 768) \ 2 + 735)
+        Return f
+    End Function
+
+    ''' <summary>Clicks the editor bar's Save button at x, answers its dialog, and loads the file it saved.</summary>
+    Private Shared Function SavedAndLoaded(ByVal f As Form1, ByVal x As Integer) As DataClass
+        Dim g As GameClass = DrawMod.TGame
+        Dim fn As String = g.AppPath_SAVEGAMES & "editortest.dc4"
+        IO.Directory.CreateDirectory(g.AppPath_SAVEGAMES)
+        IO.File.Delete(fn)
+        AnswerFileDialog(fn)
+        Click(f, x, 25) ' Save
+        g.Data.LoadGame = fn
+        g.HandyFunctionsObj.LoadGameNow()
+        Return g.Data
+    End Function
+
+    <Fact>
+    Public Sub OldEditorPaintsAHexOwnerThatTheSavedScenarioKeeps()
+        Dim f As Form1 = EditorShown(False)
+        Assert.IsType(Of MainEditScreenClass)(f.Screeny)
+        Click(f, 370, 25) ' Map: its pencil panel, the map below it
+        Click(f, 60, 50 + 30 + 16 + 3 * 16 + 8) ' pencil Owner (row 3); the first choice is regime 0
+        ClickHex(f, 6, 2)
+        Assert.Equal(0, SavedAndLoaded(f, 684).MapObj(0).HexObj(6, 2).Regime)
+    End Sub
+
+    <Fact>
+    Public Sub TroopTypeEditorAddsATypeThatTheSavedScenarioKeeps()
+        Dim f As Form1 = EditorShown(True)
+        Dim g As GameClass = DrawMod.TGame
+        Click(f, 100, 50 + 184 + 14) ' Troop types
+        Assert.IsType(Of SimpleTroopTypeScreenClass)(f.Screeny)
+        Click(f, 520, 54) ' Add
+        Click(f, g.ScreenWidth - 70, g.ScreenHeight - 26) ' Back
+        Assert.IsType(Of SimpleEditScreenClass)(f.Screeny)
+        Dim d As DataClass = SavedAndLoaded(f, 684)
+        Assert.Equal(1, d.SFTypeCounter)
+        Assert.Equal("New troop type", d.SFTypeObj(1).Name)
+    End Sub
+
+    <Fact>
+    Public Sub HistoricalUnitEditorAddsAUnitThatTheSavedScenarioKeeps()
+        Dim f As Form1 = EditorShown(True)
+        Dim g As GameClass = DrawMod.TGame
+        Click(f, 100, 50 + 220 + 14) ' Historical units
+        Assert.IsType(Of SimpleHisScreenClass)(f.Screeny)
+        Click(f, 520, 54) ' Add
+        Click(f, g.ScreenWidth - 70, g.ScreenHeight - 26) ' Back
+        Dim d As DataClass = SavedAndLoaded(f, 684)
+        Assert.Equal(0, d.HistoricalUnitCounter)
+        Assert.Equal("New historical unit", d.HistoricalUnitObj(0).Name)
+    End Sub
+
+    <Fact>
+    Public Sub SSEditorAddsAnEventPictureThatTheSavedScenarioKeeps()
+        Dim f As Form1 = EditorShown(True)
+        Dim g As GameClass = DrawMod.TGame
+        IO.Directory.CreateDirectory(g.AppPath & "graphics")
+        Using bmp As New Bitmap(4, 4)
+            bmp.Save(g.AppPath & "graphics/screentest.png", Imaging.ImageFormat.Png)
+        End Using
+        Click(f, 100, 50 + 328 + 14) ' Graphics
+        Assert.IsType(Of SS_ScreenClass)(f.Screeny)
+        Click(f, 164, 25) ' Event pics
+        AnswerFileDialog(g.AppPath & "graphics/screentest.png")
+        Click(f, 520, 50 + 54) ' Add
+        Dim d As DataClass = SavedAndLoaded(f, 476)
+        Assert.Equal(0, d.EventPicCounter)
+        Assert.Equal("screentest.png", d.EventPicName(0))
+    End Sub
+
+    ''' <summary>The timer that answers file dialogs for the running test.</summary>
+    Private Shared Answerer As Timer
+
+    ''' <summary>
+    ''' Answers the next file dialog with file name fn: a timer ticks in the dialog's modal loop, types fn and
+    ''' presses Save or Open. Any other window that opens in a modal loop after that is closed, so no test waits on it.
+    ''' </summary>
+    Private Shared Sub AnswerFileDialog(ByVal fn As String)
+        If Not IsNothing(Answerer) Then Answerer.Dispose()
+        Dim answered As Boolean = False
+        Answerer = New Timer With {.Interval = 50}
+        AddHandler Answerer.Tick, Sub()
+                                      For Each fm As Form In Application.OpenForms.Cast(Of Form).Where(Function(o) Not TypeOf o Is Form1).ToList()
+                                          Dim all As List(Of Control) = AllControls(fm)
+                                          Dim box As ComboBox = all.OfType(Of ComboBox).FirstOrDefault(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown)
+                                          Dim ok As Button = all.OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Save" Or b.Text.Replace("&", "") = "Open")
+                                          If answered Or IsNothing(box) Or IsNothing(ok) Then
+                                              fm.Close()
+                                          Else
+                                              answered = True
+                                              box.Text = fn
+                                              fm.BeginInvoke(New Action(AddressOf ok.PerformClick))
+                                          End If
+                                      Next
+                                  End Sub
+        Answerer.Start()
+    End Sub
+
+    Private Shared Function AllControls(ByVal c As Control) As List(Of Control)
+        Dim l As New List(Of Control)
+        For Each ch As Control In c.Controls
+            l.Add(ch)
+            l.AddRange(AllControls(ch))
+        Next
+        Return l
+    End Function
 End Class
