@@ -531,9 +531,10 @@ Partial Public Class IntroWindowClass2
             End If
         End If
 
-        ' The title is copied back on every tick, so a rebuild or the challenge always sees the
-        ' latest text.
+        ' The title and the challenge password are copied back on every tick, so a rebuild or the
+        ' challenge always sees the latest text.
         If title > 0 Then game.EditObj.PbemTitle = SubPartList(SubpartNr(title)).GetText()
+        If pass > 0 Then game.EditObj.PbemPrivatePassword = SubPartList(SubpartNr(pass)).GetText()
 
         ' The input is cleared after every tick so that each batch of typed characters is applied
         ' only once. Typing is routed only to the password or title field, and only when it is the
