@@ -151,6 +151,8 @@ Public Class FirstScreenClass
             Pending = False
             ServerDone()
             res.flag = True
+            ' An accepted or cancelled challenge leaves the lists, which are asked for again at once.
+            If EditObj.ServerCommand = ServerCommandType.AcceptChallenge Or EditObj.ServerCommand = ServerCommandType.CancelChallenge Then Return Ask(ServerCommandType.Refresh, res)
         End If
         Return res
     End Function
