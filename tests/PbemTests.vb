@@ -1,0 +1,150 @@
+' PBEM++ play against the stand-in server (stubs/PbemServer) started in-process on a free loopback port.
+' The stand-in refuses the serial and login steps; a test that needs the lobby sets the logged-in
+' state itself (the "login" cookie the stand-in reads, and the lobby's LoggedIn).
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+
+Public Class PbemTests
+    Private Shared Function StartServer(ByRef url As String) As PbemServer.PbemServer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        url = "http://127.0.0.1:" & CType(probe.LocalEndpoint, IPEndPoint).Port & "/"
+        probe.Stop()
+        Dim server As New PbemServer.PbemServer(url)
+        server.Start()
+        Return server
+    End Function
+
+    Private Shared Sub Login(ByVal g As GameClass, ByVal url As String, ByVal name As String)
+        g.EditObj.PbemServerUrl = url
+        g.EditObj.PbemUserName = name
+        g.EditObj.ServerCookieValue = "login=" & name & ";"
+    End Sub
+
+    ''' <summary>Runs command as popup 15 does, on a thread of its own (a POST waits forever on the test's own).</summary>
+    Private Shared Sub Send(ByVal g As GameClass, ByVal command As ServerCommandType)
+        g.EditObj.ServerCommand = command
+        Dim client As New ServerClass(g)
+        Dim t As New Threading.Thread(AddressOf client.Go)
+        t.Start()
+        t.Join()
+    End Sub
+
+    Private Shared Sub Tick(ByVal f As Form1)
+        GetType(Form1).GetMethod("Timer1_Tick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {f, EventArgs.Empty})
+    End Sub
+
+    ''' <summary>Waits for the exchange of the server popup (15) shown.</summary>
+    Private Shared Sub ServerPopupRun(ByVal f As Form1, ByVal g As GameClass)
+        Assert.IsType(Of MessagePopUpScreenClass2)(f.Screeny)
+        Assert.Equal(15, g.EditObj.PopupValue)
+        CType(GetType(MessagePopUpScreenClass).GetField("ServerThread", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f.Screeny), Threading.Thread).Join(10000)
+    End Sub
+
+    ''' <summary>Waits for the server popup's exchange, then closes the popup with a click.</summary>
+    Private Shared Sub ServerPopupDone(ByVal f As Form1, ByVal g As GameClass)
+        ServerPopupRun(f, g)
+        ScreenTests.Click(f, 0, 0)
+        Tick(f)
+    End Sub
+
+    <Fact>
+    Public Sub EndTurnInAPbemGameUploadsItAndTheStandInRefusesTheSerial()
+        Dim url As String = ""
+        Dim server As PbemServer.PbemServer = StartServer(url)
+        Try
+            Dim f As Form1 = ScreenTests.Started()
+            Dim g As GameClass = DrawMod.TGame
+            Login(g, url, "alice")
+            g.Data = TestGame.NewGame().Data
+            DrawMod.TGame = g
+            g.Data.PbemGameID = 7
+            g.Data.InTurn = True
+            f.Screeny = New PlayScreenClass2(g, f)
+            ScreenTests.Click(f, g.ScreenWidth - 360, 15) ' End turn
+            Assert.IsType(Of GameLoopScreenClass2)(f.Screeny)
+            Assert.Equal(ServerCommandType.UploadInstance, g.EditObj.ServerCommand)
+            Assert.NotEmpty(g.EditObj.ServerUploadFile)
+            Tick(f)
+            ServerPopupRun(f, g)
+            Assert.Equal(1, g.EditObj.ServerExactErrorCode)
+            Assert.Equal(ServerSerialReplyType.SerialFailure, g.EditObj.ServerSerialReply)
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ChallengeWithAPasswordIsPrivateAndAcceptedOnlyWithIt()
+        Dim url As String = ""
+        Dim server As PbemServer.PbemServer = StartServer(url)
+        Try
+            ScreenTests.Started()
+            Dim g As GameClass = DrawMod.TGame
+            Login(g, url, "alice")
+            g.Data = TestGame.NewGame().Data
+            DrawMod.TGame = g
+            g.Data.RegimeObj(0).PbemPlayer = 1
+            g.Data.RegimeObj(1).PbemPlayer = 2
+            g.EditObj.PbemGameSetup = PbemGameSetupPhase.MakingChallenge
+            Dim w As New IntroWindowClass2(g)
+            w.HandleMouseClick(500, 730, 1) ' password field
+            g.EditObj.TextInputString = "secret"
+            w.handleTimer()
+            w.HandleMouseClick(800, 735, 1) ' CHALLENGE
+            Send(g, g.EditObj.ServerCommand)
+            Assert.Equal(ServerGenericReplyType.Succes, g.EditObj.ServerGenericReply)
+
+            Login(g, url, "bob")
+            Send(g, ServerCommandType.Refresh)
+            Assert.Equal(1, g.EditObj.ServerChallengeList(0).challengePrivate)
+            g.EditObj.PbemChallengeID = g.EditObj.ServerChallengeList(0).challengeID
+            g.EditObj.PbemPrivatePassword = ""
+            Send(g, ServerCommandType.AcceptChallenge)
+            Assert.Equal(ServerGenericReplyType.Failure, g.EditObj.ServerGenericReply)
+            g.EditObj.PbemPrivatePassword = "secret"
+            Send(g, ServerCommandType.AcceptChallenge)
+            Assert.Equal(ServerGenericReplyType.Succes, g.EditObj.ServerGenericReply)
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CancelledChallengeLeavesTheLobbyAtOnce()
+        Dim url As String = ""
+        Dim server As PbemServer.PbemServer = StartServer(url)
+        Dim loggedIn As FieldInfo = GetType(FirstScreenClass).GetField("LoggedIn", BindingFlags.NonPublic Or BindingFlags.Static)
+        Try
+            Dim f As Form1 = ScreenTests.Started()
+            Dim g As GameClass = DrawMod.TGame
+            Login(g, url, "alice")
+            g.Data = TestGame.NewGame().Data
+            DrawMod.TGame = g
+            g.Data.RegimeObj(0).PbemPlayer = 1
+            g.Data.RegimeObj(1).PbemPlayer = 2
+            g.EditObj.PbemTitle = "Duel"
+            g.EditObj.ServerUploadFile = New Byte(199) {}
+            Send(g, ServerCommandType.Challenge)
+            loggedIn.SetValue(Nothing, True)
+            Dim kinds As FieldInfo = GetType(FirstScreenClass).GetField("Kinds", BindingFlags.NonPublic Or BindingFlags.Instance)
+            Dim scenarios As Integer = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4").Length
+            Dim rows As Integer = scenarios + 4
+            ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (rows - 3) + 16) ' PBEM++
+            rows = scenarios + 2
+            ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 16) ' REFRESH
+            ServerPopupDone(f, g)
+            Assert.Contains("CANCEL", CType(kinds.GetValue(f.Screeny), List(Of String)))
+            rows = scenarios + 3
+            ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (scenarios + 1) + 16) ' CANCEL DUEL
+            ServerPopupDone(f, g)
+            ServerPopupDone(f, g)
+            Assert.IsType(Of FirstScreenClass2)(f.Screeny)
+            Assert.DoesNotContain("CANCEL", CType(kinds.GetValue(f.Screeny), List(Of String)))
+        Finally
+            loggedIn.SetValue(Nothing, False)
+            server.Stop()
+        End Try
+    End Sub
+End Class
