@@ -187,6 +187,8 @@ Public Class FirstScreenClass
             Case "ACCEPT", "CANCEL"
                 EditObj.PbemChallengeID = EditObj.ServerChallengeList(d).challengeID
                 EditObj.PbemPrivatePassword = ""
+                ' A private challenge is accepted with the password its challenger gave.
+                If Kinds(i) = "ACCEPT" AndAlso EditObj.ServerChallengeList(d).challengePrivate > 0 Then EditObj.PbemPrivatePassword = InputBox("This challenge is private. Please give its password...")
                 Return Ask(If(Kinds(i) = "ACCEPT", ServerCommandType.AcceptChallenge, ServerCommandType.CancelChallenge), res)
             Case "PLAY"
                 Played = d
