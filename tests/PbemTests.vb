@@ -49,6 +49,20 @@ Public Class PbemTests
         Tick(f)
     End Sub
 
+    ''' <summary>Answers the next InputBox with text: a timer ticks in its modal loop, types text and presses OK.</summary>
+    Private Shared Function AnswerInputBox(ByVal text As String) As Timer
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               For Each fm As Form In Application.OpenForms.Cast(Of Form).Where(Function(o) Not TypeOf o Is Form1).ToList()
+                                   t.Dispose()
+                                   fm.Controls.OfType(Of TextBox).First().Text = text
+                                   fm.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "OK").PerformClick()
+                               Next
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
     <Fact>
     Public Sub EndTurnInAPbemGameUploadsItAndTheStandInRefusesTheSerial()
         Dim url As String = ""
@@ -79,8 +93,9 @@ Public Class PbemTests
     Public Sub ChallengeWithAPasswordIsPrivateAndAcceptedOnlyWithIt()
         Dim url As String = ""
         Dim server As PbemServer.PbemServer = StartServer(url)
+        Dim loggedIn As FieldInfo = GetType(FirstScreenClass).GetField("LoggedIn", BindingFlags.NonPublic Or BindingFlags.Static)
         Try
-            ScreenTests.Started()
+            Dim f As Form1 = ScreenTests.Started()
             Dim g As GameClass = DrawMod.TGame
             Login(g, url, "alice")
             g.Data = TestGame.NewGame().Data
@@ -97,16 +112,27 @@ Public Class PbemTests
             Assert.Equal(ServerGenericReplyType.Succes, g.EditObj.ServerGenericReply)
 
             Login(g, url, "bob")
-            Send(g, ServerCommandType.Refresh)
+            loggedIn.SetValue(Nothing, True)
+            Dim scenarios As Integer = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4").Length
+            Dim rows As Integer = scenarios + 4
+            ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (rows - 3) + 16) ' PBEM++
+            rows = scenarios + 2
+            ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 16) ' REFRESH
+            ServerPopupDone(f, g)
             Assert.Equal(1, g.EditObj.ServerChallengeList(0).challengePrivate)
-            g.EditObj.PbemChallengeID = g.EditObj.ServerChallengeList(0).challengeID
-            g.EditObj.PbemPrivatePassword = ""
-            Send(g, ServerCommandType.AcceptChallenge)
-            Assert.Equal(ServerGenericReplyType.Failure, g.EditObj.ServerGenericReply)
-            g.EditObj.PbemPrivatePassword = "secret"
-            Send(g, ServerCommandType.AcceptChallenge)
-            Assert.Equal(ServerGenericReplyType.Succes, g.EditObj.ServerGenericReply)
+            rows = scenarios + 3
+            For Each password As String In {"", "secret"}
+                Using AnswerInputBox(password)
+                    ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (scenarios + 1) + 16) ' ACCEPT ... OF ALICE
+                End Using
+                ServerPopupRun(f, g)
+                Assert.Equal(If(password = "", ServerGenericReplyType.Failure, ServerGenericReplyType.Succes), g.EditObj.ServerGenericReply)
+                ScreenTests.Click(f, 0, 0)
+                Tick(f)
+                ServerPopupDone(f, g) ' the lists asked for again
+            Next
         Finally
+            loggedIn.SetValue(Nothing, False)
             server.Stop()
         End Try
     End Sub
