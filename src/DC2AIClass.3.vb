@@ -480,11 +480,11 @@ Partial Public Class DC2AIClass
         Next
     End Sub
 
-    ''' <summary>Moves unit u to x,y, or, when it cannot get there this turn, to the reachable hex nearest to it.</summary>
+    ''' <summary>Moves unit u to x,y, or, when it cannot get there this turn, to the reachable hex nearest to it; as in the theaters' predictions (f10), an HQ keeps out of hostile-held hexes.</summary>
     Private Sub MoveUnitTowards(ByVal u As Integer, ByVal x As Integer, ByVal y As Integer)
         Dim un As UnitClass = game.Data.UnitObj(u)
         If un.X = x And un.Y = y Then Exit Sub
-        game.HandyFunctionsObj.MakeMovePrediction(u, un.X, un.Y, 0, True)
+        game.HandyFunctionsObj.MakeMovePrediction(u, un.X, un.Y, 0, True, , , , , , True)
         Dim tv As MapMatrix2 = game.EditObj.TempValue(0)
         Dim bx As Integer = -1, by As Integer, bd As Integer = 9999
         If tv.Value(x, y) < 9999 Then

@@ -36,22 +36,28 @@ Public Class DC2AITests
         g.Data.MapObj(0).HexObj(5, 7).RiverType(1) = 0
         Dim attacker As Integer = AddTroops(g, 5, 4, 0, 60)
         AddTroops(g, 5, 5, 0, 60)
-        AddTroops(g, 6, 4, 1, 10)
-        Dim hq As Integer = AddTroops(g, 1, 2, 0, 5)
+        Dim hq As Integer = AddTroops(g, 2, 2, 0, 5)
         g.Data.UnitObj(hq).IsHQ = True
+        ' An enemy-held hex with VP next to the HQ, where no enemy is near: SetOrgMove's best score.
+        g.Data.MapObj(0).HexObj(1, 2).Regime = 1
+        g.Data.MapObj(0).HexObj(1, 2).VP = 5
         g.Data.SFObj(g.Data.UnitObj(hq).SFList(0)).Ap = 40
         Dim engineer As Integer = AddKind(g, 2, 8, 0)
         g.Data.SFTypeObj(g.Data.SFTypeCounter).AIRoleScore(5) = 100
         Dim air As Integer = AddKind(g, 1, 1, 2)
         Dim transport As Integer = AddKind(g, 0, 7, 2)
         g.Data.SFTypeObj(g.Data.SFTypeCounter).CarryCap = 100
+        ' Added last, so the unit numbers above stay when the attack destroys it.
+        AddTroops(g, 6, 4, 1, 10)
 
         g.DC2AIObj.ExecuteAI()
 
         Assert.Equal("5,7", g.Data.UnitObj(engineer).X & "," & g.Data.UnitObj(engineer).Y)
         Assert.Equal("3,3", g.Data.UnitObj(air).X & "," & g.Data.UnitObj(air).Y)
         Assert.Equal("3,3", g.Data.UnitObj(transport).X & "," & g.Data.UnitObj(transport).Y)
+        ' The HQ neither ends on nor passes through the enemy hex.
         Assert.Equal("1,5", g.Data.UnitObj(hq).X & "," & g.Data.UnitObj(hq).Y)
+        Assert.Equal(1, g.Data.MapObj(0).HexObj(1, 2).Regime)
         ' The attack on 6,4 scores below 0 but above the same front making no move.
         Assert.True(g.Data.UnitObj(attacker).DidAttack)
     End Sub
