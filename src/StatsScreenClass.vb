@@ -10,10 +10,13 @@ Public Class StatsScreenClass
         Dim g As Graphics = Graphics.FromImage(OwnBackground)
         Dim y As Integer = 140
         DrawMod.DrawTextColouredBradatro(g, "STATISTICS, ROUND " & Game.Data.Round, Game.BradatroFont1, 100, 60, Color.White, False)
-        DrawMod.DrawTextColouredBradatro(g, "REGIME                                    VP          UNITS        TROOPS", Game.BradatroFont4, 100, 110, Color.White, False)
+        Dim heads() As String = {"REGIME", "VP", "UNITS", "TROOPS"}
+        For i As Integer = 0 To 3
+            DrawMod.DrawTextColouredBradatro(g, heads(i), Game.BradatroFont4, If(i = 0, 100, 300 + i * 100), 110, Color.White, False)
+        Next
         For r As Integer = 0 To Game.Data.RegimeCounter
             If Game.Data.RegimeObj(r).Sleep Then Continue For
-            Dim units, troops As Integer
+            Dim units As Integer = 0, troops As Integer = 0
             For u As Integer = 0 To Game.Data.UnitCounter
                 If Game.Data.UnitObj(u).Regime = r And Game.Data.UnitObj(u).PreDef = -1 Then
                     units += 1
