@@ -5,6 +5,8 @@ Imports System.Reflection
 ''' handlers, and the screen it then shows is checked.
 ''' </summary>
 Public Class ScreenTests
+    Implements IDisposable
+
     Private Shared Sub Raise(ByVal f As Form1, ByVal handler As String, ByVal e As EventArgs)
         GetType(Form1).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {f, e})
     End Sub
@@ -318,7 +320,7 @@ Public Class ScreenTests
 
     ''' <summary>
     ''' Answers the next file dialog with file name fn: a timer ticks in the dialog's modal loop, types fn and
-    ''' presses Save or Open. Any other window that opens in a modal loop after that is closed, so no test waits on it.
+    ''' presses Save or Open. Any other window that opens in a modal loop after that, until the test ends, is closed, so the test waits on none.
     ''' </summary>
     Private Shared Sub AnswerFileDialog(ByVal fn As String)
         If Not IsNothing(Answerer) Then Answerer.Dispose()
@@ -339,6 +341,11 @@ Public Class ScreenTests
                                       Next
                                   End Sub
         Answerer.Start()
+    End Sub
+
+    ''' <summary>Ends the answerer with the test that started it: left ticking, it closes the next tests' windows.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not IsNothing(Answerer) Then Answerer.Dispose()
     End Sub
 
     Private Shared Function AllControls(ByVal c As Control) As List(Of Control)
