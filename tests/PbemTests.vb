@@ -6,16 +6,6 @@ Imports System.Net.Sockets
 Imports System.Reflection
 
 Public Class PbemTests
-    Private Shared Function StartServer(ByRef url As String) As PbemServer.PbemServer
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        url = "http://127.0.0.1:" & CType(probe.LocalEndpoint, IPEndPoint).Port & "/"
-        probe.Stop()
-        Dim server As New PbemServer.PbemServer(url)
-        server.Start()
-        Return server
-    End Function
-
     Private Shared Sub Login(ByVal g As GameClass, ByVal url As String, ByVal name As String)
         g.EditObj.PbemServerUrl = url
         g.EditObj.PbemUserName = name
@@ -63,10 +53,33 @@ Public Class PbemTests
         Return t
     End Function
 
+    ''' <summary>The started game with a two-player PBEM++ scenario, logged in (by the test) as alice.</summary>
+    Private Shared Function PbemGameAsAlice(ByVal url As String) As Form1
+        Dim f As Form1 = ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        Login(g, url, "alice")
+        g.Data = TestGame.NewGame().Data
+        DrawMod.TGame = g
+        g.Data.RegimeObj(0).PbemPlayer = 1
+        g.Data.RegimeObj(1).PbemPlayer = 2
+        Return f
+    End Function
+
+    ''' <summary>PBEM++ and REFRESH on the main menu; returns the number of scenarios, whose rows stand above the challenges.</summary>
+    Private Shared Function RefreshedLobby(ByVal f As Form1, ByVal g As GameClass) As Integer
+        Dim scenarios As Integer = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4").Length
+        Dim rows As Integer = scenarios + 4
+        ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (rows - 3) + 16) ' PBEM++
+        rows = scenarios + 2
+        ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 16) ' REFRESH
+        ServerPopupDone(f, g)
+        Return scenarios
+    End Function
+
     <Fact>
     Public Sub EndTurnInAPbemGameUploadsItAndTheStandInRefusesTheSerial()
         Dim url As String = ""
-        Dim server As PbemServer.PbemServer = StartServer(url)
+        Dim server As PbemServer.PbemServer = ServerClassTests.StartServer(url)
         Try
             Dim f As Form1 = ScreenTests.Started()
             Dim g As GameClass = DrawMod.TGame
@@ -92,16 +105,11 @@ Public Class PbemTests
     <Fact>
     Public Sub ChallengeWithAPasswordIsPrivateAndAcceptedOnlyWithIt()
         Dim url As String = ""
-        Dim server As PbemServer.PbemServer = StartServer(url)
+        Dim server As PbemServer.PbemServer = ServerClassTests.StartServer(url)
         Dim loggedIn As FieldInfo = GetType(FirstScreenClass).GetField("LoggedIn", BindingFlags.NonPublic Or BindingFlags.Static)
         Try
-            Dim f As Form1 = ScreenTests.Started()
+            Dim f As Form1 = PbemGameAsAlice(url)
             Dim g As GameClass = DrawMod.TGame
-            Login(g, url, "alice")
-            g.Data = TestGame.NewGame().Data
-            DrawMod.TGame = g
-            g.Data.RegimeObj(0).PbemPlayer = 1
-            g.Data.RegimeObj(1).PbemPlayer = 2
             g.EditObj.PbemGameSetup = PbemGameSetupPhase.MakingChallenge
             Dim w As New IntroWindowClass2(g)
             w.HandleMouseClick(500, 730, 1) ' password field
@@ -113,14 +121,9 @@ Public Class PbemTests
 
             Login(g, url, "bob")
             loggedIn.SetValue(Nothing, True)
-            Dim scenarios As Integer = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4").Length
-            Dim rows As Integer = scenarios + 4
-            ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (rows - 3) + 16) ' PBEM++
-            rows = scenarios + 2
-            ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 16) ' REFRESH
-            ServerPopupDone(f, g)
+            Dim scenarios As Integer = RefreshedLobby(f, g)
             Assert.Equal(1, g.EditObj.ServerChallengeList(0).challengePrivate)
-            rows = scenarios + 3
+            Dim rows As Integer = scenarios + 3
             For Each password As String In {"", "secret"}
                 Using AnswerInputBox(password)
                     ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (scenarios + 1) + 16) ' ACCEPT ... OF ALICE
@@ -140,29 +143,19 @@ Public Class PbemTests
     <Fact>
     Public Sub CancelledChallengeLeavesTheLobbyAtOnce()
         Dim url As String = ""
-        Dim server As PbemServer.PbemServer = StartServer(url)
+        Dim server As PbemServer.PbemServer = ServerClassTests.StartServer(url)
         Dim loggedIn As FieldInfo = GetType(FirstScreenClass).GetField("LoggedIn", BindingFlags.NonPublic Or BindingFlags.Static)
         Try
-            Dim f As Form1 = ScreenTests.Started()
+            Dim f As Form1 = PbemGameAsAlice(url)
             Dim g As GameClass = DrawMod.TGame
-            Login(g, url, "alice")
-            g.Data = TestGame.NewGame().Data
-            DrawMod.TGame = g
-            g.Data.RegimeObj(0).PbemPlayer = 1
-            g.Data.RegimeObj(1).PbemPlayer = 2
             g.EditObj.PbemTitle = "Duel"
             g.EditObj.ServerUploadFile = New Byte(199) {}
             Send(g, ServerCommandType.Challenge)
             loggedIn.SetValue(Nothing, True)
             Dim kinds As FieldInfo = GetType(FirstScreenClass).GetField("Kinds", BindingFlags.NonPublic Or BindingFlags.Instance)
-            Dim scenarios As Integer = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4").Length
-            Dim rows As Integer = scenarios + 4
-            ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (rows - 3) + 16) ' PBEM++
-            rows = scenarios + 2
-            ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 16) ' REFRESH
-            ServerPopupDone(f, g)
+            Dim scenarios As Integer = RefreshedLobby(f, g)
             Assert.Contains("CANCEL", CType(kinds.GetValue(f.Screeny), List(Of String)))
-            rows = scenarios + 3
+            Dim rows As Integer = scenarios + 3
             ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (scenarios + 1) + 16) ' CANCEL DUEL
             ServerPopupDone(f, g)
             ServerPopupDone(f, g)

@@ -4,7 +4,7 @@ Imports System.Net
 Imports System.Net.Sockets
 
 Public Class ServerClassTests
-    Private Shared Function StartServer(ByRef url As String) As PbemServer.PbemServer
+    Friend Shared Function StartServer(ByRef url As String) As PbemServer.PbemServer
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
         probe.Start()
         url = "http://127.0.0.1:" & CType(probe.LocalEndpoint, IPEndPoint).Port & "/"
