@@ -184,7 +184,8 @@ Public Class PopupTests
         Next
         Dim battle As CombatClass = g.TempCombat
         ClickAt(f, PartAt(f.Screeny, w, Field(w, "detailid")))
-        Popup(f)
+        ' The defender's line counts its own 2 troops only.
+        Assert.StartsWith("    2x ", CType(GetType(PopupOrderWindowClass).GetField("Lines", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Popup(f)), List(Of String)).Last())
         Tick(f)
         Popup(f)
         Assert.False(g.EditObj.BattleTimerActive)
