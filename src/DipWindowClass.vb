@@ -43,8 +43,7 @@ Public Class DipWindowClass
             If Regime = -1 Then
                 Msg = "Pick a regime."
             Else
-                Dim f As New Form2(game.FormRef)
-                f.Initialize(game.Data, 7, Regime)
+                EditText(7, Regime)
             End If
         ElseIf id = WarId Or id = PeaceId Or id = AllianceId Then
             If Regime = -1 Then
