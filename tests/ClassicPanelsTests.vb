@@ -158,7 +158,7 @@ Public Class ClassicPanelsTests
         Assert.NotNull(f.Screeny.GetWindow(GetType(OldResearchWindowClass)))
         Assert.Null(f.Screeny.GetWindow(GetType(MapWindowClass)))
         f = ClassicPlay()
-        GetType(Form1).GetMethod("Form1_Keydown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, New Object() {f, New KeyEventArgs(Keys.R)})
+        ScreenTests.Key(f, Keys.R)
         Assert.NotNull(f.Screeny.GetWindow(GetType(OldResearchWindowClass)))
         f = ClassicPlay()
         ClickBar(f, 10) ' Research screen

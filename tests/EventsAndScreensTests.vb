@@ -1,14 +1,8 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' Event commands with their arguments, the folders the program writes into, the screens and
 ''' dialogs the play and editor screens open, and quitting from the main menu.
 ''' </summary>
 Public Class EventsAndScreensTests
-    Private Shared Sub Key(ByVal f As Form1, ByVal k As Keys)
-        GetType(Form1).GetMethod("Form1_Keydown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {f, New KeyEventArgs(k)})
-    End Sub
-
     ''' <summary>The main menu with the setup of scenarios/name opened from its row.</summary>
     Private Shared Function SetupOf(ByVal name As String) As Form1
         Dim f As Form1 = ScreenTests.Started()
@@ -128,7 +122,7 @@ Public Class EventsAndScreensTests
         For k As Integer = 0 To 3
             ScreenTests.Click(f, g.ScreenWidth - 320 - (7 + k) * 84 + 40, 15) ' Report, Stats, Manage, Random
             Assert.IsType(kinds(k), f.Screeny)
-            Key(f, Keys.Escape)
+            ScreenTests.Key(f, Keys.Escape)
             Assert.IsType(Of PlayScreenClass2)(f.Screeny)
         Next
         IO.File.Delete(g.AppPath & "scenarios/screens19.dc4")

@@ -21,10 +21,6 @@ Public Class PbemTests
         t.Join()
     End Sub
 
-    Private Shared Sub Tick(ByVal f As Form1)
-        GetType(Form1).GetMethod("Timer1_Tick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {f, EventArgs.Empty})
-    End Sub
-
     ''' <summary>Waits for the exchange of the server popup (15) shown.</summary>
     Private Shared Sub ServerPopupRun(ByVal f As Form1, ByVal g As GameClass)
         Assert.IsType(Of MessagePopUpScreenClass2)(f.Screeny)
@@ -36,7 +32,7 @@ Public Class PbemTests
     Private Shared Sub ServerPopupDone(ByVal f As Form1, ByVal g As GameClass)
         ServerPopupRun(f, g)
         ScreenTests.Click(f, 0, 0)
-        Tick(f)
+        ScreenTests.Tick(f)
     End Sub
 
     ''' <summary>Answers the next InputBox with text: a timer ticks in its modal loop, types text and presses OK.</summary>
@@ -93,7 +89,7 @@ Public Class PbemTests
             Assert.IsType(Of GameLoopScreenClass2)(f.Screeny)
             Assert.Equal(ServerCommandType.UploadInstance, g.EditObj.ServerCommand)
             Assert.NotEmpty(g.EditObj.ServerUploadFile)
-            Tick(f)
+            ScreenTests.Tick(f)
             ServerPopupRun(f, g)
             Assert.Equal(1, g.EditObj.ServerExactErrorCode)
             Assert.Equal(ServerSerialReplyType.SerialFailure, g.EditObj.ServerSerialReply)
@@ -131,7 +127,7 @@ Public Class PbemTests
                 ServerPopupRun(f, g)
                 Assert.Equal(If(password = "", ServerGenericReplyType.Failure, ServerGenericReplyType.Succes), g.EditObj.ServerGenericReply)
                 ScreenTests.Click(f, 0, 0)
-                Tick(f)
+                ScreenTests.Tick(f)
                 ServerPopupDone(f, g) ' the lists asked for again
             Next
         Finally

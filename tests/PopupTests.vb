@@ -176,7 +176,7 @@ Public Class PopupTests
         g.EditObj.TargetMap = 0
         g.EditObj.BattleTimerActive = True
         g.EditObj.BattleTimer = Date.Now.AddSeconds(-1)
-        Tick(f)
+        ScreenTests.Tick(f)
         Dim w As CombatResultWindowClass2 = Assert.IsType(Of CombatResultWindowClass2)(f.Screeny.WindowList(0))
         For i As Integer = 1 To 50
             If g.TempCombat.BattleEnded > 0 Then Exit For
@@ -186,16 +186,12 @@ Public Class PopupTests
         ClickAt(f, PartAt(f.Screeny, w, Field(w, "detailid")))
         ' The defender's line counts its own 2 troops only.
         Assert.StartsWith("    2x ", CType(GetType(PopupOrderWindowClass).GetField("Lines", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Popup(f)), List(Of String)).Last())
-        Tick(f)
+        ScreenTests.Tick(f)
         Popup(f)
         Assert.False(g.EditObj.BattleTimerActive)
         CloseButton(f) ' Back
         Assert.IsType(Of CombatResultWindowClass2)(f.Screeny.WindowList(0))
         Assert.Same(battle, g.TempCombat)
-    End Sub
-
-    Private Shared Sub Tick(ByVal f As Form1)
-        GetType(Form1).GetMethod("Timer1_Tick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {f, EventArgs.Empty})
     End Sub
 
     <Fact>
@@ -224,7 +220,7 @@ Public Class PopupTests
         Assert.True(answered)
         Assert.False(DrawMod.TGame.Data.MapObj(0).HexObj(2, 2).Bridge(0))
         Assert.False(DrawMod.TGame.Data.MapObj(0).HexObj(n.x, n.y).Bridge(3))
-        Tick(f) ' the side bar takes up the outcome
+        ScreenTests.Tick(f) ' the side bar takes up the outcome
         Assert.Equal(5, DrawMod.TGame.EditObj.PopupValue)
         Popup(f)
     End Sub

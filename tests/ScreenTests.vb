@@ -16,8 +16,12 @@ Public Class ScreenTests
         Raise(f, "Form1_Mouseup", New MouseEventArgs(button, 1, x, y, 0))
     End Sub
 
-    Private Shared Sub Key(ByVal f As Form1, ByVal k As Keys)
+    Friend Shared Sub Key(ByVal f As Form1, ByVal k As Keys)
         Raise(f, "Form1_Keydown", New KeyEventArgs(k))
+    End Sub
+
+    Friend Shared Sub Tick(ByVal f As Form1)
+        Raise(f, "Timer1_Tick", EventArgs.Empty)
     End Sub
 
     ''' <summary>A started form showing the main menu (the intro cinematics skipped with Esc).</summary>
