@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The main side panel of the old-style play screen (top right, refresh 18): the selected hex,
-''' the units on it (a click selects one) and the selected unit with its troops. Its top right
+''' the units on it and those they carry (a click selects one) and the selected unit with its troops. Its top right
 ''' corner holds the screen's minimize and quit buttons.
 ''' </summary>
 Public Class PlayMainWindowClass
@@ -27,6 +27,10 @@ Public Class PlayMainWindowClass
                 Dim u As UnitClass = game.Data.UnitObj(h.UnitList(i))
                 If u.Regime = game.Data.Turn Then
                     Units.add(u.Name, h.UnitList(i))
+                    ' Carried units are off the map: listed under their carrier they can be selected to unload.
+                    For p As Integer = 0 To u.PassengerCounter
+                        Units.add("  " & game.Data.UnitObj(u.PassengerList(p)).Name & " (on board)", u.PassengerList(p))
+                    Next
                 ElseIf u.Spotted Then
                     Units.add(If(u.Identified, u.Name, "Unknown unit"), h.UnitList(i))
                 End If

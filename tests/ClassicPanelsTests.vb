@@ -127,6 +127,19 @@ Public Class ClassicPanelsTests
         Assert.Equal(1, g.Data.UnitCounter)
     End Sub
 
+    <Fact>
+    Public Sub SidePanelListsACarriedUnitUnderItsCarrier()
+        Dim g As GameClass = NewGame()
+        Dim u As Integer = AddTroops(g, 3, 3, 0, 5)
+        Dim carrier As Integer = AddTroops(g, 3, 3, 0, 1)
+        g.ProcessingObj.LoadUnit(u, carrier)
+        g.SelectX = 3
+        g.SelectY = 3
+        Dim w As New PlayMainWindowClass(g, 0)
+        w.HandleMouseClick(20, 86 + 16 + 16 + 8, 1) ' the list's second row: the carried unit, to unload
+        Assert.Equal(u, g.EditObj.UnitSelected)
+    End Sub
+
     ''' <summary>A started form showing the classic play screen of the small scenario, round 1.</summary>
     Private Shared Function ClassicPlay() As Form1
         Dim f As Form1 = ScreenTests.Started()
