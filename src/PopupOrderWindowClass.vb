@@ -72,7 +72,7 @@ Public Class PopupOrderWindowClass
                         If c.IList(i).IAttacker = side And Not types.Contains(c.IList(i).ISFType) Then types.Add(c.IList(i).ISFType)
                     Next
                     For Each t As Integer In types
-                        Dim n, killed, retreated As Integer
+                        Dim n As Integer = 0, killed As Integer = 0, retreated As Integer = 0
                         For i As Integer = 0 To c.ICounter
                             If c.IList(i).IAttacker <> side Or c.IList(i).ISFType <> t Then Continue For
                             n += 1

@@ -184,7 +184,8 @@ Public Class PopupTests
         Next
         Dim battle As CombatClass = g.TempCombat
         ClickAt(f, PartAt(f.Screeny, w, Field(w, "detailid")))
-        Popup(f)
+        Dim lines As List(Of String) = CType(GetType(PopupOrderWindowClass).GetField("Lines", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Popup(f)), List(Of String))
+        Assert.StartsWith("    2x ", lines(lines.Count - 1)) ' the defender's two troops, not added to the attacker's ten
         Tick(f)
         Popup(f)
         Assert.False(g.EditObj.BattleTimerActive)
