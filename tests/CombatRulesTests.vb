@@ -144,19 +144,26 @@ Public Class CombatRulesTests
         Assert.Equal(-1, g.Data.LocObj(0).Production(0))
     End Sub
 
-    <Fact>
-    Public Sub ARiverTakesItsAttackPenaltyOffTheAttack()
+    ''' <summary>The defender's troops killed or retreated when 40 attack 40 at 4, 3 from 3, 3, across a river of full attack penalty or on open ground.</summary>
+    Private Shared Function DefendersHit(ByVal river As Boolean) As Integer
         Dim g As GameClass = NewGame()
         Dim att As Integer = AddTroops(g, 3, 3, 0, 40)
         AddTroops(g, 4, 3, 1, 40)
-        Dim f As Integer = g.HandyFunctionsObj.HexFacing(4, 3, 0, 3, 3, 0)
-        g.Data.MapObj(0).HexObj(4, 3).RiverType(f - 1) = 0
+        If river Then g.Data.MapObj(0).HexObj(4, 3).RiverType(g.HandyFunctionsObj.HexFacing(4, 3, 0, 3, 3, 0) - 1) = 0
         g.Data.RiverTypeObj(0).AttackPenalty(0) = 1
         Dim c As CombatClass = NewBattle(g, att, 4, 3)
         c.DoBattle()
+        Dim hit As Integer = 0
         For i As Integer = 0 To c.ICounter
-            If c.IList(i).IAttacker = 0 Then Assert.True(c.IList(i).IKilled = 0 And c.IList(i).IRetreat = 0)
+            If c.IList(i).IAttacker = 0 And (c.IList(i).IKilled > 0 Or c.IList(i).IRetreat > 0) Then hit += 1
         Next
+        Return hit
+    End Function
+
+    <Fact>
+    Public Sub ARiverTakesItsAttackPenaltyOffTheAttack()
+        Assert.True(DefendersHit(False) > 0)
+        Assert.Equal(0, DefendersHit(True))
     End Sub
 
     <Fact>
