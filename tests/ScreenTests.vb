@@ -152,6 +152,20 @@ Public Class ScreenTests
     End Sub
 
     <Fact>
+    Public Sub AfterEndTurnTheNextRegimesLoginShowsItsReport()
+        Dim f As Form1 = TurnShown(Nothing)
+        Dim g As GameClass = DrawMod.TGame
+        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
+        g.HandyFunctionsObj.AddMessageForOne("Attacked at dawn", 1, -1, -1, "")
+        Click(f, g.ScreenWidth - 360, 15) ' End turn
+        Click(f, x0 + 450, y0 + 727) ' LOGIN
+        Click(f, x0 + 505, y0 + 727) ' START TURN: the report comes first
+        Assert.IsType(Of GameLoopScreenClass2)(f.Screeny)
+        Dim own As FieldInfo = GetType(ATTextPartClass).GetField("OwnText", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Assert.Contains("Attacked at dawn", f.Screeny.GetWindow(GetType(GameLoopMainWindowClass)).SubPartList.OfType(Of ATTextPartClass).Select(Function(p) CStr(own.GetValue(p))))
+    End Sub
+
+    <Fact>
     Public Sub EscOnTheSetupReturnsToTheMenu()
         Dim f As Form1 = SetupShown()
         Key(f, Keys.Escape) ' Back

@@ -18,15 +18,6 @@ Public Class TurnTests
     End Sub
 
     <Fact>
-    Public Sub AReportWithAnEventMessageOpens()
-        Dim g As GameClass = NewGame()
-        g.HandyFunctionsObj.AddMessageForOne("Reinforcements arrive", 0, -1, -1, "")
-        g.EditObj.FromMessage = 0
-        Dim w As New BigMessageWindowClass(g)
-        Assert.True(w.SubPartCounter > -1) ' the text and OK button
-    End Sub
-
-    <Fact>
     Public Sub AUnitSetToAutoMoveMovesAtItsTurnStart()
         Dim g As GameClass = NewGame()
         Dim u As Integer = AddTroops(g, 0, 3, 0, 10)
