@@ -161,6 +161,41 @@ Public Class PopupTests
     End Sub
 
     <Fact>
+    Public Sub AttackPopupFightsTheBattleWithTheChosenUnitAndItsLossesStand()
+        Dim t As GameClass = NewGame()
+        Dim a As Integer = AddTroops(t, 3, 3, 0, 40)
+        Dim d As Integer = AddTroops(t, 4, 3, 1, 40)
+        Dim f As Form1 = PlayShown(t)
+        Dim g As GameClass = DrawMod.TGame
+        ClickAt(f, HexAt(4, 3)) ' the enemy hex
+        ClickAt(f, New Point(g.ScreenWidth - 320 - 3 * 84 + 40, 15)) ' Hex
+        Dim side As RightSideBar = CType(f.Screeny.GetWindow(GetType(RightSideBar)), RightSideBar)
+        ClickAt(f, PartAt(f.Screeny, side, Field(side, "attackButtonId")))
+        Assert.Equal(22, g.EditObj.PopupValue)
+        Dim w As CombatSelectWindowClass = Assert.IsType(Of CombatSelectWindowClass)(f.Screeny.WindowList(0))
+        Dim m As Integer = Array.IndexOf(w.MouseData, 10000 + a)
+        ClickAt(f, New Point(f.Screeny.WindowX(0) + w.MouseRect(m).X + 5, f.Screeny.WindowY(0) + w.MouseRect(m).Y + 5)) ' the attacker
+        ClickAt(f, PartAt(f.Screeny, w, Field(w, "okid"))) ' ATTACK
+        Threading.Thread.Sleep(1100) ' the battle starts a second later
+        ScreenTests.Tick(f)
+        Dim r As CombatResultWindowClass2 = Assert.IsType(Of CombatResultWindowClass2)(f.Screeny.WindowList(0))
+        Dim c As CombatClass = g.TempCombat
+        For i As Integer = 1 To 50
+            If c.BattleEnded > 0 Then Exit For
+            ClickAt(f, PartAt(f.Screeny, r, Field(r, "roundId")))
+        Next
+        Dim lost(1) As Integer
+        For i As Integer = 0 To c.ICounter
+            If c.IList(i).IKilled > 0 Or c.IList(i).ICapitulate Then lost(c.IList(i).IAttacker) += 1
+        Next
+        ClickAt(f, PartAt(f.Screeny, r, Field(r, "okid")))
+        Assert.IsType(Of PlayScreenClass2)(f.Screeny)
+        Assert.True(lost(0) > 0)
+        Assert.Equal(40 - lost(0), g.Data.SFObj(g.Data.UnitObj(d).SFList(0)).Qty)
+        Assert.Equal(40 - lost(1), g.Data.SFObj(g.Data.UnitObj(a).SFList(0)).Qty)
+    End Sub
+
+    <Fact>
     Public Sub CombatDetailOpensOverTheEndedBattleAndGoesBackWithoutFightingAgain()
         Dim t As GameClass = NewGame()
         Dim a As Integer = AddTroops(t, 3, 3, 0, 10)
