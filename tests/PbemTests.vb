@@ -29,7 +29,7 @@ Public Class PbemTests
     End Sub
 
     ''' <summary>Waits for the server popup's exchange, then closes the popup with a click.</summary>
-    Private Shared Sub ServerPopupDone(ByVal f As Form1, ByVal g As GameClass)
+    Friend Shared Sub ServerPopupDone(ByVal f As Form1, ByVal g As GameClass)
         ServerPopupRun(f, g)
         ScreenTests.Click(f, 0, 0)
         ScreenTests.Tick(f)
@@ -73,7 +73,7 @@ Public Class PbemTests
     End Function
 
     <Fact>
-    Public Sub EndTurnInAPbemGameUploadsItAndTheStandInRefusesTheSerial()
+    Public Sub EndTurnInAPbemGameUploadsItAndShowsTheServersRefusal()
         Dim url As String = ""
         Dim server As PbemServer.PbemServer = ServerClassTests.StartServer(url)
         Try
@@ -91,8 +91,7 @@ Public Class PbemTests
             Assert.NotEmpty(g.EditObj.ServerUploadFile)
             ScreenTests.Tick(f)
             ServerPopupRun(f, g)
-            Assert.Equal(1, g.EditObj.ServerExactErrorCode)
-            Assert.Equal(ServerSerialReplyType.SerialFailure, g.EditObj.ServerSerialReply)
+            Assert.StartsWith("The PBEM++ server refused", ServerClass.ResultText(g.EditObj))
         Finally
             server.Stop()
         End Try
@@ -118,6 +117,7 @@ Public Class PbemTests
             Login(g, url, "bob")
             loggedIn.SetValue(Nothing, True)
             Dim scenarios As Integer = RefreshedLobby(f, g)
+            Assert.Equal("alice", g.EditObj.ServerChallengeList(0).challengerUserName)
             Assert.Equal(1, g.EditObj.ServerChallengeList(0).challengePrivate)
             Dim rows As Integer = scenarios + 3
             For Each password As String In {"", "secret"}

@@ -1,4 +1,4 @@
-' Tests of the game's ServerClass against the stand-in PBEM++ server (stubs/PbemServer), started in-process
+' The game's PBEM++ login against the stand-in PBEM++ server (stubs/PbemServer), started in-process
 ' on a free loopback port.
 Imports System.Net
 Imports System.Net.Sockets
@@ -14,41 +14,8 @@ Public Class ServerClassTests
         Return server
     End Function
 
-    Private Shared Function Run(ByVal url As String, ByVal login As String, ByVal command As ServerCommandType) As EditClass
-        Dim game As New GameClass()
-        game.EditObj.PbemServerUrl = url
-        game.EditObj.ServerCookieValue = "login=" & login & ";"
-        game.EditObj.PbemSteam = False
-        game.EditObj.PbemSerial = "1111-2222-3333-4444"
-        game.EditObj.ServerCommand = command
-        Dim client As New ServerClass(game)
-        client.Go()
-        Return game.EditObj
-    End Function
-
     <Fact>
-    Public Sub RefreshListsChallengeSentByAnotherPlayer()
-        Dim url As String = ""
-        Dim server As PbemServer.PbemServer = StartServer(url)
-        Try
-            Using web As New WebClient()
-                web.Headers.Add(HttpRequestHeader.Cookie, "login=alice;")
-                web.UploadData(url & "issue_challenge.php?GameName=Duel&ChallengerSide=1&FirstPlayerSide=2&ProductID=0&ArmyName=Blue&ArmyPoints=0&ShowName=1&MiscData=m&FileSize=200", New Byte(199) {})
-            End Using
-            Dim e As EditClass = Run(url, "bob", ServerCommandType.Refresh)
-            Assert.Equal(ServerGenericReplyType.Succes, e.ServerGenericReply)
-            Assert.Equal(1, e.ServerChallengeList.Length)
-            Assert.Equal("alice", e.ServerChallengeList(0).challengerUserName)
-            Assert.Equal("Duel", e.ServerChallengeList(0).gameName)
-            Assert.Equal(2, e.ServerChallengeList(0).firstPlayerSide)
-            Assert.Empty(e.ServerRunningGameList)
-        Finally
-            server.Stop()
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub LoginFromThePbemMenuIsSentAndRefused()
+    Public Sub RefusedLoginFromThePbemMenuShowsTheRefusalAndTheLobbyStaysClosed()
         Dim url As String = ""
         Dim server As PbemServer.PbemServer = StartServer(url)
         Try
@@ -60,14 +27,12 @@ Public Class ServerClassTests
             If IO.Directory.Exists(g.AppPath & "scenarios") Then rows += IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4").Length
             ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (rows - 3) + 16) ' PBEM++
             ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 120) \ 2) + 16) ' LOGIN
-            Assert.IsType(Of MessagePopUpScreenClass2)(f.Screeny)
-            Dim t As Date = Now.AddSeconds(10)
-            While g.EditObj.ServerExactErrorCode = 0 And Now < t
-                Threading.Thread.Sleep(50)
-            End While
+            PbemTests.ServerPopupDone(f, g)
             Assert.Equal(ServerCommandType.Login, g.EditObj.ServerCommand)
-            Assert.Equal(1, g.EditObj.ServerExactErrorCode)
-            Assert.Equal(ServerAuthReplyType.AuthFailure, g.EditObj.ServerAuthReply)
+            Assert.StartsWith("The PBEM++ server refused", ServerClass.ResultText(g.EditObj))
+            Dim kinds As List(Of String) = GetType(FirstScreenClass).GetField("Kinds", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f.Screeny)
+            Assert.Contains("LOGIN", kinds)
+            Assert.DoesNotContain("REFRESH", kinds)
         Finally
             server.Stop()
         End Try
