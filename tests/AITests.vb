@@ -1,6 +1,6 @@
 ''' <summary>
-''' One AI turn of each AI (Data.UseAI 1: NewAIClass, 2: DC2AIClass) on a 12 x 10 map split
-''' between two regimes at war, regime 0 played by the AI: its units must move or attack.
+''' One AI turn of NewAIClass (Data.UseAI 1) on a 12 x 10 map split between two regimes at war,
+''' regime 0 played by the AI: its units must move or attack. DC2AITests plays DC2AIClass's turn.
 ''' </summary>
 Public Class AITests
     ''' <summary>The 12 x 10 test map halved between the regimes, regime 0 played by the given AI, each with a supply source.</summary>
@@ -58,12 +58,5 @@ Public Class AITests
                                         End Sub))
         Assert.Equal(4, res.NewScreen)
         Assert.True(g.HandyFunctionsObj.GetRegimeHistoryTotSteps(1) > 0)
-    End Sub
-
-    <Fact>
-    Public Sub DC2AIPlaysATurn()
-        Dim g As GameClass = NewAIGame(2)
-        Assert.True(RunTurnAndCheck(g, Sub() g.DC2AIObj.ExecuteAI()))
-        Assert.True(g.DC2AIObj.FrontList.Counter > -1)
     End Sub
 End Class

@@ -15,16 +15,6 @@ Public Class ControlsTests
     End Sub
 
     <Fact>
-    Public Sub OkButtonClosesCreditsWindow()
-        Dim game As New GameClass()
-        Dim w As New ATCreditsInfoWindowClass(game)
-        ' The OK button is a TextButtonPartClass at 350, 620, 150 by 40.
-        Dim r As WindowReturnClass = w.HandleMouseClick(420, 640, 1)
-        Assert.Equal(0, r.Counter)
-        Assert.Equal(CInt(eCommandType.WindowClose), r.CommandType(0))
-    End Sub
-
-    <Fact>
     Public Sub TypedKeysReachSelectedInputField()
         Dim game As New GameClass()
         Dim w As New RegisterPopup(game)

@@ -68,7 +68,7 @@ Public Class EventsAndScreensTests
         Dim g As GameClass = DrawMod.TGame
         Assert.True(IO.Directory.Exists(dir)) ' else the event would stop on its failure message
         g.EventRelatedObj.DoExec(0, 257, "", "freshcopy", "Report", "0", "")
-        Assert.True(IO.File.Exists(dir & "/freshcopy.pdf"))
+        Assert.Equal("%PDF", IO.File.ReadAllText(dir & "/freshcopy.pdf").Substring(0, 4))
     End Sub
 
     <Fact>

@@ -28,9 +28,11 @@ Public Class PlayWindowsTests
     End Sub
 
     <Fact>
-    Public Sub TransferPanelMovesTheTroopsToTheReceivingUnit()
+    Public Sub TransferPanelMovesTheTroopsAndOnlyTheirOwnSupplyToTheReceivingUnit()
         Dim g As GameClass = NewGame()
         Dim a As Integer = AddTroops(g, 3, 3, 0, 10)
+        g.Data.UnitObj(a).Supply = 100
+        g.Data.SFObj(g.Data.UnitObj(a).SFList(0)).EP = 10
         Dim b As Integer = g.Data.AddUnit(3, 3, 0)
         g.Data.UnitObj(b).Regime = 0
         g.EditObj.OrderType = 9
@@ -43,6 +45,9 @@ Public Class PlayWindowsTests
         Assert.Equal(-1, g.Data.UnitObj(a).SFCount)
         Assert.Equal(0, g.Data.UnitObj(b).SFCount)
         Assert.Equal(10, g.Data.SFObj(g.Data.UnitObj(b).SFList(0)).Qty)
+        Assert.Equal(10, g.Data.SFObj(g.Data.UnitObj(b).SFList(0)).EP)
+        Assert.Equal(0, g.Data.UnitObj(b).Supply) ' troop type 0 carries no supply
+        Assert.Equal(100, g.Data.UnitObj(a).Supply)
     End Sub
 
     <Fact>

@@ -277,8 +277,24 @@ Public Class PopupTests
     End Function
 
     <Fact>
-    Public Sub OfficerPopupShowsTheHandAndACardPlayedFromItIsPaidAndLeavesTheHand()
-        Dim f As Form1 = PlayShown(OfficerWithACard())
+    Public Sub OfficerPopupPlaysAUnitCardFromTheHandOnTheMarkedUnitPicked()
+        Dim t As GameClass = OfficerWithACard()
+        Dim other As Integer = AddTroops(t, 1, 1, 0, 10)
+        AddTroops(t, 1, 2, 0, 10) ' not marked
+        ' A unit card whose pre-event marks the unit it may be played on (ExecUnitSelectable, code 102).
+        t.Data.ActionCardObj(0).UnitSelect = True
+        t.Data.ActionCardObj(0).PreExecuteEvent = 0
+        t.Data.AddEvent()
+        With t.Data.EventObj(0)
+            .CommandCounter = 0
+            ReDim .CommandList(0)
+            .CommandList(0) = New CommandClass(0)
+            .CommandList(0).type = 3
+            .CommandList(0).Data(0, 1) = "102"
+            .CommandList(0).Data(0, 4) = "4"
+            .CommandList(0).Data(0, 5) = other.ToString
+        End With
+        Dim f As Form1 = PlayShown(t)
         Dim g As GameClass = DrawMod.TGame
         ClickAt(f, HexAt(2, 2))
         ClickAt(f, New Point(g.ScreenWidth - 320 - 5 * 84 + 40, 15)) ' Officer
@@ -290,30 +306,11 @@ Public Class PopupTests
         ClickRow(f, 0) ' the card
         Assert.Equal(2, g.EditObj.PopupValue)
         ClickRow(f, 0) ' Play the card
+        Assert.Equal(3, g.EditObj.PopupValue)
+        Dim p As PopupOrderWindowClass = Popup(f)
+        Assert.Equal({"Unit " & other & " at 1,1"}, CType(p.GetType().GetField("RowText", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(p), List(Of String)))
+        ClickRow(f, 0) ' the marked unit
         Assert.IsType(Of PlayScreenClass2)(f.Screeny)
-        Assert.Equal(15, g.Data.RegimeObj(0).ResPts)
-        Assert.Equal(-1, g.Data.HistoricalUnitObj(0).HandCardCounter)
-    End Sub
-
-    <Fact>
-    Public Sub UnitCardPopupListsTheMarkedUnitsAndPlaysTheCardOnTheOnePicked()
-        Dim t As GameClass = OfficerWithACard()
-        t.Data.ActionCardObj(0).UnitSelect = True
-        Dim other As Integer = AddTroops(t, 1, 1, 0, 10)
-        AddTroops(t, 1, 2, 0, 10) ' not marked
-        Dim f As Form1 = PlayShown(t)
-        Dim g As GameClass = DrawMod.TGame
-        ' As the card's pre-event leaves it: one unit marked, the card waiting in HandCard.
-        g.Data.UnitObj(other).TempUnitSelectable = True
-        g.EditObj.UnitSelected = 0
-        g.EditObj.HandCard = 0
-        g.EditObj.PopupValue = 3
-        f.StoredScreeny = f.Screeny
-        f.Screeny = New MessagePopUpScreenClass2(g, f)
-        Dim w As PopupOrderWindowClass = Popup(f)
-        Assert.Single(CType(w.GetType().GetField("RowId", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(w), List(Of Integer)))
-        ClickRow(f, 0)
-        Assert.Equal(other, g.EditObj.UnitSelected)
         Assert.Equal(15, g.Data.RegimeObj(0).ResPts)
         Assert.Equal(-1, g.Data.HistoricalUnitObj(0).HandCardCounter)
     End Sub

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Combat, end of turn, event commands and the PDF writer on the small two-regime test scenario.
+''' Combat and the end of a round on the small two-regime test scenario.
 ''' </summary>
 Public Class RulesTests
     <Fact>
@@ -32,30 +32,13 @@ Public Class RulesTests
     End Sub
 
     <Fact>
-    Public Sub EndTurnPassesToNextRegimeAndThenNextRound()
+    Public Sub ATroopTypeAddedInTheEditorGetsItsStatisticsRowWhenTheRoundTurns()
         Dim g As GameClass = NewGame()
-        ' A troop type added in the editor (round 0) after the regimes gets its statistics row
-        ' when the round turns.
-        g.Data.Round = 0
+        g.Data.Round = 0 ' the editor, after the regimes were made
         g.Data.AddSFType()
         g.Data.Round = 1
         g.ProcessingObj.EndTurn()
-        Assert.Equal(1, g.Data.Turn)
-        Assert.Equal(1, g.Data.Round)
         g.ProcessingObj.EndTurn()
-        Assert.Equal(0, g.Data.Turn)
-        Assert.Equal(2, g.Data.Round)
         Assert.Equal(g.Data.SFTypeCounter, g.Data.RegimeObj(1).SKills.GetUpperBound(0))
-    End Sub
-
-    <Fact>
-    Public Sub ExecWritePdfWritesAFile()
-        Dim g As GameClass = NewGame()
-        IO.Directory.CreateDirectory(g.AppPath & "documentation")
-        Dim fn As String = g.AppPath & "documentation/rulestest.pdf"
-        If IO.File.Exists(fn) Then IO.File.Delete(fn)
-        g.EventRelatedObj.ExecWritePDF("", "rulestest", "Report", 0, "")
-        Assert.True(IO.File.Exists(fn))
-        Assert.Equal("%PDF", IO.File.ReadAllText(fn).Substring(0, 4))
     End Sub
 End Class

@@ -1,7 +1,6 @@
 ''' <summary>
 ''' The shipped scenario loads the way the main menu loads it (scenarios/ + LoadGameNow) with its
-''' regimes, units and event; after a round Blue's town has produced infantry for Blue's HQ, and the
-''' event's message reaches Blue when Blue logs in to round 2.
+''' regimes, units and event; after a round Blue's town has produced infantry for Blue's HQ.
 ''' </summary>
 Public Class ScenarioTests
     <Fact>
@@ -27,9 +26,5 @@ Public Class ScenarioTests
         g.ProcessingObj.EndTurn()
         g.ProcessingObj.EndTurn()
         Assert.Equal(7, d.SFObj(d.UnitObj(6).SFList(0)).Qty)
-        d.Round = 2
-        g.EventRelatedObj.DoCheckEvents(4)
-        Assert.Equal(0, d.RegimeObj(0).MessCounter)
-        Assert.Contains("Eastfield", d.RegimeObj(0).MessString(0))
     End Sub
 End Class

@@ -174,7 +174,7 @@ Public Class ScreenTests
     End Sub
 
     <Fact>
-    Public Sub CreditsOpenAsAPopupOverTheMenuAndEscClosesThem()
+    Public Sub CreditsOpenAsAPopupOverTheMenuAndTheirOKClosesThem()
         Dim f As Form1 = Started()
         Dim g As GameClass = DrawMod.TGame
         Dim rows As Integer = 4
@@ -182,7 +182,7 @@ Public Class ScreenTests
         Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * (rows - 2) + 16) ' CREDITS
         Assert.IsType(Of MessagePopUpScreenClass2)(f.Screeny)
         Assert.IsType(Of FirstScreenClass2)(f.StoredScreeny)
-        Key(f, Keys.Escape)
+        Click(f, f.Screeny.WindowX(0) + 420, f.Screeny.WindowY(0) + 640) ' OK
         Assert.IsType(Of FirstScreenClass2)(f.Screeny)
     End Sub
 
@@ -239,6 +239,8 @@ Public Class ScreenTests
         Assert.Equal(1, g.Data.Turn)
         Assert.Equal(0, g.Data.UnitCounter)
         Assert.Equal(1, g.Data.UnitObj(0).X)
+        Assert.Equal(0, g.Data.MapObj(0).HexObj(1, 2).UnitList(0))
+        Assert.Equal(1, g.Data.MapObj(0).HexObj(5, 4).Regime)
         Assert.Equal(10, g.Data.SFObj(g.Data.UnitObj(0).SFList(0)).Qty)
     End Sub
 
