@@ -47,8 +47,8 @@ Partial Public Class HandyFunctionsclass
         If unr < 0 Then Return 0
         Dim tot As Integer = CInt(SumSF(unr, Function(sf) SFT(sf).PowerPts, Function(sf) Not (noAir AndAlso IsAirSF(sf))))
         If withPassengers Then
-            For i As Integer = 0 To game.Data.UnitObj(unr).TransportCounter
-                tot += GetPowerPtsAbsolute(game.Data.UnitObj(unr).TransportList(i), noAir, False)
+            For i As Integer = 0 To game.Data.UnitObj(unr).PassengerCounter
+                tot += GetPowerPtsAbsolute(game.Data.UnitObj(unr).PassengerList(i), noAir, False)
             Next
         End If
         Return tot
@@ -463,8 +463,8 @@ Partial Public Class HandyFunctionsclass
     Public Function GetUnitWeight(ByVal unr As Integer, ByVal withPassengers As Boolean, ByVal noAir As Boolean) As Integer
         Dim w As Integer = CInt(SumSF(unr, Function(sf) SFT(sf).Weight, Function(sf) Not (noAir AndAlso IsAirSF(sf))))
         If withPassengers Then
-            For i As Integer = 0 To game.Data.UnitObj(unr).TransportCounter
-                w += GetUnitWeight(game.Data.UnitObj(unr).TransportList(i), False, noAir)
+            For i As Integer = 0 To game.Data.UnitObj(unr).PassengerCounter
+                w += GetUnitWeight(game.Data.UnitObj(unr).PassengerList(i), False, noAir)
             Next
         End If
         Return w
@@ -479,8 +479,8 @@ Partial Public Class HandyFunctionsclass
     Public Function GetUnitNonSeaWeight(ByVal unr As Integer, ByVal withPassengers As Boolean) As Integer
         Dim w As Integer = CInt(SumSF(unr, Function(sf) SFT(sf).Weight, Function(sf) SFT(sf).Theater <> 1))
         If withPassengers Then
-            For i As Integer = 0 To game.Data.UnitObj(unr).TransportCounter
-                w += GetUnitNonSeaWeight(game.Data.UnitObj(unr).TransportList(i), False)
+            For i As Integer = 0 To game.Data.UnitObj(unr).PassengerCounter
+                w += GetUnitNonSeaWeight(game.Data.UnitObj(unr).PassengerList(i), False)
             Next
         End If
         Return w
@@ -495,8 +495,8 @@ Partial Public Class HandyFunctionsclass
     Public Function GetUnitCarryCap(ByVal unr As Integer, ByVal theater As Integer, ByVal onlyFree As Boolean) As Integer
         Dim c As Integer = CInt(SumSF(unr, Function(sf) SFT(sf).CarryCap, Function(sf) SFT(sf).Theater = theater))
         If onlyFree Then
-            For i As Integer = 0 To game.Data.UnitObj(unr).TransportCounter
-                c -= GetUnitWeight(game.Data.UnitObj(unr).TransportList(i), False, False)
+            For i As Integer = 0 To game.Data.UnitObj(unr).PassengerCounter
+                c -= GetUnitWeight(game.Data.UnitObj(unr).PassengerList(i), False, False)
             Next
         End If
         Return c

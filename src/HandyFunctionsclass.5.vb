@@ -18,8 +18,8 @@ Partial Public Class HandyFunctionsclass
         Dim tot As Single = SumSF(unr, Function(sf) SFT(sf).BasicSupplyNeed)
         tot = tot * pct / 100
         If withPassengers Then
-            For i As Integer = 0 To u.TransportCounter
-                tot += UnitSupplyUse(u.TransportList(i), False, pct)
+            For i As Integer = 0 To u.PassengerCounter
+                tot += UnitSupplyUse(u.PassengerList(i), False, pct)
             Next
         End If
         Return CInt(tot)

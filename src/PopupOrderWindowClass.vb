@@ -101,8 +101,8 @@ Public Class PopupOrderWindowClass
                     End If
                 Next
                 If game.SelectX > -1 AndAlso game.HandyFunctionsObj.Distance(u.X, u.Y, u.Map, game.SelectX, game.SelectY, game.EditObj.MapSelected) <= 1 Then
-                    For i As Integer = 0 To u.TransportCounter
-                        Dim p As Integer = u.TransportList(i)
+                    For i As Integer = 0 To u.PassengerCounter
+                        Dim p As Integer = u.PassengerList(i)
                         AddRow("Unload " & d.UnitObj(p).Name & " on " & game.SelectX & "," & game.SelectY, Function() Result(game.ProcessingObj.unLoadUnit(p, Unr, game.SelectX, game.SelectY, game.EditObj.MapSelected), d.UnitObj(p).Name & " is unloaded."))
                     Next
                 End If

@@ -1,0 +1,46 @@
+Imports System.Reflection
+
+''' <summary>
+''' Transport, the classic order bar, air supply and the fuel forecast (issue 25), driven through
+''' the windows' own click and mouse handlers on a small scenario (TestGame.NewGame).
+''' </summary>
+Public Class TransportTests
+    ''' <summary>Air troops of type 0 carrying 100 weight each; unit a (1 strong) carries, unit b (qty strong, weight 8 each) is the cargo, both at 2,2.</summary>
+    Private Shared Function WithCarrier(ByRef a As Integer, ByRef b As Integer, ByVal qty As Integer) As GameClass
+        Dim g As GameClass = NewGame()
+        g.Data.SFTypeObj(0).Theater = 2
+        g.Data.SFTypeObj(0).CarryCap = 100
+        g.Data.SFTypeObj(0).Weight = 8
+        a = AddTroops(g, 2, 2, 0, 1)
+        b = AddTroops(g, 2, 2, 0, qty)
+        Return g
+    End Function
+
+    <Fact>
+    Public Sub TransportPopupUnloadsACarriedUnitOnTheHexPickedNextToTheCarrier()
+        Dim a, b As Integer
+        Dim g As GameClass = WithCarrier(a, b, 10)
+        g.ProcessingObj.LoadUnit(b, a)
+        g.EditObj.UnitSelected = a
+        Dim w As New PopupOrderWindowClass(g, 26, Nothing)
+        Dim map As Integer = w.SubpartNr(CInt(GetType(PopupOrderWindowClass).GetField("MapId", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(w)))
+        w.HandleMouseClick(w.SubPartX(map) + 3 * 53 + 26, w.SubPartY(map) + 2 * 48 + 24 + 24, 1) ' hex 3,2 on the popup's map
+        w.HandleMouseClick(w.SubPartX(0) + 10, w.SubPartY(0) + 10, 1) ' the first choice: Unload Unit 1 on 3,2
+        Assert.Equal(-1, g.Data.UnitObj(b).OnBoard)
+        Assert.Equal(3, g.Data.UnitObj(b).X)
+        Assert.Equal(-1, g.Data.UnitObj(a).PassengerCounter)
+    End Sub
+
+    <Fact>
+    Public Sub TransportPopupOffersNoLoadOntoACarrierWhoseRoomIsTaken()
+        Dim a, b As Integer
+        Dim g As GameClass = WithCarrier(a, b, 10) ' 80 of the 100 taken once loaded
+        Dim c As Integer = AddTroops(g, 2, 2, 0, 5) ' 40 more
+        g.ProcessingObj.LoadUnit(b, a)
+        g.EditObj.UnitSelected = a
+        Dim w As New PopupOrderWindowClass(g, 26, Nothing)
+        w.HandleMouseClick(w.SubPartX(0) + 10, w.SubPartY(0) + 10, 1) ' the first choice, were there one
+        Assert.Equal(-1, g.Data.UnitObj(c).OnBoard)
+        Assert.Equal(2, g.Data.UnitObj(c).X)
+    End Sub
+End Class
