@@ -78,6 +78,8 @@ Public Class OrderWindowClass
                 res = game.ProcessingObj.SetUnitHq(u, t)
             Case 4, 21
                 If t = -1 OrElse t = u OrElse game.Data.UnitObj(t).X <> ux OrElse game.Data.UnitObj(t).Y <> uy Then Return "Click another of your units in the same hex."
+                Dim wgt As Integer = game.HandyFunctionsObj.GetUnitWeight(u, False, False)
+                If game.EditObj.OrderType = 4 AndAlso wgt > game.HandyFunctionsObj.GetUnitCarryCap(t, 1, True) AndAlso wgt > game.HandyFunctionsObj.GetUnitCarryCap(t, 2, True) Then Return UnitName(t) & " has no room for " & UnitName(u) & "."
                 If game.EditObj.OrderType = 4 Then res = game.ProcessingObj.LoadUnit(u, t) Else game.ProcessingObj.AttachUnit(u, t)
             Case 5
                 Dim c As Integer = game.Data.UnitObj(u).OnBoard
@@ -87,9 +89,9 @@ Public Class OrderWindowClass
             Case 20
                 Dim c As Integer = -1
                 For i As Integer = 0 To game.Data.UnitCounter
-                    If i <> u And OwnUnit(i) > -1 AndAlso game.Data.UnitObj(i).X = ux And game.Data.UnitObj(i).Y = uy AndAlso game.HandyFunctionsObj.HasUnitAirSF(i) Then c = i
+                    If i <> u And OwnUnit(i) > -1 AndAlso game.Data.UnitObj(i).X = ux And game.Data.UnitObj(i).Y = uy AndAlso game.HandyFunctionsObj.HasUnitAirSF(i) AndAlso game.HandyFunctionsObj.GetUnitWeight(u, False, False) <= game.HandyFunctionsObj.GetUnitCarryCap(i, 2, False) Then c = i
                 Next
-                If c = -1 Or game.SelectX < 0 Then Return "Paradrop needs an air unit in the same hex and a hex to drop on."
+                If c = -1 Or game.SelectX < 0 Then Return "Paradrop needs an air unit with room for it in the same hex and a hex to drop on."
                 game.EditObj.OrderMap = game.EditObj.MapSelected
                 res = game.ProcessingObj.paradropUnit(u, c, game.SelectX, game.SelectY, game.EditObj.MapSelected)
         End Select

@@ -43,4 +43,22 @@ Public Class TransportTests
         Assert.Equal(-1, g.Data.UnitObj(c).OnBoard)
         Assert.Equal(2, g.Data.UnitObj(c).X)
     End Sub
+
+    <Fact>
+    Public Sub ClassicLoadOntoACarrierWithoutRoomIsRefused()
+        Dim a, b As Integer
+        Dim g As GameClass = WithCarrier(a, b, 10)
+        Dim c As Integer = AddTroops(g, 2, 2, 0, 5)
+        g.ProcessingObj.LoadUnit(b, a)
+        Dim w As New OrderWindowClass(g)
+        Dim right As Integer = w.OwnBitmap.Width
+        g.EditObj.UnitSelected = c
+        w.HandleMouseClick(right - 210, 20, 1) ' Unit
+        w.HandleMouseClick(right - 790, 20, 1) ' Load
+        g.EditObj.UnitSelected = a
+        w.HandleMouseClick(right - 210, 20, 1) ' OK
+        Assert.Equal(-1, g.Data.UnitObj(c).OnBoard)
+        Assert.Equal(2, g.Data.UnitObj(c).X)
+        Assert.Equal(4, g.EditObj.OrderType) ' the order waits for another carrier
+    End Sub
 End Class
