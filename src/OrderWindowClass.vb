@@ -40,9 +40,8 @@ Public Class OrderWindowClass
 
     Public Overrides Sub DoRefresh()
         Dim g As Graphics = Clear()
-        ' An answer to a click shows once; the next refresh shows the order again.
+        ' An answer to a click stays until the next click on the bar; then the order shows again.
         Text(g, If(Msg = "", OrderName(), Msg), 8, 12, game.BradatroFont4)
-        Msg = ""
         g.Dispose()
         If Array.IndexOf(UnitOrders, game.EditObj.OrderType) > -1 Then
             OkId = Button("OK", OwnBitmap.Width - 220, 6, 105)

@@ -61,4 +61,21 @@ Public Class TransportTests
         Assert.Equal(2, g.Data.UnitObj(c).X)
         Assert.Equal(4, g.EditObj.OrderType) ' the order waits for another carrier
     End Sub
+
+    <Fact>
+    Public Sub ClassicOrderBarAnswerStaysAfterTheScreenRedrawsTheBar()
+        Dim f As Form1 = ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        g.Data = NewGame().Data
+        g.Data.RuleVar(839) = 0
+        Dim u As Integer = AddTroops(g, 2, 2, 0, 5)
+        f.Screeny = New PlayScreenClass(g, f)
+        Dim bar As OrderWindowClass = CType(f.Screeny.GetWindow(GetType(OrderWindowClass)), OrderWindowClass)
+        Dim y As Integer = g.ScreenHeight - 250 + 20
+        g.EditObj.UnitSelected = u
+        ScreenTests.Click(f, g.ScreenWidth - 210, y) ' Unit
+        ScreenTests.Click(f, g.ScreenWidth - 890, y) ' HQ
+        ScreenTests.Click(f, g.ScreenWidth - 210, y) ' OK, with the unit itself selected
+        Assert.Equal("Click one of your HQs.", GetType(PlayPanelClass).GetField("Msg", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(bar))
+    End Sub
 End Class
