@@ -21,6 +21,13 @@ Public Class AirSupplyWindowClass
         Return t
     End Function
 
+    ''' <summary>The air capacity DoTransfer takes for flying amount supply from unr to the target: the air trace's distance x amount x RuleVar(33).</summary>
+    Function FlightCost(ByVal unr As Integer, ByVal amount As Integer) As Integer
+        Dim u As UnitClass = game.Data.UnitObj(unr), t As UnitClass = game.Data.UnitObj(Target())
+        game.HandyFunctionsObj.MakeMovePrediction2(u.Regime, game.Data.RuleVar(2), 0, game.Data.RuleVar(78), u.X, u.Y, u.Map, True, True, False, True)
+        Return CInt(Int(game.EditObj.TempValue(t.Map).Value(t.X, t.Y) * amount * game.Data.RuleVar(33)))
+    End Function
+
     Public Overrides Sub DoRefresh()
         Dim unr As Integer = OwnUnit(game.EditObj.OrderUnit)
         Dim t As Integer = Target()
@@ -40,7 +47,7 @@ Public Class AirSupplyWindowClass
                 Msg = "Click the unit to supply on the map."
             ElseIf game.Data.UnitObj(unr).Supply < Amounts(nr) Then
                 Msg = "Not enough supply."
-            ElseIf game.Data.UnitObj(unr).AirCap <= 0 Then
+            ElseIf game.Data.UnitObj(unr).AirCap <= 0 OrElse FlightCost(unr, Amounts(nr)) > game.Data.UnitObj(unr).AirCap Then
                 Msg = "No air capacity left."
             Else
                 game.ProcessingObj.DoTransfer(unr, Target(), 2, -2, Amounts(nr), , , unr)

@@ -78,4 +78,23 @@ Public Class TransportTests
         ScreenTests.Click(f, g.ScreenWidth - 210, y) ' OK, with the unit itself selected
         Assert.Equal("Click one of your HQs.", GetType(PlayPanelClass).GetField("Msg", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(bar))
     End Sub
+
+    <Fact>
+    Public Sub AirSupplyRefusesAFlightCostingMoreThanTheCapacityLeft()
+        Dim g As GameClass = NewGame()
+        g.Data.SFTypeObj(0).RailCap = 100 ' the most air capacity a unit keeps after a transfer
+        Dim a As Integer = AddTroops(g, 0, 0, 0, 1)
+        g.Data.UnitObj(a).IsHQ = True
+        g.Data.UnitObj(a).Supply = 500
+        g.Data.UnitObj(a).AirCap = 100
+        Dim b As Integer = AddTroops(g, 3, 0, 0, 1)
+        g.EditObj.OrderUnit = a
+        g.EditObj.UnitSelected = b
+        Dim w As New AirSupplyWindowClass(g, Nothing, 0, 0)
+        w.HandleMouseClick(180, 70, 1) ' Send 50: 30 AP x 50 x 0.1 = 150
+        Assert.Equal(100, g.Data.UnitObj(a).AirCap)
+        Assert.Equal(500, g.Data.UnitObj(a).Supply)
+        w.HandleMouseClick(20, 70, 1) ' Send 10: 30
+        Assert.Equal(70, g.Data.UnitObj(a).AirCap)
+    End Sub
 End Class
