@@ -97,4 +97,23 @@ Public Class TransportTests
         w.HandleMouseClick(20, 70, 1) ' Send 10: 30
         Assert.Equal(70, g.Data.UnitObj(a).AirCap)
     End Sub
+
+    <Fact>
+    Public Sub ClassicMoveForecastShowsTheFuelTheMoveBurns()
+        Dim g As GameClass = NewGame()
+        g.Data.SFTypeObj(0).FuelForMove = 16
+        g.Data.SFTypeObj(0).FuelRegimeVar = 0
+        g.Data.RegimeObj(0).RegimeSlot(0) = 1000
+        Dim u As Integer = AddTroops(g, 1, 2, 0, 1)
+        g.EditObj.UnitSelected = u
+        Dim bar As New OrderWindowClass(g)
+        bar.HandleMouseClick(bar.OwnBitmap.Width - 770 + 10, 20, 1) ' Move
+        Dim map As New MapWindowClass(g, 305, 220, -2)
+        Dim hex As New Point(3 * 53 + 26, 2 * 48 + 24 + 24)
+        map.HandleMouseMove(hex.X, hex.Y)
+        Dim forecast As Integer = CInt(g.EditObj.CurrentDescript.Split("="c).Last())
+        map.HandleMouseClick(hex.X, hex.Y, 1)
+        Assert.Equal(3, g.Data.UnitObj(u).X)
+        Assert.Equal(1000 - forecast, g.Data.RegimeObj(0).RegimeSlot(0))
+    End Sub
 End Class
