@@ -507,9 +507,9 @@ Partial Public Class HandyFunctionsclass
         Return GetUnitCarryCap(unr, theater, False)
     End Function
 
-    ''' <summary>The unit can carry others: navy or air carry capacity with room left.</summary>
+    ''' <summary>The unit can carry others: navy or air carry capacity, also when full (what it carries can be unloaded).</summary>
     Public Function CanTransport(ByVal unr As Integer) As Boolean
-        Return GetUnitCarryCap(unr, 1, True) > 0 Or GetUnitCarryCap(unr, 2, True) > 0
+        Return GetUnitCarryCap(unr, 1, False) > 0 Or GetUnitCarryCap(unr, 2, False) > 0
     End Function
 
     ''' <summary>People the unit belongs to: that of its largest SF, else its regime's.</summary>

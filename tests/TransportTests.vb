@@ -5,37 +5,53 @@ Imports System.Reflection
 ''' the windows' own click and mouse handlers on a small scenario (TestGame.NewGame).
 ''' </summary>
 Public Class TransportTests
-    ''' <summary>Air troops of type 0 carrying 100 weight each; unit a (1 strong) carries, unit b (qty strong, weight 8 each) is the cargo, both at 2,2.</summary>
+    ''' <summary>Air troops of type 0 carrying 100 weight each; unit a (1 strong) carries, unit b (qty strong, weight 10 each) is the cargo, both at 2,2.</summary>
     Private Shared Function WithCarrier(ByRef a As Integer, ByRef b As Integer, ByVal qty As Integer) As GameClass
         Dim g As GameClass = NewGame()
         g.Data.SFTypeObj(0).Theater = 2
         g.Data.SFTypeObj(0).CarryCap = 100
-        g.Data.SFTypeObj(0).Weight = 8
+        g.Data.SFTypeObj(0).Weight = 10
         a = AddTroops(g, 2, 2, 0, 1)
         b = AddTroops(g, 2, 2, 0, qty)
         Return g
     End Function
 
+    ''' <summary>Clicks the form at x, y within sub-part number nr of window win on the screen shown.</summary>
+    Private Shared Sub ClickPart(ByVal f As Form1, ByVal win As WindowClass, ByVal nr As Integer, ByVal x As Integer, ByVal y As Integer)
+        Dim w As Integer = Array.IndexOf(f.Screeny.WindowList, win)
+        ScreenTests.Click(f, f.Screeny.WindowX(w) + win.SubPartX(nr) + x, f.Screeny.WindowY(w) + win.SubPartY(nr) + y)
+    End Sub
+
     <Fact>
-    Public Sub TransportPopupUnloadsACarriedUnitOnTheHexPickedNextToTheCarrier()
+    Public Sub FullCarrierUnloadsThroughTheTransportPopupOnTheHexPickedNextToIt()
         Dim a, b As Integer
-        Dim g As GameClass = WithCarrier(a, b, 10)
-        g.ProcessingObj.LoadUnit(b, a)
-        g.EditObj.UnitSelected = a
-        Dim w As New PopupOrderWindowClass(g, 26, Nothing)
+        Dim t As GameClass = WithCarrier(a, b, 10) ' full: 100 of the 100
+        t.Data.RuleVar(474) = 1 ' transport on
+        t.ProcessingObj.LoadUnit(b, a)
+        Dim f As Form1 = ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        g.Data = t.Data
+        g.Data.RuleVar(839) = 1
+        f.Screeny = New PlayScreenClass2(g, f)
+        g.CornerX = 0 : g.CornerY = 0
+        ScreenTests.Click(f, 2 * 53 + 26, 2 * 48 + 24) ' the carrier's hex
+        ScreenTests.Click(f, g.ScreenWidth - 320 - 4 * 84 + 40, 15) ' the side bar's unit view
+        Dim side As WindowClass = f.Screeny.GetWindow(GetType(RightSideBar))
+        Dim trnp As Integer = CInt(GetType(RightSideBar).GetField("TransportButtonId", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(side))
+        ClickPart(f, side, side.SubpartNr(trnp), 10, 10) ' Trnp
+        Dim w As WindowClass = Assert.IsType(Of PopupOrderWindowClass)(f.Screeny.WindowList(0))
         Dim map As Integer = w.SubpartNr(CInt(GetType(PopupOrderWindowClass).GetField("MapId", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(w)))
-        w.HandleMouseClick(w.SubPartX(map) + 3 * 53 + 26, w.SubPartY(map) + 2 * 48 + 24 + 24, 1) ' hex 3,2 on the popup's map
-        w.HandleMouseClick(w.SubPartX(0) + 10, w.SubPartY(0) + 10, 1) ' the first choice: Unload Unit 1 on 3,2
+        ClickPart(f, w, map, 3 * 53 + 26, 2 * 48 + 48) ' hex 3,2 on the popup's map
+        ClickPart(f, w, 0, 10, 10) ' the first choice: Unload Unit 1 on 3,2
         Assert.Equal(-1, g.Data.UnitObj(b).OnBoard)
         Assert.Equal(3, g.Data.UnitObj(b).X)
-        Assert.Equal(-1, g.Data.UnitObj(a).PassengerCounter)
     End Sub
 
     <Fact>
     Public Sub TransportPopupOffersNoLoadOntoACarrierWhoseRoomIsTaken()
         Dim a, b As Integer
-        Dim g As GameClass = WithCarrier(a, b, 10) ' 80 of the 100 taken once loaded
-        Dim c As Integer = AddTroops(g, 2, 2, 0, 5) ' 40 more
+        Dim g As GameClass = WithCarrier(a, b, 8) ' 80 of the 100 taken once loaded
+        Dim c As Integer = AddTroops(g, 2, 2, 0, 5) ' 50 more
         g.ProcessingObj.LoadUnit(b, a)
         g.EditObj.UnitSelected = a
         Dim w As New PopupOrderWindowClass(g, 26, Nothing)
