@@ -85,6 +85,7 @@ Public Class PlayScreenClass2
         For k As Integer = 0 To Screens.Count - 1
             If Not ButtonRect(-2 - k).Contains(x, y) Then Continue For
             EditObj.FromMessage = Data.RegimeObj(Data.Turn).MessCounter
+            If Screens(k) = 7 And EditObj.FromMessage = -1 Then Return res
             res.NewScreen = Screens(k)
             Return res
         Next
