@@ -174,7 +174,14 @@ Partial Public Class Form1
 
     End Function
     Public Sub SuperImposeMessage(ByVal texty As String, ByVal texty2 As String)
-
+        ' The two texts are drawn over the current screen's picture, which is put on the form; the
+        ' screen's next paint covers them again.
+        Dim bmp As Bitmap = Screeny.Paint()
+        Dim g As Graphics = Graphics.FromImage(bmp)
+        DrawTextColouredBradatroCenter(g, texty, Game.BradatroFont1, bmp.Width / 2, bmp.Height / 2 - 30, Color.White)
+        DrawTextColouredBradatroCenter(g, texty2, Game.BradatroFont4, bmp.Width / 2, bmp.Height / 2 + 4, Color.White)
+        g.Dispose()
+        CopyToForm2(bmp, Me)
     End Sub
 
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
