@@ -628,10 +628,10 @@ Partial Public Class HandyFunctionsclass
         Next
     End Sub
 
-    ''' <summary>Sends a message to regime regnr (as the message event does), with a sound when wav is given.</summary>
+    ''' <summary>Sends a message to regime regnr (as the message event does), with a sound when wav is given; with no back picture (-1) it is stored as plain text (-2), which the game loop shows in full.</summary>
     Public Sub AddMessageForOne(ByVal text As String, ByVal regnr As Integer, ByVal backpic As Integer, ByVal frontpic As Integer, ByVal wav As String)
         game.EditObj.TempEventWav = wav
-        game.EventRelatedObj.ExecMessage(regnr, -1, backpic, frontpic, text)
+        game.EventRelatedObj.ExecMessage(regnr, -1, If(backpic = -1, -2, backpic), frontpic, text)
     End Sub
 
     Public Sub AddMessageForAll(ByVal text As String, ByVal backpic As Integer, ByVal frontpic As Integer, ByVal wav As String)
