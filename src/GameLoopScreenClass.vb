@@ -1,17 +1,19 @@
 ''' <summary>
 ''' Between turns. A turn that was being played (Data.InTurn) is ended first, which opens the next
-''' regime's turn; in a PBEM++ game a player's ended turn is then uploaded (popup 15). A human
-''' regime then gets the login/start screen of GameLoopMainWindowClass; an AI regime plays on the
-''' next tick, watched on the history screen while the AI thread runs (one human player, AI moves
-''' shown) or straight away behind this screen, which then opens again for the following regime.
+''' regime's turn; in a PBEM++ game a player's ended turn is then uploaded (popup 15), and once
+''' that popup closes the main menu follows, as the next side is played on the other player's
+''' machine. Otherwise a human regime gets the login/start screen of GameLoopMainWindowClass; an
+''' AI regime plays on the next tick, watched on the history screen while the AI thread runs (one
+''' human player, AI moves shown) or straight away behind this screen, which then opens again for
+''' the following regime.
 ''' </summary>
 Public Class GameLoopScreenClass
     Inherits ScreenClass
     ''' <summary>This screen's own number (4, or 13 for the new-style one) and its history screen.</summary>
     Protected OwnScreen As Integer = 4
     Protected HistoryScreen As Integer = 6
-    ''' <summary>Set when a PBEM++ player's turn was ended here: the next tick uploads it in popup 15.</summary>
-    Dim Upload As Boolean
+    ''' <summary>Set when a PBEM++ player's turn was ended here: the next tick uploads it in popup 15, the tick after it goes to the main menu.</summary>
+    Dim Upload, Uploaded As Boolean
 
     Public Sub New(ByRef tgame As GameClass, ByVal tformref As Form1)
         Me.New(tgame, tformref, New GameLoopMainWindowClass(tgame), tgame.BACKGROUND2BRADATRO)
@@ -37,8 +39,14 @@ Public Class GameLoopScreenClass
 
     Public Overrides Function HandleTimer() As ScreenReturnClass
         Dim res As ScreenReturnClass = MyBase.HandleTimer()
+        If Uploaded Then
+            EditObj.ShowInitialMenu = True
+            res.NewScreen = 1
+            Return res
+        End If
         If Upload Then
             Upload = False
+            Uploaded = True
             EditObj.PopupValue = 15
             res.OpenPopUp = True
             res.NewScreen = 14
