@@ -438,9 +438,10 @@ Partial Public Class DC2AIClass
 
     ''' <summary>
     ''' Turns a plan into unit orders: every unit moves to its MoveTo (then finalTo) through
-    ''' ProcessingClass.ExecuteMovement; then each attacked hex is fought by the units ordered
-    ''' against it: artillery (order 11), air (14) and land units next to it (2). Units that
-    ''' acted go into used (by AI id).
+    ''' ProcessingClass.ExecuteMovement, and an engineer then bridges the side BridgeToo of the hex
+    ''' it stands on where the rules let it build; then each attacked hex is fought by the units
+    ''' ordered against it: artillery (order 11), air (14) and land units next to it (2). Units
+    ''' that acted go into used (by AI id).
     ''' </summary>
     Public Sub ExecuteMoveList(ByVal ml As AIMoveList, ByVal used As SimpleList)
         Dim targets As New List(Of Coordinate)
@@ -450,6 +451,7 @@ Partial Public Class DC2AIClass
             If u > -1 AndAlso game.Data.UnitObj(u).Regime = game.Data.Turn Then
                 If mv.MoveTo.onmap Then MoveUnitTowards(u, mv.MoveTo.x, mv.MoveTo.y)
                 If mv.finalTo.onmap Then MoveUnitTowards(u, mv.finalTo.x, mv.finalTo.y)
+                If mv.BridgeToo > -1 AndAlso game.HandyFunctionsObj.CanUnitInfra(u) AndAlso game.HandyFunctionsObj.CanConstructBridge(u, game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y, 0, mv.BridgeToo) Then game.ProcessingObj.BuildInfra(u, game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y, 0, mv.BridgeToo)
                 If mv.AttackOn.onmap AndAlso Not targets.Exists(Function(c) c.x = mv.AttackOn.x And c.y = mv.AttackOn.y) Then targets.Add(mv.AttackOn)
                 If used.FindNr(mv.UnitAIid) = -1 Then used.Add(mv.UnitAIid, 1)
             End If
