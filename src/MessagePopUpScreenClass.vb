@@ -32,7 +32,7 @@ Public Class MessagePopUpScreenClass
             Case 41 : AddCentered(New ATCreditsInfoWindowClass(tgame), 880, 680)
             Case 42 : AddCentered(New ATFlexMessageWindowClass(tgame), 800, 200)
             Case 43 : AddCentered(New ArtSelectWindowClass(tgame), 680, 380)
-            Case 2 To 6, 8, 14, 26, 30 To 33, 35 : AddCentered(New PopupOrderWindowClass(tgame, EditObj.PopupValue, tformref), PopupOrderWindowClass.W, PopupOrderWindowClass.H)
+            Case 2 To 6, 8, 14, 26, 30 To 33, 35 : AddCentered(New PopupOrderWindowClass(tgame, EditObj.PopupValue), PopupOrderWindowClass.W, PopupOrderWindowClass.H)
             Case 15
                 EditObj.ServerOrderCancel = False
                 EditObj.ServerExactErrorCode = 0

@@ -27,12 +27,10 @@ Public Class PopupOrderWindowClass
     ''' <summary>The popup the chosen order goes on to (-1: none, the popup closes).</summary>
     Dim NextPopup As Integer = -1
     Dim Picture As Bitmap
-    Dim FormRef As Form1
 
-    Public Sub New(ByRef tGame As GameClass, ByVal tKind As Integer, ByVal tformref As Form1)
+    Public Sub New(ByRef tGame As GameClass, ByVal tKind As Integer)
         MyBase.New(tGame, W, H, 8)
         Kind = tKind
-        FormRef = tformref
         Unr = game.EditObj.UnitSelected
         tSelectX = game.SelectX : tSelectY = game.SelectY
         tCornerX = game.CornerX : tCornerY = game.CornerY
@@ -174,14 +172,9 @@ Public Class PopupOrderWindowClass
             Case 6
                 Dim t As SFTypeClass = d.SFTypeObj(d.SFObj(d.UnitObj(Unr).SFList(Math.Max(0, game.EditObj.SFSelected))).Type)
                 Title = t.Name
-                For Each s As String In t.Description.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)
-                    Do While s.Length > 110
-                        Dim cut As Integer = s.LastIndexOf(" "c, 110)
-                        If cut < 1 Then cut = 110
-                        Lines.Add(s.Substring(0, cut))
-                        s = s.Substring(cut).TrimStart()
-                    Loop
-                    Lines.Add(s)
+                Dim area As New TextAreaClass2(game, W - 40, 1, game.BradatroFont5, t.Description, 18, Nothing, -1, -1, True, True)
+                For i As Integer = 0 To area.ListObj(0).ListCount
+                    Lines.Add(area.ListObj(0).ListName(i))
                 Next
             Case 14
                 Title = "Research"
@@ -196,7 +189,7 @@ Public Class PopupOrderWindowClass
             Case 5
                 Title = "Result"
                 Dim win As WindowClass = game.EditObj.form3windowClass
-                If Not IsNothing(win) AndAlso win.form3_data1 = 36 Then Lines.Add("The road or bridge is built.") Else Lines.Add(game.EditObj.FeedBackString)
+                If Not IsNothing(win) AndAlso win.form3_data1 = 36 AndAlso game.EditObj.FeedBackString = "" Then Lines.Add("The road is built.") Else Lines.Add(game.EditObj.FeedBackString)
         End Select
         If RowText.Count = 0 And Lines.Count = 0 Then Lines.Add("Nothing can be done here.")
     End Sub
@@ -273,7 +266,7 @@ Public Class PopupOrderWindowClass
         game.EditObj.OrderUnit = Unr
         game.EditObj.OrderX = x : game.EditObj.OrderY = y : game.EditObj.OrderMap = map
         game.SelectX = n.x : game.SelectY = n.y
-        Dim f As New Form3(FormRef)
+        Dim f As New Form3(game.FormRef)
         f.Initialize(game.Data, mode, 0, 0, game)
         game.SelectX = x : game.SelectY = y
         Return Nothing
