@@ -188,7 +188,7 @@ Public Class FirstScreenClass
                 EditObj.PbemChallengeID = EditObj.ServerChallengeList(d).challengeID
                 EditObj.PbemPrivatePassword = ""
                 ' A private challenge is accepted with the password its challenger gave.
-                If Kinds(i) = "ACCEPT" AndAlso EditObj.ServerChallengeList(d).challengePrivate > 0 Then EditObj.PbemPrivatePassword = InputBox("This challenge is private. Please give its password...")
+                If Kinds(i) = "ACCEPT" AndAlso EditObj.ServerChallengeList(d).challengePrivate > 0 Then EditObj.PbemPrivatePassword = InputBox("This challenge is private. Please give its password...", "PBEM++")
                 Return Ask(If(Kinds(i) = "ACCEPT", ServerCommandType.AcceptChallenge, ServerCommandType.CancelChallenge), res)
             Case "PLAY"
                 Played = d
