@@ -82,6 +82,7 @@ Public Class ClassicPanelsTests
         Dim hq As Integer = AddTroops(g, 3, 3, 0, 1)
         g.Data.UnitObj(hq).IsHQ = True
         Dim carrier As Integer = AddTroops(g, 3, 3, 0, 1)
+        g.Data.SFTypeObj(0).Theater = 2 : g.Data.SFTypeObj(0).CarryCap = 10 ' air troops: the carrier has room for the 5-strong unit
         Dim w As New OrderWindowClass(g)
         Dim right As Integer = w.OwnBitmap.Width
         ' Unit opens the unit orders; HQ, Load and Unload wait for OK on what the map selects.

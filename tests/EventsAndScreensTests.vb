@@ -118,6 +118,7 @@ Public Class EventsAndScreensTests
         Assert.IsType(Of DynamicCinematicsScreenClass)(f.Screeny)
         ScreenTests.Click(f, 10, 10) ' past the only page
         Assert.IsType(Of PlayScreenClass2)(f.Screeny)
+        g.HandyFunctionsObj.AddMessageForOne("Orders from above", 0, -1, -1, "") ' Report opens only on a message
         Dim kinds() As Type = {GetType(EventScreenClass), GetType(StatsScreenClass), GetType(ManagementScreenClass), GetType(RandomScreenClass2)}
         For k As Integer = 0 To 3
             ScreenTests.Click(f, g.ScreenWidth - 320 - (7 + k) * 84 + 40, 15) ' Report, Stats, Manage, Random

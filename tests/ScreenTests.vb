@@ -161,8 +161,8 @@ Public Class ScreenTests
         Click(f, x0 + 450, y0 + 727) ' LOGIN
         Click(f, x0 + 505, y0 + 727) ' START TURN: the report comes first
         Assert.IsType(Of GameLoopScreenClass2)(f.Screeny)
-        Dim own As FieldInfo = GetType(ATTextPartClass).GetField("OwnText", BindingFlags.NonPublic Or BindingFlags.Instance)
-        Assert.Contains("Attacked at dawn", f.Screeny.GetWindow(GetType(GameLoopMainWindowClass)).SubPartList.OfType(Of ATTextPartClass).Select(Function(p) CStr(own.GetValue(p))))
+        Dim area As TextAreaClass2 = f.Screeny.GetWindow(GetType(GameLoopMainWindowClass)).SubPartList.OfType(Of TextAreaClass2).First()
+        Assert.Contains("Attacked at dawn", area.ListObj(0).ListName)
     End Sub
 
     <Fact>

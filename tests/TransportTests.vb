@@ -54,7 +54,7 @@ Public Class TransportTests
         Dim c As Integer = AddTroops(g, 2, 2, 0, 5) ' 50 more
         g.ProcessingObj.LoadUnit(b, a)
         g.EditObj.UnitSelected = a
-        Dim w As New PopupOrderWindowClass(g, 26, Nothing)
+        Dim w As New PopupOrderWindowClass(g, 26)
         w.HandleMouseClick(w.SubPartX(0) + 10, w.SubPartY(0) + 10, 1) ' the first choice, were there one
         Assert.Equal(-1, g.Data.UnitObj(c).OnBoard)
         Assert.Equal(2, g.Data.UnitObj(c).X)
