@@ -179,7 +179,7 @@ Public Class ClassicPanelsTests
     End Sub
 
     <Fact>
-    Public Sub DiplomacyMessageReachesTheChosenRegime()
+    Public Sub DiplomacyMessageReachesTheChosenRegimeWhoReadsItInFullAtLogin()
         Dim f As Form1 = ClassicPlay()
         Dim g As GameClass = DrawMod.TGame
         g.Data.Turn = 0
@@ -204,5 +204,15 @@ Public Class ClassicPanelsTests
         Assert.Equal(before + 1, g.Data.RegimeObj(1).MessCounter)
         Assert.Contains("Hold the bridge", g.Data.RegimeObj(1).MessString(before + 1))
         Assert.True(f.Enabled)
+        g.Data.Turn = 1
+        Dim loop1 As New GameLoopMainWindowClass(g)
+        loop1.EnterTurn()
+        loop1.HandleMouseClick(450, 727, 1) ' Login
+        loop1.HandleMouseClick(505, 727, 1) ' Start turn: the message
+        Dim lines As New List(Of String)
+        For Each p As SubPartClass In loop1.SubPartList
+            If TypeOf p Is TextAreaClass2 Then lines.AddRange(CType(p, TextAreaClass2).ListObj(0).ListName.Take(CType(p, TextAreaClass2).ListObj(0).ListCount + 1))
+        Next
+        Assert.Contains("'Hold the bridge'", lines)
     End Sub
 End Class

@@ -2,7 +2,8 @@
 ''' The DC2 AI's theater kinds: on a 12 x 10 map split between two regimes at war, regime 0
 ''' (played by DC2AIClass) has land units at the border, an HQ, an engineer, an air unit and an
 ''' air transport; one AI turn moves each of the last four by its own theater routine, and
-''' attacks where that scores better than making no move.
+''' attacks where that scores better than making no move; an engineer with EP bridges the broken
+''' bridge it is sent to.
 ''' </summary>
 Public Class DC2AITests
     ''' <summary>A unit of regime 0 at x, y of a new troop type of theater theater (0 land, 2 air); returns its number.</summary>
@@ -60,5 +61,30 @@ Public Class DC2AITests
         Assert.Equal(1, g.Data.MapObj(0).HexObj(1, 2).Regime)
         ' The attack on 6,4 scores below 0 but above the same front making no move.
         Assert.True(g.Data.UnitObj(attacker).DidAttack)
+    End Sub
+
+    <Fact>
+    Public Sub DC2AIEngineerBuildsTheBrokenBridgeItWasSentTo()
+        Dim g As GameClass = NewGame(12, 10, 6)
+        g.Data.UseAI = 2
+        g.Data.RegimeObj(0).AI = True
+        g.Data.AddLocType()
+        g.Data.LocTypeObj(0).isSupplySource = True
+        g.Data.AddLoc(1, 5, 0)
+        g.Data.LocObj(0).Type = 0
+        g.Data.MapObj(0).HexObj(1, 5).Location = 0
+        g.Data.MapObj(0).HexObj(1, 5).VP = 10
+        g.Data.MapObj(0).HexObj(5, 7).RoadType(1) = 0
+        g.Data.MapObj(0).HexObj(5, 7).RiverType(1) = 0
+        g.Data.RuleVar(503) = 0 ' engineers may build
+        AddTroops(g, 5, 4, 0, 60)
+        AddTroops(g, 6, 4, 1, 10)
+        Dim engineer As Integer = AddKind(g, 2, 8, 0)
+        g.Data.SFTypeObj(g.Data.SFTypeCounter).AIRoleScore(5) = 100
+        g.Data.SFObj(g.Data.UnitObj(engineer).SFList(0)).EP = 20
+
+        g.DC2AIObj.ExecuteAI()
+
+        Assert.True(g.Data.MapObj(0).HexObj(5, 7).Bridge(1))
     End Sub
 End Class

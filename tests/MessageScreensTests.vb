@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Screens that show messages: the report of a turn with no message, the options of a scripted
-''' page, the superimposed text of event command 349 and a diplomatic message read at login.
+''' page and the superimposed text of event command 349.
 ''' </summary>
 Public Class MessageScreensTests
     ''' <summary>The shipped scenario loaded in a started form, in the look given (RuleVar 839), round 1.</summary>
@@ -82,38 +82,5 @@ Public Class MessageScreensTests
             Next
         Next
         Assert.True(changed > 20)
-    End Sub
-
-    <Fact>
-    Public Sub DiplomaticMessageIsReadInFullAtTheRecipientsLogin()
-        Dim f As Form1 = SmallFront(0)
-        Dim g As GameClass = DrawMod.TGame
-        g.Data.Turn = 0
-        g.Data.RegimeObj(1).MessCounter = -1
-        Dim w As New DipWindowClass(g, Nothing, 0, 0)
-        w.HandleMouseClick(20, 54, 1) ' the first other regime
-        w.HandleMouseClick(840, 40, 1) ' Message
-        Dim f2 As Form2 = Application.OpenForms.OfType(Of Form2)().Last()
-        f2.Controls.Find("TextBox1", True)(0).Text = "Hold the bridge"
-        ' The dialog answers with a message box: closed here as the player would.
-        Dim t As New Timer With {.Interval = 100}
-        AddHandler t.Tick, Sub()
-                               For Each o As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                   If Not TypeOf o Is Form1 And Not TypeOf o Is Form2 Then o.Close()
-                               Next
-                           End Sub
-        t.Start()
-        CType(f2.Controls.Find("Button1", True)(0), Button).PerformClick()
-        t.Dispose()
-        g.Data.Turn = 1
-        Dim loop1 As New GameLoopMainWindowClass(g)
-        loop1.EnterTurn()
-        loop1.HandleMouseClick(450, 727, 1) ' Login
-        loop1.HandleMouseClick(505, 727, 1) ' Start turn: the message
-        Dim lines As New List(Of String)
-        For Each p As SubPartClass In loop1.SubPartList
-            If TypeOf p Is TextAreaClass2 Then lines.AddRange(CType(p, TextAreaClass2).ListObj(0).ListName.Take(CType(p, TextAreaClass2).ListObj(0).ListCount + 1))
-        Next
-        Assert.Contains("'Hold the bridge'", lines)
     End Sub
 End Class

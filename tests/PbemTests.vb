@@ -73,7 +73,7 @@ Public Class PbemTests
     End Function
 
     <Fact>
-    Public Sub EndTurnInAPbemGameUploadsItAndShowsTheServersRefusal()
+    Public Sub EndTurnInAPbemGameUploadsItShowsTheServersRefusalAndEndsAtTheMainMenu()
         Dim url As String = ""
         Dim server As PbemServer.PbemServer = ServerClassTests.StartServer(url)
         Try
@@ -92,6 +92,9 @@ Public Class PbemTests
             ScreenTests.Tick(f)
             ServerPopupRun(f, g)
             Assert.StartsWith("The PBEM++ server refused", ServerClass.ResultText(g.EditObj))
+            ScreenTests.Click(f, 0, 0) ' closes the popup: the next side is played on the other player's machine
+            Assert.IsAssignableFrom(Of FirstScreenClass)(f.Screeny)
+            Assert.Equal(-1, f.Screeny.WindowCounter) ' the menu rows, no setup over them
         Finally
             server.Stop()
         End Try

@@ -110,6 +110,21 @@ Public Class PopupTests
         ClickAt(f, PartAt(f.Screeny, w, rows(k)))
     End Sub
 
+    ''' <summary>Clicks the k-th choice of the popup shown and answers OK to the Form3 question it asks; returns whether it asked.</summary>
+    Private Shared Function ClickRowConfirmed(ByVal f As Form1, ByVal k As Integer) As Boolean
+        Dim answered As Boolean = False
+        Dim ok As New Timer With {.Interval = 50}
+        AddHandler ok.Tick, Sub()
+                                For Each frm As Form In Application.OpenForms
+                                    If TypeOf frm Is Form3 Then answered = True : frm.DialogResult = DialogResult.OK : Exit For
+                                Next
+                            End Sub
+        ok.Start()
+        ClickRow(f, k)
+        ok.Dispose()
+        Return answered
+    End Function
+
     Private Shared Sub CloseButton(ByVal f As Form1)
         Dim w As PopupOrderWindowClass = Popup(f)
         ClickAt(f, PartAt(f.Screeny, w, Field(w, "CloseId")))
@@ -242,22 +257,28 @@ Public Class PopupTests
         t.Data.MapObj(0).HexObj(n.x, n.y).Bridge(3) = True
         Dim f As Form1 = PlayShown(t)
         SideBarButton(f, 2, 2, "BlowBridgeButtonId")
-        Dim answered As Boolean = False
-        Dim ok As New Timer With {.Interval = 50}
-        AddHandler ok.Tick, Sub()
-                                For Each frm As Form In Application.OpenForms
-                                    If TypeOf frm Is Form3 Then answered = True : frm.DialogResult = DialogResult.OK : Exit For
-                                Next
-                            End Sub
-        ok.Start()
-        ClickRow(f, 0) ' the bridge to n
-        ok.Stop()
-        Assert.True(answered)
+        Assert.True(ClickRowConfirmed(f, 0)) ' the bridge to n
         Assert.False(DrawMod.TGame.Data.MapObj(0).HexObj(2, 2).Bridge(0))
         Assert.False(DrawMod.TGame.Data.MapObj(0).HexObj(n.x, n.y).Bridge(3))
         ScreenTests.Tick(f) ' the side bar takes up the outcome
         Assert.Equal(5, DrawMod.TGame.EditObj.PopupValue)
         Popup(f)
+    End Sub
+
+    <Fact>
+    Public Sub BuildPopupAnswersWithWhatWasBuiltAndItsCost()
+        Dim t As GameClass = NewGame()
+        Dim a As Integer = AddTroops(t, 2, 2, 0, 10)
+        t.Data.SFObj(t.Data.UnitObj(a).SFList(0)).EP = 20
+        t.Data.MapObj(0).HexObj(2, 2).RiverType(0) = 0
+        t.Data.RuleVar(503) = 0 ' engineers may build
+        t.Data.LandscapeTypeObj(0).RoadCostModifier = 1 ' a bridge costs 10 EP
+        Dim f As Form1 = PlayShown(t)
+        SideBarButton(f, 2, 2, "infraButtonId")
+        ClickRowConfirmed(f, 0) ' toward the river's side
+        ScreenTests.Tick(f) ' the side bar takes up the outcome: the result popup
+        Dim lines As List(Of String) = CType(GetType(PopupOrderWindowClass).GetField("Lines", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Popup(f)), List(Of String))
+        Assert.Equal("Bridge constructed! Cost was 10 engineer points.", lines(0))
     End Sub
 
     ''' <summary>An officer (the HQ at 2,2) holding card 0 in hand, which costs 5 of the regime's 20 PP.</summary>
