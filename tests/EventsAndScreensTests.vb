@@ -53,14 +53,6 @@ Public Class EventsAndScreensTests
     End Sub
 
     <Fact>
-    Public Sub ShippedScenarioOpensTheSimpleEditorFromItsSetup()
-        Dim f As Form1 = SetupOf("Small Front.dc4")
-        Dim g As GameClass = DrawMod.TGame
-        ScreenTests.Click(f, (g.ScreenWidth - 1024) \ 2 + 310, (g.ScreenHeight - 768) \ 2 + 735) ' SIMPLE EDITOR
-        Assert.IsType(Of SimpleEditScreenClass)(f.Screeny)
-    End Sub
-
-    <Fact>
     Public Sub PdfEventWritesIntoTheDocumentationFolderOfAFreshCopy()
         Dim dir As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "/documentation"
         If IO.Directory.Exists(dir) Then IO.Directory.Delete(dir, True)
@@ -134,6 +126,7 @@ Public Class EventsAndScreensTests
         Dim f As Form1 = SetupOf("Small Front.dc4")
         Dim g As GameClass = DrawMod.TGame
         ScreenTests.Click(f, (g.ScreenWidth - 1024) \ 2 + 310, (g.ScreenHeight - 768) \ 2 + 735) ' SIMPLE EDITOR
+        Assert.IsType(Of SimpleEditScreenClass)(f.Screeny)
         ScreenTests.Click(f, 100, 50 + 198) ' the dashboard's Troop types
         ScreenTests.Click(f, 520, 54) ' Add
         ScreenTests.Click(f, 520, 162) ' Description of the added one

@@ -205,7 +205,7 @@ Public Class PopupTests
         Next
         ClickAt(f, PartAt(f.Screeny, r, Field(r, "okid")))
         Assert.IsType(Of PlayScreenClass2)(f.Screeny)
-        Assert.True(lost(0) > 0)
+        Assert.True(lost(0) > 0 And lost(1) > 0)
         Assert.Equal(40 - lost(0), g.Data.SFObj(g.Data.UnitObj(d).SFList(0)).Qty)
         Assert.Equal(40 - lost(1), g.Data.SFObj(g.Data.UnitObj(a).SFList(0)).Qty)
     End Sub

@@ -75,21 +75,6 @@ Public Class ScreenTests
     End Sub
 
     <Fact>
-    Public Sub SetupStartsTheGameLoopWhichOpensThePlayScreen()
-        Dim f As Form1 = SetupShown()
-        Dim g As GameClass = DrawMod.TGame
-        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
-        Assert.Equal(1, g.Data.RegimeCounter)
-        Click(f, x0 + 860, y0 + 735) ' START
-        Assert.IsType(Of GameLoopScreenClass2)(f.Screeny)
-        Assert.Equal(1, g.Data.Round)
-        Assert.Equal(0, g.Data.Turn)
-        Click(f, x0 + 450, y0 + 727) ' LOGIN
-        Click(f, x0 + 505, y0 + 727) ' START TURN
-        Assert.IsType(Of PlayScreenClass2)(f.Screeny)
-    End Sub
-
-    <Fact>
     Public Sub ClassicGameLoopLoginClearsTheOldButtons()
         Started()
         Dim g As GameClass = DrawMod.TGame
