@@ -386,7 +386,7 @@ Partial Public Class EventRelatedClass
         'Loads a scenario. Need to be careful to avoid any possible crashes.
         Dim temps1 As String
         temps1 = "scenarios\" & datastring
-        If game.Data.ScenarioDir.Length > 1 Then
+        If Len(game.Data.ScenarioDir) > 1 Then
             temps1 = game.Data.ScenarioDir & "\" & datastring
         ElseIf game.ModScenarioDir.Length > 1 Then
             temps1 = game.ModScenarioDir & "\" & datastring

@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The shipped scenario loads the way the main menu loads it (scenarios/ + LoadGameNow) with its
-''' regimes, units and event; after a round Blue's town has produced infantry for Blue's HQ.
+''' regimes, units and event; after a round Blue's town has produced infantry for Blue's HQ. A
+''' login event's command 7 (ExecLoad) loads it from scenarios/ in the middle of another game.
 ''' </summary>
 Public Class ScenarioTests
     <Fact>
@@ -26,5 +27,39 @@ Public Class ScenarioTests
         g.ProcessingObj.EndTurn()
         g.ProcessingObj.EndTurn()
         Assert.Equal(7, d.SFObj(d.UnitObj(6).SFList(0)).Qty)
+    End Sub
+
+    <Fact>
+    Public Sub LoginEventWithCommand7LoadsTheNamedScenarioWhichThenStarts()
+        Dim d As GameClass = NewGame()
+        d.Data.RuleVar(839) = 1
+        d.Data.Round = 0
+        ' EXEC ExecLoad("Small Front.dc4"), run when a regime logs in (check mode 4).
+        d.Data.AddEvent()
+        With d.Data.EventObj(0)
+            .CheckMode = 4
+            .CommandCounter = 0
+            ReDim .CommandList(0)
+            .CommandList(0) = New CommandClass(0)
+            .CommandList(0).type = 3
+            .CommandList(0).Data(0, 1) = "7"
+            .CommandList(0).DataString = "Small Front.dc4"
+        End With
+        d.Data.serialize(d.AppPath & "scenarios/execload32.dc4")
+        d.HandyFunctionsObj.ZipFile(d.AppPath & "scenarios/execload32.dc4")
+        Dim f As Form1 = ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        Dim files() As String = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4")
+        Dim row As Integer = Array.IndexOf(files, IO.Path.Combine(g.AppPath & "scenarios", "execload32.dc4"))
+        ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * (files.Length + 4)) \ 2) + 40 * row + 16) ' its row in the main menu
+        IO.File.Delete(g.AppPath & "scenarios/execload32.dc4")
+        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
+        ScreenTests.Click(f, x0 + 860, y0 + 735) ' START
+        ScreenTests.Click(f, x0 + 450, y0 + 727) ' LOGIN
+        ScreenTests.Click(f, x0 + 505, y0 + 727) ' START TURN: the event's scenario is loaded
+        Assert.Equal("Small Front", g.Data.Name)
+        ScreenTests.Click(f, x0 + 450, y0 + 727) ' LOGIN
+        ScreenTests.Click(f, x0 + 505, y0 + 727) ' START TURN
+        Assert.IsType(Of PlayScreenClass2)(f.Screeny)
     End Sub
 End Class
