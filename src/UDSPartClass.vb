@@ -1,8 +1,9 @@
 ''' <summary>
 ''' A scripted (user defined) screen part: the DynamicData page of ttext drawn as DynamicArea
 ''' draws it, and each option element in its box as DynamicArea draws a text element (its title,
-''' its text and its cost when above 0). A click on an option element returns the event that
-''' option runs (0 for none).
+''' its text and its cost when above 0). A click on an option element the regime whose turn it is
+''' can pay (optionpp up to its ResPts) takes the cost from ResPts and returns the event that
+''' option runs (0 for none, or for an option it cannot pay).
 ''' </summary>
 Public Class UDSPartClass
     Inherits DynamicArea
@@ -34,9 +35,14 @@ Public Class UDSPartClass
         Return OwnBitmap
     End Function
 
-    ''' <summary>The height the page needs (DynamicArea.DoJustCheckHeight); callers pass b False.</summary>
+    ''' <summary>The height the page needs (DynamicArea.DoJustCheckHeight, and the lowest edge of its options); callers pass b False.</summary>
     Public Overloads Function DoJustCheckHeight(ByVal b As Boolean) As Integer
-        Return DoJustCheckHeight()
+        Dim dat As New DynamicData(texty)
+        Dim best As Integer = DoJustCheckHeight()
+        For i As Integer = 0 To dat.elementCounter
+            If dat.element(i).type = DynamicType.OptionField Then best = Math.Max(best, dat.element(i).y + dat.element(i).h)
+        Next
+        Return best
     End Function
 
     ''' <summary>The width the page needs: the furthest right edge of its elements.</summary>
@@ -54,7 +60,11 @@ Public Class UDSPartClass
         Dim dat As New DynamicData(texty)
         For i As Integer = 0 To dat.elementCounter
             With dat.element(i)
-                If .type = DynamicType.OptionField And x >= .x And x < .x + .w And y >= .y And y < .y + .h Then Return .optionevent
+                If .type = DynamicType.OptionField And x >= .x And x < .x + .w And y >= .y And y < .y + .h Then
+                    If .optionpp > game.Data.RegimeObj(game.Data.Turn).ResPts Then Return 0
+                    game.Data.RegimeObj(game.Data.Turn).ResPts -= .optionpp
+                    Return .optionevent
+                End If
             End With
         Next
         Return 0

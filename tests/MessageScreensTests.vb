@@ -40,12 +40,17 @@ Public Class MessageScreensTests
         Assert.IsType(Of PlayScreenClass2)(f.Screeny)
     End Sub
 
+    ''' <summary>A page holding one red 300x80 option at 100,y costing 5PP, whose event sets the popup text "Aid sent".</summary>
+    Private Shared Function AidPage(ByVal g As GameClass, ByVal y As Integer) As String
+        Dim answer As Integer = AddExecEvent(g, 266, "Aid sent", "1") ' ExecSetUDSpopupText
+        Return "[element][type]option[/type][pos]100," & y & ",300,80,0[/pos][color]255,0,0,255[/color][optiontitle]SEND AID[/optiontitle][optiontext]Our allies need it.[/optiontext][optionpp]5[/optionpp][optionevent]" & answer & "[/optionevent][/element]"
+    End Function
+
     <Fact>
-    Public Sub ManagePageShowsItsOptionWhichRunsItsEventWhenClicked()
+    Public Sub ManagePageShowsItsOptionWhichRunsItsEventWhenClickedAndPaid()
         Dim f As Form1 = SmallFront(1)
         Dim g As GameClass = DrawMod.TGame
-        Dim answer As Integer = AddExecEvent(g, 266, "Aid sent", "1") ' ExecSetUDSpopupText
-        Dim page As Integer = AddExecEvent(g, 305, "[element][type]option[/type][pos]100,100,300,80,0[/pos][color]255,0,0,255[/color][optiontitle]SEND AID[/optiontitle][optiontext]Our allies need it.[/optiontext][optionpp]5[/optionpp][optionevent]" & answer & "[/optionevent][/element]") ' ExecSetUDSbottomText
+        Dim page As Integer = AddExecEvent(g, 305, AidPage(g, 100)) ' ExecSetUDSbottomText
         g.Data.AddStringList()
         g.Data.StringListObj(g.Data.StringListCounter).AddCol(0, "Title")
         g.Data.StringListObj(g.Data.StringListCounter).AddCol(1, "Event")
@@ -64,7 +69,29 @@ Public Class MessageScreensTests
             Next
         Next
         Assert.True(red > 20)
+        ' 4PP cannot pay the 5PP option: the click does nothing. 7PP pay it, leaving 2.
+        g.EditObj.UDSpopupText = ""
+        g.Data.RegimeObj(g.Data.Turn).ResPts = 4
         ScreenTests.Click(f, 110, 150)
+        Assert.Equal("", g.EditObj.UDSpopupText)
+        Assert.Equal(4, g.Data.RegimeObj(g.Data.Turn).ResPts)
+        g.Data.RegimeObj(g.Data.Turn).ResPts = 7
+        ScreenTests.Click(f, 110, 150)
+        Assert.Equal("Aid sent", g.EditObj.UDSpopupText)
+        Assert.Equal(2, g.Data.RegimeObj(g.Data.Turn).ResPts)
+    End Sub
+
+    <Fact>
+    Public Sub Popup21IsTallEnoughForAnOptionLowOnItsPage()
+        Dim f As Form1 = SmallFront(1)
+        Dim g As GameClass = DrawMod.TGame
+        g.Data.RegimeObj(g.Data.Turn).ResPts = 5
+        f.Screeny = New PlayScreenClass2(g, f)
+        g.EditObj.UDSpushedPopupText = AidPage(g, 150)
+        ScreenTests.Tick(f)
+        Dim s As ScreenClass = f.Screeny
+        Assert.IsAssignableFrom(Of MessagePopUpScreenClass)(s)
+        ScreenTests.Click(f, s.WindowX(0) + 110, s.WindowY(0) + 220) ' near the option's bottom edge
         Assert.Equal("Aid sent", g.EditObj.UDSpopupText)
     End Sub
 
