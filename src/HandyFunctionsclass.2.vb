@@ -195,9 +195,10 @@ Partial Public Class HandyFunctionsclass
 
     ''' <summary>
     ''' After a prediction for unr: TempValueSpecial2(map) gets the fuel a move to each reached hex
-    ''' burns, as ExecuteMovement burns it: every SF using fuel (also of transported units; not a
-    ''' theater 2 SF in a unit with navy) takes FuelForMove per 10 of its own AP costs along the
-    ''' path (theater 2 at half), at least FuelForMove, times its Qty. None to the free-combat hex.
+    ''' burns, as ExecuteMovement burns it: every SF with FuelForMove above 0 and a fuel slot
+    ''' (FuelRegimeVar > -1) (also of transported units; not a theater 2 SF in a unit with navy)
+    ''' takes FuelForMove per 10 of its own AP costs along the path (theater 2 at half), at least
+    ''' FuelForMove, times its Qty. None to the free-combat hex.
     ''' </summary>
     Private Sub FillTempFuel(ByVal unr As Integer, ByVal map As Integer, ByVal reached As CoordList)
         RedimTempValueSpecial2(0)

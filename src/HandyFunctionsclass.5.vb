@@ -52,9 +52,9 @@ Partial Public Class HandyFunctionsclass
         Return SumSF(unr, Function(sf) SFT(sf).FuelForMove + SFT(sf).FuelForAttack) > 0
     End Function
 
-    ''' <summary>Fuel a move costing apCost AP burns, as ExecuteMovement burns it: FuelForMove x (apCost / 10), at least FuelForMove, x Qty; none for 0 AP.</summary>
+    ''' <summary>Fuel a move costing apCost AP burns, as ExecuteMovement burns it: for each SF with FuelForMove above 0 and a fuel slot (FuelRegimeVar > -1), FuelForMove x (apCost / 10), at least FuelForMove, x Qty; none for 0 AP.</summary>
     Public Function UnitFuelPrognosis(ByVal unr As Integer, ByVal apCost As Integer) As Integer
-        Return CInt(SumSF(unr, Function(sf) If(apCost > 0, Math.Max(SFT(sf).FuelForMove, CInt(SFT(sf).FuelForMove * (apCost / 10))), 0)))
+        Return CInt(SumSF(unr, Function(sf) If(apCost > 0, Math.Max(SFT(sf).FuelForMove, CInt(SFT(sf).FuelForMove * (apCost / 10))), 0), Function(sf) SFT(sf).FuelForMove > 0 And SFT(sf).FuelRegimeVar > -1))
     End Function
 
     Public Function GetStockpileUsePerRound(ByVal unr As Integer) As Integer

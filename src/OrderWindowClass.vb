@@ -88,7 +88,7 @@ Public Class OrderWindowClass
             Case 20
                 Dim c As Integer = -1
                 For i As Integer = 0 To game.Data.UnitCounter
-                    If i <> u And OwnUnit(i) > -1 AndAlso game.Data.UnitObj(i).X = ux And game.Data.UnitObj(i).Y = uy AndAlso game.HandyFunctionsObj.HasUnitAirSF(i) AndAlso game.HandyFunctionsObj.GetUnitWeight(u, False, False) <= game.HandyFunctionsObj.GetUnitCarryCap(i, 2, False) Then c = i
+                    If i <> u And OwnUnit(i) > -1 AndAlso game.Data.UnitObj(i).X = ux And game.Data.UnitObj(i).Y = uy AndAlso game.HandyFunctionsObj.HasUnitAirSF(i) AndAlso game.HandyFunctionsObj.GetUnitWeight(u, False, False) <= game.HandyFunctionsObj.GetUnitCarryCap(i, 2, True) Then c = i
                 Next
                 If c = -1 Or game.SelectX < 0 Then Return "Paradrop needs an air unit with room for it in the same hex and a hex to drop on."
                 game.EditObj.OrderMap = game.EditObj.MapSelected

@@ -91,7 +91,7 @@ Public Class PopupOrderWindowClass
                     If wgt <= game.HandyFunctionsObj.GetUnitCarryCap(Unr, 1, True) Or wgt <= game.HandyFunctionsObj.GetUnitCarryCap(Unr, 2, True) Then
                         AddRow("Load " & d.UnitObj(p).Name, Function() Result(game.ProcessingObj.LoadUnit(p, Unr), d.UnitObj(p).Name & " is loaded."))
                     End If
-                    If wgt <= game.HandyFunctionsObj.GetUnitCarryCap(Unr, 2, False) And game.SelectX > -1 Then
+                    If wgt <= game.HandyFunctionsObj.GetUnitCarryCap(Unr, 2, True) And game.SelectX > -1 Then
                         AddRow("Paradrop " & d.UnitObj(p).Name & " on " & game.SelectX & "," & game.SelectY, Function()
                                                                                                                     game.EditObj.OrderMap = game.EditObj.MapSelected
                                                                                                                     Return Result(game.ProcessingObj.paradropUnit(p, Unr, game.SelectX, game.SelectY, game.EditObj.MapSelected), d.UnitObj(p).Name & " is dropped.")
