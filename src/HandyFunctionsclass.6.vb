@@ -176,12 +176,12 @@ Partial Public Class HandyFunctionsclass
         Next
     End Sub
 
-    ''' <summary>Sets the unit's land, navy and air capacity from its SFs' Cap x Qty per theater.</summary>
+    ''' <summary>Sets the unit's land and navy capacity from its SFs' Cap x Qty per theater, and its air (rail) capacity from all its SFs' RailCap x Qty, as DoTransfer counts it.</summary>
     Public Sub SetCapForUnit(ByVal unr As Integer)
         Dim u As UnitClass = game.Data.UnitObj(unr)
         u.LandCap = CInt(SumSF(unr, Function(sf) SFT(sf).Cap, Function(sf) SFT(sf).Theater = 0))
         u.NavyCap = CInt(SumSF(unr, Function(sf) SFT(sf).Cap, Function(sf) SFT(sf).Theater = 1))
-        u.AirCap = CInt(SumSF(unr, Function(sf) SFT(sf).Cap, Function(sf) SFT(sf).Theater = 2))
+        u.AirCap = CInt(SumSF(unr, Function(sf) SFT(sf).RailCap))
     End Sub
 
     '--------------------------------------------------------------------- production

@@ -30,23 +30,6 @@ Public Class ClassicPanelsTests
     End Sub
 
     <Fact>
-    Public Sub AirSupplyStopsAtZeroCapacity()
-        Dim g As GameClass = NewGame()
-        Dim a As Integer = AddTroops(g, 2, 2, 0, 1)
-        g.Data.UnitObj(a).IsHQ = True
-        g.Data.UnitObj(a).Supply = 500
-        Dim b As Integer = AddTroops(g, 3, 3, 0, 1)
-        g.EditObj.OrderUnit = a
-        g.EditObj.UnitSelected = b
-        Dim w As New AirSupplyWindowClass(g, Nothing, 0, 0)
-        w.HandleMouseClick(20, 70, 1) ' Send 10
-        Assert.Equal(500, g.Data.UnitObj(a).Supply)
-        g.Data.UnitObj(a).AirCap = 100
-        w.HandleMouseClick(20, 70, 1)
-        Assert.Equal(490, g.Data.UnitObj(a).Supply)
-    End Sub
-
-    <Fact>
     Public Sub NewFormationIsRaisedWithItsTemplatesTroops()
         Dim g As GameClass = NewGame()
         g.Data.AddLocType()

@@ -96,22 +96,23 @@ Public Class TransportTests
     End Sub
 
     <Fact>
-    Public Sub AirSupplyRefusesAFlightCostingMoreThanTheCapacityLeft()
+    Public Sub AirSupplySpendsTheRailCapacityGivenAtTurnStartAndRefusesAFlightCostingMore()
         Dim g As GameClass = NewGame()
-        g.Data.SFTypeObj(0).RailCap = 100 ' the most air capacity a unit keeps after a transfer
-        Dim a As Integer = AddTroops(g, 0, 0, 0, 1)
+        g.Data.SFTypeObj(0).RailCap = 100
+        Dim a As Integer = AddTroops(g, 4, 0, 1, 1)
         g.Data.UnitObj(a).IsHQ = True
+        Dim b As Integer = AddTroops(g, 7, 0, 1, 1)
+        g.ProcessingObj.EndTurn() ' regime 1's turn starts: a's air capacity is its troops' RailCap x Qty
         g.Data.UnitObj(a).Supply = 500
-        g.Data.UnitObj(a).AirCap = 100
-        Dim b As Integer = AddTroops(g, 3, 0, 0, 1)
         g.EditObj.OrderUnit = a
         g.EditObj.UnitSelected = b
         Dim w As New AirSupplyWindowClass(g, Nothing, 0, 0)
-        w.HandleMouseClick(180, 70, 1) ' Send 50: 30 AP x 50 x 0.1 = 150
-        Assert.Equal(100, g.Data.UnitObj(a).AirCap)
-        Assert.Equal(500, g.Data.UnitObj(a).Supply)
-        w.HandleMouseClick(20, 70, 1) ' Send 10: 30
+        w.HandleMouseClick(20, 70, 1) ' Send 10: 30 AP x 10 x 0.1 = 30
         Assert.Equal(70, g.Data.UnitObj(a).AirCap)
+        Assert.Equal(490, g.Data.UnitObj(a).Supply)
+        w.HandleMouseClick(180, 70, 1) ' Send 50: 150, more than the 70 left
+        Assert.Equal(70, g.Data.UnitObj(a).AirCap)
+        Assert.Equal(490, g.Data.UnitObj(a).Supply)
     End Sub
 
     <Fact>
