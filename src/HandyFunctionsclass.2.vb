@@ -173,7 +173,7 @@ Partial Public Class HandyFunctionsclass
         Dim hqOut As Boolean = f10 And game.Data.UnitObj(unr).IsHQ
         Dim result As CoordList = Predict(x, y, map, budget, 9999, Function(fx, fy, tx, ty, d) If(hqOut AndAlso IsHostileNotSelf(reg, game.Data.MapObj(map).HexObj(tx, ty).Regime), -1, UnitStepCost(unr, fx, fy, tx, ty, map, d, useZOC)),
                        ZocLeave(useZOC, reg, map))
-        FillTempAttack(unr, map, budget, useZOC)
+        FillTempAttack(unr, map, budget, useZOC, hqOut)
         FillTempFuel(unr, map, result)
         Return result
     End Function
@@ -189,7 +189,7 @@ Partial Public Class HandyFunctionsclass
                                                      If c >= 0 AndAlso Not IsNothing(extraCost) Then c += extraCost.Value(tx, ty)
                                                      Return c
                                                  End Function, ZocLeave(useZOC, reg, map))
-        FillTempAttack(unr, map, budget, useZOC)
+        FillTempAttack(unr, map, budget, useZOC, f10 AndAlso game.Data.UnitObj(unr).IsHQ)
         Return result
     End Function
 
@@ -234,9 +234,10 @@ Partial Public Class HandyFunctionsclass
     ''' <summary>
     ''' After a prediction for unr: TempAttack(map).Value(x,y,s) is set on each hex with hostile
     ''' units whose neighbour in direction s+1 was reached with AP left; TempValue there becomes
-    ''' the cheapest cost via such a neighbour (its cost plus the step in) and TempCameFrom that neighbour.
+    ''' the cheapest cost via such a neighbour (its cost plus the step in) and TempCameFrom that neighbour,
+    ''' except for an HQ kept out of hostile-held hexes (hqOut), whose prediction does not reach them.
     ''' </summary>
-    Private Sub FillTempAttack(ByVal unr As Integer, ByVal map As Integer, ByVal budget As Integer, ByVal useZOC As Boolean)
+    Private Sub FillTempAttack(ByVal unr As Integer, ByVal map As Integer, ByVal budget As Integer, ByVal useZOC As Boolean, ByVal hqOut As Boolean)
         RedimTempAttack(False)
         Dim reg As Integer = game.Data.UnitObj(unr).Regime
         Dim tv As MapMatrix2 = game.EditObj.TempValue(map)
@@ -249,7 +250,7 @@ Partial Public Class HandyFunctionsclass
                             Dim c As Integer = UnitStepCost(unr, n.x, n.y, x, y, map, (s + 3) Mod 6 + 1, useZOC, False)
                             If c >= 0 Then
                                 game.EditObj.TempAttack(map).Value(x, y, s) = True
-                                If tv.Value(n.x, n.y) + c < tv.Value(x, y) Then tv.Value(x, y) = tv.Value(n.x, n.y) + c : game.EditObj.TempCameFrom(map).Value(x, y) = n
+                                If Not hqOut AndAlso tv.Value(n.x, n.y) + c < tv.Value(x, y) Then tv.Value(x, y) = tv.Value(n.x, n.y) + c : game.EditObj.TempCameFrom(map).Value(x, y) = n
                             End If
                         End If
                     Next

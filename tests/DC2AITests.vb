@@ -3,7 +3,7 @@
 ''' (played by DC2AIClass) has land units at the border, an HQ, an engineer, an air unit and an
 ''' air transport; one AI turn moves each of the last four by its own theater routine, and
 ''' attacks where that scores better than making no move; an engineer with EP bridges the broken
-''' bridge it is sent to.
+''' bridge it is sent to; an HQ is not sent onto a hex held by an enemy unit.
 ''' </summary>
 Public Class DC2AITests
     ''' <summary>A unit of regime 0 at x, y of a new troop type of theater theater (0 land, 2 air); returns its number.</summary>
@@ -86,5 +86,21 @@ Public Class DC2AITests
         g.DC2AIObj.ExecuteAI()
 
         Assert.True(g.Data.MapObj(0).HexObj(5, 7).Bridge(1))
+    End Sub
+
+    <Fact>
+    Public Sub DC2AIDoesNotSendItsHQOntoAnEnemyUnit()
+        Dim g As GameClass = NewGame(12, 10, 6)
+        g.Data.UseAI = 2
+        g.Data.RegimeObj(0).AI = True
+        Dim hq As Integer = AddTroops(g, 3, 4, 0, 5)
+        g.Data.UnitObj(hq).IsHQ = True
+        ' A weak enemy unit in the HQ's reach, on the hex SetOrgMove would score best (no distance penalty).
+        AddTroops(g, 6, 4, 1, 1)
+
+        g.DC2AIObj.ExecuteAI()
+
+        ' Sent onto 6,4 it would stop next to it.
+        Assert.True(g.HandyFunctionsObj.Distance(g.Data.UnitObj(hq).X, g.Data.UnitObj(hq).Y, 0, 6, 4, 0) > 1)
     End Sub
 End Class

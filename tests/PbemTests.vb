@@ -84,6 +84,9 @@ Public Class PbemTests
             DrawMod.TGame = g
             g.Data.PbemGameID = 7
             g.Data.InTurn = True
+            ' As PLAY TURN leaves them: its setup phase and the game's sides (regimes 0 and 1 human).
+            g.EditObj.PbemGameSetup = PbemGameSetupPhase.PlayTurn
+            g.EditObj.PbemChallengeMiscData = StrDup(56, "0") & "23000000"
             f.Screeny = New PlayScreenClass2(g, f)
             ScreenTests.Click(f, g.ScreenWidth - 360, 15) ' End turn
             Assert.IsType(Of GameLoopScreenClass2)(f.Screeny)
@@ -95,6 +98,11 @@ Public Class PbemTests
             ScreenTests.Click(f, 0, 0) ' closes the popup: the next side is played on the other player's machine
             Assert.IsAssignableFrom(Of FirstScreenClass)(f.Screeny)
             Assert.Equal(-1, f.Screeny.WindowCounter) ' the menu rows, no setup over them
+            ' SMALL FRONT from this menu sets up a plain game: Red, its AI side, stays AI.
+            Dim files() As String = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4")
+            Dim row As Integer = Array.IndexOf(files, IO.Path.Combine(g.AppPath & "scenarios", "Small Front.dc4"))
+            ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * (files.Length + 4)) \ 2) + 40 * row + 16)
+            Assert.True(g.Data.RegimeObj(1).AI)
         Finally
             server.Stop()
         End Try
