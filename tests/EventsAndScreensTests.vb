@@ -4,15 +4,20 @@
 ''' </summary>
 Public Class EventsAndScreensTests
     ''' <summary>The main menu with the setup of scenarios/name opened from its row.</summary>
-    Private Shared Function SetupOf(ByVal name As String) As Form1
+    Friend Shared Function SetupOf(ByVal name As String) As Form1
         Dim f As Form1 = ScreenTests.Started()
+        ClickScenarioRow(f, name)
+        Return f
+    End Function
+
+    ''' <summary>Clicks the row of scenarios/name in the main menu shown.</summary>
+    Friend Shared Sub ClickScenarioRow(ByVal f As Form1, ByVal name As String)
         Dim g As GameClass = DrawMod.TGame
         Dim files() As String = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4")
         Dim row As Integer = Array.IndexOf(files, IO.Path.Combine(g.AppPath & "scenarios", name))
         Dim rows As Integer = files.Length + 4
         ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * rows) \ 2) + 40 * row + 16)
-        Return f
-    End Function
+    End Sub
 
     ''' <summary>Sets event line nr to exec code with the arguments given (numbers, else texts).</summary>
     Private Shared Sub ExecLine(ByVal ev As EventClass, ByVal nr As Integer, ByVal code As Integer, ByVal ParamArray args() As String)

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Paradrop needs room left on the carrier, and the fuel forecast counts only troops with a fuel
-''' slot (issue 31), through the popup's, the order bar's and the map window's own handlers.
+''' slot, through the popup's, the order bar's and the map window's own handlers.
 ''' </summary>
 Public Class ParadropTests
     <Fact>

@@ -99,9 +99,7 @@ Public Class PbemTests
             Assert.IsAssignableFrom(Of FirstScreenClass)(f.Screeny)
             Assert.Equal(-1, f.Screeny.WindowCounter) ' the menu rows, no setup over them
             ' SMALL FRONT from this menu sets up a plain game: Red, its AI side, stays AI.
-            Dim files() As String = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4")
-            Dim row As Integer = Array.IndexOf(files, IO.Path.Combine(g.AppPath & "scenarios", "Small Front.dc4"))
-            ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * (files.Length + 4)) \ 2) + 40 * row + 16)
+            EventsAndScreensTests.ClickScenarioRow(f, "Small Front.dc4")
             Assert.True(g.Data.RegimeObj(1).AI)
         Finally
             server.Stop()

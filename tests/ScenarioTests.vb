@@ -47,11 +47,8 @@ Public Class ScenarioTests
         End With
         d.Data.serialize(d.AppPath & "scenarios/execload32.dc4")
         d.HandyFunctionsObj.ZipFile(d.AppPath & "scenarios/execload32.dc4")
-        Dim f As Form1 = ScreenTests.Started()
+        Dim f As Form1 = EventsAndScreensTests.SetupOf("execload32.dc4")
         Dim g As GameClass = DrawMod.TGame
-        Dim files() As String = IO.Directory.GetFiles(g.AppPath & "scenarios", "*.dc4")
-        Dim row As Integer = Array.IndexOf(files, IO.Path.Combine(g.AppPath & "scenarios", "execload32.dc4"))
-        ScreenTests.Click(f, g.ScreenWidth \ 2, Math.Max(40, (g.ScreenHeight - 40 * (files.Length + 4)) \ 2) + 40 * row + 16) ' its row in the main menu
         IO.File.Delete(g.AppPath & "scenarios/execload32.dc4")
         Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y0 As Integer = (g.ScreenHeight - 768) \ 2
         ScreenTests.Click(f, x0 + 860, y0 + 735) ' START
