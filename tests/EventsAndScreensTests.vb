@@ -20,7 +20,7 @@ Public Class EventsAndScreensTests
     End Sub
 
     ''' <summary>Sets event line nr to exec code with the arguments given (numbers, else texts).</summary>
-    Private Shared Sub ExecLine(ByVal ev As EventClass, ByVal nr As Integer, ByVal code As Integer, ByVal ParamArray args() As String)
+    Friend Shared Sub ExecLine(ByVal ev As EventClass, ByVal nr As Integer, ByVal code As Integer, ByVal ParamArray args() As String)
         ev.CommandList(nr) = New CommandClass(0)
         ev.CommandList(nr).type = 3
         ev.CommandList(nr).Data(0, 1) = code.ToString

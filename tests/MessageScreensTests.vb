@@ -15,18 +15,12 @@ Public Class MessageScreensTests
     End Function
 
     ''' <summary>A new event whose one line runs exec code with the arguments given (numbers, else texts); returns its number.</summary>
-    Private Shared Function AddExecEvent(ByVal g As GameClass, ByVal code As Integer, ByVal ParamArray args() As String) As Integer
+    Friend Shared Function AddExecEvent(ByVal g As GameClass, ByVal code As Integer, ByVal ParamArray args() As String) As Integer
         g.Data.AddEvent()
         Dim ev As EventClass = g.Data.EventObj(g.Data.EventCounter)
         ev.CommandCounter = 0
         ReDim ev.CommandList(0)
-        ev.CommandList(0) = New CommandClass(0)
-        ev.CommandList(0).type = 3
-        ev.CommandList(0).Data(0, 1) = code.ToString
-        For i As Integer = 0 To args.GetUpperBound(0)
-            ev.CommandList(0).Data(0, 4 + 3 * i) = If(IsNumeric(args(i)), "4", "8")
-            ev.CommandList(0).Data(0, 5 + 3 * i) = args(i)
-        Next
+        EventsAndScreensTests.ExecLine(ev, 0, code, args)
         Return g.Data.EventCounter
     End Function
 

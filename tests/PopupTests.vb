@@ -304,17 +304,7 @@ Public Class PopupTests
         AddTroops(t, 1, 2, 0, 10) ' not marked
         ' A unit card whose pre-event marks the unit it may be played on (ExecUnitSelectable, code 102).
         t.Data.ActionCardObj(0).UnitSelect = True
-        t.Data.ActionCardObj(0).PreExecuteEvent = 0
-        t.Data.AddEvent()
-        With t.Data.EventObj(0)
-            .CommandCounter = 0
-            ReDim .CommandList(0)
-            .CommandList(0) = New CommandClass(0)
-            .CommandList(0).type = 3
-            .CommandList(0).Data(0, 1) = "102"
-            .CommandList(0).Data(0, 4) = "4"
-            .CommandList(0).Data(0, 5) = other.ToString
-        End With
+        t.Data.ActionCardObj(0).PreExecuteEvent = MessageScreensTests.AddExecEvent(t, 102, other.ToString)
         Dim f As Form1 = PlayShown(t)
         Dim g As GameClass = DrawMod.TGame
         ClickAt(f, HexAt(2, 2))

@@ -35,14 +35,9 @@ Public Class ScenarioTests
         d.Data.RuleVar(839) = 1
         d.Data.Round = 0
         ' EXEC ExecLoad("Small Front.dc4"), run when a regime logs in (check mode 4).
-        d.Data.AddEvent()
-        With d.Data.EventObj(0)
+        Dim e As Integer = MessageScreensTests.AddExecEvent(d, 7)
+        With d.Data.EventObj(e)
             .CheckMode = 4
-            .CommandCounter = 0
-            ReDim .CommandList(0)
-            .CommandList(0) = New CommandClass(0)
-            .CommandList(0).type = 3
-            .CommandList(0).Data(0, 1) = "7"
             .CommandList(0).DataString = "Small Front.dc4"
         End With
         d.Data.serialize(d.AppPath & "scenarios/execload32.dc4")

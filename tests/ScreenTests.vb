@@ -111,19 +111,9 @@ Public Class ScreenTests
     Public Sub LoginInTheGameLoopRunsTheScenariosLoginEvent()
         Dim f As Form1 = SetupShown(Sub(sg)
                                         ' EXEC ExecMessage(regime 0, none, keep description, no picture), checked at login (mode 4).
-                                        sg.Data.AddEvent()
-                                        With sg.Data.EventObj(0)
+                                        Dim e As Integer = MessageScreensTests.AddExecEvent(sg, 11, "0", "-1", "0", "-1")
+                                        With sg.Data.EventObj(e)
                                             .CheckMode = 4
-                                            .CommandCounter = 0
-                                            ReDim .CommandList(0)
-                                            .CommandList(0) = New CommandClass(0)
-                                            .CommandList(0).type = 3
-                                            .CommandList(0).Data(0, 1) = "11"
-                                            Dim vals() As String = {"0", "-1", "0", "-1"}
-                                            For i As Integer = 0 To 3
-                                                .CommandList(0).Data(0, 4 + 3 * i) = "4"
-                                                .CommandList(0).Data(0, 5 + 3 * i) = vals(i)
-                                            Next
                                             .CommandList(0).DataString = "Reinforcements are near."
                                         End With
                                     End Sub)
