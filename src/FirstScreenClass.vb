@@ -29,6 +29,7 @@ Public Class FirstScreenClass
             WSetup = AddCentered(New IntroWindowClass2(tgame), 1024, 768)
             Exit Sub
         End If
+        EditObj.PbemGameSetup = PbemGameSetupPhase.None
         If IO.Directory.Exists(Game.AppPath & "scenarios") Then
             For Each f As String In IO.Directory.GetFiles(Game.AppPath & "scenarios", "*.dc4")
                 Scenarios.Add(IO.Path.GetFileName(f))

@@ -41,7 +41,6 @@ Public Class GameLoopScreenClass
         Dim res As ScreenReturnClass = MyBase.HandleTimer()
         If Uploaded Then
             EditObj.ShowInitialMenu = True
-            EditObj.PbemGameSetup = PbemGameSetupPhase.None
             res.NewScreen = 1
             Return res
         End If
