@@ -1,8 +1,9 @@
 ''' <summary>
 ''' The new-look play screen: the map (MapWindowClass2) above the 150-high bottom bar
-''' (PlayExtraWindowClass2), the 320-wide RightSideBar laid over the map's right edge and, while
+''' (PlayExtraWindowClass2), the 320-wide RightSideBar laid over the map's right edge, the info
+''' strip (InfoWindowClass, the hover text) over the map's lower edge left of it and, while
 ''' EditObj.SetViewMode2 asks for it, the cards tab (TabCardsWindowClass2) over the rest of the map.
-''' Refresh commands name the windows: 12 map, 67 side bar, 68 bottom bar, 9 cards tab.
+''' Refresh commands name the windows: 12 map, 67 side bar, 68 bottom bar and info strip, 9 cards tab.
 ''' The screen's own buttons sit along the top of the map, left of the side bar: the side bar's
 ''' views (officer, unit, hex; the open one closes it again), the cards tab and End turn, which hands the turn
 ''' to the game loop (screen 13) that ends it, and left of them Big map, which lays the big minimap
@@ -15,6 +16,7 @@ Public Class PlayScreenClass2
     Dim WMap As Integer = -1
     Dim WBottom As Integer = -1
     Dim WSide As Integer = -1
+    Dim WInfo As Integer = -1
     Dim WCards As Integer = -1
     Dim WBig As Integer = -1
     ReadOnly ButtonText() As String = {"Officer", "Unit", "Hex", "Cards", "End turn", "Big map"}
@@ -36,6 +38,7 @@ Public Class PlayScreenClass2
         WMap = AddWindow(map, 0, 0, ScreenWidth, h)
         AddBottomBar()
         WSide = AddWindow(New RightSideBar(tgame, h, map, New Rectangle(ScreenWidth - 320, 0, 320, h)), ScreenWidth - 320, 0, 320, h)
+        WInfo = AddWindow(New InfoWindowClass(tgame), 0, h - 20, ScreenWidth - 320, 20)
         If Game.EditObj.SetViewMode2 > 0 Then AddCardsTab()
         MakeButtons()
         For Each nr As Integer In {7, 9, 24, 23}
@@ -74,7 +77,7 @@ Public Class PlayScreenClass2
         If type = 4 Or type = 7 Then
             If data = 12 Then RefreshWindow(WMap)
             If data = 67 Then RefreshWindow(WSide)
-            If data = 68 Then RefreshWindow(WBottom)
+            If data = 68 Then RefreshWindow(WBottom) : RefreshWindow(WInfo)
             If data = 9 Then RefreshWindow(WCards)
         End If
     End Sub

@@ -131,6 +131,34 @@ Public Class PopupTests
     End Sub
 
     <Fact>
+    Public Sub HoverWithTheMovesShownPutsTheMoveCostAndThenImpossibleInTheInfoStrip()
+        Dim t As GameClass = NewGame()
+        t.Data.RuleVar(701) = 1 ' a left click on the unit shows its moves
+        Dim a As Integer = AddTroops(t, 1, 2, 0, 10)
+        t.Data.SFObj(t.Data.UnitObj(a).SFList(0)).Ap = 10 ' one hex far
+        t.Data.AddHistoricalUnit()
+        t.Data.UnitObj(a).Historical = 0
+        Dim f As Form1 = PlayShown(t)
+        Dim g As GameClass = DrawMod.TGame
+        ClickAt(f, HexAt(1, 2))
+        Dim strip As WindowClass = f.Screeny.GetWindow(GetType(InfoWindowClass))
+        Dim hovers As New Dictionary(Of Point, String) From {{New Point(2, 2), "(2,2) Move Cost =  10"}, {New Point(1, 5), "(1,5) Impossible to move here."}}
+        For Each hover As KeyValuePair(Of Point, String) In hovers
+            Dim p As Point = HexAt(hover.Key.X, hover.Key.Y)
+            f.Screeny.HandleMouseMove(p.X, p.Y)
+            Assert.StartsWith(hover.Value, g.EditObj.CurrentDescript)
+            Dim shown As Bitmap = New InfoWindowClass(g).OwnBitmap ' the strip as it draws that text
+            Dim differ As Integer = 0
+            For x As Integer = 0 To shown.Width - 1
+                For y As Integer = 0 To shown.Height - 1
+                    If shown.GetPixel(x, y) <> strip.OwnBitmap.GetPixel(x, y) Then differ += 1
+                Next
+            Next
+            Assert.Equal(0, differ)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub TransportPopupLoadsAUnitOnTheCarrier()
         Dim t As GameClass = NewGame()
         t.Data.RuleVar(474) = 1 ' transport on
