@@ -96,12 +96,17 @@ Public Class MessageScreensTests
         Dim ev As Integer = AddExecEvent(g, 349, "ARMISTICE", "The guns fall silent.") ' ExecSuperImposeMessage
         Dim before As Bitmap = f.Screeny.Paint().Clone()
         g.EventRelatedObj.DoCheckSpecificEvent(ev)
-        Dim changed As Integer = 0
-        For x As Integer = g.ScreenWidth \ 2 - 100 To g.ScreenWidth \ 2 + 100
-            For y As Integer = g.ScreenHeight \ 2 - 30 To g.ScreenHeight \ 2 + 20
-                If f.Screeny.OwnBitmap.GetPixel(x, y) <> before.GetPixel(x, y) Then changed += 1
+        Assert.True(DifferingPixels(f.Screeny.OwnBitmap, before, New Rectangle(g.ScreenWidth \ 2 - 100, g.ScreenHeight \ 2 - 30, 201, 51)) > 20)
+    End Sub
+
+    ''' <summary>How many pixels of r differ between the two bitmaps.</summary>
+    Friend Shared Function DifferingPixels(ByVal a As Bitmap, ByVal b As Bitmap, ByVal r As Rectangle) As Integer
+        Dim differ As Integer = 0
+        For x As Integer = r.Left To r.Right - 1
+            For y As Integer = r.Top To r.Bottom - 1
+                If a.GetPixel(x, y) <> b.GetPixel(x, y) Then differ += 1
             Next
         Next
-        Assert.True(changed > 20)
-    End Sub
+        Return differ
+    End Function
 End Class

@@ -148,13 +148,7 @@ Public Class PopupTests
             f.Screeny.HandleMouseMove(p.X, p.Y)
             Assert.StartsWith(hover.Value, g.EditObj.CurrentDescript)
             Dim shown As Bitmap = New InfoWindowClass(g).OwnBitmap ' the strip as it draws that text
-            Dim differ As Integer = 0
-            For x As Integer = 0 To shown.Width - 1
-                For y As Integer = 0 To shown.Height - 1
-                    If shown.GetPixel(x, y) <> strip.OwnBitmap.GetPixel(x, y) Then differ += 1
-                Next
-            Next
-            Assert.Equal(0, differ)
+            Assert.Equal(0, MessageScreensTests.DifferingPixels(shown, strip.OwnBitmap, New Rectangle(0, 0, shown.Width, shown.Height)))
         Next
     End Sub
 
