@@ -64,18 +64,18 @@ Partial Public Class AITheater
                             ' zero: these bonuses lower a positive score but raise a negative one.
                             ' Example: 1200 on a road hex with VP at or above rule 1 becomes 600,
                             ' then 300, then 100.
-                            If ai.game.HandyFunctionsObj.HasHexRoad(x + Left, y + Top, 0) Then enemyD = enemyD / 2
-                            If ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).VP > 0 Then
+                            If ai.game.HandyFunctionsObj.HasHexRoad(GetRealX(x), y + Top, 0) Then enemyD = enemyD / 2
+                            If ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).VP > 0 Then
                                 enemyD = enemyD / 2
-                                If ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).VP >= ai.VAR_GARRISON_RULE1_MIN_VP Then enemyD = enemyD / 3
-                                If ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).VP >= ai.VAR_GARRISON_RULE2_MIN_VP Then enemyD = enemyD / 3
+                                If ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).VP >= ai.VAR_GARRISON_RULE1_MIN_VP Then enemyD = enemyD / 3
+                                If ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).VP >= ai.VAR_GARRISON_RULE2_MIN_VP Then enemyD = enemyD / 3
                             End If
-                            If ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).Location2 > -1 Then
-                                If ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).Location2).Type).isSupplySource Then
+                            If ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).Location2 > -1 Then
+                                If ai.game.Data.LocTypeObj(ai.game.Data.LocObj(ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).Location2).Type).isSupplySource Then
                                     enemyD = enemyD / 16
                                 End If
                             End If
-                            If ai.game.Data.LandscapeTypeObj(ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).LandscapeType).FuzzyOwnerAssured Then
+                            If ai.game.Data.LandscapeTypeObj(ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).LandscapeType).FuzzyOwnerAssured Then
                                 enemyD = enemyD / 8
                             End If
                             ' Strict less-than keeps the first hex found in x-then-y scan order on
@@ -344,6 +344,7 @@ Partial Public Class AITheater
         LowestScore = -9999
         For i = 0 To front.units.counter Step 1
             t = ai.game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(i))
+            If t = -1 Then Continue For
             x = GetMatrixX(ai.game.Data.UnitObj(t).X)
             y = ai.game.Data.UnitObj(t).Y - Top
             If (Not blockAlreadyMoved) Or (Not ai.game.Data.UnitObj(t).DidMove) Then
