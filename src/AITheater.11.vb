@@ -437,7 +437,7 @@ Partial Public Class AITheater
             For f = 1 To 2 'process in two phases: first pass - non-owner hexes and OWNER hexes that have no troops are made to have the same owner as any neighbouring EGO hex (to stop owner flip flop when player moves once again -> thus giving the OWNER of the hex where the user WANTS TO MOVE UP TO time to react). The second phase - Owner hexes where the user has troops - get EGO hexes converted into human control
                 For cs = 0 To xw
                     For ct = 0 To yl
-                        ue = cs + Me.Left
+                        ue = Me.GetRealX(cs)
                         uf = ct + Me.Top
                         ' attackedHex holds the wave in which a hex was claimed, and all seeds are
                         ' wave 0. Hexes claimed in this wave get ctr2 + 1, so each wave grows the
