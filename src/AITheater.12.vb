@@ -122,7 +122,7 @@ Partial Public Class AITheater
             If tmam1.MoveTo.onmap = True Then
                 Dim xt As Integer = tmam1.MoveTo.x
                 Dim yt As Integer = tmam1.MoveTo.y
-                If GetMatrixX(xt) > Width Or yt - Top > Height Or xt < 0 Or yt < 0 Then
+                If GetMatrixX(xt) > Width Or yt - Top > Height Or GetMatrixX(xt) < 0 Or yt - Top < 0 Then
                     Dim list2 As New AIMoveList
                     For i = 0 To MoveList.Counter
                         If i <> x Then
@@ -137,7 +137,7 @@ Partial Public Class AITheater
         For x = 0 To front.units.counter
             Dim ai2 As Integer = front.units.AIid(x)
             Dim un2 As Integer = ai.game.HandyFunctionsObj.GetUnitByAIid(ai2)
-            Dim xb As Integer = ai.game.Data.UnitObj(un2).X - Left
+            Dim xb As Integer = GetMatrixX(ai.game.Data.UnitObj(un2).X)
             Dim yb As Integer = ai.game.Data.UnitObj(un2).Y - Top
             Dim xt As Integer = xb
             Dim yt As Integer = yb
@@ -149,13 +149,13 @@ Partial Public Class AITheater
                 Dim tmam2 As AIMove = MoveList.Move(i)
                 If tmam2.UnitAIid = ai2 Then
                     If tmam2.finalTo.onmap = True Then
-                        xt = tmam2.finalTo.x - Left
+                        xt = GetMatrixX(tmam2.finalTo.x)
                         yt = tmam2.finalTo.y - Top
                     ElseIf tmam2.MoveTo.onmap = True Then
-                        xt = tmam2.MoveTo.x - Left
+                        xt = GetMatrixX(tmam2.MoveTo.x)
                         yt = tmam2.MoveTo.y - Top
                     ElseIf tmam2.AttackOn.onmap = True Then
-                        xa = tmam2.AttackOn.x - Left
+                        xa = GetMatrixX(tmam2.AttackOn.x)
                         ya = tmam2.AttackOn.y - Top
                     End If
                 End If
@@ -403,7 +403,7 @@ Partial Public Class AITheater
         For Cycler = 0 To front.units.counter
             Dim CurrentUnitAIid As Integer = front.units.AIid(Cycler)
             Dim CurrentUnit As Integer = ai.game.HandyFunctionsObj.GetUnitByAIid(CurrentUnitAIid)
-            bx = ai.game.Data.UnitObj(CurrentUnit).X - Left
+            bx = GetMatrixX(ai.game.Data.UnitObj(CurrentUnit).X)
             by = ai.game.Data.UnitObj(CurrentUnit).Y - Top
             Dim xt As Integer = bx
             Dim yt As Integer = by
@@ -413,13 +413,13 @@ Partial Public Class AITheater
                 Dim tmam As AIMove = MoveList.Move(x)
                 If tmam.UnitAIid = CurrentUnitAIid Then
                     If tmam.finalTo.onmap = True Then
-                        xt = tmam.finalTo.x - Left
+                        xt = GetMatrixX(tmam.finalTo.x)
                         yt = tmam.finalTo.y - Top
                     ElseIf tmam.MoveTo.onmap = True Then
-                        xt = tmam.MoveTo.x - Left
+                        xt = GetMatrixX(tmam.MoveTo.x)
                         yt = tmam.MoveTo.y - Top
                     ElseIf tmam.AttackOn.onmap = True Then
-                        xa = tmam.AttackOn.x - Left
+                        xa = GetMatrixX(tmam.AttackOn.x)
                         ya = tmam.AttackOn.y - Top
                     End If
                 End If
@@ -503,7 +503,7 @@ Partial Public Class AITheater
             FriendlyMoveFrTrOut = FriendlyMoveFrTrOut * 3
             FriendlyMoveAllOutAfter = FriendlyMoveAllOutAfter * 2
             FriendlyMoveFrTrOutAfter = FriendlyMoveFrTrOutAfter * 2
-        ElseIf front.strengthModifier < 100 Then
+        ElseIf front.strengthModifier < 100 AndAlso front.strengthModifier > 0 Then
             EnemyMoveAllOut = EnemyMoveAllOut * 100 / front.strengthModifier
             EnemyMoveFrTrOut = EnemyMoveFrTrOut * 100 / front.strengthModifier
 
@@ -705,7 +705,7 @@ Partial Public Class AITheater
                             For i = 0 To DefZonenxt.Counter
                                 vx1 = DefZonenxt.id(i)
                                 vy1 = DefZonenxt.data1(i)
-                                If vx1 = x + Left And vy1 = y + Top Then
+                                If vx1 = GetRealX(x) And vy1 = y + Top Then
                                     tm = DefZonenxt.weight(i)
                                     thei += DefZonenxt.weight(i)
                                 End If
@@ -828,7 +828,7 @@ Partial Public Class AITheater
                             Else
                                 tan = 3
                             End If
-                            If front.strengthModifier < 100 Then
+                            If front.strengthModifier < 100 AndAlso front.strengthModifier > 0 Then
                                 tan = tan * 100 / front.strengthModifier
                             End If
                             i8 *= tan
@@ -865,8 +865,8 @@ Partial Public Class AITheater
 
         ' Each unit's destination is scored unless its VAR_MATRIX_RETREAT value lies from 1 to 99.
         ' The score is by how far enemy distance there differs from RetreatToEnmDist, times |100 +
-        ' F| and divided by the fourth root of front.units.counter. Exact match gives 2, one
-        ' farther 0.5, two or more farther 0.2 and one closer 0.15; two closer gives -0.05, three
+        ' F| and divided by the fourth root of front.units.counter (at least 1). Exact match gives 2,
+        ' one farther 0.5, two or more farther 0.2 and one closer 0.15; two closer gives -0.05, three
         ' -0.15, four or more -0.25.
         If RetreatToEnmDist > -1 Then
             For ux = 0 To front.units.counter
@@ -883,27 +883,27 @@ Partial Public Class AITheater
                         End If
                     Next
                     If ai.VAR_MATRIX_RETREAT.Value(vx1, vy1) = 0 Or ai.VAR_MATRIX_RETREAT.Value(vx1, vy1) >= 100 Then
-                        crr1 = (enemyDistance.Value(vx1 - Left, vy1 - Top) - RetreatToEnmDist)
+                        crr1 = (enemyDistance.Value(GetMatrixX(vx1), vy1 - Top) - RetreatToEnmDist)
                         If crr1 = 0 Then
-                            FriendlyMoveAllOut += CInt(Math.Abs((100 + FriendlyMoveAllOut) * 2) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            FriendlyMoveAllOut += CInt(Math.Abs((100 + FriendlyMoveAllOut) * 2) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
                         If crr1 = 1 Then
-                            FriendlyMoveAllOut += CInt(Math.Abs((100 + FriendlyMoveAllOut) * 0.5) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            FriendlyMoveAllOut += CInt(Math.Abs((100 + FriendlyMoveAllOut) * 0.5) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
                         If crr1 = -1 Then
-                            FriendlyMoveAllOut += CInt(Math.Abs((100 + FriendlyMoveAllOut) * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            FriendlyMoveAllOut += CInt(Math.Abs((100 + FriendlyMoveAllOut) * 0.15) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
                         If crr1 >= 2 Then
-                            FriendlyMoveAllOut += CInt(Math.Abs((100 + FriendlyMoveAllOut) * 0.2) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            FriendlyMoveAllOut += CInt(Math.Abs((100 + FriendlyMoveAllOut) * 0.2) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
                         If crr1 = -2 Then
-                            FriendlyMoveAllOut -= CInt(Math.Abs((100 + FriendlyMoveAllOut) * 0.05) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            FriendlyMoveAllOut -= CInt(Math.Abs((100 + FriendlyMoveAllOut) * 0.05) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
                         If crr1 = -3 Then
-                            FriendlyMoveAllOut -= CInt(Math.Abs((100 + FriendlyMoveAllOut) * 0.15) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            FriendlyMoveAllOut -= CInt(Math.Abs((100 + FriendlyMoveAllOut) * 0.15) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
                         If crr1 <= -4 Then
-                            FriendlyMoveAllOut -= CInt(Math.Abs((100 + FriendlyMoveAllOut) * 0.25) / Math.Sqrt(Math.Sqrt(front.units.counter)))
+                            FriendlyMoveAllOut -= CInt(Math.Abs((100 + FriendlyMoveAllOut) * 0.25) / Math.Sqrt(Math.Sqrt(Math.Max(1, front.units.counter))))
                         End If
                     End If
                 End If
@@ -974,9 +974,9 @@ Partial Public Class AITheater
                             ' under a third of the destination's.
                             Dim xxy As Integer = Math.Min(4, enemyDistance.Value(GetMatrixX(bx), by - Top))
                             If EnemyUnitCounter > -1 Then
-                                If EnemyMoveLimit.Value(ai.game.Data.UnitObj(CurrentUnit).X - Left, ai.game.Data.UnitObj(CurrentUnit).Y - Top) < 2 Then
+                                If EnemyMoveLimit.Value(GetMatrixX(ai.game.Data.UnitObj(CurrentUnit).X), ai.game.Data.UnitObj(CurrentUnit).Y - Top) < 2 Then
                                     xxy = 0
-                                ElseIf EnemyMoveLimit.Value(ai.game.Data.UnitObj(CurrentUnit).X - Left, ai.game.Data.UnitObj(CurrentUnit).Y - Top) < EnemyMoveLimit.Value(bx - Left, by - Top) / 3 Then
+                                ElseIf EnemyMoveLimit.Value(GetMatrixX(ai.game.Data.UnitObj(CurrentUnit).X), ai.game.Data.UnitObj(CurrentUnit).Y - Top) < EnemyMoveLimit.Value(GetMatrixX(bx), by - Top) / 3 Then
                                     xxy = 0
                                 End If
                             End If
@@ -1277,7 +1277,7 @@ Partial Public Class AITheater
                         FriendlyMoveAllOut += 1000 + CInt(Math.Abs(Score) * 0.3)
                     Else
                         Dim xy1 As Coordinate = front.GetAverageFrontCoordinate(front.frontid - 1000000)
-                        thei = ai.game.HandyFunctionsObj.Distance(tx + Left, ty + Top, 0, xy1.x, xy1.y, 0, 9999)
+                        thei = ai.game.HandyFunctionsObj.Distance(GetRealX(tx), ty + Top, 0, xy1.x, xy1.y, 0, 9999)
                         tan = ai.game.HandyFunctionsObj.Distance(ai.game.Data.UnitObj(uni).X, ai.game.Data.UnitObj(uni).Y, 0, xy1.x, xy1.y, 0, 9999)
                         FriendlyMoveAllOut += (tan - thei) * (400 + CInt(Math.Abs(Score) * 0.2))
                     End If
@@ -1311,7 +1311,7 @@ Partial Public Class AITheater
                     ElseIf retreatFrom > retreatTo Then
                         sc1 &= "*MoveIntoLessRetreatProne: " & (retreatFrom - retreatTo + CInt(Math.Abs((FriendlyMoveAllOut * 0.15)) / Math.Sqrt(Math.Sqrt(front.units.counter)))).ToString
                         FriendlyMoveAllOut += retreatFrom - retreatTo + CInt(Math.Abs((FriendlyMoveAllOut * 0.15)) / Math.Sqrt(Math.Sqrt(front.units.counter)))
-                    ElseIf retreatFrom = retreatTo And retreatFrom = 25 And ai.game.Data.MapObj(0).HexObj(ox, oy).UnitCounter > 0 And ai.game.Data.MapObj(0).HexObj(tx, ty).UnitCounter = -1 Then
+                    ElseIf retreatFrom = retreatTo And retreatFrom = 25 And ai.game.Data.MapObj(0).HexObj(GetRealX(ox), oy + Top).UnitCounter > 0 And ai.game.Data.MapObj(0).HexObj(GetRealX(tx), ty + Top).UnitCounter = -1 Then
                         sc1 &= "*MoveFrom25to25: " & (75 + CInt(Math.Abs((FriendlyMoveAllOut * 0.15)) / Math.Sqrt(Math.Sqrt(front.units.counter)))).ToString
                         FriendlyMoveAllOut += 75 + CInt(Math.Abs((FriendlyMoveAllOut * 0.15)) / Math.Sqrt(Math.Sqrt(front.units.counter)))
                     End If
@@ -1330,7 +1330,7 @@ Partial Public Class AITheater
                 ' up to six times.
                 If friendlySupplyMatrix.Value(tx, ty) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
                     For y = 0 To 5
-                        Dim xy1 As Coordinate = ai.TempHexNeighbour(tx + Left, ty + Top, y)
+                        Dim xy1 As Coordinate = ai.TempHexNeighbour(GetRealX(tx), ty + Top, y)
                         If xy1.onmap = True Then
                             If ai.frontMatrix.Value(xy1.x, xy1.y) <> front.FrontID Then
                                 Dim xz1 As AIFront = frontList.FindFront(ai.frontMatrix.Value(xy1.x, xy1.y))
@@ -1357,12 +1357,12 @@ Partial Public Class AITheater
                     End If
                 End If
 
-                If front.Stance = 2 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 And (bx <> tx Or by <> ty) Then
+                If front.Stance = 2 And ai.game.Data.RegimeObj(ai.game.Data.Turn).ProdBonus > 0 And (ox <> tx Or oy <> ty) Then
                     Dim xnx As Integer = 0
                     Dim xmx As Integer = 0
                     For y = 1 To 6
-                        Dim xy1 As Coordinate = ai.game.HandyFunctionsObj.HexNeighbour(bx, by, 0, y)
-                        Dim xy2 As Coordinate = ai.game.HandyFunctionsObj.HexNeighbour(tx, ty, 0, y)
+                        Dim xy1 As Coordinate = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(ox), oy + Top, 0, y)
+                        Dim xy2 As Coordinate = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(tx), ty + Top, 0, y)
                         If xy1.onmap Then
                             If ai.game.Data.MapObj(0).HexObj(xy1.x, xy1.y).Regime <> ai.game.Data.Turn AndAlso ai.game.Data.MapObj(0).HexObj(xy1.x, xy1.y).UnitCounter > -1 Then
                                 xnx += 1
@@ -1473,7 +1473,7 @@ Partial Public Class AITheater
         Score = Score + thei6
 
         ' With strengthModifier 50 this adds twice thei6 again, 3 times in all.
-        If front.strengthModifier < 100 And ai.VAR_ZONES_TYPE = 1 And front.Stance = 3 Then
+        If front.strengthModifier < 100 And front.strengthModifier > 0 And ai.VAR_ZONES_TYPE = 1 And front.Stance = 3 Then
 
             Score += CInt((thei6 * 100) / front.strengthModifier)
         End If
@@ -1490,7 +1490,7 @@ Partial Public Class AITheater
                     If FrontArea.Value(bx, by) = front.FrontID AndAlso friendlySupplyMatrix.Value(bx, by) < 999 Then
                         ' i3 is an Integer; True stores -1, which still tests as True.
                         i3 = True
-                        If isContact AndAlso (origEnemyDistance.Value(bx, by) <= 2 And ai.game.Data.MapObj(0).HexObj(bx + Left, by + Top).Location = -1) Then
+                        If isContact AndAlso (origEnemyDistance.Value(bx, by) <= 2 And ai.game.Data.MapObj(0).HexObj(GetRealX(bx), by + Top).Location = -1) Then
                             i3 = False
                         End If
                         If i3 Then
@@ -1647,7 +1647,7 @@ Partial Public Class AITheater
                 If MoveList.Move(x).MoveTo.onmap = True Or MoveList.Move(x).AttackOn.onmap Then
 
                     bx = ai.game.HandyFunctionsObj.GetUnitByAIid(MoveList.Move(x).UnitAIid)
-                    Dim xb As Integer = ai.game.Data.UnitObj(bx).X - Left
+                    Dim xb As Integer = GetMatrixX(ai.game.Data.UnitObj(bx).X)
                     Dim yb As Integer = ai.game.Data.UnitObj(bx).Y - Top
                     ' Only units starting within 25% supply range lose entrenchment credit, and
                     ' artillery only when it moves.
