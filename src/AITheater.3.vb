@@ -19,7 +19,7 @@ Partial Public Class AITheater
         ' The count is front.units.counter + 1. Integer operands with / divide as floating point,
         ' and the result is rounded back to Integer. Example: powers summing to 390 over 4 units
         ' give (390 + 10) / 4 = 100, so strengthmod = CInt(Sqrt(Sqrt(100))) = 3.
-        unitsum = (unitsum + 10) / totalunits
+        unitsum = (unitsum + 10) / Max(1, totalunits)
         strengthmod = CInt(Sqrt(Sqrt(unitsum)))
         If strengthmod < 3 Then strengthmod = 3
         spreadMatrixEnemy = New AIMatrix(ai, Width, Height, Top, Left)
@@ -150,10 +150,10 @@ Partial Public Class AITheater
                         If neigh.onmap = True And neigh.x >= 0 And neigh.y >= 0 And neigh.x <= Width And neigh.y <= Height Then
                             If Owner.Value(neigh.x, neigh.y) = 2 Then ' enemy unit detected
                                 adjacentFriendlyFront(neigh.x, neigh.y) = 1
-                                If adjacent(neigh.x, neigh.y) > FriendlySupply.Value(xpos, ypos) AndAlso ai.game.Data.MapObj(0).HexObj(xpos + Left, ypos + Top).RoadType(cnt - 1) > -1 Then
+                                If adjacent(neigh.x, neigh.y) > FriendlySupply.Value(xpos, ypos) AndAlso ai.game.Data.MapObj(0).HexObj(GetRealX(xpos), ypos + Top).RoadType(cnt - 1) > -1 Then
                                     ' closer supply source
                                     adjacent(neigh.x, neigh.y) = FriendlySupply.Value(xpos, ypos)
-                                    If ai.game.Data.MapObj(0).HexObj(xpos + Left, ypos + Top).RiverType(cnt - 1) > -1 AndAlso ai.game.Data.MapObj(0).HexObj(xpos + Left, ypos + Top).Bridge(cnt - 1) = False Then
+                                    If ai.game.Data.MapObj(0).HexObj(GetRealX(xpos), ypos + Top).RiverType(cnt - 1) > -1 AndAlso ai.game.Data.MapObj(0).HexObj(GetRealX(xpos), ypos + Top).Bridge(cnt - 1) = False Then
                                         ' if road wades a river it is more valuable supply source - if it has no bridge marker then bridge must be destroyed in which case supply source is even more valuable
                                         adjacent(neigh.x, neigh.y) = FriendlySupply.Value(xpos, ypos) * 2
                                     End If
@@ -164,7 +164,7 @@ Partial Public Class AITheater
                     Loop While cnt <= 6
                 End If
                 ' check for locations on a road
-                If ai.game.Data.MapObj(0).HexObj(xpos + Left, ypos + Top).Location > -1 And ai.game.HandyFunctionsObj.HasHexRoad(xpos + Left, ypos + Top, 0) Then
+                If ai.game.Data.MapObj(0).HexObj(GetRealX(xpos), ypos + Top).Location > -1 And ai.game.HandyFunctionsObj.HasHexRoad(GetRealX(xpos), ypos + Top, 0) Then
                     ' cs holds two scores here, not a hex: x for the main attack target and y for
                     ' the occupy target.
                     cs.x = 0
@@ -223,7 +223,7 @@ Partial Public Class AITheater
                     ' inside this front, have road-linked supply under the 25% range and carry a
                     ' road. Among these it picks the one the spread from the seeds values most.
                     If adjacentFriendlyFront(xpos, ypos) = 1 AndAlso FrontArea.Value(xpos, ypos) = front.FrontID And adjacent(xpos, ypos) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                        If schwerpunktMatrix.Value(xpos, ypos) > maxval AndAlso ai.game.HandyFunctionsObj.HasHexRoad(xpos + Left, ypos + Top, 0) Then
+                        If schwerpunktMatrix.Value(xpos, ypos) > maxval AndAlso ai.game.HandyFunctionsObj.HasHexRoad(GetRealX(xpos), ypos + Top, 0) Then
                             maxval = schwerpunktMatrix.Value(xpos, ypos)
                             bestx = xpos
                             besty = ypos
@@ -270,7 +270,7 @@ Partial Public Class AITheater
                 For xpos = 0 To Width
                     For ypos = 0 To Height
                         If adjacentFriendlyFront(xpos, ypos) = 1 AndAlso FrontArea.Value(xpos, ypos) = front.FrontID And adjacent(xpos, ypos) < ai.VAR_SUPPLY_25PERCENT_RANGE Then
-                            If schwerpunktMatrix.Value(xpos, ypos) > occupySupply AndAlso ai.game.HandyFunctionsObj.HasHexRoad(xpos + Left, ypos + Top, 0) Then
+                            If schwerpunktMatrix.Value(xpos, ypos) > occupySupply AndAlso ai.game.HandyFunctionsObj.HasHexRoad(GetRealX(xpos), ypos + Top, 0) Then
                                 occupySupply = schwerpunktMatrix.Value(xpos, ypos)
                                 bestx2 = xpos
                                 besty2 = ypos
@@ -500,25 +500,25 @@ Partial Public Class AITheater
                                 ' friendly hexes that are ENDANGERED Or not immediately adjacent to frontlines which could be seen to retake
                                 ' 8 = level of vp -> 80%, 24 -> 95%, 40 -> 99% 
                                 ' 3 = level -> 15%, 10 -> 55% 20 -> 86%, 30 -> 97%
-                                If ai.map.HexObj(xpos, ypos).VP > 0 Then tempscore += 24
+                                If ai.map.HexObj(GetRealX(xpos), ypos + Top).VP > 0 Then tempscore += 24
                                 ' Example: an endangered hex with VP 2 scores 1 + 24 + 16 = 41
                                 ' before multipliers.
-                                If ai.map.HexObj(xpos, ypos).VP > 0 Then tempscore += 8 * ai.map.HexObj(xpos, ypos).VP
+                                If ai.map.HexObj(GetRealX(xpos), ypos + Top).VP > 0 Then tempscore += 8 * ai.map.HexObj(GetRealX(xpos), ypos + Top).VP
                             ElseIf frontAreaForExtraDefend.Value(xpos, ypos) = front.FrontID Then
                                 ' friendly hexes that are important enough to be in FrontFriendlyHexesScoreExtraDefend 
                                 ' 4 = level -> 25% -> 92%, 28 ->99.6%
                                 ' 3 = level -> 15%, 10 -> 55% 20 -> 86%, 30 -> 97%
-                                If ai.map.HexObj(xpos, ypos).VP > 0 Then tempscore += 24
-                                If ai.map.HexObj(xpos, ypos).VP > 0 Then tempscore += 7 * ai.map.HexObj(xpos, ypos).VP
+                                If ai.map.HexObj(GetRealX(xpos), ypos + Top).VP > 0 Then tempscore += 24
+                                If ai.map.HexObj(GetRealX(xpos), ypos + Top).VP > 0 Then tempscore += 7 * ai.map.HexObj(GetRealX(xpos), ypos + Top).VP
                             Else
                                 'friendly hexes that are important enough to be in FrontFriendlyHexesScore, 3 = level -> 15%, 10 -> 55%, 20 -> 86%, 30 -> 97%
-                                If ai.map.HexObj(xpos, ypos).VP > 0 Then tempscore += 8
-                                If ai.map.HexObj(xpos, ypos).VP > 0 Then tempscore += 3 * ai.map.HexObj(xpos, ypos).VP
+                                If ai.map.HexObj(GetRealX(xpos), ypos + Top).VP > 0 Then tempscore += 8
+                                If ai.map.HexObj(GetRealX(xpos), ypos + Top).VP > 0 Then tempscore += 3 * ai.map.HexObj(GetRealX(xpos), ypos + Top).VP
                             End If
                             ' A retreatBackup of 50 doubles the score and 25 quadruples it; the
                             ' result is rounded back to Integer.
                             If front.RealRetreat = False And tempscore > 0 And retreatBackup.Value(xpos, ypos) > 0 And retreatBackup.Value(xpos, ypos) < 100 Then tempscore *= 100 / retreatBackup.Value(xpos, ypos)
-                            If ai.game.HandyFunctionsObj.HasHexRoad(xpos + Left, ypos + Top, 0) Then
+                            If ai.game.HandyFunctionsObj.HasHexRoad(GetRealX(xpos), ypos + Top, 0) Then
                                 ' Bottleneck values above 10 multiply the score by value / 10, so
                                 ' 30 triples it.
                                 If FriendlyBottleneckIdealOwnFrontOnly.Value(xpos, ypos) > 10 Then tempscore = tempscore * FriendlyBottleneckIdealOwnFrontOnly.Value(xpos, ypos) / 10
@@ -590,8 +590,8 @@ Partial Public Class AITheater
 
                         Else
 
-                            If ai.map.HexObj(xpos, ypos).VP > 0 Then supTroops += 3
-                            If ai.map.HexObj(xpos, ypos).VP > 0 Then supTroops += 2 * ai.map.HexObj(xpos, ypos).VP
+                            If ai.map.HexObj(GetRealX(xpos), ypos + Top).VP > 0 Then supTroops += 3
+                            If ai.map.HexObj(GetRealX(xpos), ypos + Top).VP > 0 Then supTroops += 2 * ai.map.HexObj(GetRealX(xpos), ypos + Top).VP
 
                         End If
                     End If
@@ -625,7 +625,7 @@ Partial Public Class AITheater
                         If dc3 > 0 Then dc3 = 24 + dc3 * 8
                         dc3 += 1
                         If dc3 > 0 And front.RealRetreat = False AndAlso retreatBackup.Value(xpos, ypos) > 0 And retreatBackup.Value(xpos, ypos) < 100 Then dc3 *= 100 / retreatBackup.Value(xpos, ypos)
-                        If ai.game.HandyFunctionsObj.HasHexRoad(xpos + Left, ypos + Top, 0) Then
+                        If ai.game.HandyFunctionsObj.HasHexRoad(GetRealX(xpos), ypos + Top, 0) Then
                             If front.Stance = 3 Then
                                 dc3 += 5
                             Else
