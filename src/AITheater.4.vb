@@ -83,7 +83,7 @@ Partial Public Class AITheater
                                 ' Only an edge value whose global route arrives from outside the
                                 ' theater bounds is kept.
                                 If PrevPos.onmap And tSupply.Value(x, y) < 9999 Then
-                                    If PrevPos.x - Me.Left >= 0 And PrevPos.y - Me.Top >= 0 And PrevPos.x - Me.Left <= Me.Width And PrevPos.y - Me.Top <= Me.Height Then
+                                    If Me.GetMatrixX(PrevPos.x) >= 0 And PrevPos.y - Me.Top >= 0 And Me.GetMatrixX(PrevPos.x) <= Me.Width And PrevPos.y - Me.Top <= Me.Height Then
                                         'this hex supply itself may be ok but the way to it from PrevPos may not OK, for example PrevPos may have enemy
                                         'occupied when we go back.
                                         tSupply.Value(x, y) = 9999
@@ -110,7 +110,7 @@ Partial Public Class AITheater
                                 tSupply.Value(x, y) = Me.ai.friendlySupplyMatrix.Value(GetRealX(x), Me.Top + y)
                                 PrevPos = Me.ai.friendlySupplyMatrixCameFrom.Value(GetRealX(x), Me.Top + y)
                                 If PrevPos.onmap And tSupply.Value(x, y) < 9999 Then
-                                    If PrevPos.x - Me.Left >= 0 And PrevPos.y - Me.Top >= 0 And PrevPos.x - Me.Left <= Me.Width And PrevPos.y - Me.Top <= Me.Height Then
+                                    If Me.GetMatrixX(PrevPos.x) >= 0 And PrevPos.y - Me.Top >= 0 And Me.GetMatrixX(PrevPos.x) <= Me.Width And PrevPos.y - Me.Top <= Me.Height Then
                                         'this hex supply itself may be ok but the way to it from PrevPos may not OK, for example PrevPos may have enemy
                                         'occupied when we go back.
                                         tSupply.Value(x, y) = 9999
@@ -133,9 +133,9 @@ Partial Public Class AITheater
                 If (x = 0 Or y = 0 Or x = Me.Width Or y = Me.Height) Then
                     If tSupply.Value(x, y) < 9999 Then
                         If USEOWNER = 1 Then
-                            If Me.ai.friendlySupplyMatrixCameFrom.Value(x + Me.Left, y + Me.Top).onmap Then
-                                Dim theX As Integer = GetMatrixX(Me.ai.friendlySupplyMatrixCameFrom.Value(x + Me.Left, y + Me.Top).x)
-                                Dim theY As Integer = Me.ai.friendlySupplyMatrixCameFrom.Value(x + Me.Left, y + Me.Top).y - Me.Top
+                            If Me.ai.friendlySupplyMatrixCameFrom.Value(Me.GetRealX(x), y + Me.Top).onmap Then
+                                Dim theX As Integer = GetMatrixX(Me.ai.friendlySupplyMatrixCameFrom.Value(Me.GetRealX(x), y + Me.Top).x)
+                                Dim theY As Integer = Me.ai.friendlySupplyMatrixCameFrom.Value(Me.GetRealX(x), y + Me.Top).y
                                 If theX < 0 Or theY < Me.Top Or theX > Me.Width Or theY > Me.Top + Me.Height Then
                                     theX = theX
                                 Else
@@ -143,13 +143,13 @@ Partial Public Class AITheater
                                 End If
                             Else
                                 Dim haveSupplySource As Boolean = False
-                                If Me.ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).Location > -1 Then
-                                    If Me.ai.game.Data.LocTypeObj(Me.ai.game.Data.LocObj(Me.ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).Location).Type).isSupplySource Then
+                                If Me.ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).Location > -1 Then
+                                    If Me.ai.game.Data.LocTypeObj(Me.ai.game.Data.LocObj(Me.ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).Location).Type).isSupplySource Then
                                         haveSupplySource = True
                                     End If
                                 End If
-                                If Me.ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).Location2 > -1 Then
-                                    If Me.ai.game.Data.LocTypeObj(Me.ai.game.Data.LocObj(Me.ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).Location2).Type).isSupplySource Then
+                                If Me.ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).Location2 > -1 Then
+                                    If Me.ai.game.Data.LocTypeObj(Me.ai.game.Data.LocObj(Me.ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).Location2).Type).isSupplySource Then
                                         haveSupplySource = True
                                     End If
                                 End If
@@ -158,9 +158,9 @@ Partial Public Class AITheater
                                 End If
                             End If
                         Else
-                            If Me.ai.enemySupplyMatrixCameFrom.Value(x + Me.Left, y + Me.Top).onmap Then
-                                Dim theX As Integer = GetMatrixX(Me.ai.enemySupplyMatrixCameFrom.Value(x + Me.Left, y + Me.Top).x)
-                                Dim theY As Integer = Me.ai.enemySupplyMatrixCameFrom.Value(x + Me.Left, y + Me.Top).y - Me.Top
+                            If Me.ai.enemySupplyMatrixCameFrom.Value(Me.GetRealX(x), y + Me.Top).onmap Then
+                                Dim theX As Integer = GetMatrixX(Me.ai.enemySupplyMatrixCameFrom.Value(Me.GetRealX(x), y + Me.Top).x)
+                                Dim theY As Integer = Me.ai.enemySupplyMatrixCameFrom.Value(Me.GetRealX(x), y + Me.Top).y
                                 If theX < 0 Or theY < Me.Top Or theX > Me.Width Or theY > Me.Top + Me.Height Then
                                     theX = theX
                                 Else
@@ -168,13 +168,13 @@ Partial Public Class AITheater
                                 End If
                             Else
                                 Dim haveSupplySource As Boolean = False
-                                If Me.ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).Location > -1 Then
-                                    If Me.ai.game.Data.LocTypeObj(Me.ai.game.Data.LocObj(Me.ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).Location).Type).isSupplySource Then
+                                If Me.ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).Location > -1 Then
+                                    If Me.ai.game.Data.LocTypeObj(Me.ai.game.Data.LocObj(Me.ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).Location).Type).isSupplySource Then
                                         haveSupplySource = True
                                     End If
                                 End If
-                                If Me.ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).Location2 > -1 Then
-                                    If Me.ai.game.Data.LocTypeObj(Me.ai.game.Data.LocObj(Me.ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).Location2).Type).isSupplySource Then
+                                If Me.ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).Location2 > -1 Then
+                                    If Me.ai.game.Data.LocTypeObj(Me.ai.game.Data.LocObj(Me.ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).Location2).Type).isSupplySource Then
                                         haveSupplySource = True
                                     End If
                                 End If
@@ -340,16 +340,16 @@ Partial Public Class AITheater
                                                     If targetdist = 0 Then
                                                         friendlyStrength = friendlyStrength + CInt(tTroops.Value(xx, yy) * ((RANGE + 1 - targetdist) / RANGE))
                                                     Else
-                                                        roadCount = ai.game.HandyFunctionsObj.HexRoadCount(x + Me.Left, y + Me.Top, 0)
+                                                        roadCount = ai.game.HandyFunctionsObj.HexRoadCount(Me.GetRealX(x), y + Me.Top, 0)
                                                         ' The terrain checks look at the target hex, not the
                                                         ' supporting one. A city, a Location2 hex or a
                                                         ' four-road hex sets terrainDominate and adds no
                                                         ' support from neighbours.
-                                                        If ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).VP > 0 Then
+                                                        If ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).VP > 0 Then
                                                             'assume defend in city, we can't diminish
                                                             terrainDominate = True
                                                         Else
-                                                            If ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).Location2 > -1 Then
+                                                            If ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).Location2 > -1 Then
                                                                 'assume defend in depot, we can't diminish
                                                                 terrainDominate = True
                                                             Else
@@ -429,7 +429,7 @@ Partial Public Class AITheater
                                                             roadCount = roadCount
                                                         End If
 
-                                                        Dim riverType As Integer = ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).RiverType(Face)
+                                                        Dim riverType As Integer = ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).RiverType(Face)
                                                         ' The river on the facing toward the attacker only
                                                         ' counts when the defending hex holds more than 4
                                                         ' troops. Example: TempDefenseBonus 150 leaves 20%
@@ -517,11 +517,11 @@ Partial Public Class AITheater
 
                     ' Only one multiplier applies, checked in order: a VP hex x4, a Location2 hex
                     ' x3, four or more roads x2.
-                    If ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).VP > 0 Then
+                    If ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).VP > 0 Then
                         tempStrength = tempStrength * 4
-                    ElseIf ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).Location2 > -1 Then
+                    ElseIf ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).Location2 > -1 Then
                         tempStrength = tempStrength * 3
-                    ElseIf ai.game.HandyFunctionsObj.HexRoadCount(x + Me.Left, y + Me.Top, 0) >= 4 Then
+                    ElseIf ai.game.HandyFunctionsObj.HexRoadCount(Me.GetRealX(x), y + Me.Top, 0) >= 4 Then
                         tempStrength = tempStrength * 2
                     End If
 
@@ -540,9 +540,9 @@ Partial Public Class AITheater
 
                     'entrenchment adjustment
                     If Owner.Value(x, y) = 1 Then
-                        If ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).UnitCounter > -1 Then
-                            If ai.game.Data.UnitObj(ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).UnitList(0)).Regime = ai.game.Data.Turn Then
-                                Dim avgEntrench As Integer = ai.game.HandyFunctionsObj.HexAverageEntrenchment(x + Me.Left, y + Me.Top)
+                        If ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).UnitCounter > -1 Then
+                            If ai.game.Data.UnitObj(ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).UnitList(0)).Regime = ai.game.Data.Turn Then
+                                Dim avgEntrench As Integer = ai.game.HandyFunctionsObj.HexAverageEntrenchment(Me.GetRealX(x), y + Me.Top)
                                 ' Example: strength 100 with entrenchment 80 gives +80. At stance
                                 ' 2 it adds a further (80-50)/60*100 = 50, for 230 in total.
                                 defBonus = tempStrength * (avgEntrench) / 100
@@ -557,10 +557,10 @@ Partial Public Class AITheater
                                 ' bonus.
                                 For i = 0 To MoveList.Counter Step 1
                                     Dim m As AIMove = MoveList.Move(i)
-                                    For xx = 0 To ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).UnitCounter Step 1
-                                        If m.UnitAIid = ai.game.Data.UnitObj(ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).UnitList(xx)).AIid Then
-                                            If ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).UnitCounter > 0 Then
-                                                defBonus = (defBonus * ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).UnitCounter) / (ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).UnitCounter + 1)
+                                    For xx = 0 To ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).UnitCounter Step 1
+                                        If m.UnitAIid = ai.game.Data.UnitObj(ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).UnitList(xx)).AIid Then
+                                            If ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).UnitCounter > 0 Then
+                                                defBonus = (defBonus * ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).UnitCounter) / (ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).UnitCounter + 1)
                                             Else
                                                 defBonus = 0
                                             End If
@@ -575,8 +575,8 @@ Partial Public Class AITheater
 
                     'terrain defensive bonus
                     If allTroops.Value(x, y) > 0 Then
-                        If ai.game.Data.LandscapeTypeObj(ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).LandscapeType).TempDefenseBonus > 0 Then
-                            Dim terrainDefBonus As Integer = ai.game.Data.LandscapeTypeObj(ai.game.Data.MapObj(0).HexObj(x + Me.Left, y + Me.Top).LandscapeType).TempDefenseBonus
+                        If ai.game.Data.LandscapeTypeObj(ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).LandscapeType).TempDefenseBonus > 0 Then
+                            Dim terrainDefBonus As Integer = ai.game.Data.LandscapeTypeObj(ai.game.Data.MapObj(0).HexObj(Me.GetRealX(x), y + Me.Top).LandscapeType).TempDefenseBonus
                             ' This applies to strength that already includes stacking and
                             ' entrenchment. Example: bonus 132 on strength 100 gives +200. At
                             ' stance 2 it adds a further (132-100)/16*100 = 200.
