@@ -198,12 +198,12 @@ Partial Public Class AITheater
                     For j = 0 To Height
                         MoveTempLos(arrUn).Value(i, j) = 0
 
-                        Dim cval As Integer = ai.game.editobj.tempLos(0).Value(i + Left, j + Top)
+                        Dim cval As Integer = ai.game.editobj.tempLos(0).Value(GetRealX(i), j + Top)
 
                         ' Only cells with a LOS value of 10 or more that lie within drange hexes
                         ' of the unit keep their value. All others stay 0. Width and Height are
                         ' inclusive upper indexes throughout.
-                        If cval >= 10 AndAlso ai.game.HandyFunctionsObj.Distance(i + Left, j + Top, 0, ai.game.data.UnitObj(un).X, ai.game.data.UnitObj(un).Y, 0, drange) <= drange Then
+                        If cval >= 10 AndAlso ai.game.HandyFunctionsObj.Distance(GetRealX(i), j + Top, 0, ai.game.data.UnitObj(un).X, ai.game.data.UnitObj(un).Y, 0, drange) <= drange Then
                             MoveTempLos(arrUn).Value(i, j) = cval
                         End If
 
@@ -256,7 +256,7 @@ Partial Public Class AITheater
                         skip = True
                     End If
 
-                    If enemyDistance.Value(ai.game.data.UnitObj(un).X - Left, ai.game.data.UnitObj(un).Y - Top) <= 4 And ai.game.data.UnitObj(un).TempJustArrivedFromReserve = False Then
+                    If enemyDistance.Value(GetMatrixX(ai.game.data.UnitObj(un).X), ai.game.data.UnitObj(un).Y - Top) <= 4 And ai.game.data.UnitObj(un).TempJustArrivedFromReserve = False Then
                         skip = True
                     End If
 
@@ -366,8 +366,8 @@ Partial Public Class AITheater
                                                     ' + 1.
                                                     Dim hexNb = ai.game.HandyFunctionsObj.HexNeighbour(GetRealX(i), Top + j, 0, hexDir + 1)
                                                     If hexNb.onmap Then
-                                                        If hexNb.x <= Width AndAlso hexNb.y <= Height _
-                                                        AndAlso GetMatrixX(hexNb.x) >= 0 AndAlso hexNb.y - Top >= 0 AndAlso GetMatrixX(hexNb.x) <= Width AndAlso hexNb.y - Top <= Height Then
+                                                        If GetMatrixX(hexNb.x) >= 0 AndAlso hexNb.y - Top >= 0 _
+                                                        AndAlso GetMatrixX(hexNb.x) <= Width AndAlso hexNb.y - Top <= Height Then
                                                             a = ai.game.editobj.tempValue(0).Value(hexNb.x, hexNb.y)
                                                             bx = hexNb.x
                                                             by = hexNb.y
