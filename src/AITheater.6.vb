@@ -26,7 +26,7 @@ Partial Public Class AITheater
         ReDim EnemyUnitId(999)
         For x = 0 To Width
             For y = 0 To Height
-                xtargetcheck = x + Left
+                xtargetcheck = GetRealX(x)
                 ytargetcheck = y + Top
                 If Owner.Value(x, y) = 2 Then 'enemy
                     For acsund = 0 To ai.game.Data.MapObj(0).HexObj(xtargetcheck, ytargetcheck).UnitCounter
@@ -35,7 +35,7 @@ Partial Public Class AITheater
                         ' counted, and only those in this front's area with friendlyDistance from
                         ' 1 to 4. Every unit in an enemy hex is still recorded below.
                         If front.Stance = 3 And front.AverageStrength >= 4.2 Then
-                            If FrontArea.Value(ai.game.Data.UnitObj(z).X - Left, ai.game.Data.UnitObj(z).Y - Top) = front.FrontID Then
+                            If FrontArea.Value(GetMatrixX(ai.game.Data.UnitObj(z).X), ai.game.Data.UnitObj(z).Y - Top) = front.FrontID Then
                                 If ai.friendlyDistance.Value(ai.game.Data.UnitObj(z).X, ai.game.Data.UnitObj(z).Y) > 0 Then
                                     If ai.friendlyDistance.Value(ai.game.Data.UnitObj(z).X, ai.game.Data.UnitObj(z).Y) < 5 Then
                                         enemyUnitsInFrontArea += 1
@@ -126,14 +126,14 @@ Partial Public Class AITheater
                         Me.EnemyMoveCost(i).Value(x, y) = ai.game.EditObj.TempValue(0).Value(GetRealX(x), Top + y)
                         If ai.game.EditObj.TempValue(0).Value(GetRealX(x), Top + y) < 999 Then
                             If ai.game.EditObj.TempCameFrom(0).Value(GetRealX(x), Top + y).onmap Then
-                                xtargetcheck = ai.game.EditObj.TempCameFrom(0).Value(GetRealX(x), Top + y).x - Left
+                                xtargetcheck = GetMatrixX(ai.game.EditObj.TempCameFrom(0).Value(GetRealX(x), Top + y).x)
                                 ytargetcheck = ai.game.EditObj.TempCameFrom(0).Value(GetRealX(x), Top + y).y - Top
                                 If xtargetcheck >= 0 And ytargetcheck >= 0 And xtargetcheck <= Width And ytargetcheck <= Height Then
                                     ' HexFacing gives 1 to 6, and subtracting 1 makes the 0-5
                                     ' index into enemyMoveFrom. That matrix counts, per hex, how
                                     ' many enemy units arrive from each direction. Came-from hexes
                                     ' outside the window are not counted.
-                                    GoesMech = ai.game.HandyFunctionsObj.HexFacing(GetRealX(x), Top + y, 0, xtargetcheck + Left, ytargetcheck + Top, 0) - 1
+                                    GoesMech = ai.game.HandyFunctionsObj.HexFacing(GetRealX(x), Top + y, 0, GetRealX(xtargetcheck), ytargetcheck + Top, 0) - 1
                                     If GoesMech > -1 Then
                                         enemyMoveFrom(GoesMech).Value(x, y) = enemyMoveFrom(GoesMech).Value(x, y) + 1
                                     End If
@@ -151,7 +151,7 @@ Partial Public Class AITheater
                     For X2 = 1 To 6
                         x = ai.game.Data.UnitObj(r).X
                         y = ai.game.Data.UnitObj(r).Y
-                        tn = ai.game.HandyFunctionsObj.HexNeighbour(x - Me.Left, y - Me.Top, 0, X2)
+                        tn = ai.game.HandyFunctionsObj.HexNeighbour(Me.GetMatrixX(x), y - Me.Top, 0, X2)
                         If tn.onmap Then
                             If tn.x >= 0 And tn.y >= 0 And tn.x <= Width And tn.y <= Height Then
                                 If Me.EnemyMoveCost(i).Value(tn.x, tn.y) >= 999 Then
@@ -627,7 +627,7 @@ Partial Public Class AITheater
 
         End If
 
-        If troopsstrength.Value(x, y) = 0 AndAlso (ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).VP > 0 Or ai.game.Data.RegimeObj(ai.game.Data.Turn).AIVP(0).Value(x + Left, y + Top) > 0) Then
+        If troopsstrength.Value(x, y) = 0 AndAlso (ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).VP > 0 Or ai.game.Data.RegimeObj(ai.game.Data.Turn).AIVP(0).Value(GetRealX(x), y + Top) > 0) Then
             total = total * 3
         End If
 
