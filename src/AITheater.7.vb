@@ -623,12 +623,14 @@ Partial Public Class AITheater
                                     'avoid doubling units with the same historical
                                     PrognoseStack = PrognoseStack - (16 * CountUnitsWithSameHistoricalPresent(ai.game.Data.UnitObj(UnitAIid).Historical, AttackUnitList))
                                     'apply distance factor effect on targeting choices
+                                    StartX = GetMatrixX(ai.game.Data.UnitObj(UnitAIid).X)
+                                    StartY = ai.game.Data.UnitObj(UnitAIid).Y - Top
                                     If enemyDistance.Value(StartX, StartY) > 1 Then
                                         PrognoseStack = PrognoseStack / enemyDistance.Value(StartX, StartY)
                                     End If
                                     'emphasis on reduced rdn
-                                    PrognoseStack = PrognoseStack / (ai.game.HandyFunctionsObj.GetAverageRdn(UnitAIid) / 100)
-                                    PrognoseStack = PrognoseStack / (ai.game.HandyFunctionsObj.GetAverageRdn(UnitAIid) / 100)
+                                    PrognoseStack = PrognoseStack / (Math.Max(1, ai.game.HandyFunctionsObj.GetAverageRdn(UnitAIid)) / 100)
+                                    PrognoseStack = PrognoseStack / (Math.Max(1, ai.game.HandyFunctionsObj.GetAverageRdn(UnitAIid)) / 100)
                                     PrognoseStack = PrognoseStack / (ai.game.Data.UnitObj(UnitAIid).SupplyConsume / 100)
                                     PrognoseStack = (PrognoseStack * 0.1) + (PrognoseStack * 0.9 * ((100 + GetAverageOffensiveMod2(UnitAIid)) / 100))
 
@@ -856,7 +858,7 @@ Partial Public Class AITheater
                                                     PrognoseStack = PrognoseStack + CInt(PrognoseStack * (ai.game.Data.RegimeObj(ai.game.Data.Turn).AIHelpCombat / 100))
                                                 End If
 
-                                                HeightDifference = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).HeightLevel - ai.game.Data.MapObj(0).HexObj(MoveFromAttack(nr, n).Value(bestX, bestY).x, MoveFromAttack(nr, n).Value(bestX, bestY).y).HeightLevel
+                                                HeightDifference = ai.game.Data.MapObj(0).HexObj(GetRealX(bestX), bestY + Top).HeightLevel - ai.game.Data.MapObj(0).HexObj(GetRealX(MoveFromAttack(nr, n).Value(bestX, bestY).x), MoveFromAttack(nr, n).Value(bestX, bestY).y + Top).HeightLevel
                                                 TransportBonus = 1
                                                 If HeightDifference > 0 Then
                                                     'attacking up hill
@@ -894,7 +896,7 @@ Partial Public Class AITheater
                         Next tempNr
                         StartX = GetMatrixX(ai.game.Data.UnitObj(SelectedUnitAIid).X)
                         StartY = ai.game.Data.UnitObj(SelectedUnitAIid).Y - Top
-                        If Not (GetMatrixX(BestLaunchSpot.x) = StartX And BestLaunchSpot.y + Top = StartY) Then
+                        If Not (BestLaunchSpot.x = StartX And BestLaunchSpot.y = StartY) Then
                             'remember starting location to avoid combat units to be used to overstack that spot
                             tempHexStackPts(StartX, StartY) = tempHexStackPts(StartX, StartY) + ai.game.Data.UnitObj(SelectedUnitAIid).TempUnitPower
                             tempHexUnitStackPts(BestLaunchSpot.x, BestLaunchSpot.y) = tempHexUnitStackPts(BestLaunchSpot.x, BestLaunchSpot.y) + ai.game.HandyFunctionsObj.GetUnitStackPts(SelectedUnitAIid)
@@ -1209,7 +1211,7 @@ Partial Public Class AITheater
                             UnitAIid = ai.game.HandyFunctionsObj.GetUnitByAIid(front.units.AIid(nr))
                             MaxMovementPoints = directInterceptFire(nr)
                             If UnitAIid > -1 And MaxMovementPoints > 0 And MaxMovementPoints < 15 AndAlso artInterceptList.FindNr(UnitAIid, -1, -1, -1, -1, -1) = -1 Then
-                                x = ai.game.Data.UnitObj(UnitAIid).X - Left
+                                x = GetMatrixX(ai.game.Data.UnitObj(UnitAIid).X)
                                 y = ai.game.Data.UnitObj(UnitAIid).Y - Top
                                 ' This needs the unit within its fire range, a line-of-sight value
                                 ' of at least 20 on the target and an offensive modifier not below
@@ -1528,7 +1530,7 @@ Partial Public Class AITheater
                     ' This is the ratio of own front units to enemy units in the area, raised when
                     ' strengthModifier is below 100. Example: a ratio of 9 triples the score.
                     tempFactor = (front.units.counter + 1) / enemyUnitsInFrontArea
-                    If front.strengthModifier < 100 Then
+                    If front.strengthModifier < 100 AndAlso front.strengthModifier > 0 Then
                         'more units are needed to be able to afford this attack
                         tempFactor = tempFactor * 100 / front.strengthModifier
                     End If
