@@ -683,7 +683,7 @@ Partial Public Class AITheater
                 ElseIf walls = 4 Then
                     result = result / 3.5
                 ElseIf walls >= 5 Then
-                    result = result - CInt(result / 6)
+                    result = result / 6
                 End If
             End If
             If walls = 3 Then
@@ -742,6 +742,7 @@ Partial Public Class AITheater
                     unr = ai.game.HandyFunctionsObj.GetUnitByAIid(front.artUnits.AIid(i2))
                 End If
 
+                If unr = -1 Then Continue For
                 gotoX = Me.GetMatrixX((ai.game.Data.UnitObj(unr).X))
                 cy = ai.game.Data.UnitObj(unr).Y - Me.Top
                 If Me.Owner.Value(gotoX, cy) = 1 Or Me.Owner.Value(gotoX, cy) = 3 Then
