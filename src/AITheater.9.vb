@@ -357,7 +357,7 @@ nextUnit:
                 If front.TargetFrontID > 0 And eHexDist.Value(GetMatrixX(ai.game.Data.UnitObj(unitID).x), ai.game.Data.UnitObj(unitID).y - Top) = 0 Then
                     GoTo exitUnit
                 End If
-                If Not front.FrontType = 2 And ai.frontMatrix.Value(GetMatrixX(ai.game.Data.UnitObj(unitID).x), ai.game.Data.UnitObj(unitID).y - Top) = front.FrontID Then
+                If Not front.FrontType = 2 And ai.frontMatrix.Value(ai.game.Data.UnitObj(unitID).x, ai.game.Data.UnitObj(unitID).y) = front.FrontID Then
                     GoTo exitUnit
                 End If
                 bestHexValue = 99999999
@@ -709,6 +709,7 @@ exitUnit:
                 If ai.game.Data.UnitObj(unitID).DidMove = False And ai.game.Data.UnitObj(unitID).DidAttack = False Then
                     bestHexValue = 99999
                     bestX = -1
+                    hexIsEnemy = False
                     For i = 0 To Width
                         For u = 0 To Height
                             ' Any cost up to 9999 passes, so the target may be several turns away;
@@ -845,11 +846,12 @@ exitUnit:
                             End If
                         Next z
 
-                        If Not (ai.game.Data.UnitObj(unitID).x = bestX And ai.game.Data.UnitObj(unitID).y = bestY) Then
+                        If Not (ai.game.Data.UnitObj(unitID).x = GetRealX(bestX) And ai.game.Data.UnitObj(unitID).y = bestY + Top) Then
                             desiredCoord.onmap = True
                             desiredCoord.x = bestX
                             desiredCoord.y = bestY
                             tooEndCoord = 0
+                            hasPath = False
                             ' The 99-step cap ensures the walk ends even when a from-link leads
                             ' off the map and the coordinate stops changing.
                             While desiredCoord.onmap = True And desiredCoord.x <= Width And desiredCoord.y <= Height AndAlso tooEndCoord < 99
@@ -909,7 +911,7 @@ exitUnit:
                 End If
                 ' Last resort: a distance field from the front's own coordinates; the unit moves
                 ' to the reachable hex closest to the front.
-                If bestX = -1 Then
+                If bestX = -1 And ai.game.Data.UnitObj(unitID).DidMove = False And ai.game.Data.UnitObj(unitID).DidAttack = False Then
                     clone = New AIMatrix(ai, Width, Height, Top, Left)
                     clone.SetAllValuesTo(9999)
                     For i = 0 To front.coordCount
@@ -999,7 +1001,7 @@ exitUnit:
                         Next u
                     Next i
 
-                    If Not (bestX = -1) AndAlso Not (ai.game.Data.UnitObj(unitID).x = bestX And ai.game.Data.UnitObj(unitID).y = bestY) Then
+                    If Not (bestX = -1) AndAlso Not (ai.game.Data.UnitObj(unitID).x = GetRealX(bestX) And ai.game.Data.UnitObj(unitID).y = bestY + Top) Then
                         tooEndCoord.onmap = True
                         tooEndCoord.x = bestX
                         tooEndCoord.y = bestY
