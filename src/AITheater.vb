@@ -280,7 +280,7 @@ Partial Public Class AITheater
                 copyTheater.MoveFromOrgMove(a) = MoveFromOrgMove(a)  'NO CLONE NEEDED
             Next
         End If
-        If IsNothing(BaseEnemyMoveLimit) Then
+        If Not IsNothing(BaseEnemyMoveLimit) Then
             copyTheater.BaseEnemyMoveLimit = BaseEnemyMoveLimit  'NO CLONE NEEDED
         End If
 
