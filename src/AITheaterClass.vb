@@ -92,7 +92,7 @@ Partial Public Class AITheater
                                 ' when the predecessor is off the map.
                                 Do While tempCoordinate2.onmap And tempCoordinate2.x <= Width And tempCoordinate2.y <= Height
                                     If Owner.Value(tempCoordinate2.x, tempCoordinate2.y) = 2 Then
-                                        If ai.game.Data.MapObj(0).HexObj(tempCoordinate2.x + Left, tempCoordinate2.y + Top).UnitCounter > -1 Then
+                                        If ai.game.Data.MapObj(0).HexObj(GetRealX(tempCoordinate2.x), tempCoordinate2.y + Top).UnitCounter > -1 Then
                                             triedHex = True
                                         End If
                                     End If
@@ -182,7 +182,7 @@ Partial Public Class AITheater
         ReDim tempNewMatrix(Width, Height)
 
         If bestx > -1 Then 'Create an ordinary move list
-            If ai.game.Data.UnitObj(unr).X = bestx And ai.game.Data.UnitObj(unr).Y = besty Then 'Do not move 
+            If ai.game.Data.UnitObj(unr).X = GetRealX(bestx) And ai.game.Data.UnitObj(unr).Y = besty + Top Then 'Do not move 
 
             Else
                 tempCoord.onmap = True
@@ -267,8 +267,10 @@ Partial Public Class AITheater
                         ok = False
                     End If
                     If ok = False Then
+                        tempX = front.targetX
+                        tempY = front.targetY
                         For e = 1 To 6
-                            tempCoordinate = ai.game.HandyFunctionsObj.HexNeighbour(front.targetX, front.targetY, 0, e)
+                            tempCoordinate = ai.game.HandyFunctionsObj.HexNeighbour(tempX, tempY, 0, e)
                             If tempCoordinate.onmap And tempCoordinate.x <= Width And tempCoordinate.y <= Height Then
                                 If ai.map.HexObj(tempCoordinate.x, tempCoordinate.y).UnitCounter > -1 Then
                                     If ai.game.Data.UnitObj(ai.map.HexObj(tempCoordinate.x, tempCoordinate.y).UnitList(0)).Regime <> ai.game.Data.Turn Then
@@ -305,7 +307,7 @@ Partial Public Class AITheater
                             MoveList.AddMove(tempMove)
                             ' MoveTo is the attack predecessor, the hex the attack is launched
                             ' from.
-                            tempCoordinate = MoveFromAttack(i, tmpU).Value(tempMove.AttackOn.x, tempMove.AttackOn.y)
+                            tempCoordinate = MoveFromAttack(i, tmpU).Value(front.targetX, front.targetY)
                             If tempCoordinate.onmap = True Then
                                 tempMove.MoveTo.x = tempCoordinate.x
                                 tempMove.MoveTo.y = tempCoordinate.y
@@ -340,7 +342,7 @@ Partial Public Class AITheater
                             Next
                         Next
                         If bestx > -1 Then
-                            If ai.game.Data.UnitObj(tempunit).X = bestx And ai.game.Data.UnitObj(tempunit).Y = besty Then
+                            If ai.game.Data.UnitObj(tempunit).X = GetRealX(bestx) And ai.game.Data.UnitObj(tempunit).Y = besty + Top Then
                             Else
                                 tempCoordinate.onmap = True
                                 tempCoordinate.x = bestx
@@ -469,7 +471,7 @@ Partial Public Class AITheater
 
 
                             'Give bonus for trying to retreat around the same hexes
-                            If RetreatToEnmDist > -1 And (ai.VAR_MATRIX_RETREAT.Value(tempX + Left, tempY + Top) = 0 Or ai.VAR_MATRIX_RETREAT.Value(tempX + Left, tempY + Top) >= 100) Then
+                            If RetreatToEnmDist > -1 And (ai.VAR_MATRIX_RETREAT.Value(GetRealX(tempX), tempY + Top) = 0 Or ai.VAR_MATRIX_RETREAT.Value(GetRealX(tempX), tempY + Top) >= 100) Then
                                 If Math.Abs(enemyDistance.Value(tempX, tempY) - RetreatToEnmDist) = 0 Then defendvalue = defendvalue * 16
                                 If Math.Abs(enemyDistance.Value(tempX, tempY) - RetreatToEnmDist) = 1 Then defendvalue = defendvalue * 8
                                 If Math.Abs(enemyDistance.Value(tempX, tempY) - RetreatToEnmDist) = 2 Then defendvalue = defendvalue * 4
@@ -522,7 +524,7 @@ Partial Public Class AITheater
                                                     ' |value|, over 1.4x subtracts half, and over 1x
                                                     ' subtracts a fifth. Example: a value of 100 at 2.5x
                                                     ' becomes -100.
-                                                    tempHexStackPoints = ai.game.HandyFunctionsObj.GetHexStackPts(tempX + Left, tempY + Top, 0)
+                                                    tempHexStackPoints = ai.game.HandyFunctionsObj.GetHexStackPts(GetRealX(tempX), tempY + Top, 0)
                                                     tempHexStackPointsMax = ai.game.Data.RuleVar(30)
                                                     If tempHexStackPoints > tempHexStackPointsMax * 3 Then
                                                         defendvalue = -9999999
@@ -588,7 +590,7 @@ Partial Public Class AITheater
                     If tempUnit > -1 Then
                         ' A unit whose tempCoords already contain the target hex is skipped.
                         If IsNothing(ai.game.Data.UnitObj(tempUnit).tempCoords) = False Then
-                            If ai.game.Data.UnitObj(tempUnit).tempCoords.FindSlot(bestx + Left, besty + Top, 0) > -1 Then tempUnit = -1
+                            If ai.game.Data.UnitObj(tempUnit).tempCoords.FindSlot(GetRealX(bestx), besty + Top, 0) > -1 Then tempUnit = -1
                         End If
                     End If
 
@@ -958,7 +960,7 @@ Partial Public Class AITheater
                     tempY2 = ai.game.Data.UnitObj(UnitToMove).Y
                     ' Power is recorded as leaving the origin hex unless the path's last step
                     ' starts from the unit's own hex.
-                    If Not (moveCoord.x + Left = tempX2 And moveCoord.y + Top = tempY2) Then
+                    If Not (GetRealX(moveCoord.x) = tempX2 And moveCoord.y + Top = tempY2) Then
                         tempNewMatrix(GetMatrixX(tempX2), tempY2 - Top) += ai.game.Data.UnitObj(UnitToMove).TempUnitPower
                     End If
                     ' Planned defending power is discounted by entrenchment: power / (max(100, 60
