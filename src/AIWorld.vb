@@ -1003,8 +1003,8 @@ Public Class AIWorld
             ' The out-of-supply average is only updated while the front keeps more than a tenth of
             ' its starting power.
             If unitPowerInFront > front.tempOrigAutomatonPower * 0.1 Then
-                ' With last 20, count 1 and new 50, the result is (20*2+50)/2 = 45.
-                front.StatAvgPercentageOutOfSupply = CInt((front.StatLastPercentageOutOfSupply * (front.StatIterationCount + 1) + unitPowerModifier) / (front.StatIterationCount + 1))
+                ' With average 20, count 1 and new 50, the result is (20*1+50)/2 = 35.
+                front.StatAvgPercentageOutOfSupply = CInt((front.StatAvgPercentageOutOfSupply * front.StatIterationCount + unitPowerModifier) / (front.StatIterationCount + 1))
                 front.StatLastPercentageOutOfSupply = unitPowerModifier
                 front.StatIterationCount += 1
             End If
@@ -1504,7 +1504,7 @@ Public Class AIWorld
                                 ' back to 30 before they are split among the neighbours.
                                 defPower = CInt(troops.Value(bestx, besty) / 2)
                                 troops.Value(bestx, besty) = troops.Value(bestx, besty) - defLoss
-                                If CellularAutomatonGetTotalEnemyPowerOn(att.x, att.y, tBlocked) > troops.Value(bestx, besty) * 3 AndAlso defLoss * 3 >= troops.Value(bestx, besty) Then
+                                If CellularAutomatonGetTotalEnemyPowerOn(bestx, besty, tBlocked) > troops.Value(bestx, besty) * 3 AndAlso defLoss * 3 >= troops.Value(bestx, besty) Then
 
                                     If defPower > troops.Value(bestx, besty) Then troops.Value(bestx, besty) = defPower
                                     CellularAutomatonRetreatFriendlyTroops(bestx, besty, frontline)
@@ -2263,7 +2263,7 @@ Public Class AIWorld
                                 y3 = j
 
                                 If ai.map.MapLoop = True Then
-                                    If x3 < 0 Then x3 = (ai.map.MapWidth + 1) - x3
+                                    If x3 < 0 Then x3 = (ai.map.MapWidth + 1) + x3
                                     If x3 > ai.map.MapWidth Then x3 = x3 - ((ai.map.MapWidth + 1))
                                 End If
 
@@ -2343,7 +2343,7 @@ Public Class AIWorld
                                 y3 = j
 
                                 If ai.map.MapLoop = True Then
-                                    If x3 < 0 Then x3 = (ai.map.MapWidth + 1) - x3
+                                    If x3 < 0 Then x3 = (ai.map.MapWidth + 1) + x3
                                     If x3 > ai.map.MapWidth Then x3 = x3 - ((ai.map.MapWidth + 1))
                                 End If
 
@@ -2464,7 +2464,7 @@ Public Class AIWorld
                                 f = m1
 
                                 If ai.map.MapLoop = True Then
-                                    If j < 0 Then j = (ai.map.MapWidth + 1) - j
+                                    If j < 0 Then j = (ai.map.MapWidth + 1) + j
                                     If j > ai.map.MapWidth Then j = j - ((ai.map.MapWidth + 1))
                                 End If
 
@@ -2705,7 +2705,7 @@ Public Class AIWorld
                                 f = m1
 
                                 If ai.map.MapLoop = True Then
-                                    If j < 0 Then j = (ai.map.MapWidth + 1) - j
+                                    If j < 0 Then j = (ai.map.MapWidth + 1) + j
                                     If j > ai.map.MapWidth Then j = j - ((ai.map.MapWidth + 1))
                                 End If
 
