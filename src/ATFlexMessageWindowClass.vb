@@ -49,6 +49,7 @@ Public Class ATFlexMessageWindowClass
 
             DrawTextVic2(g, S2, game.VicFont3, 400 - s.Width / 2, 40 + j * 20, game.VicColor2, game.VicColor2Shade)
         Loop
+        g.Dispose()
         ' Only answer 1 gets a button.
         Answer(1) = AddSubPart(New TextButtonPartClass(game.EditObj.AnswerText(1), 100, "", OwnBitmap, 350, 150, False, False, 35, 13), 350, 150, 100, 36, 1)
         AddMouse(New Rectangle(350, 150, 100, 35), "", game.EditObj.AnswerTextMouseOver(1))
