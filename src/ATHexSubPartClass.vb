@@ -104,7 +104,11 @@ Public Class ATHexSubPartClass
         If game.Data.Round > 0 AndAlso game.Data.ShrowdOn = True And game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).FogObj(game.Data.Turn) < 1 Then
             'Shrouded spaces
             DrawBlock(f1, 0, 0, 200, 82, 0, 0, 0, 255)
-            DrawText(f1, j & "Shrouded (" & Str(x) & "," & Str(y) & ")", New Font("Times New Roman", 12, FontStyle.Bold, GraphicsUnit.Pixel), 10, 35)
+            Dim shroudFont As New Font("Times New Roman", 12, FontStyle.Bold, GraphicsUnit.Pixel)
+            DrawText(f1, j & "Shrouded (" & Str(x) & "," & Str(y) & ")", shroudFont, 10, 35)
+            shroudFont.Dispose()
+            f1.Dispose()
+            mzcount = -1
 
 
             Return OwnBitmap
@@ -141,16 +145,16 @@ Public Class ATHexSubPartClass
                 tempbitmap = BitmapStore.GetBitmap(loadbitmap, 0)
                 DrawScaled(f1, tempbitmap, 0, 0, 200, 82, False)
             End If
-            If game.Data.MapObj(0).HexObj(x, y).Location > -1 Then
-                If game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(0).HexObj(x, y).Location).Type).PictureLT > -1 Then
+            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Location > -1 Then
+                If game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Location).Type).PictureLT > -1 Then
                     If game.Data.RuleVar(869) = 0 Or game.Data.RuleVar(869) = 3 Then
 
-                        loadbitmap = game.Data.LandscapeTypeObj(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(0).HexObj(x, y).Location).Type).PictureLT).BasicPicID(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(0).HexObj(x, y).Location).Type).PictureSprite)
+                        loadbitmap = game.Data.LandscapeTypeObj(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Location).Type).PictureLT).BasicPicID(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Location).Type).PictureSprite)
                         tempbitmap2 = BitmapStore.GetBitmap(loadbitmap, 0)
                         DrawScaled(f1, tempbitmap2, 0, 0, 200, 82, False)
 
                     ElseIf game.Data.RuleVar(869) = 1 Then
-                        loadbitmap = game.Data.LandscapeTypeObj(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(0).HexObj(x, y).Location).Type).PictureLT).SidewaysSPriteID1(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(0).HexObj(x, y).Location).Type).PictureSprite)
+                        loadbitmap = game.Data.LandscapeTypeObj(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Location).Type).PictureLT).SidewaysSPriteID1(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Location).Type).PictureSprite)
                         tempbitmap2 = BitmapStore.GetBitmap(loadbitmap, 0)
                         DrawScaled(f1, tempbitmap2, 0, 0, 200, 82, False)
 
@@ -158,11 +162,11 @@ Public Class ATHexSubPartClass
 
 
                     If game.Data.RuleVar(869) = 2 Then
-                        loadbitmap = game.Data.LandscapeTypeObj(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(0).HexObj(x, y).Location).Type).PictureLT).SidewaysSPriteID2(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(0).HexObj(x, y).Location).Type).PictureSprite)
+                        loadbitmap = game.Data.LandscapeTypeObj(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Location).Type).PictureLT).SidewaysSPriteID2(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Location).Type).PictureSprite)
                         tempbitmap2 = BitmapStore.GetBitmap(loadbitmap, 0)
                         DrawScaled(f1, tempbitmap2, 0, 0, 200, 82, False)
 
-                        loadbitmap = game.Data.LandscapeTypeObj(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(0).HexObj(x, y).Location).Type).PictureLT).SidewaysSPriteID3(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(0).HexObj(x, y).Location).Type).PictureSprite)
+                        loadbitmap = game.Data.LandscapeTypeObj(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Location).Type).PictureLT).SidewaysSPriteID3(game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Location).Type).PictureSprite)
                         tempbitmap2 = BitmapStore.GetBitmap(loadbitmap, 0)
                         DrawScaled(f1, tempbitmap2, 0, 0, 200, 82, False)
                     End If
@@ -337,6 +341,7 @@ Public Class ATHexSubPartClass
         Dim tempbitmap As Bitmap
         tempbitmap = BitmapStore.GetBitmap(CInt(OwnBitmapNr), 0)
         DrawMod.Draw(f1, tempbitmap, 0, 0, 0.3, 0.3, 0.3, 1)
+        f1.Dispose()
 
         Return OwnBitmap
 
