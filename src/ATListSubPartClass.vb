@@ -90,6 +90,7 @@ Public Class ATListSubPartClass
             graphtemp.CompositingMode = CompositingMode.SourceCopy
             graphtemp.DrawImage(tbackbitmap, New Rectangle(0, 0, OwnBitmap.Width, OwnBitmap.Height), New Rectangle(bbx, bby, OwnBitmap.Width, OwnBitmap.Height), GraphicsUnit.Pixel)
             graphtemp.CompositingMode = CompositingMode.SourceOver
+            graphtemp.Dispose()
 
         End If
         Width = twidth
@@ -407,7 +408,7 @@ Public Class ATListSubPartClass
 
             DrawSimplePart2(graphtemp, GetBitmap(TGame.LISTBLOCK, 0), New Rectangle(0, 0, 20, 2), New Rectangle(ybarx + 1, ybary - 2, ybarw, 2))
 
-            DrawSimplePart2(graphtemp, GetBitmap(TGame.LISTBLOCK, 0), New Rectangle(0, 8, 20, 2), New Rectangle(ybarx + 1, ybary + ybarh - 2, 10, 2))
+            DrawSimplePart2(graphtemp, GetBitmap(TGame.LISTBLOCK, 0), New Rectangle(0, 8, 20, 2), New Rectangle(ybarx + 1, ybary + ybarh - 2, ybarw, 2))
         End If
 
         ' The border is drawn last so it lies on top of the item rows and highlights.
