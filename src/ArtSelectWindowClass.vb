@@ -183,6 +183,7 @@ Public Class ArtSelectWindowClass
         Next i
 
         cancelid = AddSubPart(New TextButtonPartClass("OK", 150, "Click to return to main screen.", OwnBitmap, 265, 315, False, False, 40, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), 265, 315, 150, 40, 1)
+        gr.Dispose()
 
     End Sub
 
@@ -210,7 +211,7 @@ Public Class ArtSelectWindowClass
         Dim RC As New WindowReturnClass
 
         For w = 0 To MouseCounter
-            If MouseData(w) > 0 AndAlso x >
+            If MouseData(w) >= 0 AndAlso x >
                 MouseRect(w).X And x < MouseRect(w).X + MouseRect(w).Width AndAlso y > MouseRect(w).Y And y < MouseRect(w).Y + MouseRect(w).Height AndAlso MouseData(w) >= 0 Then
                 If game.EditObj.TempUnitList.CheckIfPresent(MouseData(w)) = False Then
                     game.EditObj.TempUnitList.add(MouseData(w), -1, -1, -1)
