@@ -613,9 +613,12 @@ Public Class BattlegroupWindowClass
             Next
         End If
 
-        ' targetshown is the slot index of the last target row drawn on this page, or -1 if none.
+        ' targetshown is the row index of the last target row, or -1 if none.
         ' The extra rows are positioned after it.
-        targetshown = slotnr
+        targetshown = -1
+        If targetUnr > -1 Then
+            targetshown = game.Data.UnitObj(targetUnr).SFCount
+        End If
 
         If targetUnr = -2 Or targetUnr = -3 Or targetUnr > -1 Then
             For i = 0 To transferlist.Counter
@@ -1118,6 +1121,8 @@ Public Class BattlegroupWindowClass
             DrawMod.DrawTextColouredBradatroCenter(g, tb, game.BradatroFont4, posx + 600, posy + 80, Color.White, False)
         End If
 
+        g.Dispose()
+
     End Sub
 
     Public Overrides Function HandleKeyPress(ByVal nr As Integer, Optional ByVal fromTimer As Boolean = False) As WindowReturnClass
@@ -1533,6 +1538,7 @@ Public Class BattlegroupWindowClass
                                             ' candidate must have the current regime in column 0
                                             ' and must not appear inside any existing unit name.
                                             ' Setting tries to 99999 ends the loop.
+                                            nameexists = 1
                                             For tries = 0 To 98
 
                                                 ' pick random
@@ -1560,8 +1566,8 @@ Public Class BattlegroupWindowClass
 
                                             Next
 
-                                            ' nameexists = 1 here means the last candidate checked
-                                            ' was already in use. The unit keeps its default name,
+                                            ' nameexists = 1 here means no unused candidate was
+                                            ' found. The unit keeps its default name,
                                             ' and the counter gets the template name's first five
                                             ' characters.
                                             If nameexists = 1 Then
