@@ -36,8 +36,8 @@ Public Class BigMessageWindowClass
     Dim FromMessage As Integer
     ''' <summary>
     ''' Message the popup opened on. It stays fixed while FromMessage follows bundle browsing. Its
-    ''' MesGroup selects the bundle, and its MesChosen entry decides whether options show as
-    ''' decided.
+    ''' MesGroup selects the bundle, and the MesChosen entry of FromMessage decides whether
+    ''' options show as decided.
     ''' </summary>
     Dim coreMessage As Integer
     Dim dyn As DynamicData
@@ -121,6 +121,7 @@ Public Class BigMessageWindowClass
 
         ' With no message, only the empty frame is shown: no sound, no lists and no buttons.
         If FromMessage = -1 Then
+            g.Dispose()
             Exit Sub
         End If
 
@@ -149,9 +150,9 @@ Public Class BigMessageWindowClass
 
         ' Once a decision exists, only the chosen option (the element index stored in MesChosen)
         ' is listed, prefixed "DECIDED:".
-        If game.Data.RegimeObj(game.Data.Turn).MesChosen(coreMessage) > 0 Then
+        If game.Data.RegimeObj(game.Data.Turn).MesChosen(FromMessage) > 0 Then
             For n = 0 To dyn.elementCounter
-                If dyn.element(n).type = DynamicType.OptionField And n = game.Data.RegimeObj(game.Data.Turn).MesChosen(coreMessage) Then
+                If dyn.element(n).type = DynamicType.OptionField And n = game.Data.RegimeObj(game.Data.Turn).MesChosen(FromMessage) Then
                     k = k + 1
                     ' j is the list position of detailnr, handed to the list as its selection. It
                     ' stays -1 if detailnr is not among the listed options.
@@ -224,7 +225,7 @@ Public Class BigMessageWindowClass
 
 
         If OptionsList5Obj.ListCount > -1 Then
-            If game.Data.RegimeObj(game.Data.Turn).MesChosen(coreMessage) > 0 Then
+            If game.Data.RegimeObj(game.Data.Turn).MesChosen(FromMessage) > 0 Then
                 ' dyn.element(detailnr) is read here, so detailnr must be an option index of the
                 ' current dyn whenever the options list is non-empty.
                 orderidb = AddSubPart(New TextButtonPartClass("DECIDE (" & dyn.element(detailnr).optionpp.ToString & "PP)", 250, "You have already made a decision.", OwnBitmap, 640, 600 + 5, True, False, 60, 13, game.BradatroFont3), 640, 600 + 5, 250, 60, 0)
@@ -320,6 +321,7 @@ Public Class BigMessageWindowClass
         listString = Trim(Str(game.Data.RegimeObj(game.Data.Turn).ResPts))
         DrawMod.DrawTextColouredBradatro(g, listString & "PP", game.BradatroFont5, x2 + 10, y2 + 4, Color.White)
         AddMouse(New Rectangle(x2 + 10, y2, 80, 20), "Available political points")
+        g.Dispose()
 
     End Sub
 
@@ -339,6 +341,7 @@ Public Class BigMessageWindowClass
             ' The selected bundle entry becomes the shown message, while coreMessage stays
             ' unchanged.
             FromMessage = detailnr2
+            detailnr = -1
             SubPartFlag(SubpartNr(OptionsList6id)) = True
             SubPartFlag(n) = True
             ViewMessage()
@@ -348,6 +351,7 @@ Public Class BigMessageWindowClass
         ElseIf nr = 38 Then
             SubPartList(SubpartNr(OptionsList6id)).ShiftUp()
             detailnr2 = SubPartList(SubpartNr(OptionsList6id)).GetSelect()
+            detailnr = -1
 
             RemoveSubPart(TAid) : TAid = 0
             RemoveSubPart(OptionsList5id) : OptionsList5id = 0
@@ -400,8 +404,8 @@ Public Class BigMessageWindowClass
                                 ' decision. A cost equal to ResPts leaves exactly 0.
                                 game.Data.RegimeObj(game.Data.Turn).ResPts -= dyn.element(detailnr).optionpp
                                 ' The decision is recorded on the bundle-selected message
-                                ' (detailnr2), while the decided check at the top of ViewMessage
-                                ' reads MesChosen(coreMessage). A stored value of 0 counts as
+                                ' (detailnr2), the shown message whose MesChosen the decided check
+                                ' at the top of ViewMessage reads. A stored value of 0 counts as
                                 ' undecided.
                                 game.Data.RegimeObj(game.Data.Turn).MesChosen(detailnr2) = detailnr
 
@@ -457,6 +461,7 @@ Public Class BigMessageWindowClass
                                     ' The clicked entry's value is a message index, so it can
                                     ' become FromMessage directly.
                                     FromMessage = detailnr2
+                                    detailnr = -1
 
                                     ViewMessage()
                                 End If
