@@ -126,6 +126,7 @@ Public Class ButtonPartClass
 
             Dim myBrush As New SolidBrush(Color.FromArgb(50, 155, 155, 155))
             g.FillPolygon(myBrush, points)
+            myBrush.Dispose()
 
             ' This is set after the first fill, so only the inner triangle is anti-aliased. A new
             ' Graphics is made on each call, so the setting does not carry over.
@@ -140,6 +141,7 @@ Public Class ButtonPartClass
 
             myBrush = New SolidBrush(Color.FromArgb(100, 255, 255, 255))
             g.FillPolygon(myBrush, points)
+            myBrush.Dispose()
         End If
 
 
@@ -225,6 +227,7 @@ Public Class ButtonPartClass
             ' of 50 and 100.
             Dim myBrush As New SolidBrush(Color.FromArgb(100, 155, 155, 155))
             g.FillPolygon(myBrush, points)
+            myBrush.Dispose()
 
             g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
 
@@ -237,6 +240,7 @@ Public Class ButtonPartClass
 
             myBrush = New SolidBrush(Color.FromArgb(255, 255, 255, 255))
             g.FillPolygon(myBrush, points)
+            myBrush.Dispose()
         End If
 
 
