@@ -89,7 +89,7 @@ Public Class CombatAnalysis
             If game.TempCombat.BattleEnded <= 0 Then j = 1
 
             If j = 0 Then
-                t = ustats(uid, 40, 4) + ustats(uid, 40, 2)
+                t = ustats(i, 40, 4) + ustats(i, 40, 2)
                 ' Str pads non-negative numbers with a space. For example, t=3 at (5,7) gives
                 ' "Lost  3 troops in combat at  5, 7".
                 text = "Lost " & Str(t) & " troops in combat at " & Str(game.TempCombat.CombatTarget.x) & "," & Str(game.TempCombat.CombatTarget.y)
