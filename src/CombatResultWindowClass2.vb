@@ -1790,6 +1790,8 @@ Public Class CombatResultWindowClass2
         End If
 
 
+        f1.Dispose()
+
         Dim str4 As String
         str4 = game.EditObj.CombatOneSentence
         ' Null custom text becomes "" so its Length can be read.
@@ -1799,7 +1801,7 @@ Public Class CombatResultWindowClass2
         If game.EditObj.CombatOneSentenceCustom.Length > 0 Then
             str4 += " " + game.EditObj.CombatOneSentenceCustom
         Else
-            str4 = game.EditObj.CombatOneSentenceCustom
+            str4 = game.EditObj.CombatOneSentence
         End If
 
         ' The text area is added only when there is more than one character.
