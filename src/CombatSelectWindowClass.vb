@@ -31,6 +31,20 @@ Public Class CombatSelectWindowClass
     ''' </summary>
     Public oddsThreadBlock As Boolean
 
+    Private oddsBlockLock As New Object
+
+    Private Sub TakeOddsBlock()
+        Do
+            SyncLock oddsBlockLock
+                If Not oddsThreadBlock Then
+                    oddsThreadBlock = True
+                    Return
+                End If
+            End SyncLock
+            System.Threading.Thread.Sleep(1)
+        Loop
+    End Sub
+
     ''' <summary>
     ''' Last finished combat preview. It is replaced only while oddsThreadBlock is held, so View
     ''' never reads a half-built list.
@@ -276,11 +290,7 @@ Public Class CombatSelectWindowClass
         ' Reads the current selection and, through it, the current TempUnitList. That is why every
         ' change to the attacking list calls BreakOff first and View restarts the estimate.
         previewTemp = game.HandyFunctionsObj.CombatPreviewStats(game.SelectX, game.SelectY)
-        Do While oddsThreadBlock
-            System.Threading.Thread.Sleep(1)
-        Loop
-
-        oddsThreadBlock = True
+        TakeOddsBlock()
         preview = previewTemp.Clone()
         ' Finished True with Started False is the signal handleTimer looks for.
         DrawMod.TGame.EditObj.OddsCalcFinished = True
@@ -673,11 +683,7 @@ Public Class CombatSelectWindowClass
 
         ' The lock is taken before reading preview and held until the odds text is done, so the
         ' worker cannot swap the list mid-read.
-        Do While oddsThreadBlock
-            System.Threading.Thread.Sleep(1)
-        Loop
-
-        oddsThreadBlock = True
+        TakeOddsBlock()
 
         Dim atro, datro, lowtro As Integer
         Dim addx As Integer
@@ -1197,7 +1203,7 @@ Public Class CombatSelectWindowClass
             attPow = game.Data.RuleVar(834)
         End If
 
-        If dd(i) = 0 And onmap = True Then
+        If onmap = True Then
             ml.add("Stack Points", -1, Trim(Str(AFRONTTOT)) & " / " & Trim(Str(attPow)), "? / " & Trim(Str(defPow)), "", "", -1, Nothing, -1)
         Else
             ml.add("Stack Points", -1, Trim(Str(AFRONTTOT)) & " / " & Trim(Str(attPow)), Trim(Str(DFRONTTOT)) & " / " & Trim(Str(defPow)), "", "", -1, Nothing, -1)
@@ -1248,6 +1254,8 @@ Public Class CombatSelectWindowClass
         cancelid = AddSubPart(New TextButtonPartClass("Cancel", 160, "Click to return to main screen [Esc]", OwnBitmap, 670, 112, False, False, 65, 13, game.BradatroFont4, True, True), 670, 112, 160, 65, 1)
         switchId = AddSubPart(New TextButtonPartClass("Switch", 160, "Switch between Regular Attack and Ranged Attack preperation", OwnBitmap, 450, 112, False, False, 65, 13, game.BradatroFont4, True, True), 450, 112, 160, 65, 1)
         mapButId = AddSubPart(New TextButtonPartClass("Map", 80, "Select elgible Units on the Map instead.", OwnBitmap, 450, 182, False, False, 55, 13, game.BradatroFont4, True, True), 450, 182, 80, 55, 1)
+
+        g.Dispose()
 
 
     End Sub
@@ -1463,6 +1471,7 @@ Public Class CombatSelectWindowClass
 
                             ' Toggles only between regular (2) and ranged (11), then rebuilds EL
                             ' and prunes TempUnitList for the new type.
+                            BreakOff()
                             If game.EditObj.OrderType = 2 Then
                                 game.EditObj.OrderType = 11
                             ElseIf game.EditObj.OrderType = 11 Then
