@@ -128,9 +128,15 @@ Partial Public Class CustomBitmapClass
             If force > -1 Then
                 ' force level
 
-                x1 = game.Data.RegimeObj(regnr).Red2
-                y1 = game.Data.RegimeObj(regnr).Green2
-                rad = game.Data.RegimeObj(regnr).Blue2
+                If regnr > -1 Then
+                    x1 = game.Data.RegimeObj(regnr).Red2
+                    y1 = game.Data.RegimeObj(regnr).Green2
+                    rad = game.Data.RegimeObj(regnr).Blue2
+                Else
+                    x1 = 255
+                    y1 = 255
+                    rad = 255
+                End If
                 r = 0 : g = 0 : b = 0
                 ' If all three colour channels are dark (below 128), the outline is white;
                 ' otherwise it is black.
@@ -145,17 +151,19 @@ Partial Public Class CustomBitmapClass
 
                 frc = force
 
-                dec = g2.MeasureString(Trim(Str(frc)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel))
+                Dim fnt As New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel)
+                dec = g2.MeasureString(Trim(Str(frc)), fnt)
                 ' The text is centred on x = 18. For example, a width of 20 gives xf = 8.
                 xf = CInt(18 - (dec.Width / 2))
 
                 ' One-pixel copies left, right, up and down form the outline, and the main colour
                 ' is drawn last on top.
-                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), CInt(xf - 1), 23, Color.FromArgb(255, CInt(r), CInt(b), CInt(g)))
-                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), CInt(xf + 1), 23, Color.FromArgb(255, CInt(r), CInt(b), CInt(g)))
-                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), CInt(xf), 22, Color.FromArgb(255, CInt(r), CInt(b), CInt(g)))
-                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), CInt(xf), 24, Color.FromArgb(255, CInt(r), CInt(b), CInt(g)))
-                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), CInt(xf), 23, Color.FromArgb(255, CInt(x1), CInt(y1), CInt(rad)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, CInt(xf - 1), 23, Color.FromArgb(255, CInt(r), CInt(b), CInt(g)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, CInt(xf + 1), 23, Color.FromArgb(255, CInt(r), CInt(b), CInt(g)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, CInt(xf), 22, Color.FromArgb(255, CInt(r), CInt(b), CInt(g)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, CInt(xf), 24, Color.FromArgb(255, CInt(r), CInt(b), CInt(g)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, CInt(xf), 23, Color.FromArgb(255, CInt(x1), CInt(y1), CInt(rad)))
+                fnt.Dispose()
 
 
             End If
@@ -178,6 +186,7 @@ Partial Public Class CustomBitmapClass
 
         End If
 
+        g2.Dispose()
         Return tmpbmp2
 
     End Function
