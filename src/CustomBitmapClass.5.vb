@@ -124,9 +124,10 @@ Partial Public Class CustomBitmapClass
                 End If
             End If
         End If
-        ' Used when the regime asks for alternate pictures and the card has one. This branch does
-        ' not set done.
+        ' Used when the regime asks for alternate pictures and the card has one. This branch sets
+        ' done.
         If game.Data.Round > 0 AndAlso done = False And game.Data.ActionCardObj(nr).AlternateEventPicNr > -1 And game.Data.RegimeObj(regnr).UseAlternateActionCardPics = True Then
+            done = True
             If size = 1 Then
                 DrawScaled(g, BitmapStore.GetBitmap(game.Data.EventPicNr(game.Data.ActionCardObj(nr).AlternateEventPicNr), 0), 8, 37, 165, 76, False)
             ElseIf size = 2 Then
@@ -141,8 +142,8 @@ Partial Public Class CustomBitmapClass
                 End If
             End If
         End If
-        ' Draws the primary picture whenever the first branch did not, for example in round 0 or
-        ' when the regime wants alternates.
+        ' Draws the primary picture whenever neither branch above did, for example in round 0 or
+        ' when the regime wants alternates but the card has none.
         If done = False And game.Data.ActionCardObj(nr).EventPicNr > -1 Then
             done = True
             If size = 1 Then
