@@ -310,13 +310,14 @@ Partial Public Class CustomBitmapClass
             ' The title loses one character per step until its measured width is 160 or less.
             ' "..." is added only if anything was cut.
             Do Until tSized.Width <= 160
-                tSized = g.MeasureString(mystring, game.BradatroFont16)
                 mystring = Left$(mystring, Len(mystring) - 1)
+                tSized = g.MeasureString(mystring, game.BradatroFont16)
                 textTooBig = 1
             Loop
             If textTooBig = 1 Then
                 mystring = mystring + "..."
             End If
+            tSized = g.MeasureString(mystring, game.BradatroFont16)
 
             ' Centres the title in the 138-pixel band starting at x 40: a width of 100 gives 40 +
             ' 69 - 50 = 59.
@@ -357,6 +358,8 @@ Partial Public Class CustomBitmapClass
             Text8a = New TextAreaClass(game, 220, 8, game.BradatroFont8c, "", False, mystring, Color.Black, 0, 13, fImage, -17, (196 + CInt((56 - H) / 2)), True, True, 0, True)
             drawbit = Text8a.Paint()
             DrawSimple(g, drawbit, -17, (196 + CInt((56 - H) / 2)))
+            Text8a.Dispose()
+            Text8a = Nothing
 
         ElseIf size = 2 Then
 
@@ -369,8 +372,8 @@ Partial Public Class CustomBitmapClass
             textTooBig = 0
             tSized = g.MeasureString(mystring, game.BradatroFont16)
             Do Until tSized.Width <= 122
-                tSized = g.MeasureString(mystring, game.BradatroFont16)
                 mystring = Left$(mystring, Len(mystring) - 1)
+                tSized = g.MeasureString(mystring, game.BradatroFont16)
                 textTooBig = 1
             Loop
             If textTooBig = 1 Then
@@ -412,7 +415,7 @@ Partial Public Class CustomBitmapClass
             Do Until H <= 35
                 Text13a.Dispose()
                 Text13a = Nothing
-                mystring = Left(mystring, CInt(0.8 * (mystring.Length))) + "..."
+                mystring = Left(mystring, Max(0, Min(CInt(0.8 * (mystring.Length)), mystring.Length - 4))) + "..."
                 Text13a = New TextAreaClass(game, 155, 9, game.BradatroFont13, "", False, mystring, Color.Black, 0, 9, fImage, -22, (99), True, True, 0, True)
                 H = Text13a.HeightUsed()
             Loop
@@ -423,6 +426,8 @@ Partial Public Class CustomBitmapClass
             Text13a = New TextAreaClass(game, 155, 9, game.BradatroFont13, "", False, mystring, Color.Black, 0, 9, fImage, -22, (99 + CInt((45 - H) / 2)), True, True, 0, True)
             drawbit = Text13a.Paint()
             DrawSimple(g, drawbit, -22, (99 + CInt((45 - H) / 2)))
+            Text13a.Dispose()
+            Text13a = Nothing
 
             ' Shading is applied only to size 2 cards, after the text so it darkens everything.
             If Shaded Then
