@@ -372,6 +372,7 @@ Partial Public Class CustomBitmapClass
                     ' First pass: adds SymbolWeight * Qty per symbol group and keeps the heaviest
                     ' group in drawmiddle. The strict > keeps the earlier group on a tie. Example:
                     ' 3 of weight 2 (6) beats 5 of weight 1 (5).
+                    drawmiddle = -1
                     For i = 0 To game.Data.UnitObj(nr).SFCount
 
 
@@ -417,7 +418,7 @@ Partial Public Class CustomBitmapClass
                             q = game.Data.SFObj(ovlo).Qty
                             sf = game.Data.SFTypeObj(p).SymbolGroup
                             gr = game.Data.SFTypeObj(p).SymbolWeight
-                            If sf = checkani Then
+                            If sf = checkani And checkani > -1 Then
                                 SFCounter(p) = SFCounter(p) + gr * q
                                 If SFCounter(p) > rellx Then
                                     rellx = SFCounter(p)
@@ -822,7 +823,8 @@ Partial Public Class CustomBitmapClass
         End If
         ' With toG given the result stays Nothing, and callers take the drawing from toG instead.
         If IsNothing(toG) Then
-            DrawUnitSmall = tmpbmp2
+            g2.Dispose()
+            DrawUnitSmall = tmpbmp2b
         End If
     End Function
 
