@@ -411,6 +411,7 @@ Partial Public Class CustomBitmapClass
       ' weight 5 (15). The comparison is strict, so on a tie the group reached first keeps the
       ' win.
       bestWeight = -1
+      bestSymbol = -1
       If recon.x > 1 Then
         If game.Data.UnitObj(nr).IsHQ = False Then
           For sfIndex = 0 To game.Data.UnitObj(nr).SFCount
@@ -456,7 +457,7 @@ Partial Public Class CustomBitmapClass
               symbolgr = game.Data.SFTypeObj(sftype).SymbolGroup
               symbolpts = game.Data.SFTypeObj(sftype).SymbolWeight
 
-              If symbolgr = firstGroup Then
+              If symbolgr = firstGroup And firstGroup > -1 Then
                 sftypelist(sftype) += symbolpts * sfqty
                 If sftypelist(sftype) > bestWeight Then
                   bestWeight = sftypelist(sftype)
@@ -942,9 +943,9 @@ Partial Public Class CustomBitmapClass
                 If canMove = True Or OverruleHis > -1 Or game.EditObj.PrefMinimalistCounter Then
                   If game.EditObj.PrefMinimalistCounter = False And game.Data.Turn = game.Data.UnitObj(nr).Regime And _
                   (game.Data.UnitObj(nr).DidMove = True Or game.Data.UnitObj(nr).DidAttack = True) Then
-                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(counterText), stdFont1, tx + textX, (ty + 2), System.Drawing.Color.FromArgb(255, CInt((colR)), CInt((colG)), CInt((colB))), False)
-                  Else
                     DrawMod.DrawTextColouredBradatroCounter(g2, Trim(counterText), stdFont1, tx + textX, (ty + 2), System.Drawing.Color.FromArgb(255, CInt((colR / 1.2)), CInt((colG / 1.2)), CInt((colB / 1.2))), False)
+                  Else
+                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(counterText), stdFont1, tx + textX, (ty + 2), System.Drawing.Color.FromArgb(255, CInt((colR)), CInt((colG)), CInt((colB))), False)
                   End If
                 Else
                   DrawMod.DrawTextColouredBradatroCounter(g2, Trim(counterText), stdFont1, tx + textX, (ty + 2), System.Drawing.Color.FromArgb(128, CInt((colR)), CInt((colG)), CInt((colB))), False)
@@ -1300,7 +1301,8 @@ Partial Public Class CustomBitmapClass
 
     ' A bitmap is returned only when drawing internally.
     If IsNothing(toG) Then
-      Return tmpbmp2
+      g2.Dispose()
+      Return tmpbmp2b
     End If
 
   End Function
