@@ -20,7 +20,7 @@ Partial Public Class CustomBitmapClass
         ' nFriendly are loop bounds and later readiness figures. i is a loop counter, then
         ' strength, then percentages.
         Dim His, i, recon, LevelSelectedUnit, colorID2, nFriendly, flagID, artNr, artNr2, r, symbolGroup, symbolWeight, nPower, xDiff, yDiff, x, num, maxWeight As Integer
-        Dim SFMovingPart As Integer
+        Dim SFMovingPart As Integer = -1
         Dim SFMovingPartArtCode As Integer = -1
         Dim i2 As Integer
         Dim isAttacker As Boolean = False
@@ -425,6 +425,7 @@ Partial Public Class CustomBitmapClass
                 End If
             End If
         ElseIf OverruleRegime > -1 Then
+            FrNr = OverruleRegime
             If useZoom = 1 Then
                 If IsNothing(game.Data.RegimeObj(OverruleRegime).TempCounterBig) = True Then
                     game.Data.RegimeObj(OverruleRegime).DoTempCounterBig()
@@ -556,7 +557,7 @@ Partial Public Class CustomBitmapClass
                             nPower = game.Data.SFObj(artNr).Qty
                             symbolGroup = game.Data.SFTypeObj(flagID).SymbolGroup
                             symbolWeight = game.Data.SFTypeObj(flagID).SymbolWeight
-                            If symbolGroup = r Then
+                            If symbolGroup = r And r > -1 Then
                                 sftypecount2(flagID) = sftypecount2(flagID) + symbolWeight * nPower
                                 If sftypecount2(flagID) > maxWeight Then
                                     maxWeight = sftypecount2(flagID)
@@ -817,9 +818,9 @@ Partial Public Class CustomBitmapClass
                         End If
                         If useZoom = -1 Then
                             If IsNothing(toG) = True Then
-                                myMatrix.Translate(-17, 0)
+                                myMatrix.Translate(-18, 0)
                             Else
-                                myMatrix.Translate(-(2 * tx + 17) * 1, 0)
+                                myMatrix.Translate(-(2 * tx + 18) * 1, 0)
                             End If
                         End If
 
@@ -1062,6 +1063,7 @@ Partial Public Class CustomBitmapClass
                     Else
                         atOverrule = tmpbmp2
                     End If
+                    g2.Dispose()
                 End If
                 Return atOverrule
             End If
@@ -1218,6 +1220,7 @@ Partial Public Class CustomBitmapClass
                 Else
                     atOverrule = tmpbmp2
                 End If
+                g2.Dispose()
             End If
             Return atOverrule
         End If
@@ -1633,6 +1636,7 @@ Partial Public Class CustomBitmapClass
             Else
                 atOverrule = tmpbmp2
             End If
+            g2.Dispose()
         End If
 
         Return atOverrule
