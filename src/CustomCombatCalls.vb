@@ -21,7 +21,7 @@ Public Class SortListArray
             ' InvalidCastException here.
             Return (New System.Collections.CaseInsensitiveComparer).Compare(CType(x, ListItem).mRealName, CType(y, ListItem).mRealName)
         Else
-            Return (New System.Collections.CaseInsensitiveComparer).Compare(y.ToString, x.ToString)
+            Return (New System.Collections.CaseInsensitiveComparer).Compare(CType(y, ListItem).mRealName, CType(x, ListItem).mRealName)
         End If
     End Function
 
@@ -163,7 +163,7 @@ Public Class CustomCombatCalls
     End Function
     Public Function IndividualCombatCall_ResultModifier(result As Integer, ByRef cc As CombatClass, game As GameClass, attnr As Integer, defnr As Integer, isCounterAttack As Boolean,
         attval As Single, defval As Single, ByRef s9 As String) As Integer
-        Return ""
+        Return result
     End Function
 
     Public Function IndividualCombatCall_RiverTypeAndLandscapeTypeModifier(ByRef cc As CombatClass, game As GameClass, attnr As Integer, defnr As Integer, isCounterAttack As Boolean,
