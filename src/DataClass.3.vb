@@ -483,7 +483,7 @@ Partial Public Class DataClass
                 If Newnr = -1 Then
                     RemoveLibVar(o)
                 Else
-                    LibVarObj(o).instanceId.id = Newnr
+                    LibVarObj(o).instanceId.id = SFTypeObj(Newnr).LibId.id
                 End If
             End If
         Next
