@@ -60,7 +60,7 @@ Partial Public Class DataClass
                 If RegimeObj(c).AI = False Then
                     For a = 0 To MapObj(0).MapWidth
                         For b = 0 To MapObj(0).MapHeight
-                            If RegimeObj(0).HistoryHis(0).Value(a, b) = Oldnr Then RegimeObj(0).HistoryHis(0).Value(a, b) = Newnr
+                            If RegimeObj(c).HistoryHis(0).Value(a, b) = Oldnr Then RegimeObj(c).HistoryHis(0).Value(a, b) = Newnr
                         Next
                     Next
                 End If
@@ -484,7 +484,7 @@ Partial Public Class DataClass
 
         For a = 0 To RegimeCounter
             ' Officer pools pointing at the removed list are cleared.
-            If RegimeObj(a).OfficerPool = nr Then
+            If RegimeObj(a).OfficerPool = StringListObj(nr).ID Then
                 RegimeObj(a).OfficerPool = -1
             End If
         Next
