@@ -356,7 +356,7 @@ Partial Public Class DataClass
         ' Drops the scratch slot. After the rotation no reference points at its number.
         RemovePeople(PeopleCounter)
         PeopleObj(peopleNr).LoadSprites()
-        PeopleObj(peopleNr + 1).LoadSprites()
+        If peopleNr < PeopleCounter Then PeopleObj(peopleNr + 1).LoadSprites()
 
     End Sub
     ''' <summary>
@@ -381,7 +381,7 @@ Partial Public Class DataClass
 
         RemovePeople(PeopleCounter)
         PeopleObj(PeopleNr).LoadSprites()
-        PeopleObj(PeopleNr - 1).LoadSprites()
+        If PeopleNr > 0 Then PeopleObj(PeopleNr - 1).LoadSprites()
 
     End Sub
 
@@ -468,7 +468,6 @@ Partial Public Class DataClass
         Dim a, b, c As Integer
 
         For a = 0 To RegimeCounter
-            ReDim RegimeObj(a).SProd(ItemTypeCounter, Round + 1)
             ReDim Preserve RegimeObj(a).SASProdLost(ItemTypeCounter)
         Next
 
@@ -483,8 +482,8 @@ Partial Public Class DataClass
         ReDim oldsprod(RegimeCounter, ItemTypeCounter, Round + 1)
 
         For a = 0 To RegimeCounter
-            For b = 0 To RegimeObj(a).SProd.GetUpperBound(0)
-                For c = 0 To Round
+            For b = 0 To Math.Min(RegimeObj(a).SProd.GetUpperBound(0), ItemTypeCounter - 1)
+                For c = 0 To Math.Min(Round, RegimeObj(a).SProd.GetUpperBound(1))
                     oldsprod(a, b, c) = RegimeObj(a).SProd(b, c)
                 Next
             Next
