@@ -371,7 +371,7 @@ Partial Public Class DataClass
             End Try
             Try
                 'Integer slots
-                GameSlotNato = DirectCast(info.GetValue("RegimeSlotnato", GameSlotNato.GetType()), Integer())
+                GameSlotNato = DirectCast(info.GetValue("GameSlotNato", GameSlotNato.GetType()), Integer())
             Catch
                 'Missing data, just add a new slot
                 ReDim GameSlotNato(LocTypeGroup1 - 1)
@@ -388,7 +388,7 @@ Partial Public Class DataClass
             End Try
             Try
                 'Integer slots
-                GameSlotSmallGfx = DirectCast(info.GetValue("RegimeSlotSmallGfx", GameSlotSmallGfx.GetType()), Integer())
+                GameSlotSmallGfx = DirectCast(info.GetValue("GameSlotSmallGfx", GameSlotSmallGfx.GetType()), Integer())
             Catch
                 'Missing data, just add a new slot
                 ReDim GameSlotSmallGfx(LocTypeGroup1 - 1)
@@ -451,12 +451,12 @@ Partial Public Class DataClass
             'Integer slots
             RegimeSlotNato = DirectCast(info.GetValue("RegimeSlotnato", RegimeSlotNato.GetType()), Integer())
             'Integer slots
-            GameSlotNato = DirectCast(info.GetValue("RegimeSlotnato", GameSlotNato.GetType()), Integer())
+            GameSlotNato = DirectCast(info.GetValue("GameSlotNato", GameSlotNato.GetType()), Integer())
             Try
                 'Integer slots
                 RegimeSlotSmallGfx = DirectCast(info.GetValue("RegimeSlotSmallGfx", RegimeSlotSmallGfx.GetType()), Integer())
                 'Integer slots
-                GameSlotSmallGfx = DirectCast(info.GetValue("RegimeSlotSmallGfx", GameSlotSmallGfx.GetType()), Integer())
+                GameSlotSmallGfx = DirectCast(info.GetValue("GameSlotSmallGfx", GameSlotSmallGfx.GetType()), Integer())
             Catch
                 'Missing data, just add a new slot
                 ReDim RegimeSlotSmallGfx(LocTypeGroup1 - 1)
