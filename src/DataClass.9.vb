@@ -8,8 +8,11 @@ Partial Public Class DataClass
         GC.Collect()
         Application.DoEvents()
         Dim binaryformatter = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
-        binaryformatter.Serialize(fsserial, Me)
-        fsserial.Close()
+        Try
+            binaryformatter.Serialize(fsserial, Me)
+        Finally
+            fsserial.Close()
+        End Try
         fsserial = Nothing
         binaryformatter = Nothing
         GC.Collect()
@@ -22,9 +25,12 @@ Partial Public Class DataClass
         Dim dataatload2 As DataClass
         GC.Collect()
         Application.DoEvents()
-        dataatload2 = binaryformatter2.Deserialize(fsserial2)
-        fsserial2.Flush()
-        fsserial2.Close()
+        Try
+            dataatload2 = binaryformatter2.Deserialize(fsserial2)
+            fsserial2.Flush()
+        Finally
+            fsserial2.Close()
+        End Try
         fsserial2 = Nothing
         binaryformatter2 = Nothing
         'create missing items in old scn
