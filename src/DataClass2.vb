@@ -416,7 +416,7 @@ Partial Public Class DataClass
         RuleGroup(47) = 7
 
         RuleString(894) = "High Command HQs (historical type) cannot move. And will be destroyed on retreat. 0=no rule 1=rule enabled. "
-        If namesonly = False Then RuleVar(894) = 3
+        If namesonly = False Then RuleVar(894) = 0
         RuleGroup(894) = 7
 
         RuleString(904) = "Base PP Cost for officerpool switch. "
@@ -837,7 +837,7 @@ Partial Public Class DataClass
         RuleGroup2(265) = 19
         RuleString(266) = "NEW AI/DC2 AI: If get above or equal this ammount of VP. It means VICTORY. 0=not used."
         If namesonly = False Then RuleVar(266) = 0
-        RuleGroup(266) = -1
+        RuleGroup(266) = 18
         RuleString(267) = "NEW AI: Areagroups are defined in slot# (1-9). 0=not used."
         If namesonly = False Then RuleVar(267) = 0
         RuleGroup(267) = 18
