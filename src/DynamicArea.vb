@@ -88,6 +88,7 @@ Public Class DynamicArea
             g.CompositingMode = Drawing2D.CompositingMode.SourceCopy
             g.DrawImage(tbackbitmap, New Rectangle(0, 0, OwnBitmap.Width, OwnBitmap.Height), New Rectangle(bbx, bby, OwnBitmap.Width, OwnBitmap.Height), GraphicsUnit.Pixel)
             g.CompositingMode = Drawing2D.CompositingMode.SourceOver
+            g.Dispose()
         End If
 
         bx = bbx
@@ -206,7 +207,7 @@ Public Class DynamicArea
 
                 If InStr(dat.element(I).fontName, "courier") > 0 Then
 
-                    Dim checkarea As New TextAreaClass2(game, dat.element(I).w, dat.element(I).h / dat.element(I).lineHeight, game.BradatroFont4, dat.element(I).texty, dat.element(I).lineHeight, Nothing, -1, -1, True, True, , , dat.element(I).color.R, dat.element(I).color.G, dat.element(I).color.B, dat.element(I).color.A, , True, , True)
+                    Dim checkarea As New TextAreaClass2(game, dat.element(I).w, dat.element(I).h / dat.element(I).lineHeight, game.BradatroFont4b, dat.element(I).texty, dat.element(I).lineHeight, Nothing, -1, -1, True, True, , , dat.element(I).color.R, dat.element(I).color.G, dat.element(I).color.B, dat.element(I).color.A, , True, , True)
 
                     maxL2 = checkarea.HeightUsed + dat.element(I).y
                     If maxL2 > maxL Then maxL = maxL2 + dat.element(I).lineHeight * 1 + 48
@@ -284,6 +285,7 @@ Public Class DynamicArea
             paper = New Bitmap(Width, maxY, Imaging.PixelFormat.Format32bppPArgb)
         End If
         paper.SetResolution(DrawMod.DPIx, DrawMod.DPIy)
+        g.Dispose()
         g = Graphics.FromImage(paper)
 
         If alwaysBlockScrollBar = False Then
