@@ -167,8 +167,8 @@ Partial Public Class DynamicCinematicsScreenClass
             Dim tsp As TimeSpan = nt.Subtract(lastTime)
             If (timerActive) Then
                 Dim timerDur As TimeSpan = nt.Subtract(timerStart)
-                ' Elapsed time is only the seconds part times 1000 plus the milliseconds part.
-                If (timerDur.Milliseconds + timerDur.Seconds * 1000 > timerMs) Then
+                ' Elapsed time is the total number of milliseconds since the timer started.
+                If (timerDur.TotalMilliseconds > timerMs) Then
                     timerActive = False
                     If IsNothing(UdsWindow) = False Then
                         UdsWindow.Dispose()
@@ -312,9 +312,11 @@ Partial Public Class DynamicCinematicsScreenClass
         ' The image is copied into a new 32bppPArgb bitmap. GDI+ needs the stream kept open for a
         ' bitmap read from it, and the copy lets the stream be closed.
         Dim fileStream As New System.IO.FileStream(s, IO.FileMode.Open, IO.FileAccess.Read)
+        Dim g As Graphics = Nothing
+        Try
         Dim bm2 As Bitmap = CType(Bitmap.FromStream(fileStream), Bitmap)
         Dim bm As New Bitmap(bm2.Width, bm2.Height, Imaging.PixelFormat.Format32bppPArgb)
-        Dim g As Graphics = Graphics.FromImage(bm)
+        g = Graphics.FromImage(bm)
 
         ' An explicit pixel rectangle draws the source at its pixel size, whatever DPI is stored
         ' in the file.
@@ -340,6 +342,10 @@ Partial Public Class DynamicCinematicsScreenClass
         bm2 = Nothing
 
         bmp(slot) = bm
+        Finally
+            If IsNothing(g) = False Then g.Dispose()
+            If IsNothing(fileStream) = False Then fileStream.Dispose()
+        End Try
 
     End Sub
 
@@ -388,6 +394,7 @@ Partial Public Class DynamicCinematicsScreenClass
         End If
 
         Dim fileStream As New System.IO.FileStream(s, IO.FileMode.Open, IO.FileAccess.Read)
+        Try
         Dim bm2 As Bitmap = CType(Bitmap.FromStream(fileStream), Bitmap)
         Dim bm As New Bitmap(bm2.Width, bm2.Height, Imaging.PixelFormat.Format32bppPArgb)
         Dim g As Graphics = Graphics.FromImage(bm)
@@ -405,6 +412,9 @@ Partial Public Class DynamicCinematicsScreenClass
         bm2 = Nothing
 
         fullBmp = bm
+        Finally
+            If IsNothing(fileStream) = False Then fileStream.Dispose()
+        End Try
     End Sub
     Public Overrides Function HandleMouseMove(ByVal x As Integer, ByVal y As Integer) As ScreenReturnClass
         Dim ScrR As New ScreenReturnClass
