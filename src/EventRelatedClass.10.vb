@@ -788,6 +788,7 @@ Partial Public Class EventRelatedClass
                         game.EditObj.HisLossOK(game.EditObj.HisLossCounter) = tmp1
                     Next
                     For i = 0 To targetList.Counter
+                        If i > targetList.Counter Then Exit For
                         game.EditObj.HisLossCounter += 1
                         ReDim Preserve game.EditObj.HisLossAttacker(game.EditObj.HisLossCounter)
                         ReDim Preserve game.EditObj.HisLossDEAD(game.EditObj.HisLossCounter)
