@@ -188,7 +188,7 @@ Partial Public Class EventRelatedClass
         End If
 
         ' Setting everything pretty etc at the start of the game (initial temperature and such)
-        If game.Data.Round = 1 Or mode = 1 Then
+        If mode <> 3 And (game.Data.Round = 1 Or mode = 1) Then
             For y = 0 To game.Data.MapObj(0).MapWidth
                 For z = 0 To game.Data.MapObj(0).MapHeight
                     tempArray1(y, z) = 0
@@ -514,8 +514,6 @@ Partial Public Class EventRelatedClass
                                 End If
                                 If temp8 < 0 Then
                                     stemp3 = Math.Abs(temp8)
-                                    tempArray3(y, z) += stemp1
-                                    tempArray3(y, z) += stemp2
                                     tempArray3(y, z) -= stemp3
                                     If 0 > tempArray3(y, z) Then tempArray3(y, z) = 0
                                 End If
@@ -524,8 +522,6 @@ Partial Public Class EventRelatedClass
                                 If temp6 > 0 Then tempArray1(y, z) += temp6
                                 If temp7 > 0 Then tempArray2(y, z) += temp7
                                 If temp8 > 0 Then
-                                    tempArray3(y, z) += stemp1
-                                    tempArray3(y, z) += stemp2
                                     tempArray3(y, z) += temp8
                                 End If
                             End If
