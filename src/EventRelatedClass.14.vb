@@ -486,11 +486,11 @@ Partial Public Class EventRelatedClass
                 highestid = game.Data.StringIDCounter
                 For loopi = 0 To game.Data.StringListCounter
                     If game.Data.StringListObj(loopi).LibId.id > highestid Then highestid = game.Data.StringListObj(loopi).LibId.id
-                    If game.Data.StringListObj(loopi).ID > highestid Then
-                        highestid = game.Data.StringListObj(loopi).ID
+                    If game.Data.StringListObj(loopi).ID > highestid Then highestid = game.Data.StringListObj(loopi).ID
+                    If game.Data.StringListObj(loopi).ID > game.Data.StringIDCounter Then
                         ' This raises the shared StringIDCounter as a side effect. Only a list's
                         ' own ID can raise it; a higher library-scoped id only widens the table.
-                        game.Data.StringIDCounter = highestid
+                        game.Data.StringIDCounter = game.Data.StringListObj(loopi).ID
                     End If
                 Next loopi
 
@@ -550,6 +550,8 @@ Partial Public Class EventRelatedClass
         If tempid > -1 Then
             If game.Data.StringListObj(tempid).Length < row Or row < 0 Then Return ""
             If game.Data.StringListObj(tempid).Width < col Or col < 0 Then Return ""
+        Else
+            Return ""
         End If
 
         If IsNothing(game.Data.StringListObj(tempid).Data(row, col)) Then
@@ -636,6 +638,8 @@ Partial Public Class EventRelatedClass
 
         If tempid > -1 Then
             If game.Data.StringListObj(tempid).Width < col Or col < 0 Then Return ""
+        Else
+            Return ""
         End If
 
         For loopi = 0 To game.Data.StringListObj(tempid).Length
