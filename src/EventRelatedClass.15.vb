@@ -481,7 +481,7 @@ Partial Public Class EventRelatedClass
         For i = 0 To game.Data.HistoricalUnitCounter
             If game.Data.HistoricalUnitObj(i).LibId.libSlot > -1 Then
                 If Trim(LCase(game.Data.LibraryObj(game.Data.HistoricalUnitObj(i).LibId.libSlot).name)) = Trim(LCase(libName)) Then
-                    If game.Data.HistoricalUnitObj(i).LibId.id = id Or (game.Data.HistoricalUnitObj(i).LibId.libSlot = -1 And game.Data.HistoricalUnitObj(i).ID = id) Then
+                    If game.Data.HistoricalUnitObj(i).LibId.id = id Or (game.Data.HistoricalUnitObj(i).LibId.id = -1 And game.Data.HistoricalUnitObj(i).ID = id) Then
                         Return game.Data.HistoricalUnitObj(i).ID
                     End If
                 End If
@@ -505,7 +505,7 @@ Partial Public Class EventRelatedClass
             End If
             If game.Data.HistoricalUnitObj(i).LibId.libSlot > -1 Then
                 If Trim(LCase(game.Data.LibraryObj(game.Data.HistoricalUnitObj(i).LibId.libSlot).name)) = Trim(LCase(libName)) Then
-                    If game.Data.HistoricalUnitObj(i).LibId.id = id Or (game.Data.HistoricalUnitObj(i).LibId.libSlot = -1 And game.Data.HistoricalUnitObj(i).ID = id) Then
+                    If game.Data.HistoricalUnitObj(i).LibId.id = id Or (game.Data.HistoricalUnitObj(i).LibId.id = -1 And game.Data.HistoricalUnitObj(i).ID = id) Then
                         Return game.Data.HistoricalUnitObj(i).ID
                     End If
                 End If
