@@ -86,7 +86,7 @@ Partial Public Class EventRelatedClass
                         ' Once filled, the flooded hexes join the next band so the next pass
                         ' raises them together.
                         list.Data1(i + 1) = list.Data1(i + 1) + list.Data1(i)
-                        pxc = list.Data1(i + 1)
+                        pxc = list.Weight(i + 1)
                         i = i + 1
                         done = True
                     Else
@@ -336,6 +336,7 @@ Partial Public Class EventRelatedClass
         Dim hid, i As Integer
         If his = -1 Then Exit Function
         hid = game.HandyFunctionsObj.GetHistoricalUnitByID(his)
+        If hid = -1 Then Return 0
         For i = 0 To game.Data.HistoricalUnitObj(hid).HisVarCount
             ' The first variable with type dat2 wins. No match returns 0, the same as a stored 0.
             If game.Data.HistoricalUnitObj(hid).HisVarType(i) = dat2 Then Return game.Data.HistoricalUnitObj(hid).HisVarValue(i)
@@ -441,7 +442,7 @@ Partial Public Class EventRelatedClass
         For i = x1 To x2
             For j = y1 To y2
                 If i >= 0 And i <= game.Data.MapObj(game.EditObj.MapSelected).MapWidth And j >= 0 And j <= game.Data.MapObj(game.EditObj.MapSelected).MapHeight Then
-                    If game.Data.MapObj(0).HexObj(i, j).Regime > -1 Then
+                    If game.Data.MapObj(game.EditObj.MapSelected).HexObj(i, j).Regime > -1 Then
                         ' A hex qualifies if the current turn regime's AI value or the hex VP
                         ' reaches aivp.
                         If game.Data.RegimeObj(game.Data.Turn).AIVP(game.EditObj.MapSelected).Value(i, j) >= aivp Or game.Data.MapObj(game.EditObj.MapSelected).HexObj(i, j).VP >= aivp Then
