@@ -844,6 +844,9 @@ Partial Public Class EventRelatedClass
 							End If
 							
 							If i = 0 And dist >= 999 Then
+								For e = 0 To game.Data.UnitObj(k).SFCount
+									f = game.Data.UnitObj(k).SFList(e)
+									g = game.Data.SFObj(f).Type
 								If aigroup < 0 Then
 									m = m + game.Data.SFTypeObj(g).PowerPts * game.Data.SFObj(f).Qty
 									i = 1
@@ -851,6 +854,7 @@ Partial Public Class EventRelatedClass
 									m = m + CInt(game.Data.SFTypeObj(g).PowerPts * game.Data.SFObj(f).Qty * (game.Data.SFTypeObj(g).AIRoleScore(aigroup) / 100))
 									i = 1
 								End If
+								Next
 							End If
 						End If
 					Next 
