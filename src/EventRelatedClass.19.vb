@@ -47,6 +47,10 @@ Partial Public Class EventRelatedClass
                             game.Data.LocObj(locnr).ProdPercent(k) = 0
                             game.Data.LocObj(locnr).Production(k) = -1
                         Next k
+                        If game.Data.LocTypeObj(game.Data.LocObj(locnr).Type).AutoProd > -1 Then
+                            game.Data.LocObj(locnr).ProdPercent(0) = 100
+                            game.Data.LocObj(locnr).Production(0) = game.Data.LocTypeObj(game.Data.LocObj(locnr).Type).AutoProd
+                        End If
                         ' The HQ link is cleared only when units are not transferred.
                         game.Data.LocObj(locnr).HQ = -1
                     End If
@@ -91,7 +95,7 @@ Partial Public Class EventRelatedClass
                 End If
             Next ucnr2
         Next k
-        If toregnr > -1 Then
+        If regnr > -1 And toregnr > -1 Then
             For k = 0 To game.Data.ItemTypeCounter
                 For ucnr2 = 0 To game.Data.Round
                     game.Data.RegimeObj(toregnr).SProd(k, ucnr2) += game.Data.RegimeObj(regnr).SProd(k, ucnr2)
@@ -103,7 +107,7 @@ Partial Public Class EventRelatedClass
         For locnr = 0 To game.Data.LocCounter
             ' Every location now held by toregnr is checked, including ones it already owned.
             ' Slots it cannot build are emptied.
-            If game.Data.MapObj(0).HexObj(game.Data.LocObj(locnr).X, game.Data.LocObj(locnr).Y).Regime = toregnr Then
+            If game.Data.MapObj(game.EditObj.EventMap).HexObj(game.Data.LocObj(locnr).X, game.Data.LocObj(locnr).Y).Regime = toregnr Then
                 For k = 0 To 3
                     If game.Data.LocObj(locnr).Production(k) > -1 Then
                         If Not game.HandyFunctionsObj.CanProduceItem(locnr, toregnr, game.Data.LocObj(locnr).Production(k), -1, False, True).result Then
