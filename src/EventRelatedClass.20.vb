@@ -139,6 +139,8 @@ Partial Public Class EventRelatedClass
                         m = game.HandyFunctionsObj.GetHistoricalUnitByID(m)
                         If m > -1 Then
                             g = game.Data.HistoricalUnitObj(m).Name
+                        Else
+                            g = ""
                         End If
                     Else
                         g = ""
@@ -179,7 +181,10 @@ Partial Public Class EventRelatedClass
                     m = CInt(Val(f))
                     If m > -1 Then
                         m = game.HandyFunctionsObj.GetHistoricalUnitByID(m)
-                        g = game.Data.HistoricalUnitObj(m).CommanderName
+                        g = ""
+                        If m > -1 Then
+                            g = game.Data.HistoricalUnitObj(m).CommanderName
+                        End If
                     Else
                         g = ""
                     End If
@@ -218,7 +223,9 @@ Partial Public Class EventRelatedClass
                     m = CInt(Val(f))
                     If m > -1 Then
                         m = game.HandyFunctionsObj.GetHistoricalUnitByID(m)
-                        eventpicnr = 10000 + m
+                        If m > -1 Then
+                            eventpicnr = 10000 + m
+                        End If
                     End If
 
                     c = Left(datastring, h - 1) & Mid(datastring, i + Len("[/realportrait]"))
