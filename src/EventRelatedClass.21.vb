@@ -94,7 +94,7 @@ Partial Public Class EventRelatedClass
                             'Get the closest valid location
                             For i = 0 To game.Data.MapObj(game.EditObj.EventMap).MapWidth
                                 For j = 0 To game.Data.MapObj(game.EditObj.EventMap).MapHeight
-                                    If game.Data.MapObj(game.EditObj.EventMap).HexObj(i, j).AreaCode(areaslot) = unitstoareacode Then
+                                    If areaslot > -1 AndAlso game.Data.MapObj(game.EditObj.EventMap).HexObj(i, j).AreaCode(areaslot) = unitstoareacode Then
                                         If game.Data.MapObj(game.EditObj.EventMap).HexObj(i, j).Regime = game.Data.MapObj(game.EditObj.EventMap).HexObj(i, j).Regime Then
                                             value = game.HandyFunctionsObj.Distance(x, y, game.EditObj.EventMap, i, j, game.EditObj.EventMap, 9999)
 
@@ -580,11 +580,12 @@ Partial Public Class EventRelatedClass
                         ' "random": "random12" gives 12. LCase makes the test case-blind, but the
                         ' ID is only read correctly when the word starts the text.
                         sourcelistid = Val(Mid(datastring, 7, datastring.Length - 6))
-                        listrow = game.ProcessingObj.GetRandomFromStringList(game.HandyFunctionsObj.GetStringListByID(sourcelistid), 0)
-                        newname = game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(sourcelistid)).Data(listrow, 1)
+                        listrow = -1
+                        If game.HandyFunctionsObj.GetStringListByID(sourcelistid) > -1 Then listrow = game.ProcessingObj.GetRandomFromStringList(game.HandyFunctionsObj.GetStringListByID(sourcelistid), 0)
 
 
                         If listrow > -1 Then
+                            newname = game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(sourcelistid)).Data(listrow, 1)
                             ' Check for Uniqueness
                             checkname = 0
                             For rnd = 0 To game.Data.LocCounter
