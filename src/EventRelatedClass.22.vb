@@ -204,11 +204,12 @@ Partial Public Class EventRelatedClass
         ' With RuleVar(948) below 1 no file is created. The file is opened before Try, so a
         ' failure inside leaves a created, possibly empty .jpg, and the exception is swallowed.
         Dim sw As New System.IO.FileStream(game.AppPath & "logs/" & filename & ".jpg", System.IO.FileMode.Create)
+        Dim testBmp As Bitmap = Nothing
 
         Try
             ' Columns 0 to MapWidth are 40 px wide and odd columns sit 16 px lower, with room left
             ' for the caption. Example: MapWidth 9 and MapHeight 7 give 440 × 292.
-            Dim testBmp As New Bitmap(game.Data.MapObj(0).MapWidth * 40 + 80, game.Data.MapObj(0).MapHeight * 32 + 68, Imaging.PixelFormat.Format24bppRgb)
+            testBmp = New Bitmap(game.Data.MapObj(0).MapWidth * 40 + 80, game.Data.MapObj(0).MapHeight * 32 + 68, Imaging.PixelFormat.Format24bppRgb)
             testBmp.SetResolution(DrawMod.DPIx, DrawMod.DPIy)
             g = Graphics.FromImage(testBmp)
 
@@ -226,9 +227,12 @@ Partial Public Class EventRelatedClass
             'save final CustomBitmap (gfxViewport)
             testBmp.Save(sw, Imaging.ImageFormat.Jpeg)
             sw.Close()
+            testBmp.Dispose()
 
         Catch ex As Exception
             sw.Close()
+            If IsNothing(g) = False Then g.Dispose()
+            If IsNothing(testBmp) = False Then testBmp.Dispose()
         End Try
 
 
@@ -277,6 +281,7 @@ Partial Public Class EventRelatedClass
 
         Dim buffer(,) As Integer
         Dim displaytext As String
+        Dim labelFont As New Font("Times New Roman", 13, FontStyle.Bold, GraphicsUnit.Pixel)
 
 
         'with level as stored value
@@ -290,12 +295,13 @@ Partial Public Class EventRelatedClass
                 ' character in.
                 displaytext = Str(game.Data.MapObj(0).HexObj(aaa, h).AreaCode(areaslotnr))
                 If aaa = 0 Or aaa Mod 2 = 0 Then
-                    DrawMod.DrawTextOutline(g, displaytext, New Font("Times New Roman", 13, FontStyle.Bold, GraphicsUnit.Pixel), aaa * 40 + 2, h * 32 + 2)
+                    DrawMod.DrawTextOutline(g, displaytext, labelFont, aaa * 40 + 2, h * 32 + 2)
                 Else
-                    DrawMod.DrawTextOutline(g, displaytext, New Font("Times New Roman", 13, FontStyle.Bold, GraphicsUnit.Pixel), aaa * 40 + 2, h * 32 + 2 + 16)
+                    DrawMod.DrawTextOutline(g, displaytext, labelFont, aaa * 40 + 2, h * 32 + 2 + 16)
                 End If
             Next
         Next
+        labelFont.Dispose()
 
     End Sub
 
@@ -327,12 +333,12 @@ Partial Public Class EventRelatedClass
         For aaa = 0 To game.Data.MapObj(0).MapWidth
             For bbb = 0 To game.Data.MapObj(0).MapHeight
                 homehex = game.Data.MapObj(0).HexObj(aaa, bbb).AreaCode(slot)
-                If homehex = tval1 Or tval1 = -1 And tval1 > 0 Then
+                If homehex = tval1 Or tval1 = -1 And homehex > 0 Then
                     'cycle through all neighbours
                     For w = 0 To 5
                         If game.HandyFunctionsObj.HexNeighbour(aaa, bbb, 0, w).onmap = True Then
                             neighbourhex = game.Data.MapObj(0).HexObj(game.HandyFunctionsObj.HexNeighbour(aaa, bbb, 0, w).x, game.HandyFunctionsObj.HexNeighbour(aaa, bbb, 0, w).y).AreaCode(slot)
-                            If neighbourhex = tval2 Or tval2 = -1 And tval2 > 0 Then
+                            If neighbourhex = tval2 Or tval2 = -1 And neighbourhex > 0 Then
                                 'difference between tval1 and tval2 matrix
                                 If homehex <> neighbourhex Then
                                     ' Mode 1 marks both hexes of a differing pair; mode 2 marks
@@ -577,7 +583,7 @@ Partial Public Class EventRelatedClass
             'get factor
             factor = pts / totalLoad
             'don't give more supplies than requested
-            If factor > 1 Then factor = 1
+            If factor > 1 Or Single.IsNaN(factor) Then factor = 1
 
             'update each unit
             For i = 0 To loadPoints.Counter
@@ -700,8 +706,8 @@ Partial Public Class EventRelatedClass
             factorFuel = fuelPts / totalLoadFuel
 
             'don't give more supplies than requested
-            If factor > 1 Then factor = 1
-            If factorFuel > 1 Then factorFuel = 1
+            If factor > 1 Or Single.IsNaN(factor) Then factor = 1
+            If factorFuel > 1 Or Single.IsNaN(factorFuel) Then factorFuel = 1
 
             'update each unit
             For i = 0 To loadPoints.Counter
@@ -814,8 +820,8 @@ Partial Public Class EventRelatedClass
             factorFuel = fuelPts / totalLoadFuel
 
             'don't give more points than requested
-            If factor > 1 Then factor = 1
-            If factorFuel > 1 Then factorFuel = 1
+            If factor > 1 Or Single.IsNaN(factor) Then factor = 1
+            If factorFuel > 1 Or Single.IsNaN(factorFuel) Then factorFuel = 1
             'update each supply base
             For i = 0 To loadPoints.Counter
                 'get location's id
