@@ -397,10 +397,12 @@ Partial Public Class EventRelatedClass
             temp.Sort()
             tempa = temp.Id(0)
             tempc = 1
-            ' This climb has no step limit and does not clear self-referencing HQ links first, so
-            ' it relies on the HQ chain having no cycle.
+            ' This climb does not clear self-referencing HQ links first; it stops after 100 steps
+            ' so a loop in the HQ links cannot hang it.
+            tempd = 0
             Do Until tempc = 0
                 tempc = 0
+                tempd += 1
                 If game.Data.UnitObj(tempa).HQ > -1 Then
                     tempb = game.Data.UnitObj(tempa).HQ
                     If game.Data.UnitObj(tempb).X > -1 Then
@@ -410,6 +412,7 @@ Partial Public Class EventRelatedClass
                         End If
                     End If
                 End If
+                If tempd > 99 Then Exit Do
             Loop
 
             'Add reinforcement
