@@ -108,7 +108,7 @@ Partial Public Class EventRelatedClass
         ' them even when emptied.
         For ct = 0 To game.Data.UnitCounter
             If game.Data.UnitObj(ct).PreDef = -1 Then
-                If game.Data.UnitObj(ct).X = -1 Then
+                If game.Data.UnitObj(ct).X = -1 AndAlso game.Data.UnitObj(ct).OnBoard > -1 Then
                     If game.Data.UnitObj(game.Data.UnitObj(ct).OnBoard).X = ix Then
                         If game.Data.UnitObj(game.Data.UnitObj(ct).OnBoard).Y = iy Then
                             unumber = ct
@@ -268,7 +268,7 @@ Partial Public Class EventRelatedClass
                     If game.Data.HistoricalUnitObj(game.Data.UnitObj(game.Data.UnitObj(unumber).HQ).Historical).ID = his Then
                         wok = True
                     End If
-                    If game.Data.UnitObj(game.Data.UnitObj(unumber).HQ).HQ > -1 Then
+                    If game.Data.UnitObj(game.Data.UnitObj(unumber).HQ).HQ > -1 AndAlso game.Data.UnitObj(game.Data.UnitObj(game.Data.UnitObj(unumber).HQ).HQ).Historical > -1 Then
                         If game.Data.HistoricalUnitObj(game.Data.UnitObj(game.Data.UnitObj(game.Data.UnitObj(unumber).HQ).HQ).Historical).ID = his Then
                             wok = True
                         End If
@@ -330,7 +330,7 @@ Partial Public Class EventRelatedClass
             If game.Data.UnitObj(unumber).PreDef = -1 And game.Data.UnitObj(unumber).HQ > -1 Then
                 ' Unlike the troop removal, only the direct HQ is checked here, not the HQ above
                 ' it.
-                If game.Data.HistoricalUnitObj(game.Data.UnitObj(game.Data.UnitObj(unumber).HQ).Historical).ID = his Then
+                If game.Data.UnitObj(game.Data.UnitObj(unumber).HQ).Historical > -1 AndAlso game.Data.HistoricalUnitObj(game.Data.UnitObj(game.Data.UnitObj(unumber).HQ).Historical).ID = his Then
                     x = game.Data.UnitObj(unumber).X
                     ty = game.Data.UnitObj(unumber).Y
                     csftodelete = New SimpleList
