@@ -325,6 +325,7 @@ Partial Public Class EventRelatedClass
                 If game.Data.RegimeObj(a).Name = datastring Then b = a
             Next
             dat1 = b
+            If dat1 = -1 Then Exit Sub
         End If
         ' Bubbles the regime one slot at a time to the last index. dat1 follows it after each
         ' swap.
