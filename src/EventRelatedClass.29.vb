@@ -81,7 +81,7 @@ Partial Public Class EventRelatedClass
     ''' from historical ID dat4.
     ''' </summary>
     Public Sub ExecCommanderAddAutoEvent2(ByVal dat1 As Integer, ByVal dat2 As Integer, ByVal dat3 As Integer, ByVal dat4 As Integer, ByVal datastring As String)
-        Dim hisunit As Integer
+        Dim hisunit As Integer = -1
         Dim trg As Integer
         Dim y, ev, i, x, h, ok, ok2 As Integer
         Dim destT As Coordinate
@@ -303,7 +303,7 @@ Partial Public Class EventRelatedClass
                 Next k
                 For ph = 0 To game.Data.UnitCounter
                     If game.Data.UnitObj(ph).Historical > -1 AndAlso game.Data.UnitObj(ph).IsHQ Then
-                        k = game.HandyFunctionsObj.GetHistoricalUnitByID(game.Data.UnitObj(ph).Historical)
+                        k = game.Data.UnitObj(ph).Historical
                         If game.Data.HistoricalUnitObj(k).CommanderName = game.Data.HistoricalUnitObj(hisunit).CommanderName Then ok = 1
                     End If
                 Next ph
@@ -467,7 +467,7 @@ Partial Public Class EventRelatedClass
             ok = 0
             If game.Data.UnitObj(unt).Historical = his And his > -1 AndAlso game.Data.UnitObj(unt).PreDef = -1 Then ok = 1
             If game.Data.UnitObj(unt).Historical = dat4 And dat4 > -1 AndAlso game.Data.UnitObj(unt).PreDef = -1 Then ok = 1
-            If game.Data.UnitObj(unt).HQ > -1 Then
+            If game.Data.UnitObj(unt).HQ > -1 AndAlso dat4 > -1 Then
                 If game.Data.UnitObj(game.Data.UnitObj(unt).HQ).Historical = dat4 Then ok = 1
             End If
             If ok = 1 Then
@@ -515,8 +515,8 @@ Partial Public Class EventRelatedClass
         Dim ok As Integer
         Dim ok2 As Boolean
 
-        Dim x2 As Integer = dat2
-        Dim y2 As Integer = dat3
+        Dim x2 As Integer = game.Data.UnitObj(dat1).X
+        Dim y2 As Integer = game.Data.UnitObj(dat1).Y
         unt = dat1
         reg = game.Data.UnitObj(unt).Regime
         ' Zone-of-control points are removed under the old regime before Regime is reassigned,
@@ -565,7 +565,7 @@ Partial Public Class EventRelatedClass
         Dim ok As Boolean = False
         If IsNothing(game.EditObj) Then Exit Sub
         If IsNothing(game.Metrics2URL) Then Exit Sub
-        If game.EditObj.allowMetrics And game.Metrics2URL.Length > 4 AndAlso InStr(game.MetricsURL, "http://") > 0 Then
+        If game.EditObj.allowMetrics And game.Metrics2URL.Length > 4 AndAlso InStr(game.Metrics2URL, "http://") > 0 Then
             Try
                 tp = "?"
                 tp += "t2=" & game.HandyFunctionsObj.Encrypt(game.EditObj.PbemSerial)
@@ -602,6 +602,8 @@ Partial Public Class EventRelatedClass
                     Dim dataStream As System.IO.Stream = response.GetResponseStream()
                     Dim reader As New System.IO.StreamReader(dataStream, System.Text.Encoding.ASCII)
                     st = reader.ReadToEnd()
+                    reader.Close()
+                    response.Close()
                     If st = "CLOSED" Then
                         game.EditObj.allowMetrics = False
                         ok = True
