@@ -20,6 +20,7 @@ Partial Public Class EventRelatedClass
     End Sub
     Public Sub ExecSetHistoricalUnitHQ(ByVal dat1 As Int32, ByVal dat2 As Int32, ByVal dat3 As Int32, ByVal dat4 As Int32, ByVal datastring As String)
         Dim tgtHistUnit As Int32 = game.HandyFunctionsObj.GetHistoricalUnitByID(dat1)
+        If tgtHistUnit = -1 Then Exit Sub
         ' With dat3 > 0, the new HQ is the unit currently carrying historical ID dat3 and dat2 is
         ' ignored. Otherwise dat2 is taken as a unit index.
         If dat3 > 0 Then dat2 = game.HandyFunctionsObj.GetUnitByHistorical(game.HandyFunctionsObj.GetHistoricalUnitByID(dat3)) Else dat2 = dat2
