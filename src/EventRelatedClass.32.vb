@@ -239,9 +239,9 @@ Partial Public Class EventRelatedClass
                     pic = game.Data.EventPicNr(dd.element(elementcounter).eventPicture)
                 End If
                 ' When both sources are set, the portrait wins because it is assigned last.
-                If dd.element(elementcounter).historicalUnitPortrait > 0 Then
+                If dd.element(elementcounter).historicalUnitPortrait > 0 AndAlso game.HandyFunctionsObj.GetHistoricalUnitByID(dd.element(elementcounter).historicalUnitPortrait) > -1 Then
                     found = True
-                    pic = game.Data.HistoricalUnitObj(elementcounter).CommanderSpriteID
+                    pic = game.Data.HistoricalUnitObj(game.HandyFunctionsObj.GetHistoricalUnitByID(dd.element(elementcounter).historicalUnitPortrait)).CommanderSpriteID
                 End If
                 If found = True Then
                     picw = BitmapStore.GetWidth(pic, 0)
@@ -267,7 +267,7 @@ Partial Public Class EventRelatedClass
                     If pich > Page.Height - boret * 2 Then
                         Dim oldh As Int32
                         oldh = pich
-                        pich = Page.Height - border * 2
+                        pich = Page.Height - boret * 2
                         picw = CInt(picw * (pich / oldh))
                     End If
 
