@@ -16,8 +16,8 @@ Partial Public Class EventRelatedClass
         End If
         Dim valCondition As Integer = 0
         ' "che" is accepted as another spelling of "chk".
-        logicString = logicString.Replace("che", "chk")
-        logicString = logicString.Replace("CHE", "chk")
+        logicString = logicString.Replace("che(", "chk(")
+        logicString = logicString.Replace("CHE(", "chk(")
         Dim i As Integer
         Dim j As Integer
         Dim l As Integer
@@ -514,8 +514,12 @@ Partial Public Class EventRelatedClass
             End While
         End If
         k = 0
-        ' A doubled minus collapses to one, so 5--3 evaluates as 5-3.
-        logicString = logicString.Replace("--", "-")
+        ' A doubled minus becomes a plus, so 5--3 evaluates as 5+3. Right after another operator
+        ' that plus is only a sign and is dropped, so 2*--3 evaluates as 2*3.
+        logicString = logicString.Replace("--", "+")
+        For Each op As String In {"*", "/", "+", "<", ">", "=", "&", "|"}
+            logicString = logicString.Replace(op & "+", op)
+        Next
         ' Grouping has already been reduced, so any bracket left here is dropped.
         logicString = logicString.Replace("(", "")
         logicString = logicString.Replace(")", "")
@@ -562,9 +566,9 @@ Partial Public Class EventRelatedClass
                 If k <> 13 Then
                     strSwapped = strSwapped.Replace("££", "$$")
                 End If
-                ' By the > and < passes all subtraction is done, so a remaining minus is a sign
+                ' By the comparison passes all subtraction is done, so a remaining minus is a sign
                 ' and must stay inside the right operand.
-                If k <> 3 And k <> 10 And k <> 9 Then
+                If k <> 3 And k <> 10 And k <> 9 And k <> 5 And k <> 6 And k <> 7 And k <> 8 Then
                     strSwapped = strSwapped.Replace("-", "$")
                 End If
                 If k <> 5 Then
