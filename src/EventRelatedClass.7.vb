@@ -375,7 +375,7 @@ Partial Public Class EventRelatedClass
         Dim varlist As Integer = Val(game.HandyFunctionsObj.GetStringListByID(CheckStringlistID(libName, 75, 0, 0)))
         Dim eventnr As Integer = game.Data.FindEvent2("VR Basic Lib", 149)
         Dim reservedSlot As Integer = -1
-        reservedSlot = game.Data.Variants(varSlot)
+        reservedSlot = varSlot
         Dim selSet As Integer = 0
         Dim newState As Integer = 0
         Dim stp As Integer = 0
@@ -454,7 +454,7 @@ Partial Public Class EventRelatedClass
                     ' A click on an entry with no step value, whose slot reads 0, is refused when
                     ' the set has more than one member and no other member is on. The slot is then
                     ' forced to 1, so the set keeps one member active.
-                    If varstep < 1 AndAlso game.Data.GameSlot(varSlot) = 0 Then
+                    If varstep < 1 AndAlso game.Data.GameSlot(game.Data.Variants(varSlot)) = 0 Then
                         If count > 1 And count2 < 1 Then
                             stp = 0
                         End If
@@ -466,7 +466,7 @@ Partial Public Class EventRelatedClass
                             enableVar = True
                         End If
                     Else
-                        game.Data.GameSlot(varSlot) = 1
+                        game.Data.GameSlot(game.Data.Variants(varSlot)) = 1
                     End If
                 End If
             Next
