@@ -94,10 +94,12 @@ Partial Public Class EventRelatedClass
 
                         If newPreDef > -1 Then
                             ' The tag is computed once per row, as the highest PreDef on any unit
-                            ' plus one. For example, if the highest PreDef is 4, the row gets 5.
+                            ' plus one, and never below 1. For example, if the highest PreDef is
+                            ' 4, the row gets 5.
                             ' Rows handled later see the units already tagged, so each row's tag
                             ' stays distinct.
                             If targetID = -1 Then
+                                targetID = 0
                                 For ET = 0 To game.Data.UnitCounter
                                     If game.Data.UnitObj(ET).PreDef > targetID Then targetID = game.Data.UnitObj(ET).PreDef
                                 Next
@@ -654,12 +656,14 @@ Partial Public Class EventRelatedClass
                                     End If
                                 Next
                                 If regimeCombat = False Then
-                                    coord0 = game.HandyFunctionsObj.HexNeighbour(hexCoordX, hexCoordY, 0, n)
-                                    If coord0.onmap = True AndAlso game.Data.MapObj(0).HexObj(coord0.x, coord0.y).Regime = game.Data.Turn Then
-                                        x = coord0.x
-                                        y = coord0.y
-                                        regimeCombat = True
-                                    End If
+                                    For n = 1 To 6
+                                        coord0 = game.HandyFunctionsObj.HexNeighbour(hexCoordX, hexCoordY, 0, n)
+                                        If coord0.onmap = True AndAlso game.Data.MapObj(0).HexObj(coord0.x, coord0.y).Regime = game.Data.Turn Then
+                                            x = coord0.x
+                                            y = coord0.y
+                                            regimeCombat = True
+                                        End If
+                                    Next
                                 End If
                             End If
 
