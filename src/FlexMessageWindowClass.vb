@@ -66,6 +66,7 @@ Public Class FlexMessageWindowClass
             ' where the buttons start.
             DrawMod.DrawTextColouredBradatro(g, rest, game.BradatroFont4, CInt(300 - a.Width / 2), 40 + i * 20, Color.White, False)
         Loop
+        g.Dispose()
 
         ' Any AnswerCount other than 1, 2 or 3 adds no buttons, so only Escape or Space can close
         ' the dialog.
