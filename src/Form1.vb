@@ -947,9 +947,8 @@ Partial Public Class Form1
 
         If ExitValue.NewScreen > 0 Then
             If ExitValue.OpenPopUp = True Then
-                ' Unlike the input handlers, the tick always overwrites StoredScreeny with the
-                ' current screen.
-                StoredScreeny = Screeny
+                ' As in the input handlers, only the first popup stores the screen beneath it.
+                If IsNothing(StoredScreeny) Then StoredScreeny = Screeny
             Else
                 Screeny.Dispose()
                 Screeny = Nothing
