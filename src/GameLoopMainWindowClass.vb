@@ -227,7 +227,7 @@ Public Class GameLoopMainWindowClass
 
                 If game.Data.Winner = -1 Then
                     s2 = game.Data.RegimeObj(game.Data.Turn).Name + ", You have" + Str(game.HandyFunctionsObj.GetRegimeVP(game.Data.Turn)) + " VP of the" + Str(game.Data.VPWin) + " VP required to win."
-                ElseIf game.Data.Winner = game.Data.Turn Then
+                ElseIf game.Data.Winner = game.Data.Turn Or game.Data.Winner = game.Data.RegimeObj(game.Data.Turn).UberRegime Then
                     s2 = game.Data.RegimeObj(game.Data.Turn).Name + ", You have won this game!"
                 Else
                     s2 = game.Data.RegimeObj(game.Data.Winner).Name + " has won this game. You have lost!"
@@ -308,9 +308,9 @@ Public Class GameLoopMainWindowClass
                     End If
                 Next
                 If game.Data.ASOn = False Then
-                    Listid1 = AddSubPart(New ATListSubPartClass(ListObj, 18, 250, -1, game, False, "Type                                 Prod", False, False, 0, True, 100, True, OwnBitmap, 225, 210), 185, 210, 250, 336)
+                    Listid1 = AddSubPart(New ATListSubPartClass(ListObj, 18, 250, -1, game, False, "Type                                 Prod", False, False, 0, True, 100, True, OwnBitmap, 185, 210), 185, 210, 250, 336)
                 Else
-                    Listid1 = AddSubPart(New ATListSubPartClass(ListObj, 18, 250, -1, game, False, "Type                                 Prod    AS Loss", False, False, 0, True, 100, True, OwnBitmap, 185, 210), 225, 210, 250, 336)
+                    Listid1 = AddSubPart(New ATListSubPartClass(ListObj, 18, 250, -1, game, False, "Type                                 Prod    AS Loss", False, False, 0, True, 100, True, OwnBitmap, 225, 210), 225, 210, 250, 336)
                 End If
 
                 ListObj2 = New ATListClass
@@ -482,7 +482,7 @@ Public Class GameLoopMainWindowClass
 
             butcount = 0
             If k > 0 Then
-                For j = 1 To k
+                For j = 1 To Math.Min(k, 20)
                     a = InStr(stringa(j), "*", CompareMethod.Text)
                     s = Mid(stringa(j), a + 1)
                     b = InStr(s, "@", CompareMethod.Text)
@@ -628,7 +628,7 @@ Public Class GameLoopMainWindowClass
                     End If
 
                     If i > -1 Then
-                        If game.Data.RegimeObj(game.Data.Turn).MessFrontPic(b) > 10000 Then
+                        If game.Data.RegimeObj(game.Data.Turn).MessFrontPic(b) >= 10000 Then
                             DrawOfficer(guf, i, kr.X, kr.Y, kr.Width, kr.Height)
                             If game.Data.RegimeObj(game.Data.Turn).MesNote2(b).Length > 0 Then
                                 Dim asd As SizeF
@@ -731,6 +731,9 @@ Public Class GameLoopMainWindowClass
                                 If game.Data.PasswordsOn = True Then
                                     If Len(game.Data.RegimeObj(game.Data.Turn).PassWord) = 0 Then
                                         game.Data.RegimeObj(game.Data.Turn).PassWord = InputBox("First turn for this regime. Please give a password. DON''T FORGET IT!!", "Decisive Campaigns : Ardennes")
+                                        EnterTurn()
+                                        ReturnObject.SetFlag(True)
+                                        Return ReturnObject
                                     Else
                                         s = InputBox("Please give your password...", "Decisive Campaigns : Ardennes")
                                         If UCase(s) = UCase(game.Data.RegimeObj(game.Data.Turn).PassWord) Then
@@ -1024,10 +1027,20 @@ Public Class GameLoopMainWindowClass
                                 game.EventRelatedObj.DoCheckSpecificEvent(ButEvent(d))
                                 If PhaseData >= game.Data.RegimeObj(game.Data.Turn).MessCounter Then
                                     game.Data.InTurn = True
+                                    If Len(game.Data.LoadGame) > 0 Then
+                                        game.FormRef.Cursor = Cursors.WaitCursor
+                                        game.HandyFunctionsObj.LoadGameNow()
+                                        game.FormRef.Cursor = Cursors.Default
+                                        ReturnObject.AddCommand(3, 4)
+                                        ReturnObject.SetFlag(True)
+                                        Return ReturnObject
+                                    End If
                                     If game.EditObj.StartWithHistory = True Then
+                                        game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
                                         game.EditObj.OrderType = 26
                                         ReturnObject.AddCommand(3, 6)
                                     Else
+                                        game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
                                         game.ProcessingObj.LocationProductionPrognosis()
                                         If game.Data.RuleVar(839) = 0 Then
                                             ReturnObject.AddCommand(3, 3)
