@@ -136,8 +136,7 @@ Partial Public Class IntroWindowClass2
                             game.Data.RegimeObj(i).PbemPlayer = 1
                             autp = 1
                             game.Data.RegimeObj(i).AI = False
-                        End If
-                        If wich = 0 Then
+                        ElseIf wich = 0 Then
                             game.Data.RegimeObj(i).PbemPlayer = 2
                             wich = 1
                             game.Data.RegimeObj(i).AI = False
@@ -291,7 +290,9 @@ Partial Public Class IntroWindowClass2
             ' The designer text is measured in 19 pixel Arial Black and right-aligned to end at x
             ' 950. For example, a width of 300 starts it at x 650. The same rectangle serves as
             ' the tooltip area, and the name itself is drawn 50 pixels to the right of "by:".
-            ursize = windowobj.MeasureString("by: " & ts, New Font("Arial Black", 19, System.Drawing.FontStyle.Regular, GraphicsUnit.Pixel))
+            Using measureFont As New Font("Arial Black", 19, System.Drawing.FontStyle.Regular, GraphicsUnit.Pixel)
+                ursize = windowobj.MeasureString("by: " & ts, measureFont)
+            End Using
 
             w = ursize.Width
             h = ursize.Height
@@ -483,6 +484,7 @@ Partial Public Class IntroWindowClass2
             If game.Data.Variants(i) > -1 Then
 
                 na = game.Data.GameSlotName(game.Data.Variants(i))
+                la = ""
                 ' A slot name of the form "name,text" is split. The part before the first comma is
                 ' the label, and the next part goes to the radio part. Anything after a second
                 ' comma is dropped.
@@ -511,6 +513,7 @@ Partial Public Class IntroWindowClass2
         Next i
 
 
+        windowobj.Dispose()
     End Sub
 
 
