@@ -456,6 +456,7 @@
             Next
             PreHexBorder = -1
             BlackedOut = False
+            ExtraExterior = -1
             ExtraExteriorSame = False
             Interior = False
             SheetFileName = "systemgraphics/trans.bmp"
@@ -830,6 +831,7 @@
             BasicSpriteID(0) = 0
 
             SpecialLayer = False
+            OverridesCount = -1
 
             Dim a As Integer
             ' Only the first 20 movement costs are set; entries 20 to 99 stay 0.
@@ -1005,6 +1007,8 @@
             Dim a As Integer
             For a = 0 To BasicSpriteCounter
                 BitmapStore.RemoveBitmapNr(BasicSpriteID(a))
+                BitmapStore.RemoveBitmapNr(BasicSpriteID2(a))
+                BitmapStore.RemoveBitmapNr(BasicSpriteID3(a))
                 BitmapStore.RemoveBitmapNr(BasicPicID(a))
                 BitmapStore.RemoveBitmapNr(SidewaysSPriteID1(a))
                 BitmapStore.RemoveBitmapNr(SidewaysSPriteID2(a))
@@ -1021,6 +1025,8 @@
             End If
         End If
         BitmapStore.RemoveBitmapNr(SheetSpriteID)
+        BitmapStore.RemoveBitmapNr(PreHexPicID)
+        BitmapStore.RemoveBitmapNr(PreHexTextureID)
     End Sub
 
 
