@@ -128,6 +128,7 @@ Public Class MapSelectWindowClass
                             Dim Changed As Integer = SubPartList(i).Click(x - SubPartX(i), y - SubPartY(i))
                             ViewMessage()
                             Answer.SetFlag(True)
+                            Return Answer
                         Case mapid
                             Dim oldx As Integer = game.SelectX
                             Dim oldy As Integer = game.SelectY
@@ -306,7 +307,7 @@ Public Class MapSelectWindowClass
             Return Answer
         ElseIf game.Data.Round > 0 Then
             ' Repaints the selected hex every tick with the current CounterAlpha.
-            SubPartList(SubpartNr(mapid)).PaintCoordinate(Nothing, game.SelectX, game.SelectY, game.EditObj.CounterAlpha, 255)
+            SubPartList(SubpartNr(mapid)).PaintCoordinate(Nothing, game.SelectX, game.SelectY, game.EditObj.MapSelected, game.EditObj.CounterAlpha)
             PaintCurrentBitmap(mapid)
             Answer.SetFlag(True)
             Return Answer
