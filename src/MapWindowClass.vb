@@ -1526,7 +1526,7 @@ Partial Public Class MapWindowClass
                                                 If game.EditObj.TempValue2(game.EditObj.MapSelected).Value(game.EditObj.MouseOverX, game.EditObj.MouseOverY) > 0 Then
                                                     game.EditObj.CurrentDescript = "Impossible to move here. Move Cost = " & Str(game.EditObj.TempValue2(game.EditObj.MapSelected).Value(game.EditObj.MouseOverX, game.EditObj.MouseOverY))
                                                     If game.EditObj.OrderType = 1 Then
-                                                        tempint5 = game.HandyFunctionsObj.UnitFuelPrognosis(game.EditObj.OrderUnit, game.EditObj.TempValue(game.EditObj.MapSelected).Value(game.EditObj.MouseOverX, game.EditObj.MouseOverY))
+                                                        tempint5 = game.HandyFunctionsObj.UnitFuelPrognosis(game.EditObj.OrderUnit, game.EditObj.TempValue2(game.EditObj.MapSelected).Value(game.EditObj.MouseOverX, game.EditObj.MouseOverY))
                                                         If tempint5 > 0 Then
 
                                                             game.EditObj.CurrentDescript &= " , Fuel Cost = " & Str(tempint5)
@@ -1698,7 +1698,7 @@ Partial Public Class MapWindowClass
                                                                     If game.Data.RoadTypeObj(game.Data.RuleVar(821)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(m.x, m.y).LandscapeType).RoadCostModifier <= game.HandyFunctionsObj.GetUnitEP(game.EditObj.OrderUnit) Then
                                                                         tempstring2 = "Road Cost: " & Str(game.Data.RoadTypeObj(game.Data.RuleVar(821)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(m.x, m.y).LandscapeType).RoadCostModifier) & " EP"
                                                                         If game.Data.RuleVar(822) > -1 Then
-                                                                            tempstring2 &= ". " & Str(game.Data.RuleVar(823)) & "x " & game.Data.RegimeSlotName(Math.Max(0, game.Data.RuleVar(822)))
+                                                                            tempstring2 &= ". " & Str(game.Data.RuleVar(824)) & "x " & game.Data.RegimeSlotName(Math.Max(0, game.Data.RuleVar(822)))
                                                                         End If
 
                                                                     Else
@@ -1707,7 +1707,7 @@ Partial Public Class MapWindowClass
                                                                 Else
                                                                     tempstring2 = "Not enough resources to construct road."
                                                                     If game.Data.RuleVar(822) > -1 Then
-                                                                        tempstring2 &= ". " & Str(game.Data.RuleVar(823)) & "x " & game.Data.RegimeSlotName(Math.Max(0, game.Data.RuleVar(822)))
+                                                                        tempstring2 &= ". " & Str(game.Data.RuleVar(824)) & "x " & game.Data.RegimeSlotName(Math.Max(0, game.Data.RuleVar(822)))
                                                                     End If
                                                                 End If
                                                             Else
@@ -1784,15 +1784,15 @@ Partial Public Class MapWindowClass
                 For pe = 0 To game.Data.PeopleCounter
                     subtstring = subtstring & pe.ToString & ") " & game.Data.PeopleObj(pe).Name & vbCrLf
                 Next pe
-                ' Val turns empty or non-numeric input into 0, so cancelling this prompt picks
+                ' Cancelling this prompt gives an empty answer; Val turns non-numeric input into
                 ' people 0.
-                tstring = Str(Val(InputBox("Give People # for town..." & subtstring, "Decisive Campaigns : Ardennes")))
+                tstring = InputBox("Give People # for town..." & subtstring, "Decisive Campaigns : Ardennes")
                 If tstring = "" Then
                     Return -1
                 End If
                 pe = Val(tstring)
-                ' -1 and numbers above PeopleCounter are refused.
-                If pe = -1 Or pe > game.Data.PeopleCounter Then
+                ' Negative numbers and numbers above PeopleCounter are refused.
+                If pe < 0 Or pe > game.Data.PeopleCounter Then
                     MsgBox("Invalid people#", MsgBoxStyle.OkOnly, "Decisive Campaigns : Ardennes")
                     Return -1
                 End If
@@ -2081,7 +2081,7 @@ Partial Public Class MapWindowClass
 
     ''' <summary>
     ''' Height fill over connected hexes on the same side of the sea/land divide as the start hex,
-    ''' followed by a neighbour clamp over the whole map.
+    ''' followed by a neighbour clamp of the filled hexes.
     ''' </summary>
     Function heightLevelFill(ByVal newHeight As Integer)
         Dim fillers(game.Data.MapObj(game.EditObj.MapSelected).MapWidth, game.Data.MapObj(game.EditObj.MapSelected).MapHeight) As Object
@@ -2093,12 +2093,14 @@ Partial Public Class MapWindowClass
         Dim minint As Integer
         Dim maxint As Integer
         Dim changing As Integer
+        Dim oldHeight As Integer
         Dim oldLandscape As Integer
         Dim oldSprite As Integer
 
         fillers(game.SelectX, game.SelectY) = 1
         oldLandscape = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).LandscapeType
         oldSprite = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).SpriteNr
+        oldHeight = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).HeightLevel
         changing = 1
         Dim tempcoord As Coordinate
         Dim neigh2 As Integer
@@ -2120,7 +2122,7 @@ Partial Public Class MapWindowClass
                                 If fillers(tempcoord.x, tempcoord.y) = 0 AndAlso _
                                     game.Data.LandscapeTypeObj(game.Data.MapObj(mapNr).HexObj(tempcoord.x, tempcoord.y).LandscapeType).IsSea = game.Data.LandscapeTypeObj(oldLandscape).IsSea Then
 
-                                    If game.Data.MapObj(mapNr).HexObj(tempcoord.x, tempcoord.y).HeightLevel = oldSprite Then
+                                    If game.Data.MapObj(mapNr).HexObj(tempcoord.x, tempcoord.y).HeightLevel = oldHeight Then
                                         fillers(tempcoord.x, tempcoord.y) = fillStep + 1
                                     End If
                                 End If
@@ -2132,7 +2134,7 @@ Partial Public Class MapWindowClass
                 Next hexY
             Next hexX
         Loop
-        ' Second pass over every hex of map 0, not only the filled ones. A hex is touched only if
+        ' Second pass over the filled hexes only. A hex is touched only if
         ' some neighbour lies more than 3 away from newHeight. It is then set to the nearest
         ' bound, e.g. newHeight 5 beside a neighbour at 10 gives 7. The hex's own current height
         ' is not part of the comparison.
@@ -2150,10 +2152,10 @@ Partial Public Class MapWindowClass
                 Next neigh2
                 ' The raise is tested first, so when neighbours pull both ways the hex takes the
                 ' higher bound.
-                If maxint > newHeight Then
+                If fillers(hexX, hexY) > 0 AndAlso maxint > newHeight Then
                     game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexX, hexY).HeightLevel = maxint
 
-                ElseIf minint < newHeight Then
+                ElseIf fillers(hexX, hexY) > 0 AndAlso minint < newHeight Then
                     game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexX, hexY).HeightLevel = minint
                 End If
 
