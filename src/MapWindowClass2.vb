@@ -668,7 +668,7 @@ Partial Public Class MapWindowClass2
                                             ' Right click on a hex marked in TempValue by the
                                             ' artillery scan opens the fire popup with the order
                                             ' unit as the only firer.
-                                            If game.EditObj.OrderType = 11 AndAlso game.EditObj.TempValue(0).Value(game.SelectX, game.SelectY) > 0 Then
+                                            If game.EditObj.OrderType = 11 AndAlso game.EditObj.TempValue(0).Value(game.SelectX, game.SelectY) > 0 AndAlso game.EditObj.TempValue(0).Value(game.SelectX, game.SelectY) < 9999 Then
                                                 game.EditObj.TempUnitList = New UnitList
                                                 game.EditObj.TempUnitList.Add(game.EditObj.OrderUnit, -1, -1, -1)
                                                 game.EditObj.OrderX = game.SelectX
@@ -2700,7 +2700,7 @@ continuesub:
                                                                             If game.Data.RoadTypeObj(CInt(game.Data.RuleVar(821))).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(loc.x, loc.y).LandscapeType).RoadCostModifier <= game.HandyFunctionsObj.GetUnitEP(game.EditObj.OrderUnit) Then
                                                                                 suf = "Road Cost: " & Str(game.Data.RoadTypeObj(CInt(game.Data.RuleVar(821))).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(loc.x, loc.y).LandscapeType).RoadCostModifier) & " EP"
                                                                                 If game.Data.RuleVar(822) > -1 Then
-                                                                                    suf = suf & ". " & Str(game.Data.RuleVar(823)) & "x " & game.Data.RegimeSlotName(CInt(game.Data.RuleVar(822)))
+                                                                                    suf = suf & ". " & Str(game.Data.RuleVar(824)) & "x " & game.Data.RegimeSlotName(CInt(game.Data.RuleVar(822)))
                                                                                 End If
                                                                             Else
                                                                                 suf = "Not enough EP. Road Cost: " & Str(game.Data.RoadTypeObj(CInt(game.Data.RuleVar(821))).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(loc.x, loc.y).LandscapeType).RoadCostModifier) & " EP"
@@ -2708,7 +2708,7 @@ continuesub:
                                                                         Else
                                                                             suf = "Not enough resources to construct road."
                                                                             If game.Data.RuleVar(822) > -1 Then
-                                                                                suf = suf & ". " & Str(game.Data.RuleVar(823)) & "x " & game.Data.RegimeSlotName(CInt(game.Data.RuleVar(822)))
+                                                                                suf = suf & ". " & Str(game.Data.RuleVar(824)) & "x " & game.Data.RegimeSlotName(CInt(game.Data.RuleVar(822)))
                                                                             End If
                                                                         End If
 
@@ -2797,14 +2797,14 @@ continuesub:
         Dim people As String
         Dim neg As Integer
         If game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).Regime = -1 Then
-            people = Val(InputBox("Give People # for town...", "Decisive Campaigns : Ardennes"))
+            people = InputBox("Give People # for town...", "Decisive Campaigns : Ardennes")
 
             If people = "" Then
                 Return -1
             End If
             lval = Val(people)
-            ' Accepted people numbers are anything other than -1 up to PeopleCounter.
-            If lval = -1 Or lval > game.Data.PeopleCounter Then
+            ' Accepted people numbers are 0 up to PeopleCounter.
+            If lval < 0 Or lval > game.Data.PeopleCounter Then
                 MsgBox("Invalid people#", , "Decisive Campaigns : Ardennes")
                 Return -1
             End If
