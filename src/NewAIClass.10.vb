@@ -263,7 +263,7 @@ Partial Public Class NewAIClass
         For u = 0 To game.Data.UnitCounter
             If game.Data.UnitObj(u).HQ = hq Then
                 ugr = game.Data.UnitObj(u).AIGroup
-                If ugr <= GroupCounter Then
+                If ugr > -1 AndAlso ugr <= GroupCounter Then
                     If tl1(ugr) = False Then
                         tl1(ugr) = True
                         For uu = 0 To game.Data.UnitCounter
@@ -653,7 +653,7 @@ Partial Public Class NewAIClass
                             If distance(j) = 0 Or distance(j) > (cycles + 1 + howdanger) Then
                                 distance(j) = cycles + 1 + howdanger
                                 cameFrom(j) = i
-                                changes = 1
+                                changes = Math.Max(changes, howdanger + 1)
                             End If
                         End If
                     Next j
