@@ -57,13 +57,13 @@ Partial Public Class NewAIClass
                 OpGroup = -1
                 d = GetRegime(ur)
                 If game.Data.RuleVar(335) > 0 Then
+                    supply1 = False
                     For c = 0 To 3
                         ' RuleVar(335) is the first of four blocks of four regime slots. In each
                         ' block +0 and +1 are a hex x and y, and +3 must be positive for the block
                         ' to count. An x of -1 also disables the block.
                         If game.Data.RegimeObj(d).RegimeSlot(game.Data.RuleVar(335) + 3 + c * 4) > 0 And game.Data.RegimeObj(d).RegimeSlot(game.Data.RuleVar(335) + 0 + c * 4) > -1 Then
                             supplyarea = AreaMatrixWide(game.Data.RegimeObj(d).RegimeSlot(game.Data.RuleVar(335) + 0 + c * 4), game.Data.RegimeObj(d).RegimeSlot(game.Data.RuleVar(335) + 1 + c * 4))
-                            supply1 = False
                             If supplyarea > 0 AndAlso GetRegime(AreaOwner(supplyarea)) = d Then
                                 supply1 = True
                                 atemp2(supplyarea) = 1
@@ -84,6 +84,7 @@ Partial Public Class NewAIClass
                     Next c
                 End If
                 'Enemy Supply
+                supplyarea = 0
                 While supply1 = True
                     supply1 = False
                     ' supplyarea is reused as the wave number. Wave n expands only areas whose
@@ -145,10 +146,10 @@ Partial Public Class NewAIClass
                 OpGroup = -1
                 d = GetRegime(ur)
                 If game.Data.RuleVar(335) > 0 Then
+                    supply1 = False
                     For c = 0 To 3
                         If game.Data.RegimeObj(d).RegimeSlot(game.Data.RuleVar(335) + 3 + c * 4) > 0 And game.Data.RegimeObj(d).RegimeSlot(game.Data.RuleVar(335) + 0 + c * 4) > -1 Then
                             supplyarea = AreaMatrixWide(game.Data.RegimeObj(d).RegimeSlot(game.Data.RuleVar(335) + 0 + c * 4), game.Data.RegimeObj(d).RegimeSlot(game.Data.RuleVar(335) + 1 + c * 4))
-                            supply1 = False
                             If supplyarea > 0 AndAlso GetRegime(AreaOwner(supplyarea)) = d Then
                                 supply1 = True
                                 atemp2(supplyarea) = 1
@@ -236,10 +237,10 @@ Partial Public Class NewAIClass
         'Friendly supply
         If game.Data.RuleVar(335) > 0 Then
             'LOOK AT PLAYER SUPPLY SOURCES
+            supply1 = False
             For c = 0 To 3
                 If game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 3 + c * 4) > 0 AndAlso game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 0 + c * 4) > -1 Then
                     supplyarea = AreaMatrixWide(game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 0 + c * 4), game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 1 + c * 4))
-                    supply1 = False
                     If supplyarea > 0 AndAlso (supplyarea > 0 And GetRegime(AreaOwner(supplyarea)) = GetGameDataTurn()) Then
                         supply1 = True
                         atemp2(supplyarea) = 1
