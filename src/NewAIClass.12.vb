@@ -564,9 +564,9 @@ Partial Public Class NewAIClass
                                                 ElseIf game.Data.RuleVar(826) = 0 And StrCounterAttack(tdc, tab) - game.Data.RuleVar(831) >= AreaBorder(tab, tdc) / 2 Then
                                                     dumcounter += CInt(0.1 * CInt((AreaEnemy(tdc) * AreaFuzzyVP(tab)) / GetAreaEnemyNeighbourCountFuzzyVP(tdc)))
                                                 Else
-                                                    ' This branch clears everything summed for this area
-                                                    ' so far, not just this neighbour's share.
-                                                    dumcounter = 0
+                                                    ' This branch adds nothing for this neighbour and
+                                                    ' keeps what was summed for this area so far.
+                                                    dumcounter += 0
                                                 End If
                                             Else
                                                 'normal situation: just add the points.
@@ -905,6 +905,7 @@ Partial Public Class NewAIClass
                                     TempTogo = straty.FindNr(bgr, -1, -1, -1, -1, -1)
                                     CorpsLoc(bgr) = CorpsTarget(bgr)
                                     CorpsMove(bgr) += 1
+                                    TempPos2 = 0
                                     If CorpsMove(bgr) = 1 Then TempPos2 = straty.Data1(TempTogo)
                                     If CorpsMove(bgr) = 2 Then TempPos2 = straty.Data2(TempTogo)
                                     If CorpsMove(bgr) = 3 Then TempPos2 = straty.Data3(TempTogo)
