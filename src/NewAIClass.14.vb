@@ -730,7 +730,7 @@ Partial Public Class NewAIClass
         ' neighbour sits at the drawn position.
         If RandomAreaNeighbourCount(nr) > -1 Then
 
-            Dim tarnr As Integer = Int((RandomAreaNeighbourCount(nr) + 1) * Rnd())
+            Dim tarnr As Integer = Int((RandomAreaNeighbourCount(nr) + 1) * Rnd()) + 1
 
             Dim k As Integer = 0
             Dim tar As Integer
@@ -778,7 +778,7 @@ Partial Public Class NewAIClass
         Dim tarnr As Integer
         For i = 1 To AreaCenter.GetUpperBound(0)
 
-            If (tAreaGroup = -1 Or tAreaGroup = AreaGroup(i)) AndAlso (AreaBroadBorder(nr, i) > 0 And AreaBroadBorder(nr, i) < 99 Or nr = i And allowsame = True) AndAlso Not (allowsame = False And nr = i) AndAlso Not (game.HandyFunctionsObj.IsASleep(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime) = True And game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn(), game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime) = False) AndAlso Not (game.HandyFunctionsObj.IsNeutral(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime), GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime))) Then
+            If (tAreaGroup = -1 Or tAreaGroup = AreaGroup(i)) AndAlso (AreaBroadBorder(nr, i) > 0 And AreaBroadBorder(nr, i) < 99 Or nr = i And allowsame = True) AndAlso Not (allowsame = False And nr = i) AndAlso Not (game.HandyFunctionsObj.IsASleep(game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime) = True And game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn(), game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime) = False) AndAlso Not (game.HandyFunctionsObj.IsNeutral(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime), GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime))) Then
                 forbid = 1
                 If not1 = i Or not2 = i Or not3 = i Or not4 = i Or not5 = i Then
                     forbid = 0
@@ -835,7 +835,7 @@ Partial Public Class NewAIClass
 
             ' Neighbours here are areas with an AreaBorder value from 1 to 98. Sleeping
             ' non-hostile regimes and neutral pairs are excluded.
-            If (tAreaGroup = -1 Or tAreaGroup = AreaGroup(i)) AndAlso (AreaBorder(nr, i) > 0 And AreaBorder(nr, i) < 99 Or nr = i And allowsame = True) AndAlso Not (allowsame = False And nr = i) AndAlso Not (game.HandyFunctionsObj.IsASleep(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime) = True And game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn(), game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime) = False) AndAlso Not (game.HandyFunctionsObj.IsNeutral(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime), GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime))) Then
+            If (tAreaGroup = -1 Or tAreaGroup = AreaGroup(i)) AndAlso (AreaBorder(nr, i) > 0 And AreaBorder(nr, i) < 99 Or nr = i And allowsame = True) AndAlso Not (allowsame = False And nr = i) AndAlso Not (game.HandyFunctionsObj.IsASleep(game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime) = True And game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn(), game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime) = False) AndAlso Not (game.HandyFunctionsObj.IsNeutral(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime), GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime))) Then
                 forbid = 1
                 If not1 = i Or not2 = i Or not3 = i Or not4 = i Or not5 = i Then
                     forbid = 0
