@@ -390,7 +390,7 @@ Partial Public Class NewAIClass
                     If tempowner(x, y) = 0 AndAlso FullAdvanceMatrix(x, y) > 0 Then
                         For j = 1 To 6
                             c2 = game.HandyFunctionsObj.HexNeighbour(x, y, 0, j)
-                            If c2.onmap AndAlso tempowner(c2.x, c2.y) = 0 And FullAdvanceMatrix(c2.x, c2.y) <= 0 Then
+                            If c2.onmap AndAlso tempowner(c2.x, c2.y) = 0 AndAlso FullAdvanceMatrix(c2.x, c2.y) <= 0 Then
                                 If CInt(FullAdvanceMatrix(x, y) * 0.75) > FullAdvanceMatrix(c2.x, c2.y) Then
                                     FullAdvanceMatrix(c2.x, c2.y) = FullAdvanceMatrix(x, y) * 0.75
                                     g = 1
@@ -437,7 +437,7 @@ Partial Public Class NewAIClass
                     If ptemp(x, y) = CurrentMinimumCount Then
                         For j = 1 To 6
                             c2 = game.HandyFunctionsObj.HexNeighbour(x, y, 0, j)
-                            If c2.onmap And ptemp(c2.x, c2.y) = 0 And ptemp2(c2.x, c2.y) = 1 Then
+                            If c2.onmap AndAlso ptemp(c2.x, c2.y) = 0 AndAlso ptemp2(c2.x, c2.y) = 1 Then
                                 'slightly problematic...only taking the shortest way
                                 '(maybe ok as direct influence not very big,
                                 'but important here especially for airborne)
