@@ -517,7 +517,11 @@ Partial Public Class NewAIClass
                                 ' entry scoring 100 gives 150 / 200 = 0.75 and is taken, unless an
                                 ' entry nearer the end also scores at or under 0.84.
                                 scorevariance = HistoryScoreList.Weight(HistoryScoreList.Counter) - HistoryScoreList.Weight(0)
-                                TopScore = CSng((HistoryScoreList.Weight(q) - HistoryScoreList.Weight(0)) / scorevariance)
+                                If scorevariance = 0 Then
+                                    TopScore = 0
+                                Else
+                                    TopScore = CSng((HistoryScoreList.Weight(q) - HistoryScoreList.Weight(0)) / scorevariance)
+                                End If
 
                                 If TopScore <= MutationTreshHold Then
                                     HistoryNr = HistoryScoreList.Id(q)
@@ -577,6 +581,7 @@ Partial Public Class NewAIClass
                                             MarkerX = HistoryMove(HistoryNr).Data3(LastMoveUnitFound)
                                             MarkerY = HistoryMove(HistoryNr).Data4(LastMoveUnitFound)
                                             TestMove.Add(Counter, 1, t, q, MarkerX, MarkerY, 0, False, True)
+                                            MoveMatrixUnitMarker(t) = q
                                         Else
                                             q = CInt(Int(Rnd() * (markerlist1.Counter + 1)))
                                             MarkerX = markerlist1.Data1(q) : MarkerY = markerlist1.Data2(q)
@@ -708,6 +713,7 @@ Partial Public Class NewAIClass
                                             End If
                                         End If
 
+                                        q = -1
                                         For lvl = Direction1 To Direction2
                                             ActivateSameType = 0
                                             ' Here a unit, t included, joins only when it shares a
@@ -731,15 +737,18 @@ Partial Public Class NewAIClass
                                                     Else
                                                         If Logging Then AddLog2(game.Data.UnitObj(UnitNr).Name & "!!! RANDOM MARKER(type0)")
                                                     End If
+                                                    Counter += 1
+                                                    TestMove.Add(Counter, 1, lvl, q, MarkerX, MarkerY, 0, False, True)
+                                                    MoveMatrixUnitMarker(lvl) = q
                                                 ElseIf DoctrineType = 1 Then
                                                     Attack = CInt(Int(Rnd() * (TempSimpleList.Counter + 1)))
                                                     q = TempSimpleList.Id(Attack)
                                                     MarkerX = markerlist1.Data1(q) : MarkerY = markerlist1.Data2(q)
                                                     If Logging Then AddLog2(game.Data.UnitObj(UnitNr).Name & "!!! SAME TARGET RANDOM DIRECTON MARKER (type1) : " & markerlist1.Data1(q).ToString & "," & markerlist1.Data2(q).ToString & "=>" & markerlist1.Data3(q).ToString & "," & markerlist1.Data4(q).ToString)
                                                     Counter += 1
-                                                    TestMove.Add(Counter, 1, t, q, MarkerX, MarkerY, 0, False, True)
+                                                    TestMove.Add(Counter, 1, lvl, q, MarkerX, MarkerY, 0, False, True)
                                                     NeedMarker = 0
-                                                    MoveMatrixUnitMarker(t) = q
+                                                    MoveMatrixUnitMarker(lvl) = q
                                                     LastMoveUnitFound = -1
                                                 ElseIf DoctrineType = 2 Then
                                                     ' Each of the three targets has a 1/3 chance. When
@@ -753,9 +762,9 @@ Partial Public Class NewAIClass
                                                             MarkerX = markerlist1.Data1(q) : MarkerY = markerlist1.Data2(q)
                                                             If Logging Then AddLog2(game.Data.UnitObj(UnitNr).Name & "!!! TO DEFEND AREA : " & markerlist1.Data1(q).ToString & "," & markerlist1.Data2(q).ToString & "=>" & markerlist1.Data3(q).ToString & "," & markerlist1.Data4(q).ToString)
                                                             Counter += 1
-                                                            TestMove.Add(Counter, 1, t, q, MarkerX, MarkerY, 0, False, True)
+                                                            TestMove.Add(Counter, 1, lvl, q, MarkerX, MarkerY, 0, False, True)
                                                             NeedMarker = 0
-                                                            MoveMatrixUnitMarker(t) = q
+                                                            MoveMatrixUnitMarker(lvl) = q
                                                             LastMoveUnitFound = -1
                                                         End If
                                                     ElseIf Attack = 1 And game.Data.UnitObj(UnitNr).AIFallback > -1 Then
@@ -765,9 +774,9 @@ Partial Public Class NewAIClass
                                                             MarkerX = markerlist1.Data1(q) : MarkerY = markerlist1.Data2(q)
                                                             If Logging Then AddLog2(game.Data.UnitObj(UnitNr).Name & "!!! TO FALLBACK AREA : " & markerlist1.Data1(q).ToString & "," & markerlist1.Data2(q).ToString & "=>" & markerlist1.Data3(q).ToString & "," & markerlist1.Data4(q).ToString)
                                                             Counter += 1
-                                                            TestMove.Add(Counter, 1, t, q, MarkerX, MarkerY, 0, False, True)
+                                                            TestMove.Add(Counter, 1, lvl, q, MarkerX, MarkerY, 0, False, True)
                                                             NeedMarker = 0
-                                                            MoveMatrixUnitMarker(t) = q
+                                                            MoveMatrixUnitMarker(lvl) = q
                                                             LastMoveUnitFound = -1
                                                         End If
                                                     Else
@@ -777,9 +786,9 @@ Partial Public Class NewAIClass
                                                             MarkerX = markerlist1.Data1(q) : MarkerY = markerlist1.Data2(q)
                                                             If Logging Then AddLog2(game.Data.UnitObj(UnitNr).Name & "!!! TO DO-NOT-MOVE : " & markerlist1.Data1(q).ToString & "," & markerlist1.Data2(q).ToString & "=>" & markerlist1.Data3(q).ToString & "," & markerlist1.Data4(q).ToString)
                                                             Counter += 1
-                                                            TestMove.Add(Counter, 1, t, q, MarkerX, MarkerY, 0, False, True)
+                                                            TestMove.Add(Counter, 1, lvl, q, MarkerX, MarkerY, 0, False, True)
                                                             NeedMarker = 0
-                                                            MoveMatrixUnitMarker(t) = q
+                                                            MoveMatrixUnitMarker(lvl) = q
                                                             LastMoveUnitFound = -1
                                                         End If
                                                     End If
@@ -789,9 +798,9 @@ Partial Public Class NewAIClass
                                                     MarkerX = markerlist1.Data1(q) : MarkerY = markerlist1.Data2(q)
                                                     If Logging Then AddLog2(game.Data.UnitObj(UnitNr).Name & "!!! RANDOM Bottlenec(type1) : " & markerlist1.Data1(q).ToString & "," & markerlist1.Data2(q).ToString & "=>" & markerlist1.Data3(q).ToString & "," & markerlist1.Data4(q).ToString)
                                                     Counter += 1
-                                                    TestMove.Add(Counter, 1, t, q, MarkerX, MarkerY, 0, False, True)
+                                                    TestMove.Add(Counter, 1, lvl, q, MarkerX, MarkerY, 0, False, True)
                                                     NeedMarker = 0
-                                                    MoveMatrixUnitMarker(t) = q
+                                                    MoveMatrixUnitMarker(lvl) = q
                                                     LastMoveUnitFound = -1
                                                 End If
                                             End If
@@ -803,7 +812,7 @@ Partial Public Class NewAIClass
                                         ' with its own roll against ArtChance or AirChance. For
                                         ' example, ArtChance 40 gives each artillery unit about a
                                         ' 40% chance.
-                                        If DoctrineType = 1 Then
+                                        If DoctrineType = 1 AndAlso q > -1 Then
                                             If ArtChance > 0 Then
                                                 For lvl2 = 0 To MoveMatrixCounter
                                                     SupportUnit = MoveMatrixUnit(lvl2)
@@ -1116,7 +1125,7 @@ Partial Public Class NewAIClass
                             BestMoveScore = CurrentMoveScore
                         End If
 
-                        game.EditObj.AIProgressMax = markerlist1.Counter
+                        game.EditObj.AIProgressMax = MarkerList.Counter
                         game.EditObj.AIProgressNow = TargetMarker
                         game.EditObj.TempAIString = "Systematical attack permutations."
                     End If
