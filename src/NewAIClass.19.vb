@@ -287,6 +287,7 @@ Partial Public Class NewAIClass
             For pm = 1 To MoveMatrixCounter
                 qq = MoveMatrixUnit(pm)
                 If qq > -1 Then
+                    TempMarkerList = Nothing
                     If game.Data.UnitObj(qq).TempCategory = 1 Then
                         TempMarkerList = MarkerList
                     End If
@@ -423,6 +424,11 @@ Partial Public Class NewAIClass
                                     MoveMatrixUnitMarker(pm) = ctr
                                 ElseIf (attackothers >= moveroundcounter) And (((game.Data.UnitObj(qq).AIAttack > -1) Or (game.Data.UnitObj(qq).AIDefend > -1))) And (game.Data.UnitObj(qq).IsHQ = False) Then
                                     AddLog("DOCTRINE3")
+                                    If (game.Data.UnitObj(qq).AIAttack > -1) Then
+                                        reservedmarker = GetClosestMarkerForCoordinateTarget(pm, AreaCenter(game.Data.UnitObj(qq).AIAttack).x, AreaCenter(game.Data.UnitObj(qq).AIAttack).y)
+                                    Else
+                                        reservedmarker = GetClosestMarkerForCoordinateTarget(pm, AreaCenter(game.Data.UnitObj(qq).AIDefend).x, AreaCenter(game.Data.UnitObj(qq).AIDefend).y)
+                                    End If
                                     attackothers = moveroundcounter
                                     If (reservedmarker > -1) And (reservedmarker > -1) Then
                                         aaa = TempMarkerList.Data1(reservedmarker)
