@@ -65,7 +65,7 @@ Partial Public Class NewAIClass
                                 ' most hexes with the regime's saved narrow map value for this
                                 ' unit.
                                 If AreaMatrixNarrow(X, Y) > RealAreaCount Then
-                                    If game.Data.RegimeObj(GetGameDataTurn()).OldAINarrow(0).Value(X, Y) = game.Data.UnitObj(I).AIAttack Then
+                                    If game.Data.RegimeObj(GetGameDataTurn()).OldAINarrow(0).Value(X, Y) = testtarget Then
                                         areatarget(AreaMatrixNarrow(X, Y)) = areatarget(AreaMatrixNarrow(X, Y)) + 1
                                     End If
                                 End If
@@ -367,6 +367,9 @@ Partial Public Class NewAIClass
 
                     HistoricalCorps = game.Data.UnitObj(Q).Historical
                     GroupCounter = GroupCounter + 1
+                    If GroupCounter > UBound(GroupType) Then ReDim Preserve GroupType(GroupCounter)
+                    If GroupCounter > UBound(GroupHis) Then ReDim Preserve GroupHis(GroupCounter)
+                    If GroupCounter > UBound(GroupName) Then ReDim Preserve GroupName(GroupCounter)
                     GroupType(GroupCounter) = game.Data.HistoricalUnitObj(HistoricalCorps).Type
                     GroupHis(GroupCounter) = HistoricalCorps
                     CorpsTopGroup(GroupCounter) = -1
@@ -551,7 +554,7 @@ Partial Public Class NewAIClass
                             HistoricalCorps = game.Data.UnitObj(Q).Historical
                             If HistoricalCorps > -1 AndAlso game.Data.HistoricalUnitObj(HistoricalCorps).Type = 2 Then
                                 CheckList(Q) = 1
-                                counter = 1
+                                counter = 0
                                 For I As Integer = 0 To game.Data.UnitCounter
                                     If (game.Data.UnitObj(I).PreDef = -1 And game.Data.UnitObj(I).X > -1 And game.Data.UnitObj(I).PreDef = -1 And GetRegime(game.Data.UnitObj(I).Regime) = GetGameDataTurn()) AndAlso game.Data.UnitObj(I).AIGroup = a AndAlso HistoricalCorps = game.Data.UnitObj(I).Historical Then
                                         CheckList(I) = 1
