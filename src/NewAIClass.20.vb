@@ -379,7 +379,7 @@ Partial Public Class NewAIClass
                 ' The swing is capped at the running total, so this term can never exceed the
                 ' score built so far.
                 powerpts = powerpts * ROLEFIGHTER
-                If powerpts > totscore Then powerpts = totscore
+                If powerpts > totscore Then powerpts = Math.Max(0, totscore)
                 If MakeLog = True Then AddLog("Full Matrix score. Hexes. Started with " & Str(totstartadvvalue) & ", Ended with " & Str(totnewadvvalue) & " of total " & Str(totadvvalue))
 
                 ' By default at most 15% of powerpts is lost when every hex is lost; a nonzero
@@ -544,9 +544,9 @@ Partial Public Class NewAIClass
     Public Function GetAverageEnemyUnitPowerPointsAbsolute() As Integer
         Dim j, totcounter, tempcounter, uid As Integer
         ' Counts of 0 or 1 are read as unset, so all units hostile to the current turn are
-        ' scanned, from index 1. Ids outside the unit range still count in the divisor.
+        ' scanned, from index 0. Ids outside the unit range still count in the divisor.
         If EnemyMatrixCounter <= 1 Then 'means not yet set
-            For j = 1 To game.Data.UnitCounter
+            For j = 0 To game.Data.UnitCounter
                 If game.HandyFunctionsObj.IsHostileNotSelf(game.Data.Turn, game.Data.UnitObj(j).Regime) Then
                     uid = j
                     If uid > -1 And uid <= game.Data.UnitCounter Then
