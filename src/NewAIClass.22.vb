@@ -404,10 +404,10 @@ Partial Public Class NewAIClass
                     If game.Data.UnitObj(tid).TempCategory <> 3 Then
                         Dim end_enemyhex As Coordinate
                         Dim temp_enemyhex1 As Coordinate
+                        ' The flag is cleared once before the walk, so after the loop it holds
+                        ' the last enemy-held hex found on the way back.
+                        end_enemyhex.onmap = False
                         Do
-                            ' The flag is cleared on every pass, so after the loop it only
-                            ' reflects the last hex examined before the walk stopped.
-                            end_enemyhex.onmap = False
                             If GetRegime(game.Data.MapObj(0).HexObj(x2, y2).Regime) <> GetGameDataTurn() AndAlso game.Data.MapObj(0).HexObj(x2, y2).UnitCounter > -1 Then
                                 end_enemyhex.x = x2
                                 end_enemyhex.y = y2
@@ -529,7 +529,7 @@ Partial Public Class NewAIClass
                                         ' A hex counts when one unit exceeds a tenth of the
                                         ' average enemy power and has SupplyConsume above 50. A
                                         ' weaker unit still counts when the scoring unit's AIGroup
-                                        ' index is above 5.
+                                        ' type is above 5.
                                         If GetUnitPower(game.Data.MapObj(0).HexObj(x, y).UnitList(h), False, -1, -1, -1, -1, False, 5, False, False, False) > tharmourpow / 10 Then
                                             If game.Data.UnitObj(game.Data.MapObj(0).HexObj(x, y).UnitList(h)).SupplyConsume > STRATEGY_MINIMUMEPATURN Then
                                                 enemypow = 1
@@ -539,7 +539,7 @@ Partial Public Class NewAIClass
                                             End If
                                         Else
                                             If game.Data.UnitObj(tid).AIGroup > -1 Then
-                                                If game.Data.UnitObj(tid).AIGroup > 5 Then
+                                                If Me.GroupType(game.Data.UnitObj(tid).AIGroup) > 5 Then
                                                     enemypow = 1
                                                     Exit For
                                                 End If
