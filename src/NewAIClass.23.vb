@@ -198,17 +198,17 @@ Partial Public Class NewAIClass
 
 
 
+                c1 = game.Data.UnitObj(m).TempX
+                c2 = game.Data.UnitObj(m).TempY
+                ' TempX -1 means the unit has no planned hex, so its current hex is used.
+                If c1 = -1 Then
+                    c1 = game.Data.UnitObj(m).X
+                    c2 = game.Data.UnitObj(m).Y
+
+                End If
                 If game.Data.UnitObj(m).TempCategory = 1 Or game.Data.UnitObj(m).TempCategory = 2 Then
                     uy = game.Data.UnitObj(m).X
                     ux = game.Data.UnitObj(m).Y
-                    c1 = game.Data.UnitObj(m).TempX
-                    c2 = game.Data.UnitObj(m).TempY
-                    ' TempX -1 means the unit has no planned hex, so its current hex is used.
-                    If c1 = -1 Then
-                        c1 = game.Data.UnitObj(m).X
-                        c2 = game.Data.UnitObj(m).Y
-
-                    End If
 
                     ' A unit staying in its hex is predicted with the True flag unless it is
                     ' marked as having attacked. Moving units use False.
@@ -427,14 +427,14 @@ Partial Public Class NewAIClass
                             n = 30
                         End If
 
-                        ' For example s 80 and n 150 give 120 + 75 = 195.
-                        s = CInt(s * (n / 100.0#)) + CInt(n / 2.0#)
-
-
                         If AreaMatrixNarrow(a.x, a.y) > 0 AndAlso AreaIsExtra(AreaMatrixNarrow(a.x, a.y)) = True Then
 
                             n += 75
                         End If
+
+                        ' For example s 80 and n 150 give 120 + 75 = 195.
+                        s = CInt(s * (n / 100.0#)) + CInt(n / 2.0#)
+
 
                         If s > 0 And MakeLog = True Then AddLog("After score modifcation norm= " & Str(s))
                         pts += s
@@ -586,12 +586,12 @@ Partial Public Class NewAIClass
 
                 If Attacker = True Then
                     'If enemy moves let up more with ratio
-                    If GetPercentTempUnits() > STRATEGY_MOVEDIVIDER Then
-                        t *= 1.2
+                    If GetPercentTempUnits() > 60 Then
+                        t *= 1.6
                     ElseIf GetPercentTempUnits() > 40 Then
                         t *= 1.4
-                    ElseIf GetPercentTempUnits() > 60 Then
-                        t *= 1.6
+                    ElseIf GetPercentTempUnits() > STRATEGY_MOVEDIVIDER Then
+                        t *= 1.2
                     End If
                 End If
 
@@ -691,7 +691,7 @@ Partial Public Class NewAIClass
                         t = System.Math.Max(minimumattack + 3, t * 0.2)
                         If MakeLog = True Then AddLog("Super small bigunit/8 unit. -80% of pts. ")
                     ElseIf nn < temp2 / 4 Then
-                        t = System.Math.Max(minimumattack + 1, t * 0.2)
+                        t = System.Math.Max(minimumattack + 1, t * 0.5)
                         If MakeLog = True Then AddLog("small bigunit/4 unit. -50% of pts. ")
 
                     End If
@@ -810,7 +810,7 @@ Partial Public Class NewAIClass
                 If Expression = 0 Then
                     Expression = AreaMatrixWide(game.Data.UnitObj(UL.unr(i)).X, game.Data.UnitObj(UL.unr(i)).Y)
                 End If
-                If Expression <> defendcenter And Expression <> attackcenter Then
+                If Expression <> defendcenter And (Expression <> attackcenter Or attackcenter = 0) Then
                     tot += GetUnitPower(UL.unr(i), True, -1, -1, -1, -1, False, 5.0F, False, False, False)
                 Else
                     tot += GetUnitPower(UL.unr(i), True, -1, -1, -1, -1, False, 5.0F, False, False, False)
