@@ -658,8 +658,8 @@ Partial Public Class NewAIClass
         Dim valid As Integer
         For k = 0 To MoveMatrixCounter
             j = MoveMatrixUnit(k)
-            ' Every MoveMatrixUnit entry up to MoveMatrixCounter must be a valid unit index here.
-            If game.Data.UnitObj(j).PreDef = -1 Then
+            ' Entries of -1 in MoveMatrixUnit are skipped here.
+            If j > -1 AndAlso game.Data.UnitObj(j).PreDef = -1 Then
                 If GetRegime(game.Data.UnitObj(j).Regime) = GetGameDataTurn() Then
                     If game.Data.UnitObj(j).TempX = x And game.Data.UnitObj(j).TempY = y Then
                         s = j
