@@ -53,7 +53,7 @@ Partial Public Class NewAIClass
                     ' UseTempCoord calls see these positions.
                     game.Data.UnitObj(i).TempX = EnemyMatrixCameFrom(c, x, y).x
                     game.Data.UnitObj(i).TempY = EnemyMatrixCameFrom(c, x, y).y
-                    If game.Data.UnitObj(i).TempX <> game.Data.UnitObj(i).X And game.Data.UnitObj(i).TempY <> game.Data.UnitObj(i).Y Then
+                    If game.Data.UnitObj(i).TempX <> game.Data.UnitObj(i).X Or game.Data.UnitObj(i).TempY <> game.Data.UnitObj(i).Y Then
                         ' b is the movement still needed from the came-from hex to the target,
                         ' plus 30.
                         b = EnemyMatrix(c, x, y) - EnemyMatrix(c, game.Data.UnitObj(i).TempX, game.Data.UnitObj(i).TempY)
