@@ -446,6 +446,7 @@ Partial Public Class NewAIClass
                             .TempSlot = n
                             MoveMatrixUnitMarker(n) = -1
 
+                            tempCoord = New Coordinate
                             If .TempStrategic = True Then tempCoord = GetCloseFriendlyRoadHex(.X, .Y, 4, -1)
 
                             MoveMatrixCloseRoad(n) = tempCoord
