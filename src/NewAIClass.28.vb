@@ -101,8 +101,8 @@ Partial Public Class NewAIClass
                                (destunit <> shq And
                Not game.HandyFunctionsObj.HasUnitAirSF(destunit, False, False, False) And
             Not game.HandyFunctionsObj.HasUnitNavySF(destunit)) AndAlso
-           (Not game.Data.UnitObj(destunit).X = game.Data.UnitObj(destunit).FinalX And
-           Not game.Data.UnitObj(destunit).Y = game.Data.UnitObj(destunit).FinalY) AndAlso
+           Not (game.Data.UnitObj(destunit).X = game.Data.UnitObj(destunit).FinalX And
+           game.Data.UnitObj(destunit).Y = game.Data.UnitObj(destunit).FinalY) AndAlso
                                (game.Data.UnitObj(destunit).FinalX > -1 And game.Data.UnitObj(destunit).FinalY > -1) Then
 
                                         Dim check1 As Coordinate
@@ -172,7 +172,7 @@ Partial Public Class NewAIClass
                                 caplevel = 9999999
                             End If
 
-                            Dim failcount As Integer
+                            Dim failcount As Integer = 0
 
 
                             For q = list.Counter To 0 Step -1
@@ -311,8 +311,8 @@ Partial Public Class NewAIClass
         (destunit <> shq And
         Not game.HandyFunctionsObj.HasUnitAirSF(destunit, False, False, False) And
         Not game.HandyFunctionsObj.HasUnitNavySF(destunit)) AndAlso
-        (Not game.Data.UnitObj(destunit).X = game.Data.UnitObj(destunit).FinalX And
-        Not game.Data.UnitObj(destunit).Y = game.Data.UnitObj(destunit).FinalY) AndAlso
+        Not (game.Data.UnitObj(destunit).X = game.Data.UnitObj(destunit).FinalX And
+        game.Data.UnitObj(destunit).Y = game.Data.UnitObj(destunit).FinalY) AndAlso
         game.HandyFunctionsObj.HasHexRoad(game.Data.UnitObj(destunit).X, game.Data.UnitObj(destunit).Y, 0) AndAlso
         (game.Data.UnitObj(destunit).FinalX > -1 And
         game.Data.UnitObj(destunit).FinalY > -1) AndAlso
@@ -386,6 +386,7 @@ Partial Public Class NewAIClass
                                 If makelog Then AddLog(GroupName(game.Data.UnitObj(list.Id(q2)).AIGroup) & " : " & game.Data.UnitObj(list.Id(q2)).Name & " , PRIORITY = " & Str(list.Weight(q2)))
                             Next
 
+                            failcount = 0
                             For q = list.Counter To 0 Step -1
                                 Dim targ As Integer = list.Id(q)
                                 Dim destination As New Coordinate
