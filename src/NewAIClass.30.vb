@@ -360,9 +360,9 @@ Partial Public Class NewAIClass
                 End If
                 For i = 1 To AreaCount
                     If AreaGroup(i) = g Then
-                        AreaGroup(i) = w
+                        AreaGroup(i) = a
                     End If
-                    If AreaGroup(i) > a Then
+                    If AreaGroup(i) > g Then
                         AreaGroup(i) = AreaGroup(i) - 1
                     End If
                 Next
@@ -548,14 +548,14 @@ Partial Public Class NewAIClass
                 End If
             Next
 
-            If tlog Then
-                For a = 1 To AreaCount
-                    If AreaExtraVP(a) > OldExtraVP(a) Then
-                        OldExtraVP(a) = AreaExtraVP(a)
-                    End If
+            For a = 1 To AreaCount
+                If AreaExtraVP(a) > OldExtraVP(a) Then
+                    OldExtraVP(a) = AreaExtraVP(a)
+                End If
+                If tlog Then
                     AddLog(GetAreaName(a, True) & " => ExtraVP= " & AreaExtraVP(a).ToString & ", OldExtraVP = " & OldExtraVP(a).ToString)
-                Next
-            End If
+                End If
+            Next
 
         End If
 
