@@ -102,6 +102,9 @@ Partial Public Class NewAIClass
 
                         'Otherwise use the area of the current location
                         If found = False Then
+                            Defloc.onmap = True
+                            Defloc.x = game.Data.UnitObj(gh).X
+                            Defloc.y = game.Data.UnitObj(gh).Y
                             StartArea = AreaMatrixWide(Defloc.x, Defloc.y)
                             If StartArea > 0 Then
                                 found = True
@@ -214,7 +217,7 @@ Partial Public Class NewAIClass
 
                         ' A target that is repeated in the next step and is already allied becomes
                         ' the defend area, and the search stops.
-                        If currenttarget = NextTarget And game.HandyFunctionsObj.IsAlliedOrSelf(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(currenttarget).x, AreaCenter(currenttarget).y).Regime), GetGameDataTurn(), False) = True Then
+                        If currenttarget > -1 AndAlso currenttarget = NextTarget AndAlso game.HandyFunctionsObj.IsAlliedOrSelf(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(currenttarget).x, AreaCenter(currenttarget).y).Regime), GetGameDataTurn(), False) = True Then
                             For i = 0 To game.Data.UnitCounter
                                 If game.Data.UnitObj(i).PreDef = -1 Then
                                     If game.Data.UnitObj(i).X > -1 And game.Data.UnitObj(i).AIGroup = g And GetRegime(game.Data.UnitObj(i).Regime) = GetGameDataTurn() Then
@@ -682,7 +685,7 @@ Partial Public Class NewAIClass
                 End If
             Next g
 
-        ElseIf game.Data.RuleVar(832) = 1 Then
+        ElseIf game.Data.RuleVar(832) > 0 Then
             If tlog = True Then AddLog("")
             If tlog = True Then AddLog("INERTIA: active. but this is round 1")
             If tlog = True Then AddLog("")
