@@ -48,6 +48,7 @@ Partial Public Class NewAIClass
         If alllog = True Then AddLog("")
         If alllog = True Then AddLog("Supply Providing Areas:")
         If game.Data.RuleVar(335) > 0 Then
+            supply = 0
             For i = 0 To 3
                 ' RuleVar(335) is the first slot of four 4-slot entries in the regime's slots. An
                 ' entry is used only when its +3 slot is above 0, and its +0 and +1 slots go to
@@ -55,9 +56,8 @@ Partial Public Class NewAIClass
                 ' as the gate.
                 If game.Data.RegimeObj(GetGameDataTurn).RegimeSlot(game.Data.RuleVar(335) + 3 + (i * 4)) > 0 Then
                     temparea = AreaMatrixWide(game.Data.RegimeObj(GetGameDataTurn).RegimeSlot(game.Data.RuleVar(335) + 0 + (i * 4)), game.Data.RegimeObj(GetGameDataTurn).RegimeSlot(game.Data.RuleVar(335) + 1 + (i * 4)))
-                    ' supply is reset for each gated entry, so after the loop it reflects only the
-                    ' last gated entry.
-                    supply = 0
+                    ' supply is cleared once before the loop, so after the loop it is 1 if any
+                    ' gated entry is friendly.
                     If temparea > 0 Then
                         If temparea > 0 And GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(temparea).x, AreaCenter(temparea).y).Regime) = GetGameDataTurn() Then
                             supply = 1
@@ -442,8 +442,8 @@ Partial Public Class NewAIClass
                                                                 If tempoutput2.Data1(hisunit) <> 1 AndAlso game.Data.UnitObj(tempoutput2.Id(counterrr)).Historical = game.Data.UnitObj(tempoutput2.Id(hisunit)).Historical Then
                                                                     If temparea <= CorpsStrength(x) / 3 And temparea * 2 < GetEnemyOnArea(i) Then
                                                                         b += 1
-                                                                        temparea = temparea + GetUnitPower(tempoutput2.Id(counterrr), False, -1, -1, -1, -1, False, 5.0F, False, False, False)
-                                                                        supply = supply + GetUnitPower(tempoutput2.Id(counterrr), False, -1, -1, -1, -1, False, 5.0F, False, False, False)
+                                                                        temparea = temparea + GetUnitPower(tempoutput2.Id(hisunit), False, -1, -1, -1, -1, False, 5.0F, False, False, False)
+                                                                        supply = supply + GetUnitPower(tempoutput2.Id(hisunit), False, -1, -1, -1, -1, False, 5.0F, False, False, False)
 
 
                                                                         If alllog = True Then AddLog("SPLITTING HIS.UNIT " & game.Data.UnitObj(tempoutput2.Id(hisunit)).Name)
@@ -615,8 +615,8 @@ Partial Public Class NewAIClass
                                                         For hisunit = 0 To tempoutput2.Counter
                                                             If tempoutput2.Data1(hisunit) <> 1 AndAlso game.Data.UnitObj(tempoutput2.Id(counterrr)).Historical = game.Data.UnitObj(tempoutput2.Id(hisunit)).Historical Then
                                                                 b += 1
-                                                                temparea = temparea + GetUnitPower(tempoutput2.Id(counterrr), False, -1, -1, -1, -1, False, 5.0F, False, False, False)
-                                                                supply = supply + GetUnitPower(tempoutput2.Id(counterrr), False, -1, -1, -1, -1, False, 5.0F, False, False, False)
+                                                                temparea = temparea + GetUnitPower(tempoutput2.Id(hisunit), False, -1, -1, -1, -1, False, 5.0F, False, False, False)
+                                                                supply = supply + GetUnitPower(tempoutput2.Id(hisunit), False, -1, -1, -1, -1, False, 5.0F, False, False, False)
 
 
                                                                 If alllog = True Then AddLog("SPLITTING HIS.UNIT " & game.Data.UnitObj(tempoutput2.Id(hisunit)).Name)
@@ -719,7 +719,7 @@ Partial Public Class NewAIClass
                             ' Unlike the alarm and detachment splits, TempCategory is not tested
                             ' here.
                             If game.Data.UnitObj(counterrr).PreDef = -1 AndAlso GetRegime(game.Data.UnitObj(counterrr).Regime) = GetGameDataTurn() And game.Data.UnitObj(counterrr).AIGroup = x And Not game.Data.UnitObj(counterrr).IsHQ Then
-                                temparea = game.HandyFunctionsObj.Distance(game.Data.UnitObj(counterrr).X, game.Data.UnitObj(counterrr).Y, 0, AreaCenter(j).x, AreaCenter(j).y, 0, 9999)
+                                temparea = game.HandyFunctionsObj.Distance(game.Data.UnitObj(counterrr).X, game.Data.UnitObj(counterrr).Y, 0, AreaCenter(CorpsSource(j)).x, AreaCenter(CorpsSource(j)).y, 0, 9999)
                                 tempoutput2.Add(counterrr, temparea, 0, 0, 0, 0, 0, True, False)
                             End If
                         Next counterrr
