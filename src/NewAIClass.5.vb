@@ -77,12 +77,12 @@ Partial Public Class NewAIClass
                                         hindex = 0
                                     Else
                                         game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, CInt(game.Data.RuleVar(99)), 99, CInt(game.Data.RuleVar(3)), game.Data.UnitObj(u).x, game.Data.UnitObj(u).Y, game.Data.UnitObj(u).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, False, False, 0, 1, 0, 0, False, 0)
-                                        ' hindex -2 means the current HQ lies beyond RuleVar(3),
-                                        ' and the search below widens to that range. -1 means it
-                                        ' lies only beyond RuleVar(52), and the search stays
-                                        ' within RuleVar(51). Any value of 0 or more leaves the HQ
-                                        ' unchanged.
-                                        If game.EditObj.TempValue(0).Value(game.Data.UnitObj(hindex).x, game.Data.UnitObj(hindex).Y) > game.Data.RuleVar(3) Then hindex = -2 Else If game.EditObj.TempValue(0).Value(game.Data.UnitObj(hindex).x, game.Data.UnitObj(hindex).Y) > game.Data.RuleVar(52) Then hindex = -1
+                                        ' hindex -2 means the current HQ lies beyond RuleVar(3)
+                                        ' or off the map, and the search below widens to that
+                                        ' range. -1 means it lies only beyond RuleVar(52), and the
+                                        ' search stays within RuleVar(51). Any value of 0 or more
+                                        ' leaves the HQ unchanged.
+                                        If game.Data.UnitObj(hindex).x = -1 OrElse game.EditObj.TempValue(0).Value(game.Data.UnitObj(hindex).x, game.Data.UnitObj(hindex).Y) > game.Data.RuleVar(3) Then hindex = -2 Else If game.EditObj.TempValue(0).Value(game.Data.UnitObj(hindex).x, game.Data.UnitObj(hindex).Y) > game.Data.RuleVar(52) Then hindex = -1
                                     End If
                                 End If
 
@@ -152,7 +152,7 @@ Partial Public Class NewAIClass
                                 hindex = 0
                             Else
                                 game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, CInt(game.Data.RuleVar(99)), 99, CInt(game.Data.RuleVar(3)), game.Data.UnitObj(u).x, game.Data.UnitObj(u).Y, game.Data.UnitObj(u).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, False, False, 0, 1, 0, 0, False, 0)
-                                If game.EditObj.TempValue(0).Value(game.Data.UnitObj(hindex).x, game.Data.UnitObj(hindex).Y) > game.Data.RuleVar(3) Then hindex = -2 Else If game.EditObj.TempValue(0).Value(game.Data.UnitObj(hindex).x, game.Data.UnitObj(hindex).Y) > game.Data.RuleVar(52) Then hindex = -1
+                                If game.Data.UnitObj(hindex).x = -1 OrElse game.EditObj.TempValue(0).Value(game.Data.UnitObj(hindex).x, game.Data.UnitObj(hindex).Y) > game.Data.RuleVar(3) Then hindex = -2 Else If game.EditObj.TempValue(0).Value(game.Data.UnitObj(hindex).x, game.Data.UnitObj(hindex).Y) > game.Data.RuleVar(52) Then hindex = -1
                             End If
                         End If
 
@@ -289,7 +289,7 @@ Partial Public Class NewAIClass
                                                 If game.Data.UnitObj(i).IsHQ = True Then
                                                     'ok we found a unit of same group that has HQ status - is it in supply??
                                                     If game.Data.RuleVar(887) < 1 Then
-                                                        If game.EditObj.TempValue(0).Value(game.Data.UnitObj(i).x, game.Data.UnitObj(i).Y) < game.Data.RuleVar(51) Then
+                                                        If game.Data.UnitObj(i).x > -1 AndAlso game.EditObj.TempValue(0).Value(game.Data.UnitObj(i).x, game.Data.UnitObj(i).Y) < game.Data.RuleVar(51) Then
                                                             bhq = i
                                                             Exit For
                                                         End If
