@@ -339,6 +339,8 @@ Partial Public Class NewAIClass
             Next Y
         Next X
 
+        If p < 0 Then Exit Sub
+
         'REAL
         game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, game.Data.RuleVar(3), game.Data.UnitObj(p).X, game.Data.UnitObj(p).Y, 0, True, True, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, False, False, 0, 1.0F, 0, 0, False, 0)
 
@@ -367,7 +369,7 @@ Partial Public Class NewAIClass
         Next X
         If ScreenyLog = True Then
             If tlog = True Then AddLog("Screenshot has been made of SupplyMatrixOPHQPrognosis")
-            Screenshot(1, "SUPPLYMATRIXOPHQPROGNOSIS_" & GroupName(OpGroup), SupplyMatrixOpHQReal)
+            Screenshot(1, "SUPPLYMATRIXOPHQPROGNOSIS_" & GroupName(OpGroup), SupplyMatrixOpHQPrognosis)
         End If
     End Sub
 
@@ -476,11 +478,11 @@ Partial Public Class NewAIClass
 
         If ScreenyLog = True Then
             If tlog = True Then AddLog("Screenshot has been made of SupplyMatrixEnemyReal")
-            Screenshot(1, "SUPPLYMATRIXOPHQPROGNOSIS_" & GroupName(OpGroup), SupplyMatrixEnemyReal)
+            Screenshot(1, "SUPPLYMATRIXENEMYREAL_" & GroupName(OpGroup), SupplyMatrixEnemyReal)
         End If
         If ScreenyLog = True Then
             If tlog = True Then AddLog("Screenshot has been made of SupplyMatrixEnemyPrognosis")
-            Screenshot(1, "SUPPLYMATRIXOPHQPROGNOSIS_" & GroupName(OpGroup), SupplyMatrixEnemyPrognosis)
+            Screenshot(1, "SUPPLYMATRIXENEMYPROGNOSIS_" & GroupName(OpGroup), SupplyMatrixEnemyPrognosis)
         End If
 
     End Sub
