@@ -66,7 +66,7 @@ Partial Public Class NewAIClass
             End If
           Next
         End If
-        If Frontline > 0 Then
+        If Frontline > 0 And MaxScore > 0 Then
           Dim SpecialCoordList As New CoordList
           SpecialCoordList.AddCoord(X, Y, 0)
           ' The changes are cumulative: the ring test still counts the centre as enemy, and the
@@ -147,6 +147,7 @@ Partial Public Class NewAIClass
         SupplyMatrix(X, Y) = -1
         SupplyMatrixReal(X, Y) = 9999
         SupplyMatrixPrognosis(X, Y) = 9999
+        SupplyMatrixPrognosisEasyRoads(X, Y) = 9999
         SupplyMatrixDistance(X, Y) = -1
         Temp4(X, Y) = 0
       Next
@@ -172,9 +173,9 @@ Partial Public Class NewAIClass
                 End If
               Next
             Next
-            ' With OnlyReal the method returns here, so the group, group-distance and
-            ' supplied-distance maps keep their initial values.
-            If OnlyReal = True Then Exit Sub
+            ' With OnlyReal the other runs are skipped and the method returns after the loop, so
+            ' the group, group-distance and supplied-distance maps keep their initial values.
+            If OnlyReal = True Then Continue For
             ' The three prediction runs per source differ only in their flag arguments, and each
             ' result is merged into its own map.
             game.HandyFunctionsObj.MakeMovePrediction2(GetGameDataTurn, game.data.RuleVar(99), 99, game.data.RuleVar(3), game.data.RegimeObj(GetGameDataTurn).RegimeSlot(game.data.RuleVar(335) + 0 + i * 4), game.data.RegimeObj(GetGameDataTurn).RegimeSlot(game.data.RuleVar(335) + 1 + i * 4), 0, True, False, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, False, False, 0, 1.0F, 0, 0, False, 0)
@@ -207,7 +208,7 @@ Partial Public Class NewAIClass
               End If
             Next
           Next
-          If OnlyReal = True Then Exit Sub
+          If OnlyReal = True Then Continue For
           game.HandyFunctionsObj.MakeMovePrediction2(GetGameDataTurn, game.data.RuleVar(99), 99, game.data.RuleVar(3), AreaCenter(i).x, AreaCenter(i).y, 0, True, False, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, False, False, 0, 1.0F, 0, 0, False, 0)
           For X = 0 To game.data.MapObj(0).MapWidth
             For Y = 0 To game.data.MapObj(0).MapHeight
@@ -226,6 +227,7 @@ Partial Public Class NewAIClass
         End If
       Next
     End If
+    If OnlyReal = True Then Exit Sub
     Dim tempcoord As Coordinate
 
     For i = 0 To GroupCounter
@@ -265,10 +267,9 @@ Partial Public Class NewAIClass
       For X = 0 To game.data.MapObj(0).MapWidth
         For Y = 0 To game.data.MapObj(0).MapHeight
           If Temp4(X, Y) = D Then
-            ' This reads the came-from map left in game.EditObj by the last MakeMovePrediction2
-            ' call above, which is the last source's prognosis run. No other prediction may run
-            ' between those calls and here.
-            tempcoord = game.EditObj.TempCameFrom(0).Value(X, Y)
+            ' This reads the merged prognosis came-from map, which keeps for each hex the
+            ' came-from of the source with the lowest cost.
+            tempcoord = SupplyMatrixPrognosisCameFrom(X, Y)
             If tempcoord.onmap And Temp4(tempcoord.x, tempcoord.y) = 0 Then
               Temp4(tempcoord.x, tempcoord.y) = D + 1
               OK = 1
