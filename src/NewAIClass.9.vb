@@ -666,7 +666,7 @@ Partial Public Class NewAIClass
                     ' Only locations whose predicted move cost from the area centre exceeds
                     ' RuleVar(51) get a road, so locations already near the centre are left alone.
                     If game.EditObj.TempValue(0).Value(cx, cy) > game.Data.RuleVar(51) Then
-                        If game.EditObj.TempValue(0).Value(b, c) < 999 Then
+                        If game.EditObj.TempValue(0).Value(cx, cy) < 999 Then
 
                             cont = 1
                             ' Walks the came-from chain from the location back toward the area
