@@ -277,7 +277,7 @@ Partial Public Class NewAIClass
                                 If mypower > blockedpower Then
                                     AttackScore = CInt(actualtotal * (blockedpower / mypower)) - (enpower * 5)
                                     If 0 > AttackScore Then AttackScore = 0
-                                    AttackScore = AttackScore + actualtotal * CInt((mypower - blockedpower) / mypower)
+                                    AttackScore = AttackScore + CInt(actualtotal * ((mypower - blockedpower) / mypower))
                                 Else
                                     AttackScore = actualtotal - (enpower * 5)
                                 End If
