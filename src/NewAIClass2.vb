@@ -244,9 +244,9 @@ Partial Public Class NewAIClass
                                             r = r + 1
                                             AirMarkerList.Add(r, 1, s.Data1(2), s.Data2(2), x, y, AnyHere, True, False)
                                         End If
-                                        AirMarkerHex(TempCoord2.x, TempCoord2.y) = AirMarkerHex(TempCoord2.x, TempCoord2.y) + 1
+                                        AirMarkerHex(s.Data1(0), s.Data2(0)) = AirMarkerHex(s.Data1(0), s.Data2(0)) + 1
                                     Else
-                                        If AirMarkerHex(s.Data1(2), s.Data2(2)) = 0 Then
+                                        If s.Counter > 1 AndAlso AirMarkerHex(s.Data1(2), s.Data2(2)) = 0 Then
                                             AirMarkerList.Add(r, 1, s.Data1(2), s.Data2(2), -1, -1, AnyHere, True, False)
                                             AirMarkerHex(s.Data1(2), s.Data2(2)) = AirMarkerHex(s.Data1(2), s.Data2(2)) + 1
                                         End If
@@ -356,7 +356,7 @@ Partial Public Class NewAIClass
                                     For p1 = 1 To 6
                                         TempCoord2 = game.HandyFunctionsObj.HexNeighbour(x, y, 0, p1)
                                         If TempCoord2.onmap = True Then
-                                            If game.Data.MapObj(0).HexObj(TempCoord2.x, TempCoord2.y).VP > 0 And game.Data.UnitObj(HQOne).AIAttackStyle = 1 Then
+                                            If game.Data.MapObj(0).HexObj(TempCoord2.x, TempCoord2.y).VP > 0 AndAlso HQOne > -1 AndAlso game.Data.UnitObj(HQOne).AIAttackStyle = 1 Then
                                                 loweststrat = 0
                                                 Exit For
                                             End If
@@ -425,7 +425,7 @@ Partial Public Class NewAIClass
                                     ' assault marker (type 2), with an artillery copy only under
                                     ' attack style 3.
                                     If game.HandyFunctionsObj.IsHostileNotSelf2(game.Data.Turn, game.Data.MapObj(0).HexObj(x, y).Regime) = False Then
-                                        If MarkerHex(x, y) = 0 AndAlso (good = 1 Or game.Data.UnitObj(HQOne).AIAttackStyle = 1) Then
+                                        If MarkerHex(x, y) = 0 AndAlso (good = 1 OrElse HQOne > -1 AndAlso game.Data.UnitObj(HQOne).AIAttackStyle = 1) Then
                                             MarkerList.Add(r, 3, x, y, -1, -1, AnyHere, True, False)
                                             MarkerHex(x, y) = MarkerHex(x, y) + 1
                                             ArtMarkerList.Add(r, 3, x, y, -1, -1, AnyHere, True, False)
@@ -435,7 +435,7 @@ Partial Public Class NewAIClass
                                         If ArtMarkerHex(x, y) = 0 Then
                                             MarkerList.Add(r, 2, x, y, -1, -1, AnyHere, True, False)
                                             MarkerHex(x, y) = MarkerHex(x, y) + 1
-                                            If game.Data.UnitObj(HQOne).AIAttackStyle = 3 Then
+                                            If HQOne > -1 AndAlso game.Data.UnitObj(HQOne).AIAttackStyle = 3 Then
                                                 ArtMarkerList.Add(r, 2, x, y, -1, -1, AnyHere, True, False)
                                                 ArtMarkerHex(x, y) = ArtMarkerHex(x, y) + 1
                                             End If
@@ -536,7 +536,7 @@ Partial Public Class NewAIClass
     Public Sub Screenshot(ByVal typ As Integer, ByVal fileextension As String, ByRef tObj(,) As Integer)
         Dim g As Graphics
         Dim f1 As System.IO.FileStream
-        Dim world As Bitmap
+        Dim world As Bitmap = Nothing
         Try
 
             ' If the file cannot be created, one retry uses "name error" as the suffix. A second
@@ -549,6 +549,7 @@ Partial Public Class NewAIClass
 
         ' Each column is 40 px and each row 32 px, with margins for the half-row shift of odd
         ' columns. E.g. MapWidth 9 gives 9*40 + 80 = 440 px.
+        Try
         world = New Bitmap((game.Data.MapObj(0).MapWidth * 40) + 80, (game.Data.MapObj(0).MapHeight * 32) + 68, Imaging.PixelFormat.Format24bppRgb)
         world.SetResolution(DrawMod.DPIx, DrawMod.DPIy)
         g = Graphics.FromImage(world)
@@ -571,7 +572,12 @@ Partial Public Class NewAIClass
             g = Nothing
         End If
         world.Save(f1, Imaging.ImageFormat.Jpeg)
-        f1.Close()
+        Finally
+            If IsNothing(world) = False Then
+                world.Dispose()
+            End If
+            f1.Close()
+        End Try
     End Sub
 
     Public Sub Screenshotgrid(ByRef g As Graphics)
@@ -594,19 +600,21 @@ Partial Public Class NewAIClass
 
     Public Sub Screenshot1(ByRef g As Graphics, ByRef tObj(,) As Integer)
         Dim i As Integer, j As Integer, twotiles(game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight) As Integer
+        Dim tFont As New Font("Times New Roman", 13, FontStyle.Bold, GraphicsUnit.Pixel)
         For i = 0 To game.Data.MapObj(0).MapWidth
             For j = 0 To game.Data.MapObj(0).MapHeight
                 ' Cells holding -1 are left blank. Str puts a leading space before non-negative
                 ' values.
                 If tObj(i, j) > -1 Then
                     If i = 0 Or i Mod 2 = 0 Then
-                        DrawMod.DrawTextOutline(g, Str(tObj(i, j)), New Font("Times New Roman", 13, FontStyle.Bold, GraphicsUnit.Pixel), (i * 40) + 2, (j * 32) + 2)
+                        DrawMod.DrawTextOutline(g, Str(tObj(i, j)), tFont, (i * 40) + 2, (j * 32) + 2)
                     Else
-                        DrawMod.DrawTextOutline(g, Str(tObj(i, j)), New Font("Times New Roman", 13, FontStyle.Bold, GraphicsUnit.Pixel), (i * 40) + 2, (j * 32) + 2 + ROLETRANSPORTER)
+                        DrawMod.DrawTextOutline(g, Str(tObj(i, j)), tFont, (i * 40) + 2, (j * 32) + 2 + ROLETRANSPORTER)
                     End If
                 End If
             Next
         Next
+        tFont.Dispose()
     End Sub
 
     Public Sub CloseAI()
