@@ -42,6 +42,7 @@ Public Class NumberSliderSubPartClass2
 			g.DrawImage(tbackbitmap, New Rectangle(0, 0, OwnBitmap.Width, OwnBitmap.Height), _
 						 New Rectangle(bbx, bby, OwnBitmap.Width, OwnBitmap.Height), GraphicsUnit.Pixel)
 			g.CompositingMode = Drawing2D.CompositingMode.SourceOver
+			g.Dispose()
 		End If
 		bx = bbx
 		by = bby
