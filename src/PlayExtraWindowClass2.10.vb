@@ -444,7 +444,8 @@ Partial Public Class PlayExtraWindowClass2
             End If
         ElseIf ta = -2 Then
             ' The location is always read from map 0, not from MapSelected.
-            Dim lid As Integer = game.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).Location
+            Dim lid As Integer = -1
+            If game.SelectX > -1 Then lid = game.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).Location
             If lid > -1 Then
                 ' RuleVar(404) holds a string list ID, turned here into an index into
                 ' StringListObj.
