@@ -45,14 +45,14 @@ Partial Public Class PlayExtraWindowClass2
             Exit Sub
         End If
         locType = Game.Data.LocObj(locNr).Type
-        ' A hex held by another regime hides the numbers behind "?" and suppresses the mode hover
-        ' help.
+        ' A hex held by another regime hides the numbers behind "?" (unless fog of war is off)
+        ' and suppresses the mode hover help.
         If Game.Data.MapObj(0).HexObj(Game.SelectX, Game.SelectY).Regime <> Game.Data.Turn Then
             fow = False
             selectable = False
         End If
         If Game.Data.FOWOn = False Then
-            selectable = False
+            selectable = True
         End If
 
         ' This centres a 1024 px wide layout within width w. For example, w = 1280 gives cx = 128.
@@ -201,7 +201,7 @@ Partial Public Class PlayExtraWindowClass2
 
         'draw supply base mode
         i1 = cx + 22
-        If selectable = False Then
+        If selectable = True Then
             If Game.Data.LocTypeObj(locType).isSupplyBase = True Then
                 For i = 1 To 5
                     col1 = Game.BradatroCol1
@@ -363,6 +363,7 @@ Partial Public Class PlayExtraWindowClass2
 
                 lsp4 = New ListSubPartClass(li4, 10, 270, -1, Game, False, "", False, False, 0, True, 60, False, OwnBitmap, cx, 29, True, Nothing, 16)
                 DrawMod.DrawSimple(g, lsp4.Paint, cx, 29)
+                lsp4.Dispose()
             End If
         End If
 
