@@ -79,8 +79,8 @@ Partial Public Class PlayExtraWindowClass2
 
         'Do not paint FLAG when this unit has reached maximum supply OR Is an Enemy Unit (see FOWhide)
         If qm = 1 Then
-            ' Build-up falls back to the plain picture only when both supply and fuel are at their
-            ' type maximum. If either one is short, the build-up flag stays.
+            ' Regular falls back to the plain picture only when both supply and fuel are at their
+            ' type maximum. If either one is short, the regular flag stays.
             If game.Data.LocObj(LocNr).supply >= game.Data.LocTypeObj(LocType).maxSupply AndAlso game.Data.LocObj(LocNr).fuel >= game.Data.LocTypeObj(LocType).maxFuel Then qm = 0
         End If
 
@@ -383,6 +383,7 @@ Partial Public Class PlayExtraWindowClass2
                 d1 = li
                 lspc = New ListSubPartClass(d1, 10, 270, -1, game, False, "", False, False, 0, True, 60, False, OwnBitmap, ql, 29, True, Nothing, 16)
                 DrawMod.DrawSimple(g, lspc.Paint, ql, 29)
+                lspc.Dispose()
             End If
         End If
 
