@@ -303,6 +303,7 @@ Partial Public Class PlayExtraWindowClass2
             lsp = New ListSubPartClass(rlist6obj, 10, width, -1, game, False, "", False, False, 0, True, listheight, False, OwnBitmap, p4, 29, True, Nothing, 16)
             hb2 = lsp.Paint
             DrawSimple(g, hb2, p4, 29)
+            lsp.Dispose()
 
 
         End If
