@@ -426,7 +426,7 @@ Partial Public Class PlayExtraWindowClass2
             Dim s As String = "Trp"
             ' The count is SFCount + 1 + passengers. For example, 5 and 2 give 8, which is over 7,
             ' so "[>8]" is added under the label.
-            If Game.Data.UnitObj(Game.EditObj.UnitSelected).SFCount + 1 + Game.Data.UnitObj(Game.EditObj.UnitSelected).PassengerCounter > 7 Then s &= vbNewLine & "[>8]"
+            If Game.EditObj.UnitSelected > -1 AndAlso Game.Data.UnitObj(Game.EditObj.UnitSelected).SFCount + 1 + Game.Data.UnitObj(Game.EditObj.UnitSelected).PassengerCounter > 7 Then s &= vbNewLine & "[>8]"
             midTab1 = AddSubPart(New TextButtonPartClass2(1, s, 50, "Click to view Troops", Me.BackBitmap, w, 2, Not enabled, checked, 56, 15, Nothing), w, 2, 50, 56, 1)
             checked = False
             enabled = True
