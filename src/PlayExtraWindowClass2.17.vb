@@ -239,7 +239,7 @@ Partial Public Class PlayExtraWindowClass2
                                         End If
                                         game.Data.UnitObj(game.EditObj.UnitSelected).Name = tempstring
                                     End If
-                                    tempstring = InputBox("Give New Counter Text (max 5 characters)", "Rename a Unit", game.Data.HistoricalUnitObj(game.Data.UnitObj(game.EditObj.UnitSelected).Historical).CounterString)
+                                    tempstring = InputBox("Give New Counter Text (max 5 characters)", "Rename a Unit", If(tempint10 > -1, game.Data.HistoricalUnitObj(tempint10).CounterString, ""))
                                     ' The counter text is cut to 5 characters. Blank input
                                     ' keeps the old text.
                                     If Len(tempstring) > 5 Then
@@ -269,27 +269,30 @@ Partial Public Class PlayExtraWindowClass2
                                         If tempint10 > -1 Then
                                             'attempt to switch to HQ
                                             If game.Data.UnitObj(tempint10).X > -1 Then
+                                                tempint12 = tempint10
                                                 game.SelectX = game.Data.UnitObj(tempint10).X
                                                 game.SelectY = game.Data.UnitObj(tempint10).Y
                                             Else
+                                                tempint12 = game.Data.UnitObj(tempint10).OnBoard
                                                 game.SelectX = game.Data.UnitObj(game.Data.UnitObj(tempint10).OnBoard).X
                                                 game.SelectY = game.Data.UnitObj(game.Data.UnitObj(tempint10).OnBoard).Y
                                             End If
+                                            Map = game.Data.UnitObj(tempint12).Map
                                             ' Rotates the hex's unit list one step per pass
                                             ' until the HQ sits in slot 0. Each pass takes the
                                             ' last entry (index UnitCounter), shifts every other
                                             ' entry up one place and puts the saved entry at
                                             ' slot 0. Example: with [A, B, HQ] and UnitCounter
                                             ' 2, one pass gives [HQ, A, B] and the loop stops.
-                                            ' The loop ends only when tempint10 reaches slot 0,
-                                            ' so the HQ must be listed in the hex at SelectX,
-                                            ' SelectY.
-                                            Do While game.Data.MapObj(Map).HexObj(game.SelectX, game.SelectY).UnitList(0) <> tempint10
+                                            ' The loop ends only when tempint12 (the HQ, or the
+                                            ' unit carrying it) reaches slot 0 in the hex at
+                                            ' SelectX, SelectY.
+                                            Do While game.Data.MapObj(Map).HexObj(game.SelectX, game.SelectY).UnitList(0) <> tempint12
                                                 tempint11 = game.Data.MapObj(Map).HexObj(game.SelectX, game.SelectY).UnitList(game.Data.MapObj(Map).HexObj(game.SelectX, game.SelectY).UnitCounter)
-                                                ' Map is 0 on every pass, because Integer locals
-                                                ' start at 0 and it is set to 0 again here, so only
-                                                ' map 0's hex is searched and reordered.
-                                                Map = 0
+                                                ' Map stays the map of the HQ or its carrier on
+                                                ' every pass, so only that map's hex is searched
+                                                ' and reordered.
+                                                Map = game.Data.UnitObj(tempint12).Map
                                                 If game.Data.MapObj(Map).HexObj(game.SelectX, game.SelectY).UnitCounter > 0 Then
                                                     For countervar = game.Data.MapObj(Map).HexObj(game.SelectX, game.SelectY).UnitCounter To 1 Step -1
                                                         game.Data.MapObj(Map).HexObj(game.SelectX, game.SelectY).UnitList(countervar) = game.Data.MapObj(Map).HexObj(game.SelectX, game.SelectY).UnitList(countervar - 1)
@@ -361,11 +364,11 @@ Partial Public Class PlayExtraWindowClass2
                                     res.SetFlag(True)
                                     Return res
                                 Case 3 'mode support req
-                                    ' An HQ's supply request cycles without a regime or round
-                                    ' test. Other units need the editor or their own turn. The
+                                    ' An HQ's supply request, like other units', needs the
+                                    ' editor or its own turn. The
                                     ' value steps 50 → 75 → 100 → 50, and any other value
                                     ' becomes 50.
-                                    If game.Data.UnitObj(game.EditObj.UnitSelected).IsHQ Then
+                                    If game.Data.UnitObj(game.EditObj.UnitSelected).IsHQ And (game.Data.Round = 0 Or game.Data.UnitObj(game.EditObj.UnitSelected).Regime = game.Data.Turn) Then
                                         If game.Data.UnitObj(game.EditObj.UnitSelected).SOSupReqPercent = 50 Then
                                             game.Data.UnitObj(game.EditObj.UnitSelected).SOSupReqPercent = 75
                                         ElseIf game.Data.UnitObj(game.EditObj.UnitSelected).SOSupReqPercent = 75 Then
@@ -476,6 +479,7 @@ Partial Public Class PlayExtraWindowClass2
                                             game.Data.UnitObj(game.EditObj.UnitSelected).Green = ColorMain.Color.G
                                             game.Data.UnitObj(game.EditObj.UnitSelected).Red = ColorMain.Color.R
                                         End If
+                                        ColorMain.Dispose()
                                         dostuff()
                                         res.AddCommand(CommandEnumType.RedrawScreen, 12)
                                         res.SetFlag(True)
