@@ -57,7 +57,7 @@ Partial Public Class PlayExtraWindowClass2
         'get unitid
         s = game.EditObj.UnitSelected
         'get attached officer
-        a = game.Data.UnitObj(s).Historical
+        If s > -1 Then a = game.Data.UnitObj(s).Historical Else a = -1
         'draw officer
 
         'check if under fow/see it
@@ -86,6 +86,7 @@ Partial Public Class PlayExtraWindowClass2
                     'get staff points under command
                     j = game.HandyFunctionsObj.GetStaffPoints(s)
                     m = game.HandyFunctionsObj.GetStaffNeeded(s)
+                    If m = 0 Then m = 1
                     DrawMod.DrawBlockGradient2(g, (r + 5), 190, 79, 20, game.BradatroCol1, game.BradatroCol2)
                     DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, (r + 5), 191, 80, 19)
                     d = Trim(Str(Math.Round(j / m, 2)))
@@ -237,7 +238,7 @@ Partial Public Class PlayExtraWindowClass2
                         DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, (r + 5), 166, 80, 19)
                         ' Officer capacity over staff present. Example: StaffSize 60 and j 40 give
                         ' 1.5.
-                        d = Trim(Str(Math.Round(game.Data.HistoricalUnitObj(a).StaffSize / j, 2)))
+                        d = Trim(Str(Math.Round(game.Data.HistoricalUnitObj(a).StaffSize / Math.Max(1, j), 2)))
                         DrawMod.DrawTextColouredBradatro(g, "O:S = " + d, game.BradatroFont5, (r + 10), 170, Color.White)
                         AddMouse(New Rectangle(r + 10, 166, 80, 20), "OFFICER : STAFF RATIO", "If above 1 the officer can command more staff without penalty." + vbNewLine + "If below 1 the officer has to much staff for his ability." + vbNewLine + "Maximum staff points officer can command = " + Trim(Str(game.Data.HistoricalUnitObj(a).StaffSize)) + "." + vbNewLine + "Current staff points under command = " + Trim(Str(j)))
                     End If
@@ -266,7 +267,7 @@ Partial Public Class PlayExtraWindowClass2
                             ' First pass only: t is set if any trait passes the hidden-type and
                             ' "trans." checks. It decides between the big bio and the small bio
                             ' with trait icons.
-                            If game.Data.HistoricalUnitObj(a).HisVarNato(b) <= 0 Or game.Data.HistoricalUnitObj(a).HisVarSmall(b) > -1 Then
+                            If game.Data.HistoricalUnitObj(a).HisVarNato(b) > 0 Or game.Data.HistoricalUnitObj(a).HisVarSmall(b) > -1 Then
                                 'assume vis
                                 vis = True
                                 'bypass activated traits
@@ -371,7 +372,7 @@ Partial Public Class PlayExtraWindowClass2
                                             DrawMod.DrawSimple(g, oBit, k, 54)
                                         Else
                                             'draw trait nato
-                                            If game.Data.HistoricalUnitObj(a).HisVarNato(traitnr) < game.NATO.GetUpperBound(0) Then
+                                            If game.Data.HistoricalUnitObj(a).HisVarNato(traitnr) <= game.NATO.GetUpperBound(0) Then
                                                 oBit = BitmapStore.GetBitmap(game.NATO(game.Data.HistoricalUnitObj(a).HisVarNato(traitnr)), 0)
                                                 DrawMod.DrawSimple(g, oBit, k, 54)
                                             End If
@@ -450,7 +451,7 @@ Partial Public Class PlayExtraWindowClass2
                             If b > 7 And o <= 15 Then n = 160
                             ' A selected card, or a hovered card when nothing is selected, is
                             ' drawn at 0.2 brightness to mark it.
-                            If cardsel = 5000 + b Or (cardsel = -1 And (cardhover = 7000 + b Or cardhover = 5000 + b)) Then
+                            If cardsel = 5000 + b Or (cardsel = -1 And cardhover = 5000 + b) Then
                                 'shadow if selected
                                 oBit = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(s).Regime, game.Data.HistoricalUnitObj(a).HandCard(b), , 3, False, 0)
                                 DrawMod.Draw(g, oBit, m, n, 0.2, 0.2, 0.2, 1)
@@ -484,7 +485,7 @@ Partial Public Class PlayExtraWindowClass2
                                     If o <= 7 Then n = 110
                                     If o > 7 And o <= 15 Then m = ((o - 8) * 37) + r + 110
                                     If o > 7 And o <= 15 Then n = 160
-                                    If cardsel = 7000 + b Or (cardsel = -1 And (cardhover = 7000 + b Or cardhover = 5000 + b)) Then
+                                    If cardsel = 7000 + b Or (cardsel = -1 And cardhover = 7000 + b) Then
                                         oBit = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(s).Regime, game.Data.HistoricalUnitObj(a).DeckCard(b), , 3, True, game.Data.HistoricalUnitObj(a).DeckChance(b))
                                         DrawMod.Draw(g, oBit, m, n, 0.2, 0.2, 0.2, 1)
                                     Else
