@@ -52,7 +52,8 @@ Partial Public Class PlayExtraWindowClass2
 
         i = game.EditObj.UnitSelected
 
-        x = game.Data.UnitObj(i).Historical
+        x = -1
+        If i > -1 Then x = game.Data.UnitObj(i).Historical
 
         If i > -1 Then
             ' Full detail is shown for your own unit, during round 0 or with fog of war off.
@@ -72,6 +73,7 @@ Partial Public Class PlayExtraWindowClass2
                 If game.Data.HistoricalUnitObj(x).CommanderSpriteID < 0 Then
                     j = game.HandyFunctionsObj.GetStaffPoints(i)
                     m = game.HandyFunctionsObj.GetStaffNeeded(i)
+                    If m = 0 Then m = 1
                     DrawMod.DrawBlockGradient2(g, w + 5, 730 - 540, 79, 20, game.BradatroCol1, game.BradatroCol2)
                     DrawMod.DrawFrame(Me.OwnBitmap, Me.BackBitmap, g, w + 5, 731 - 540, 80, 19, -1, -1)
                     ' Example: 30 staff points against 40 needed shows 0.75.
@@ -160,7 +162,7 @@ Partial Public Class PlayExtraWindowClass2
                         AddMouse(New Rectangle(w + 10, 141, 80, 20), "POLITICAL VALUE", "A negative political value is the cost in PP to replace this officer." & vbCrLf & "A positive political value is the cost to appoint the officer.", -1, -1)
                         DrawMod.DrawBlockGradient2(g, w + 5, 165, 79, 20, game.BradatroCol1, game.BradatroCol2)
                         DrawMod.DrawFrame(Me.OwnBitmap, Me.BackBitmap, g, w + 5, 166, 80, 19, -1, -1)
-                        f = Trim(Str(Math.Round(game.Data.HistoricalUnitObj(x).StaffSize / j, 2)))
+                        f = Trim(Str(Math.Round(game.Data.HistoricalUnitObj(x).StaffSize / Math.Max(1, j), 2)))
                         DrawMod.DrawTextColouredBradatro(g, "O:S = " & f, game.BradatroFont5, w + 10, 170, Color.White, False)
                         AddMouse(New Rectangle(w + 10, 166, 80, 20), "OFFICER : STAFF RATIO", "If above 1 the officer can command more staff without penalty." & vbCrLf & "If below 1 the officer has to much staff for his ability." & vbCrLf & "Maximum staff points officer can command = " & Trim(Str(game.Data.HistoricalUnitObj(x).StaffSize)) & "." & vbCrLf & "Current staff points under command = " & Trim(Str(j)), -1, -1)
                     End If
@@ -177,7 +179,7 @@ Partial Public Class PlayExtraWindowClass2
                     ' whether to draw the icon row or the description text.
                     bool = False
                     For y = 0 To game.Data.HistoricalUnitObj(x).HisVarCount
-                        If ((game.Data.HistoricalUnitObj(x).HisVarCount >= y) And ((game.Data.HistoricalUnitObj(x).HisVarNato(y) <= 0) Or (game.Data.HistoricalUnitObj(x).HisVarSmall(y) > -1))) Then
+                        If ((game.Data.HistoricalUnitObj(x).HisVarCount >= y) And ((game.Data.HistoricalUnitObj(x).HisVarNato(y) > 0) Or (game.Data.HistoricalUnitObj(x).HisVarSmall(y) > -1))) Then
                             showVar = True
                             If (game.Data.HistoricalUnitObj(x).HisVarType(y) <= 99) Then
                                 ' A TempString(1400 + type) of "1" hides that trait type. Types
@@ -251,7 +253,7 @@ Partial Public Class PlayExtraWindowClass2
                                         dummyBitmap = BitmapStore.GetBitmap(game.Data.SmallPicNr(game.Data.HistoricalUnitObj(x).HisVarSmall(k)), 0)
                                         DrawMod.DrawSimple(g, dummyBitmap, ua, 54 + y)
                                     Else
-                                        If game.Data.HistoricalUnitObj(x).HisVarNato(k) < game.NATO.GetUpperBound(0) Then
+                                        If game.Data.HistoricalUnitObj(x).HisVarNato(k) <= game.NATO.GetUpperBound(0) Then
                                             dummyBitmap = BitmapStore.GetBitmap(game.NATO(game.Data.HistoricalUnitObj(x).HisVarNato(k)), 0)
                                             DrawMod.DrawSimple(g, dummyBitmap, ua, 54 + y)
                                         End If
@@ -287,7 +289,7 @@ Partial Public Class PlayExtraWindowClass2
                     If game.Data.Round = 0 Then z = 1
                     ' s is reused as the number of cards in hand.
                     s = game.Data.HistoricalUnitObj(x).HandCardCounter + 1
-                    u = d / s
+                    u = d / Math.Max(1, s)
                     ' Cards are spaced to fit width d, but never wider than 107 (a 105 pixel card
                     ' plus a gap). Example: d 465 with 6 cards gives 77, so the cards overlap.
                     If u > 107 Then u = 107
@@ -439,7 +441,7 @@ Partial Public Class PlayExtraWindowClass2
                     End If
                 Next
             Else
-                n = game.Data.LandscapeTypeObj(c).BasicPicID(uj)
+                If (c > -1) And (uj > -1) Then n = game.Data.LandscapeTypeObj(c).BasicPicID(uj)
                 DrawMod.DrawLeather(g, p + 20, 5, 410, 110)
                 DrawMod.DrawBlockGradient2(g, p + 20, 5, 399, 99, game.BradatroCol1, game.BradatroCol2)
                 DrawMod.DrawFrame(Me.OwnBitmap, Me.BackBitmap, g, p + 20, 5, 400, 100, -1, -1)
