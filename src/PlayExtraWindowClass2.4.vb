@@ -99,7 +99,9 @@ Partial Public Class PlayExtraWindowClass2
 
             Next
         Else
-            LandID = game.Data.LandscapeTypeObj(c2).BasicPicID(pic)
+            If c2 > -1 And pic > -1 Then
+                LandID = game.Data.LandscapeTypeObj(c2).BasicPicID(pic)
+            End If
             DrawMod.DrawLeather(g, ww + 20, 5, 410, 110)
             DrawMod.DrawBlockGradient2(g, ww + 20, 5, 399, 99, game.BradatroCol1, game.BradatroCol2)
             DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, ww + 20, 5, 400, 100, -1, -1)
