@@ -397,7 +397,7 @@ Partial Public Class PlayExtraWindowClass2
                                         VBMath.Randomize()
                                     End If
                                 End If
-                                subqty *= game.Data.SFTypeObj(sftype).Ratio
+                                If game.Data.SFTypeObj(sftype).Ratio > 0 Then subqty *= game.Data.SFTypeObj(sftype).Ratio
                                 trooptxt = game.Data.SFTypeObj(sftype).Name
                                 stringall += "•" & subqty.ToString & "x " & game.Data.SFTypeObj(sftype).Name & " (" & game.Data.PeopleObj(game.Data.SFObj(sl.Id(d)).People).Name & ")"
                                 ' XP and readiness are listed only when the unit belongs to the
@@ -548,7 +548,7 @@ Partial Public Class PlayExtraWindowClass2
 
                     ' Page count from the highest group number. Example: lastsubnr = 20 with 12
                     ' per page shows "/2".
-                    t = Math.Ceiling(lastsubnr / HalfCards1280)
+                    t = Math.Ceiling((lastsubnr + 1) / HalfCards1280)
 
                     DrawMod.DrawTextColouredBradatroCenter(g, pageNr.ToString & "/" & t.ToString, game.BradatroFont3, ix, iy, Color.White, False)
 
