@@ -626,6 +626,7 @@ Partial Public Class PlayExtraWindowClass2
 
                 Next i
 
+                tempstockpile = 0
                 For i = 0 To 99
                     If movetypearray(i) > 0 Then
                         tempstockpile += 1
