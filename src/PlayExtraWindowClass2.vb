@@ -72,6 +72,8 @@ Partial Public Class PlayExtraWindowClass2
         w = tGame.ScreenWidth
         h = 150
         Me.BlockBlit = True
+        CurrentView = 0
+        currentView4 = 0
         If game.EditObj.SetViewMode > 0 Then
             CurrentView = game.EditObj.SetViewMode
             game.EditObj.SetViewMode = 0
@@ -95,8 +97,6 @@ Partial Public Class PlayExtraWindowClass2
         detailnr2Top = 0
         cardsel = -1
         cardhover = -1
-        CurrentView = 0
-        currentView4 = 0
         game.EditObj.SetViewMode4 = 0
         viewingtrooptab = False
         dostuff()
