@@ -95,7 +95,7 @@ Public Class PlayScreenClass
         Else
 
             If Game.EditObj.CameFrom = 45 Then
-                WDown = AddWindow(New PrefsWindowClass(Game, OwnBackground, 0, Game.ScreenHeight - 200), (Game.ScreenWidth - 1024) / 2, Game.ScreenHeight - 200, 1024, 200)
+                WDown = AddWindow(New PrefsWindowClass(Game, OwnBackground, OffSetX, Game.ScreenHeight - 200), (Game.ScreenWidth - 1024) / 2, Game.ScreenHeight - 200, 1024, 200)
             Else
                 WDown = AddWindow(New PlayExtraWindowClass(tgame, OwnBackground, 0, Game.ScreenHeight - 210), 0, Game.ScreenHeight - 210, Game.ScreenWidth, 210)
             End If
