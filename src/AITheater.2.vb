@@ -100,7 +100,7 @@ Partial Public Class AITheater
 
                     ' A hex the enemy probably holds is reset to 9000 even if it was just seeded,
                     ' so it never starts a route.
-                    If ai.probableOwner.Value(x + Left, y + Top) = 2 Then
+                    If ai.probableOwner.Value(GetRealX(x), y + Top) = 2 Then
                         works.Value(x, y) = 9000
                     End If
 
@@ -176,10 +176,10 @@ Partial Public Class AITheater
                                 ' friendlyMobiles and enemyMobiles count hexes by probable owner,
                                 ' not unit strength. rearVP keeps the highest VP among
                                 ' probably-own hexes in the band.
-                                If ai.probableOwner.Value(x + Left, y + Top) = 1 Then
+                                If ai.probableOwner.Value(GetRealX(x), y + Top) = 1 Then
                                     mobiledraw += 1
-                                    If ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).VP > rearVP(i) Then rearVP(i) = ai.game.Data.MapObj(0).HexObj(x + Left, y + Top).VP
-                                ElseIf ai.probableOwner.Value(x + Left, y + Top) = 2 Then
+                                    If ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).VP > rearVP(i) Then rearVP(i) = ai.game.Data.MapObj(0).HexObj(GetRealX(x), y + Top).VP
+                                ElseIf ai.probableOwner.Value(GetRealX(x), y + Top) = 2 Then
                                     totalEnemyHP += 1
                                 End If
 
@@ -451,11 +451,11 @@ Partial Public Class AITheater
             For unitCounter = 0 To front.units.counter
                 tUnit = front.units.unr(unitCounter)
                 ' Only units within the 75% supply range count toward the force split.
-                If FriendlySupply.Value(ai.game.Data.UnitObj(tUnit).X - Left, ai.game.Data.UnitObj(tUnit).Y - Top) <= ai.VAR_SUPPLY_75PERCENT_RANGE Then
-                    If riverLineSegment.Value(ai.game.Data.UnitObj(tUnit).X - Left, ai.game.Data.UnitObj(tUnit).Y - Top) = 1 Then
+                If FriendlySupply.Value(GetMatrixX(ai.game.Data.UnitObj(tUnit).X), ai.game.Data.UnitObj(tUnit).Y - Top) <= ai.VAR_SUPPLY_75PERCENT_RANGE Then
+                    If riverLineSegment.Value(GetMatrixX(ai.game.Data.UnitObj(tUnit).X), ai.game.Data.UnitObj(tUnit).Y - Top) = 1 Then
                         pmax = pmax + ai.game.Data.UnitObj(tUnit).TempUnitPower
-                    ElseIf riverLineSegment.Value(ai.game.Data.UnitObj(tUnit).X - Left, ai.game.Data.UnitObj(tUnit).Y - Top) = 2 Then
-                        If enemyDistance.Value(ai.game.Data.UnitObj(tUnit).X - Left, ai.game.Data.UnitObj(tUnit).Y - Top) < 6 And enemyDistance.Value(ai.game.Data.UnitObj(tUnit).X - Left, ai.game.Data.UnitObj(tUnit).Y - Top) > 0 Then
+                    ElseIf riverLineSegment.Value(GetMatrixX(ai.game.Data.UnitObj(tUnit).X), ai.game.Data.UnitObj(tUnit).Y - Top) = 2 Then
+                        If enemyDistance.Value(GetMatrixX(ai.game.Data.UnitObj(tUnit).X), ai.game.Data.UnitObj(tUnit).Y - Top) < 6 And enemyDistance.Value(GetMatrixX(ai.game.Data.UnitObj(tUnit).X), ai.game.Data.UnitObj(tUnit).Y - Top) > 0 Then
                             hp2 = hp2 + ai.game.Data.UnitObj(tUnit).TempUnitPower
                         Else
                             hp1 = hp1 + ai.game.Data.UnitObj(tUnit).TempUnitPower
@@ -467,11 +467,11 @@ Partial Public Class AITheater
             Next
             For unitCounter = 0 To front.artUnits.counter
                 tUnit = front.artUnits.unr(unitCounter)
-                If FriendlySupply.Value(ai.game.Data.UnitObj(tUnit).X - Left, ai.game.Data.UnitObj(tUnit).Y - Top) <= ai.VAR_SUPPLY_75PERCENT_RANGE Then
-                    If riverLineSegment.Value(ai.game.Data.UnitObj(tUnit).X - Left, ai.game.Data.UnitObj(tUnit).Y - Top) = 1 Then
+                If FriendlySupply.Value(GetMatrixX(ai.game.Data.UnitObj(tUnit).X), ai.game.Data.UnitObj(tUnit).Y - Top) <= ai.VAR_SUPPLY_75PERCENT_RANGE Then
+                    If riverLineSegment.Value(GetMatrixX(ai.game.Data.UnitObj(tUnit).X), ai.game.Data.UnitObj(tUnit).Y - Top) = 1 Then
                         pmax = pmax + ai.game.Data.UnitObj(tUnit).TempUnitPower
-                    ElseIf riverLineSegment.Value(ai.game.Data.UnitObj(tUnit).X - Left, ai.game.Data.UnitObj(tUnit).Y - Top) = 2 Then
-                        If enemyDistance.Value(ai.game.Data.UnitObj(tUnit).X - Left, ai.game.Data.UnitObj(tUnit).Y - Top) < 6 And enemyDistance.Value(ai.game.Data.UnitObj(tUnit).X - Left, ai.game.Data.UnitObj(tUnit).Y - Top) > 0 Then
+                    ElseIf riverLineSegment.Value(GetMatrixX(ai.game.Data.UnitObj(tUnit).X), ai.game.Data.UnitObj(tUnit).Y - Top) = 2 Then
+                        If enemyDistance.Value(GetMatrixX(ai.game.Data.UnitObj(tUnit).X), ai.game.Data.UnitObj(tUnit).Y - Top) < 6 And enemyDistance.Value(GetMatrixX(ai.game.Data.UnitObj(tUnit).X), ai.game.Data.UnitObj(tUnit).Y - Top) > 0 Then
                             hp2 = hp2 + ai.game.Data.UnitObj(tUnit).TempUnitPower
                         Else
                             hp1 = hp1 + ai.game.Data.UnitObj(tUnit).TempUnitPower
@@ -592,7 +592,7 @@ Partial Public Class AITheater
         For us = 0 To Width
             For vs = 0 To Height
                 ' Clears own hexes that belong to no front, and hexes outside every FrontArea.
-                If ai.frontMatrix.Value(us + Left, vs + Top) = 0 Then
+                If ai.frontMatrix.Value(GetRealX(us), vs + Top) = 0 Then
                     If Owner.Value(us, vs) = 1 Then
                         frontAreaForExtraDefend.Value(us, vs) = 0
                     End If
@@ -850,7 +850,7 @@ Partial Public Class AITheater
 
             For t = 0 To front.units.counter
                 t2 = front.units.unr(t)
-                u2 = ai.game.Data.UnitObj(t2).X - Left
+                u2 = GetMatrixX(ai.game.Data.UnitObj(t2).X)
                 v2 = ai.game.Data.UnitObj(t2).Y - Top
 
                 If riverLineSegment.Value(u2, v2) = 1 Then
@@ -863,7 +863,7 @@ Partial Public Class AITheater
                                 ' index 0 to 5, hence the -1.
                                 ready2 = ai.game.HandyFunctionsObj.HexFacing(u2, v2, 0, b22.x, b22.y, 0) - 1
 
-                                If ai.game.Data.MapObj(0).HexObj(u2 + Left, v2 + Top).Bridge(ready2) = True Then
+                                If ai.game.Data.MapObj(0).HexObj(GetRealX(u2), v2 + Top).Bridge(ready2) = True Then
                                     ' A bridge is blown when the line's own share of force is at
                                     ' or under t5, or when the hex across it is enemy-owned.
                                     If riverLineSegmentForce <= t5 Or Owner.Value(b22.x, b22.y) = 2 Then
@@ -873,11 +873,11 @@ Partial Public Class AITheater
                                         ' Each attempt needs at least 50 lowest AP. AP is read
                                         ' again before the single retry.
                                         If t3 >= 50 Then
-                                            result5 = ai.game.ProcessingObj.BlowBridge(t2, u2 + Left, v2 + Top, 0, ready2)
+                                            result5 = ai.game.ProcessingObj.BlowBridge(t2, GetRealX(u2), v2 + Top, 0, ready2)
                                             If result5.OK = False Then
                                                 t3 = ai.game.HandyFunctionsObj.GetLowestAp(t2, False)
                                                 If t3 >= 50 Then
-                                                    result5 = ai.game.ProcessingObj.BlowBridge(t2, u2 + Left, v2 + Top, 0, ready2)
+                                                    result5 = ai.game.ProcessingObj.BlowBridge(t2, GetRealX(u2), v2 + Top, 0, ready2)
                                                     If result5.OK = True Then fxy = True
                                                 End If
                                             Else
@@ -897,7 +897,7 @@ Partial Public Class AITheater
 
             For t = 0 To front.artUnits.counter
                 t2 = front.artUnits.unr(t)
-                u2 = ai.game.Data.UnitObj(t2).X - Left
+                u2 = GetMatrixX(ai.game.Data.UnitObj(t2).X)
                 v2 = ai.game.Data.UnitObj(t2).Y - Top
 
                 If riverLineSegment.Value(u2, v2) = 1 Then
@@ -910,17 +910,17 @@ Partial Public Class AITheater
 
                                 ' Artillery units also require a river on that side before blowing
                                 ' the bridge.
-                                If ai.game.Data.MapObj(0).HexObj(u2 + Left, v2 + Top).Bridge(ready2) = True And ai.game.Data.MapObj(0).HexObj(u2 + Left, v2 + Top).RiverType(ready2) > -1 Then
+                                If ai.game.Data.MapObj(0).HexObj(GetRealX(u2), v2 + Top).Bridge(ready2) = True And ai.game.Data.MapObj(0).HexObj(GetRealX(u2), v2 + Top).RiverType(ready2) > -1 Then
                                     If riverLineSegmentForce <= t5 Or Owner.Value(b22.x, b22.y) = 2 Then
 
                                         t3 = ai.game.HandyFunctionsObj.GetLowestAp(t2, False)
 
                                         If t3 >= 50 Then
-                                            result5 = ai.game.ProcessingObj.BlowBridge(t2, u2 + Left, v2 + Top, 0, ready2)
+                                            result5 = ai.game.ProcessingObj.BlowBridge(t2, GetRealX(u2), v2 + Top, 0, ready2)
                                             If result5.OK = False Then
                                                 t3 = ai.game.HandyFunctionsObj.GetLowestAp(t2, False)
                                                 If t3 >= 50 Then
-                                                    result5 = ai.game.ProcessingObj.BlowBridge(t2, u2 + Left, v2 + Top, 0, ready2)
+                                                    result5 = ai.game.ProcessingObj.BlowBridge(t2, GetRealX(u2), v2 + Top, 0, ready2)
                                                     If result5.OK = True Then fxy = True
                                                 End If
                                             Else
