@@ -82,7 +82,7 @@ Partial Public Class AITheater
 
         For i = 0 To Width
             For j = 0 To Height
-                If ai.game.Data.MapObj(0).HexObj(i + Left, j + Top).Regime = ai.game.Data.Turn Then
+                If ai.game.Data.MapObj(0).HexObj(GetRealX(i), j + Top).Regime = ai.game.Data.Turn Then
                     tmatrix.Value(i, j) = 1
                     'friend
                     For ii = 1 To 6
@@ -112,7 +112,7 @@ Partial Public Class AITheater
                 ii = -1
                 For i = 0 To Width
                     For j = 0 To Height
-                        If (FrontAreaForAttack.Value(i, j) = front.frontId Or frontAreaForExtraDefend.Value(i, j) = front.frontId) And TroopsReach.Value(i, j) >= ActionPointsUsed And ByValtOwner.Value(i, j) = 2 And (tmatrix.Value(i, j) = 0 Or tmatrix.Value(i, j) > 2) And (vpMatrix.Value(i, j) > 0 Or Advance.Value(i, j) > 0 Or True) And tTroops.Value(i, j) < 1 AndAlso ai.game.HandyFunctionsObj.HasHexRoad(i + Left, j + Top, 0) Then
+                        If (FrontAreaForAttack.Value(i, j) = front.frontId Or frontAreaForExtraDefend.Value(i, j) = front.frontId) And TroopsReach.Value(i, j) >= ActionPointsUsed And ByValtOwner.Value(i, j) = 2 And (tmatrix.Value(i, j) = 0 Or tmatrix.Value(i, j) > 2) And (vpMatrix.Value(i, j) > 0 Or Advance.Value(i, j) > 0 Or True) And tTroops.Value(i, j) < 1 AndAlso ai.game.HandyFunctionsObj.HasHexRoad(GetRealX(i), j + Top, 0) Then
                             ' Score is the largest of the schwerpunkt (floored at 0), advance and
                             ' VP values, times 100. Hexes in the outer rings of an earlier
                             ' placement are divided by their ring mark, e.g. 120 at ring 3 becomes
