@@ -1221,7 +1221,7 @@ Public Class AIMatrix
                             x2 = x1
                             y2 = y1
                             If map.MapLoop Then
-                                If x2 < 0 Then x2 = map.MapWidth + 1 - x2
+                                If x2 < 0 Then x2 = map.MapWidth + 1 + x2
                                 If x2 > map.MapWidth Then x2 -= map.MapWidth + 1
                             End If
                             If x2 <= Me.Width And x2 >= 0 AndAlso y2 <= Me.Height And y2 >= 0 Then
