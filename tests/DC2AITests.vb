@@ -3,7 +3,8 @@
 ''' (played by DC2AIClass) has land units at the border, an HQ, an engineer, an air unit and an
 ''' air transport; one AI turn moves each of the last four by its own theater routine, and
 ''' attacks where that scores better than making no move; an engineer with EP bridges the broken
-''' bridge it is sent to; an HQ is not sent onto a hex held by an enemy unit.
+''' bridge it is sent to; an HQ is not sent onto a hex held by an enemy unit. A turn also runs on
+''' a looping map whose front window wraps over the edge, and with an attacker of no readiness.
 ''' </summary>
 Public Class DC2AITests
     ''' <summary>A unit of regime 0 at x, y of a new troop type of theater theater (0 land, 2 air); returns its number.</summary>
@@ -14,6 +15,20 @@ Public Class DC2AITests
         Dim u As Integer = AddTroops(g, x, y, 0, 5)
         g.Data.SFObj(g.Data.UnitObj(u).SFList(0)).Type = g.Data.SFTypeCounter
         Return u
+    End Function
+
+    ''' <summary>A width x 10 map split at column border, DC2AIClass playing regime 0, whose supply source (VP 10) is at sourceX, 5.</summary>
+    Private Function DC2AIGame(ByVal width As Integer, ByVal border As Integer, ByVal sourceX As Integer) As GameClass
+        Dim g As GameClass = NewGame(width, 10, border)
+        g.Data.UseAI = 2
+        g.Data.RegimeObj(0).AI = True
+        g.Data.AddLocType()
+        g.Data.LocTypeObj(0).isSupplySource = True
+        g.Data.AddLoc(sourceX, 5, 0)
+        g.Data.LocObj(0).Type = 0
+        g.Data.MapObj(0).HexObj(sourceX, 5).Location = 0
+        g.Data.MapObj(0).HexObj(sourceX, 5).VP = 10
+        Return g
     End Function
 
     <Fact>
@@ -65,15 +80,7 @@ Public Class DC2AITests
 
     <Fact>
     Public Sub DC2AIEngineerBuildsTheBrokenBridgeItWasSentTo()
-        Dim g As GameClass = NewGame(12, 10, 6)
-        g.Data.UseAI = 2
-        g.Data.RegimeObj(0).AI = True
-        g.Data.AddLocType()
-        g.Data.LocTypeObj(0).isSupplySource = True
-        g.Data.AddLoc(1, 5, 0)
-        g.Data.LocObj(0).Type = 0
-        g.Data.MapObj(0).HexObj(1, 5).Location = 0
-        g.Data.MapObj(0).HexObj(1, 5).VP = 10
+        Dim g As GameClass = DC2AIGame(12, 6, 1)
         g.Data.MapObj(0).HexObj(5, 7).RoadType(1) = 0
         g.Data.MapObj(0).HexObj(5, 7).RiverType(1) = 0
         g.Data.RuleVar(503) = 0 ' engineers may build
@@ -102,5 +109,34 @@ Public Class DC2AITests
 
         ' Sent onto 6,4 it would stop next to it.
         Assert.True(g.HandyFunctionsObj.Distance(g.Data.UnitObj(hq).X, g.Data.UnitObj(hq).Y, 0, 6, 4, 0) > 1)
+    End Sub
+
+    <Fact>
+    Public Sub DC2AITurnRunsOnALoopingMapWhereTheFrontWindowWraps()
+        ' 60 columns: a front at columns 1 to 4 gets a window from column 42 over the right edge
+        ' to column 22.
+        Dim g As GameClass = DC2AIGame(59, 3, 0)
+        g.Data.MapObj(0).MapLoop = True
+        g.Data.MapObj(0).HexObj(2, 4).RoadType(1) = 0
+        Dim unit As Integer = AddTroops(g, 2, 4, 0, 60)
+        AddTroops(g, 2, 5, 0, 60)
+        AddTroops(g, 4, 4, 1, 10)
+
+        g.DC2AIObj.ExecuteAI()
+
+        Assert.True(g.Data.UnitObj(unit).X > -1)
+    End Sub
+
+    <Fact>
+    Public Sub DC2AIRanksAnAttackerWithNoReadiness()
+        Dim g As GameClass = DC2AIGame(12, 6, 1)
+        Dim tired As Integer = AddTroops(g, 5, 4, 0, 60)
+        g.Data.SFObj(g.Data.UnitObj(tired).SFList(0)).Rdn = 0
+        AddTroops(g, 5, 5, 0, 60)
+        AddTroops(g, 6, 4, 1, 10)
+
+        g.DC2AIObj.ExecuteAI()
+
+        Assert.Equal(0, g.Data.UnitObj(tired).Regime)
     End Sub
 End Class
