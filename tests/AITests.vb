@@ -59,4 +59,41 @@ Public Class AITests
         Assert.Equal(4, res.NewScreen)
         Assert.True(g.HandyFunctionsObj.GetRegimeHistoryTotSteps(1) > 0)
     End Sub
+
+    ''' <summary>An HQ unit of the regime at x, y for a new historical unit of the given type (2 corps, 6 army); returns its number.</summary>
+    Private Function AddHQ(ByVal g As GameClass, ByVal x As Integer, ByVal y As Integer, ByVal type As Integer) As Integer
+        g.Data.AddHistoricalUnit()
+        g.Data.HistoricalUnitObj(g.Data.HistoricalUnitCounter).Type = type
+        Dim u As Integer = AddTroops(g, x, y, 0, 20)
+        g.Data.UnitObj(u).IsHQ = True
+        g.Data.UnitObj(u).Historical = g.Data.HistoricalUnitCounter
+        Return u
+    End Function
+
+    ''' <summary>
+    ''' The AI's second turn keeps the groups of its first; a corps HQ that arrived since founds a group
+    ''' of its own, and a group whose own HQ has gone aboard is planned without it.
+    ''' </summary>
+    <Fact>
+    Public Sub SecondAITurnTakesANewHQAndOneAboard()
+        Dim g As GameClass = NewAIGame(1)
+        Dim mine As New List(Of Integer) From {AddTroops(g, 5, 4, 0, 60), AddTroops(g, 5, 5, 0, 60), AddTroops(g, 2, 5, 0, 40)}
+        AddTroops(g, 6, 4, 1, 10)
+        AddTroops(g, 8, 6, 1, 10)
+        Dim army As Integer = AddHQ(g, 3, 5, 6)
+        Dim corps As Integer = AddTroops(g, 2, 5, 0, 10)
+        g.Data.UnitObj(corps).IsHQ = True
+        g.NewAIObj.InitAI()
+        Assert.True(g.Data.RegimeObj(0).AIGroupCounter > 0)
+
+        ' Round 2, supply distances measured (RuleVar 887 at 0): the corps HQ boards a unit of its
+        ' group, one unit of that group answers to the army HQ again, and a new corps HQ arrives.
+        g.Data.Round = 2
+        g.Data.RuleVar(887) = 0
+        g.ProcessingObj.LoadUnit(corps, mine(2))
+        g.Data.UnitObj(mine(0)).HQ = army
+        Dim newHQ As Integer = AddHQ(g, 1, 4, 2)
+        g.NewAIObj.InitAI()
+        Assert.NotEqual(-1, g.Data.UnitObj(newHQ).AIGroup)
+    End Sub
 End Class
