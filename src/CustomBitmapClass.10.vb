@@ -1030,9 +1030,9 @@ Partial Public Class CustomBitmapClass
                         Else
                             If (game.EditObj.PrefMinimalistCounter = True Or IsMovedThisTurn = True Or OverruleHis > -1) And nr > -1 Then
                                 If game.EditObj.PrefMinimalistCounter = False And game.Data.Turn = game.Data.UnitObj(nr).Regime And (game.Data.UnitObj(nr).DidMove = True Or game.Data.UnitObj(nr).DidAttack = True) Then
-                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(counterText), stdFont1, tx + MainLimit, ty + 22, Color.FromArgb(255, iRed, iGreen, iBlue), False)  'iRed/iGreen/iBlue are the regime colours
-                                Else
                                     DrawMod.DrawTextColouredBradatroCounter(g2, Trim(counterText), stdFont1, tx + MainLimit, ty + 22, Color.FromArgb(255, iRed / 1.2, iGreen / 1.2, iBlue / 1.2), False)  'iRed/iGreen/iBlue are the regime colours
+                                Else
+                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(counterText), stdFont1, tx + MainLimit, ty + 22, Color.FromArgb(255, iRed, iGreen, iBlue), False)  'iRed/iGreen/iBlue are the regime colours
                                 End If
                             Else
                                 DrawMod.DrawTextColouredBradatroCounter(g2, Trim(counterText), stdFont1, tx + MainLimit, ty + 22, Color.FromArgb(128, iRed, iGreen, iBlue), False)  'iRed/iGreen/iBlue are the regime colours
@@ -1040,9 +1040,9 @@ Partial Public Class CustomBitmapClass
                             MainLimit = MainLimit + str9 - cutoff - 2
                             If (game.EditObj.PrefMinimalistCounter = True Or IsMovedThisTurn = True Or OverruleHis > -1) And nr > -1 Then
                                 If game.EditObj.PrefMinimalistCounter = False And game.Data.Turn = game.Data.UnitObj(nr).Regime And (game.Data.UnitObj(nr).DidMove = True Or game.Data.UnitObj(nr).DidAttack = True) Then
-                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(str8), stdFont2, tx + MainLimit, ty + 22, Color.FromArgb(255, iRed, iGreen, iBlue), False)  'iRed/iGreen/iBlue are the regime colours
-                                Else
                                     DrawMod.DrawTextColouredBradatroCounter(g2, Trim(str8), stdFont2, tx + MainLimit, ty + 22, Color.FromArgb(255, iRed / 1.2, iGreen / 1.2, iBlue / 1.2), False)  'iRed/iGreen/iBlue are the regime colours
+                                Else
+                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(str8), stdFont2, tx + MainLimit, ty + 22, Color.FromArgb(255, iRed, iGreen, iBlue), False)  'iRed/iGreen/iBlue are the regime colours
                                 End If
                             Else
                                 DrawMod.DrawTextColouredBradatroCounter(g2, Trim(str8), stdFont2, tx + MainLimit, ty + 22, Color.FromArgb(128, iRed, iGreen, iBlue), False)  'iRed/iGreen/iBlue are the regime colours
