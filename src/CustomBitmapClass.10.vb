@@ -497,6 +497,7 @@ Partial Public Class CustomBitmapClass
 
             SHIFTROW4 = -1
             SHIFTCOL4 = -1
+            SHIFTFILE = -1
             If GetReconMinusHideRslt.x > 1 Then
                 If game.Data.UnitObj(nr).IsHQ = False Then
                     ' First pass: each subformation adds SymbolWeight * Qty to its SymbolGroup's
@@ -555,7 +556,7 @@ Partial Public Class CustomBitmapClass
                             tempc1 = game.Data.SFTypeObj(unit).SymbolGroup
                             tempc2 = game.Data.SFTypeObj(unit).SymbolWeight
 
-                            If tempc1 = tempc7 Then
+                            If tempc1 = tempc7 And tempc7 > -1 Then
                                 SFVal(unit) += tempc2 * Counter
                                 If SFVal(unit) > SHIFTCOL4 Then
                                     SHIFTCOL4 = SFVal(unit)
