@@ -1641,6 +1641,7 @@ Partial Public Class CustomBitmapClass
         game.EditObj.HideUnit = hide1
 
         If IsNothing(toG) Then
+            g2.Dispose()
             DrawUnit = tmpbmp2
         Else
             DrawUnit = Nothing
