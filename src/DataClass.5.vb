@@ -309,8 +309,6 @@ Partial Public Class DataClass
             If LibVarObj(c).type = NewEnums.LibVarType.Regime And LibVarObj(c).instanceId.id = RegimeObj(Oldnr).libId.id And LibVarObj(c).instanceId.libSlot = RegimeObj(Oldnr).libId.libSlot Then
                 If Newnr = -1 Then
                     RemoveLibVar(c)
-                Else
-                    LibVarObj(c).instanceId.id = Newnr
                 End If
             End If
         Next
