@@ -276,8 +276,6 @@ Partial Public Class DataClass
                 If Newnr = -1 Then
                     'remove libvar
                     RemoveLibVar(i)
-                Else
-                    LibVarObj(i).instanceId.id = Newnr
                 End If
             End If
         Next
