@@ -282,17 +282,18 @@ Partial Public Class CustomBitmapClass
             s1 = UCase(game.Data.ActionCardObj(nr).Title)
             siz = g.MeasureString(s1, game.BradatroFont16)
             ir = 0
-            ' The width is measured before each cut, so siz ends up holding the width of the title
-            ' one character longer than the result, without the "...". The centring below uses
-            ' that width.
+            ' The title loses one character per step until its measured width is 160 or less.
+            ' "..." is added only if anything was cut, and the centring below uses the width of
+            ' the title as drawn.
             While siz.Width > 160
-                siz = g.MeasureString(s1, game.BradatroFont16)
                 s1 = Left(s1, Len(s1) - 1)
+                siz = g.MeasureString(s1, game.BradatroFont16)
                 ir = 1
             End While
             If ir = 1 Then
                 s1 = s1 & "..."
             End If
+            siz = g.MeasureString(s1, game.BradatroFont16)
             ' Centres the title on x = 92. For a measured width of 100, ir = 4 + (88 - 50) = 42.
             ir = CInt(4 + (88 - siz.Width / 2))
             DrawTextColouredBradatro(g, s1, game.BradatroFont16, ir, 13, ca, False)
@@ -324,6 +325,7 @@ Partial Public Class CustomBitmapClass
             Dim ta As New TextAreaClass(game, CInt(200 / 1), CInt(8 / 1), game.BradatroFont8c, "", False, s1, Color.Black, 0, 13, bm, -5, 130, True, True, 0, True)
             Dim bm2 As Bitmap = ta.Paint
             DrawSimple(g, bm2, -5, 130)
+            ta.Dispose()
         ElseIf size = 2 Then
             ' Body text on the medium card is always upper case.
             s = UCase(s)
@@ -335,8 +337,8 @@ Partial Public Class CustomBitmapClass
             ' limit therefore applies to Font16 widths, and the width is measured again in Font5
             ' for centring.
             While siz2.Width > 122
-                siz2 = g.MeasureString(s1, game.BradatroFont16)
                 s1 = Left(s1, Len(s1) - 1)
+                siz2 = g.MeasureString(s1, game.BradatroFont16)
                 ir = 1
             End While
             If ir = 1 Then
@@ -370,6 +372,7 @@ Partial Public Class CustomBitmapClass
             ta2 = New TextAreaClass(game, 136, 6, game.BradatroFont11, "", False, s1, Color.Black, 0, 10, bm, -13, 68, True, True, 0, True)
             Dim bm2 As Bitmap = ta2.Paint
             DrawSimple(g, bm2, -13, 68)
+            ta2.Dispose()
             ' Shaded darkens only sizes 2 and 3; size 1 ignores it.
             If Shaded Then
                 DrawBlockGradient2(g, 0, 0, 100, 145, Color.FromArgb(100, 0, 0, 0), Color.FromArgb(200, 0, 0, 0))
