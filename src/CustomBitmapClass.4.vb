@@ -324,6 +324,7 @@ Partial Public Class CustomBitmapClass
             targettextarea = New TextAreaClass(game, 200, 8, game.BradatroFont8c, "", False, gamevar, Color.Black, 0, 13, img, -5, 130, True, True, 0, True)
             bmp = targettextarea.Paint
             DrawMod.DrawSimple(g, bmp, -5, 130)
+            targettextarea.Dispose()
         ElseIf size = 2 Then
             ' Card text on the small card is shown in upper case.
             txt = UCase(txt)
@@ -354,6 +355,7 @@ Partial Public Class CustomBitmapClass
             targettextarea2 = New TextAreaClass(game, 136, 6, game.BradatroFont11, "", False, gamevar, Color.Black, 0, 10, img, -13, 68, True, True, 0, True)
             bmp = targettextarea2.Paint
             DrawMod.DrawSimple(g, bmp, -13, 68)
+            targettextarea2.Dispose()
 
             ' The shading covers 100x145, not the full 105x147 canvas.
             If Shaded = True Then DrawMod.DrawBlockGradient2(g, 0, 0, 100, 145, Color.FromArgb(100, 0, 0, 0), Color.FromArgb(200, 0, 0, 0))
