@@ -147,4 +147,51 @@ Public Class EventsAndScreensTests
         IO.File.Delete(fn)
         Assert.Equal("Hold the hills.", g.Data.SFTypeObj(g.Data.SFTypeCounter).Description)
     End Sub
+
+    <Fact>
+    Public Sub LogicStringsKeepNamesWithCheAndTheSignOfNegativeValues()
+        Dim g As GameClass = NewGame()
+        g.Data.AddStringList() ' flags
+        g.Data.AddStringList() ' values by name
+        With g.Data.StringListObj(1)
+            .AddCol(0, "Name")
+            .AddCol(1, "Value")
+            .AddRowWithData("archers", "7")
+            .AddRowWithData("loss", "-3")
+        End With
+        Dim flags As Integer = g.Data.StringListObj(0).ID, values As Integer = g.Data.StringListObj(1).ID
+        Assert.Equal(7, g.EventRelatedObj.CheckLogicStringStart(flags, values, "archers", 0))
+        Assert.Equal(13, g.EventRelatedObj.CheckLogicStringStart(flags, values, "10-loss", 0))
+        Assert.Equal(6, g.EventRelatedObj.CheckLogicStringStart(flags, values, "2*-loss", 0))
+        Assert.Equal(0, g.EventRelatedObj.CheckLogicStringStart(flags, values, "0==loss", 0))
+        Assert.Equal(1, g.EventRelatedObj.CheckLogicStringStart(flags, values, "loss<=-3", 0))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeUnitRegimeTakesTheUnitsOwnHex()
+        Dim g As GameClass = NewGame()
+        Dim u As Integer = AddTroops(g, 2, 3, 0, 10)
+        g.Data.AddEvent()
+        Dim ev As EventClass = g.Data.EventObj(0)
+        ev.CommandCounter = 0
+        ReDim ev.CommandList(0)
+        ExecLine(ev, 0, 133, u.ToString, "1") ' ExecChangeUnitRegime: the unit goes over to regime 1
+        g.EventRelatedObj.DoCheckSpecificEvent(0)
+        Assert.Equal(1, g.Data.UnitObj(u).Regime)
+        Assert.Equal(1, g.Data.MapObj(0).HexObj(2, 3).Regime)
+        Assert.Equal(0, g.Data.MapObj(0).HexObj(1, 0).Regime) ' not the hex at x = new regime
+    End Sub
+
+    <Fact>
+    Public Sub RemoveTroopsOnAHexBearsAUnitOffTheMap()
+        Dim g As GameClass = NewGame()
+        AddTroops(g, 2, 2, 0, 10)
+        Dim away As Integer = AddTroops(g, 5, 5, 1, 10)
+        g.Data.MapObj(0).HexObj(5, 5).RemoveUnitFromList(away) ' off the map, carried by none
+        g.Data.UnitObj(away).X = -1
+        g.Data.UnitObj(away).Y = -1
+        Dim ev As Integer = MessageScreensTests.AddExecEvent(g, 57, "2", "2", "-1", "100") ' ExecRemoveTroops: all at 2,2
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(-1, g.Data.MapObj(0).HexObj(2, 2).UnitCounter)
+    End Sub
 End Class
