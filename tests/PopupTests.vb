@@ -254,6 +254,9 @@ Public Class PopupTests
             If g.TempCombat.BattleEnded > 0 Then Exit For
             ClickAt(f, PartAt(f.Screeny, w, Field(w, "roundId")))
         Next
+        ' The ended battle shows its losses sentence.
+        Assert.StartsWith("Attacker lost ", g.EditObj.CombatOneSentence)
+        Assert.True(Field(w, "TAid") > 0)
         Dim battle As CombatClass = g.TempCombat
         ClickAt(f, PartAt(f.Screeny, w, Field(w, "detailid")))
         ' The defender's line counts its own 2 troops only.
@@ -346,5 +349,51 @@ Public Class PopupTests
         Assert.IsType(Of PlayScreenClass2)(f.Screeny)
         Assert.Equal(15, g.Data.RegimeObj(0).ResPts)
         Assert.Equal(-1, g.Data.HistoricalUnitObj(0).HandCardCounter)
+    End Sub
+    <Fact>
+    Public Sub ArtilleryPopupTogglesTheFirstUnitOfTheScenarioLikeAnyOther()
+        Dim g As GameClass = NewGame()
+        DrawMod.TGame = g
+        Dim a As Integer = AddTroops(g, 2, 2, 0, 10) ' unit 0
+        AddTroops(g, 4, 2, 1, 10)
+        g.Data.SFTypeObj(0).ArtRange = 2
+        g.EditObj.TargetX = 4
+        g.EditObj.TargetY = 2
+        g.EditObj.TargetMap = 0
+        g.EditObj.TempUnitList = New UnitList
+        Dim w As New ArtSelectWindowClass(g)
+        Dim m As Integer = Array.IndexOf(w.MouseData, a)
+        w.HandleMouseClick(w.MouseRect(m).X + 5, w.MouseRect(m).Y + 5, 1)
+        Assert.True(g.EditObj.TempUnitList.CheckIfPresent(a))
+        w.HandleMouseClick(w.MouseRect(m).X + 5, w.MouseRect(m).Y + 5, 1)
+        Assert.False(g.EditObj.TempUnitList.CheckIfPresent(a))
+    End Sub
+
+    <Fact>
+    Public Sub ReportBundleDecidesTheReportShownAtItsOwnCostAndOnlyOnce()
+        Dim g As GameClass = NewGame()
+        DrawMod.TGame = g
+        Dim opt As String = "[element][type]option[/type][optiontitle]{0}[/optiontitle][optionpp]{1}[/optionpp][/element]"
+        g.HandyFunctionsObj.AddMessageForOne("[element][text]Report A[/text][/element]" & String.Format(opt, "A1", 1) & String.Format(opt, "A2", 2), 0, -1, -1, "")
+        g.HandyFunctionsObj.AddMessageForOne("[element][text]Report B[/text][/element]" & String.Format(opt, "B1", 5), 0, -1, -1, "")
+        Dim r As RegimeClass = g.Data.RegimeObj(0)
+        r.MesGroup(0) = 1
+        r.MesGroup(1) = 1
+        r.ResPts = 10
+        g.EditObj.FromMessage = 0
+        Dim w As New BigMessageWindowClass(g)
+        Dim p As Integer = w.SubpartNr(Field(w, "OptionsList5id"))
+        w.HandleMouseClick(w.SubPartX(p) + 50, w.SubPartY(p) + 32 + 16, 1) ' option A2
+        p = w.SubpartNr(Field(w, "OptionsList6id"))
+        w.HandleMouseClick(w.SubPartX(p) + 50, w.SubPartY(p) + 16 + 8, 1) ' report B
+        p = w.SubpartNr(Field(w, "orderid"))
+        w.HandleMouseClick(w.SubPartX(p) + 50, w.SubPartY(p) + 30, 1) ' DECIDE
+        Assert.Equal(5, r.ResPts)
+        Assert.Equal(1, r.MesChosen(1))
+        ' Opened again on report A, report B shows as decided.
+        w = New BigMessageWindowClass(g)
+        p = w.SubpartNr(Field(w, "OptionsList6id"))
+        w.HandleMouseClick(w.SubPartX(p) + 50, w.SubPartY(p) + 16 + 8, 1)
+        Assert.Equal(0, Field(w, "orderid"))
     End Sub
 End Class
