@@ -74,20 +74,49 @@ Public Class ScreenTests
         Assert.IsType(Of FirstScreenClass2)(f.Screeny)
     End Sub
 
-    <Fact>
-    Public Sub ClassicGameLoopLoginClearsTheOldButtons()
+    ''' <summary>The started game with SMALL FRONT loaded, classic look, in round 1.</summary>
+    Private Function ClassicSmallFrontRound1() As GameClass
         Started()
         Dim g As GameClass = DrawMod.TGame
         g.Data.LoadGame = "scenarios/Small Front.dc4"
         g.HandyFunctionsObj.LoadGameNow()
         g.Data.RuleVar(839) = 0
         g.Data.Round = 1
+        Return g
+    End Function
+
+    <Fact>
+    Public Sub ClassicGameLoopLoginClearsTheOldButtons()
+        Dim g As GameClass = ClassicSmallFrontRound1()
         Dim w As New GameLoopMainWindowClass(g)
         w.EnterTurn()
         ' Save & Quit stands at 530-630; after login, beside the new Start Turn (455-555), the background shows again.
         Assert.NotEqual(w.BackBitmap.GetPixel(600, 727), w.Paint().GetPixel(600, 727))
         w.HandleMouseClick(450, 727, 1) ' Login
         Assert.Equal(w.BackBitmap.GetPixel(600, 727), w.Paint().GetPixel(600, 727))
+    End Sub
+
+    <Fact>
+    Public Sub ClassicMessageOfMoreLinesThanItsTextPartsShowsTheFirstOnes()
+        Dim g As GameClass = ClassicSmallFrontRound1()
+        g.HandyFunctionsObj.AddMessageForAll(String.Join("#", Enumerable.Range(0, 25).Select(Function(i) "Line " & i)), -1, -1, "")
+        Dim w As New GameLoopMainWindowClass(g)
+        w.ViewMessage() ' a heading and 24 lines, for 21 text parts
+        Assert.Equal(21, w.SubPartList.OfType(Of TextPartClass).Count())
+    End Sub
+
+    <Fact>
+    Public Sub ChallengeOfAScenarioWithoutHumansMakesTwoSidesHuman()
+        Started()
+        Dim g As GameClass = DrawMod.TGame
+        g.Data = NewGame().Data
+        g.Data.RegimeObj(0).AI = True
+        g.Data.RegimeObj(1).AI = True
+        g.EditObj.PbemGameSetup = PbemGameSetupPhase.MakingChallenge
+        Dim w As New IntroWindowClass2(g)
+        g.EditObj.PbemGameSetup = PbemGameSetupPhase.None
+        Assert.Equal({1, 2}, {g.Data.RegimeObj(0).PbemPlayer, g.Data.RegimeObj(1).PbemPlayer})
+        Assert.False(g.Data.RegimeObj(0).AI Or g.Data.RegimeObj(1).AI)
     End Sub
 
     <Fact>
@@ -263,6 +292,22 @@ Public Class ScreenTests
         Click(f, 60, 50 + 30 + 16 + 3 * 16 + 8) ' pencil Owner (row 3); the first choice is regime 0
         ClickHex(f, 6, 2)
         Assert.Equal(0, SavedAndLoaded(f, 684).MapObj(0).HexObj(6, 2).Regime)
+    End Sub
+
+    <Fact>
+    Public Sub HeightFillSetsTheStartHexsAreaOnly()
+        Dim g As GameClass = NewGame()
+        g.Data.MapObj(0).HexObj(1, 1).HeightLevel = 2
+        g.Data.MapObj(0).HexObj(1, 2).HeightLevel = 2
+        g.Data.MapObj(0).HexObj(6, 6).HeightLevel = 10
+        g.SelectX = 1
+        g.SelectY = 1
+        Dim map As New MapWindowClass(g, 305, 220, -2)
+        map.heightLevelFill(1)
+        Assert.Equal(1, g.Data.MapObj(0).HexObj(1, 2).HeightLevel)
+        Assert.Equal(0, g.Data.MapObj(0).HexObj(4, 4).HeightLevel) ' another area
+        Assert.Equal(0, g.Data.MapObj(0).HexObj(6, 5).HeightLevel) ' beside the peak, away from the fill
+        Assert.Equal(10, g.Data.MapObj(0).HexObj(6, 6).HeightLevel)
     End Sub
 
     <Fact>
