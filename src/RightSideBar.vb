@@ -2765,7 +2765,7 @@ Public Class RightSideBar
                                     rc.SetFlag(True)
                                     Return rc
                                 ElseIf SOsup(j) = SubPartID(i) Then
-                                    If game.Data.UnitObj(game.EditObj.UnitSelected).IsHQ = True Then
+                                    If game.Data.UnitObj(game.EditObj.UnitSelected).IsHQ = True And (game.Data.Round = 0 Or game.Data.UnitObj(game.EditObj.UnitSelected).Regime = game.Data.Turn) Then
                                         If j = 2 Then
                                             game.Data.UnitObj(game.EditObj.UnitSelected).SOSupReqPercent = 75
                                         ElseIf j = 1 Then
