@@ -69,6 +69,25 @@ Public Class PlayWindowsTests
     End Sub
 
     <Fact>
+    Public Sub UnitPanelJumpsToAnHQLoadedOnACarrier()
+        Dim g As GameClass = NewGame()
+        Dim u As Integer = AddTroops(g, 1, 1, 0, 5)
+        Dim hq As Integer = AddTroops(g, 3, 3, 0, 1)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.UnitObj(u).HQ = hq
+        Dim carrier As Integer = AddTroops(g, 3, 3, 0, 1)
+        g.ProcessingObj.LoadUnit(hq, carrier)
+        g.EditObj.HideUnit = 1
+        g.EditObj.UnitSelected = u
+        Dim w As New PlayExtraWindowClass2(g)
+        Dim click As Task = Task.Run(Sub() w.HandleMouseClick(130, 58, 1)) ' the "HQ:" line
+        Assert.True(click.Wait(10000)) ' the hex list was rotated for ever looking for the HQ
+        Assert.Equal(hq, g.EditObj.UnitSelected)
+        Assert.Equal(3, g.SelectX)
+        Assert.Equal(carrier, g.Data.MapObj(0).HexObj(3, 3).UnitList(0))
+    End Sub
+
+    <Fact>
     Public Sub PreferencesPanelSavesEachChange()
         Dim g As GameClass = NewGame()
         Dim was As Boolean = g.EditObj.CombatNumbers
