@@ -48,6 +48,29 @@ Public Class TransportTests
     End Sub
 
     <Fact>
+    Public Sub SideBarLeavesTheSupplyRequestOfAnEnemyHQShownWithFogOff()
+        Dim f As Form1 = ScreenTests.Started()
+        Dim g As GameClass = DrawMod.TGame
+        g.Data = NewGame().Data
+        g.Data.RuleVar(839) = 1
+        g.Data.FOWOn = False
+        Dim hq As Integer = AddTroops(g, 4, 2, 1, 1)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.UnitObj(hq).SOSupReqPercent = 100
+        g.EditObj.Dc4_RightWindow_Expand4 = False : g.EditObj.Dc4_RightWindow_Expand5 = False
+        g.EditObj.Dc4_RightWindow_Expand6 = False : g.EditObj.Dc4_RightWindow_Expand7 = True
+        f.Screeny = New PlayScreenClass2(g, f)
+        g.CornerX = 0 : g.CornerY = 0
+        ScreenTests.Click(f, 4 * 53 + 26, 2 * 48 + 24) ' the enemy HQ's hex
+        ScreenTests.Click(f, g.ScreenWidth - 320 - 4 * 84 + 40, 15) ' the side bar's unit view
+        Assert.Equal(hq, g.EditObj.UnitSelected)
+        Dim side As WindowClass = f.Screeny.GetWindow(GetType(RightSideBar))
+        Dim sup() As Integer = CType(GetType(RightSideBar).GetField("SOsup", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(side), Integer())
+        ClickPart(f, side, side.SubpartNr(sup(3)), 10, 10) ' SUP 50%
+        Assert.Equal(100, g.Data.UnitObj(hq).SOSupReqPercent)
+    End Sub
+
+    <Fact>
     Public Sub TransportPopupOffersNoLoadOntoACarrierWhoseRoomIsTaken()
         Dim a, b As Integer
         Dim g As GameClass = WithCarrier(a, b, 8) ' 80 of the 100 taken once loaded
