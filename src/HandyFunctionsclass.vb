@@ -48,6 +48,9 @@ Partial Public Class HandyFunctionsclass
             If c.x > m.MapWidth Then c.x -= m.MapWidth + 1
         End If
         c.onmap = c.x >= 0 And c.y >= 0 And c.x <= m.MapWidth And c.y <= m.MapHeight
+        ' Off the map the neighbour is a blank (0,0) coordinate, so callers may read a matrix at it
+        ' before testing onmap (If c.onmap And matrix(c.x, c.y) ...), as TempHexNeighbour does.
+        If Not c.onmap Then c.x = 0 : c.y = 0
         Return c
     End Function
 
