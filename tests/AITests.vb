@@ -96,4 +96,20 @@ Public Class AITests
         g.NewAIObj.InitAI()
         Assert.NotEqual(-1, g.Data.UnitObj(newHQ).AIGroup)
     End Sub
+
+    ''' <summary>
+    ''' An AI turn with units in the map's corners: the AI reads a matrix at a neighbour off the map
+    ''' before it tests onmap (If c.onmap And m(c.x, c.y) ...), so that neighbour must index the map.
+    ''' </summary>
+    <Fact>
+    Public Sub AITurnRunsWithUnitsInTheMapsCorners()
+        Dim g As GameClass = NewAIGame(1)
+        AddTroops(g, 0, 0, 0, 60)
+        AddTroops(g, 0, 9, 0, 60)
+        AddTroops(g, 5, 4, 0, 60)
+        AddTroops(g, 11, 0, 1, 10)
+        AddTroops(g, 11, 9, 1, 10)
+        AddTroops(g, 6, 4, 1, 10)
+        g.NewAIObj.InitAI()
+    End Sub
 End Class
