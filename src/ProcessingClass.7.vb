@@ -402,7 +402,7 @@ Partial Public Class ProcessingClass
                                         people = game.Data.SFObj(SFID).People
                                         index1 = RemList.FindNr(reinforcementtype, MvtTyp, people, -1, -1, -1)
 
-                                        staffPercent = CInt(100 * (game.HandyFunctionsObj.GetStaffPoints(unit) / game.HandyFunctionsObj.GetStaffNeeded(HQID)))
+                                        staffPercent = CInt(100 * (game.HandyFunctionsObj.GetStaffPoints(unit) / Math.Max(1, game.HandyFunctionsObj.GetStaffNeeded(HQID))))
                                         sollQty = game.Data.SFObj(SFID).Qty
 
                                         ' While the HQ's staff is below 100%, template staff
