@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The turn as ProcessingClass.EndTurn runs it: messages, auto-move, the first turn, recon and fog,
-''' movement penalties and move prediction, on the small two-regime test scenario.
+''' movement penalties, move prediction and auto-reinforcement, on the small two-regime test scenario.
 ''' </summary>
 Public Class TurnTests
     <Fact>
@@ -127,5 +127,33 @@ Public Class TurnTests
         Assert.Equal(0, h.Regime)
         Assert.Equal(1, h.get_LastReg(1))
         Assert.Equal(-1, h.get_LastReg(0))
+    End Sub
+
+    ''' <summary>
+    ''' Auto-reinforcement at the turn's start weighs an HQ's template staff by its staff need,
+    ''' which is 0 for an HQ with no units under it.
+    ''' </summary>
+    <Fact>
+    Public Sub AutoReinforceTakesAnHQWithATemplateAndNoUnitsUnderIt()
+        Dim g As GameClass = NewGame()
+        g.Data.RuleVar(337) = 1
+        g.Data.RuleVar(403) = 0
+        Dim model As Integer = AddTroops(g, -1, -1, 0, 10)
+        g.Data.UnitObj(model).PreDef = 5
+        g.Data.UnitObj(model).IsHQ = True
+        g.Data.SFTypeObj(0).StaffPts = 1
+        g.Data.AddHistoricalUnit()
+        With g.Data.HistoricalUnitObj(0)
+            .Name = "Corps"
+            .ModelMaster = -1
+            .TempRegime = 0
+            .SubParts(0) = 5
+        End With
+        Dim hq As Integer = AddTroops(g, 1, 1, 0, 10)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.UnitObj(hq).Historical = 0
+        g.ProcessingObj.EndTurn()
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(0, g.Data.Turn)
     End Sub
 End Class
