@@ -971,40 +971,7 @@ Public Class GameLoopMainWindowClass
                                 End If
                                 Return ReturnObject
                             Case okid
-                                If PhaseData >= game.Data.RegimeObj(game.Data.Turn).MessCounter Then
-                                    game.Data.InTurn = True
-                                    If Len(game.Data.LoadGame) > 0 Then
-                                        game.FormRef.Cursor = Cursors.WaitCursor
-                                        game.HandyFunctionsObj.LoadGameNow()
-                                        game.FormRef.Cursor = Cursors.Default
-                                        ReturnObject.AddCommand(3, 4)
-                                        ReturnObject.SetFlag(True)
-                                        Return ReturnObject
-                                    End If
-                                    If game.EditObj.StartWithHistory = True Then
-                                        game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
-
-                                        game.EditObj.OrderType = 26
-
-                                        ReturnObject.AddCommand(3, 6)
-
-                                    Else
-                                        game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
-                                        game.ProcessingObj.LocationProductionPrognosis()
-
-                                        If game.Data.RuleVar(839) = 0 Then
-                                            ReturnObject.AddCommand(3, 3)
-                                        Else
-                                            ReturnObject.AddCommand(3, If(game.Data.RuleVar(971) > 0, 22, 11))
-                                        End If
-
-                                    End If
-                                    ReturnObject.SetFlag(True)
-                                Else
-                                    ViewMessage()
-                                    ReturnObject.SetFlag(True)
-                                End If
-                                Return ReturnObject
+                                Return NextMessageOrStartTurn()
                             Case SaveId
                                 s = game.HandyFunctionsObj.SaveSomething("DC4 Scenario file (*.dc4)|*.dc4", "Give save name...", game.AppPath_SAVEGAMES, False)
                                 If Len(s) < 2 Then
@@ -1025,36 +992,7 @@ Public Class GameLoopMainWindowClass
                         For d = 0 To 20
                             If SubPartID(i) = ButId(d) Then
                                 game.EventRelatedObj.DoCheckSpecificEvent(ButEvent(d))
-                                If PhaseData >= game.Data.RegimeObj(game.Data.Turn).MessCounter Then
-                                    game.Data.InTurn = True
-                                    If Len(game.Data.LoadGame) > 0 Then
-                                        game.FormRef.Cursor = Cursors.WaitCursor
-                                        game.HandyFunctionsObj.LoadGameNow()
-                                        game.FormRef.Cursor = Cursors.Default
-                                        ReturnObject.AddCommand(3, 4)
-                                        ReturnObject.SetFlag(True)
-                                        Return ReturnObject
-                                    End If
-                                    If game.EditObj.StartWithHistory = True Then
-                                        game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
-                                        game.EditObj.OrderType = 26
-                                        ReturnObject.AddCommand(3, 6)
-                                    Else
-                                        game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
-                                        game.ProcessingObj.LocationProductionPrognosis()
-                                        If game.Data.RuleVar(839) = 0 Then
-                                            ReturnObject.AddCommand(3, 3)
-                                        Else
-                                            ReturnObject.AddCommand(3, If(game.Data.RuleVar(971) > 0, 22, 11))
-                                        End If
-                                    End If
-
-                                    ReturnObject.SetFlag(True)
-                                Else
-                                    ViewMessage()
-                                    ReturnObject.SetFlag(True)
-                                End If
-                                Return ReturnObject
+                                Return NextMessageOrStartTurn()
                             End If
                         Next
                         Return ReturnObject
@@ -1069,6 +1007,49 @@ Public Class GameLoopMainWindowClass
             Return ReturnObject
         End If
     End Function
+
+    ''' <summary>
+    ''' OK, or a message's choice button, after the last message: a pending game is loaded, else
+    ''' the turn starts on the history or the play screen. Before the last, the next message shows.
+    ''' </summary>
+    Function NextMessageOrStartTurn() As WindowReturnClass
+        Dim ReturnObject As New WindowReturnClass
+        If PhaseData >= game.Data.RegimeObj(game.Data.Turn).MessCounter Then
+            game.Data.InTurn = True
+            If Len(game.Data.LoadGame) > 0 Then
+                game.FormRef.Cursor = Cursors.WaitCursor
+                game.HandyFunctionsObj.LoadGameNow()
+                game.FormRef.Cursor = Cursors.Default
+                ReturnObject.AddCommand(3, 4)
+                ReturnObject.SetFlag(True)
+                Return ReturnObject
+            End If
+            If game.EditObj.StartWithHistory = True Then
+                game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
+
+                game.EditObj.OrderType = 26
+
+                ReturnObject.AddCommand(3, 6)
+
+            Else
+                game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
+                game.ProcessingObj.LocationProductionPrognosis()
+
+                If game.Data.RuleVar(839) = 0 Then
+                    ReturnObject.AddCommand(3, 3)
+                Else
+                    ReturnObject.AddCommand(3, If(game.Data.RuleVar(971) > 0, 22, 11))
+                End If
+
+            End If
+            ReturnObject.SetFlag(True)
+        Else
+            ViewMessage()
+            ReturnObject.SetFlag(True)
+        End If
+        Return ReturnObject
+    End Function
+
     Sub DoPresentStats()
         Dim a, c, d, e As Integer
         ' This may take a while.. 
