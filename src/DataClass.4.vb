@@ -223,11 +223,7 @@ Partial Public Class DataClass
             For i = 0 To MapObj(0).MapHeight
                 For j = MapObj(0).HexObj(h, i).HexLibVarCounter To 0 Step -1
                     If Newnr = -1 AndAlso LibVarObj(MapObj(0).HexObj(h, i).HexLibVarSlotNr(j)).libId.libSlot = Oldnr Then
-                        If Newnr = -1 Then
-                            MapObj(0).HexObj(h, i).RemoveHexLibVar(j)
-                        Else
-                            MapObj(0).HexObj(h, i).HexLibVarSlotNr(j) = Newnr
-                        End If
+                        MapObj(0).HexObj(h, i).RemoveHexLibVar(j)
                     End If
                 Next j
             Next i
