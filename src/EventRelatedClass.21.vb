@@ -580,12 +580,13 @@ Partial Public Class EventRelatedClass
                         ' "random": "random12" gives 12. LCase makes the test case-blind, but the
                         ' ID is only read correctly when the word starts the text.
                         sourcelistid = Val(Mid(datastring, 7, datastring.Length - 6))
+                        Dim sourcelistnr As Integer = game.HandyFunctionsObj.GetStringListByID(sourcelistid)
                         listrow = -1
-                        If game.HandyFunctionsObj.GetStringListByID(sourcelistid) > -1 Then listrow = game.ProcessingObj.GetRandomFromStringList(game.HandyFunctionsObj.GetStringListByID(sourcelistid), 0)
+                        If sourcelistnr > -1 Then listrow = game.ProcessingObj.GetRandomFromStringList(sourcelistnr, 0)
 
 
                         If listrow > -1 Then
-                            newname = game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(sourcelistid)).Data(listrow, 1)
+                            newname = game.Data.StringListObj(sourcelistnr).Data(listrow, 1)
                             ' Check for Uniqueness
                             checkname = 0
                             For rnd = 0 To game.Data.LocCounter

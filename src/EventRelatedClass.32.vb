@@ -239,9 +239,10 @@ Partial Public Class EventRelatedClass
                     pic = game.Data.EventPicNr(dd.element(elementcounter).eventPicture)
                 End If
                 ' When both sources are set, the portrait wins because it is assigned last.
-                If dd.element(elementcounter).historicalUnitPortrait > 0 AndAlso game.HandyFunctionsObj.GetHistoricalUnitByID(dd.element(elementcounter).historicalUnitPortrait) > -1 Then
+                Dim portraitnr As Integer = game.HandyFunctionsObj.GetHistoricalUnitByID(dd.element(elementcounter).historicalUnitPortrait)
+                If dd.element(elementcounter).historicalUnitPortrait > 0 AndAlso portraitnr > -1 Then
                     found = True
-                    pic = game.Data.HistoricalUnitObj(game.HandyFunctionsObj.GetHistoricalUnitByID(dd.element(elementcounter).historicalUnitPortrait)).CommanderSpriteID
+                    pic = game.Data.HistoricalUnitObj(portraitnr).CommanderSpriteID
                 End If
                 If found = True Then
                     picw = BitmapStore.GetWidth(pic, 0)
