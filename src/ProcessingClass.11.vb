@@ -358,8 +358,8 @@ Partial Public Class ProcessingClass
 
                                         ' Cost of one transfer is the weight of the matching
                                         ' subformation type in the predefined unit. It is 0 when
-                                        ' none matched.
-                                        LisAvailable = 1 * ReinfTypeMoveCapacity
+                                        ' none matched or when the unit is on the HQ's own hex.
+                                        If AtThisLocation = False Then LisAvailable = 1 * ReinfTypeMoveCapacity
 
                                         ' When the cost exceeds the budget, the request shrinks in
                                         ' proportion and the whole budget is charged. For example,
