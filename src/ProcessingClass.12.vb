@@ -149,6 +149,8 @@ Partial Public Class ProcessingClass
                                         If game.Data.UnitObj(aq).HQ > -1 Then
                                             aq = game.Data.UnitObj(aq).HQ
                                             If game.Data.HistoricalUnitObj(game.Data.UnitObj(aq).Historical).Type < 8 Then aq = -1
+                                        Else
+                                            aq = -1
                                         End If
                                     End If
                                 End If
@@ -224,7 +226,7 @@ Partial Public Class ProcessingClass
                                         aj = game.Data.UnitObj(z).SFList(p)
                                         al = game.Data.SFObj(aj).Type
                                         ah = game.Data.SFTypeObj(al).ReinforcementType
-                                        ai = game.Data.SFTypeObj(al).ReinforcementType
+                                        ai = game.Data.SFTypeObj(al).ReinforcementType2
                                         ae = game.Data.SFObj(aj).Qty
                                         ' With SOReplacementPercent 0, nothing is subtracted from
                                         ' the template, so the whole holding is surplus.
@@ -674,6 +676,7 @@ Partial Public Class ProcessingClass
                                                     End If
 
                                                     If swappy = True Then
+                                                        br = New SimpleList
                                                         bs = game.Data.SFTypeObj(am).SFTypeVar(45)
                                                         bt = game.Data.SFTypeObj(am).SFTypeVar(52)
                                                         If bt > 0 Then br.Add(bs, bt, 0, 0, 0, 0, 0, True, False)
