@@ -382,6 +382,7 @@ Partial Public Class ProcessingClass
                       End If
 
                     End If
+                    itemWeight = itemMultiplier(game.Data.LocObj(j).tempRequestItems.Id(x))
                     If returnPoints >= itemWeight Or freeOfCost Or flag1 Then
 
                       tq = game.Data.LocObj(j).tempRequestItems.Id(x) 'tq = item nr
@@ -411,7 +412,7 @@ Partial Public Class ProcessingClass
                       points = k
                       If flag1 Then points = 0
                       If Not freeOfCost Then
-                        If points > returnPoints Then 'trajectory is too long for all the remaining points
+                        If points * itemWeight > returnPoints Then 'trajectory is too long for all the remaining points
                           If itemWeight > 0 Then
                             ' Scales the amount down to the budget. With k 10, points 10,
                             ' itemWeight 2 and returnPoints 8, Floor(80 / 20) gives 4.
@@ -421,7 +422,7 @@ Partial Public Class ProcessingClass
                             ' the request goes.
                             k = qty - returnTransferPoints
                           End If
-                          points = returnPoints
+                          points = k
                         End If
                       End If
                       'reduce supply item amount by what is available in the shq
@@ -490,7 +491,7 @@ Partial Public Class ProcessingClass
                         ' k less any air-bridge loss.
                         tempSHQweight = 0
 
-                        If Not (flag1 Or itemWeight < 1) Then
+                        If Not (flag1 Or itemWeight < 1 Or freeOfCost) Then
                           'Real transfer from
                           If canXferByAir Then 'airbridge check
                             'might be with airbridge
@@ -527,7 +528,7 @@ Partial Public Class ProcessingClass
                           game.Data.UnitObj(shqNr).items.list.RemoveWeight(tq, k, 0, 0, 0, 0, 0, True, False)
                           game.Data.LocObj(j).items.list.AddWeight(tq, maxTempSHQweight, 0, 0, 0, 0, 0, True, False, False)
                           If Not freeOfCost Then game.Data.UnitObj(shqNr).AddLog(102, tq, 0, k) 'send lisP
-                          If Not freeOfCost Then game.Data.LocObj(j).AddLog(101, tq, 0, k) 'received lisP...
+                          If Not freeOfCost Then game.Data.LocObj(j).AddLog(101, tq, 0, maxTempSHQweight) 'received lisP...
                           If Not freeOfCost Then game.Data.LocObj(j).AddLog(502, 1, 0, points * itemWeight)
                         End If
                         ' Records k, not the amount received, so lost items count as handled.
