@@ -347,8 +347,8 @@ Partial Public Class ProcessingClass
                         If game.Data.LocTypeObj(q).NoHQ = False Then
                             If game.Data.ItemTypeObj(SlotCost).IsSupply Then
                                 'add supplies
-                                game.Data.UnitObj(Id).Supply += x
-                                game.Data.UnitObj(Id).SupplyIn += x
+                                If Id > -1 Then game.Data.UnitObj(Id).Supply += x
+                                If Id > -1 Then game.Data.UnitObj(Id).SupplyIn += x
 
                                 If TempProd = 0 Then
                                     game.Data.RegimeObj(Regime1).SProd(SlotCost, game.Data.Round) += x
@@ -370,7 +370,7 @@ Partial Public Class ProcessingClass
                                     If game.Data.SFTypeObj(game.Data.ItemTypeObj(SlotCost).IsSFType).Theater = 0 Then
                                         ' The staff XP dilution only applies to human-controlled
                                         ' sides.
-                                        If game.Data.SFTypeObj(StaffPt_SFType).StaffPts < 1 And game.Data.RegimeObj(game.Data.Turn).AI = 0 Then
+                                        If game.Data.SFTypeObj(game.Data.ItemTypeObj(SlotCost).IsSFType).StaffPts < 1 And game.Data.RegimeObj(game.Data.Turn).AI = 0 Then
                                             StaffPt_SFType = game.Data.ItemTypeObj(SlotCost).IsSFType
                                             StaffPts1 = game.HandyFunctionsObj.GetStaffPoints(Id)
                                             StaffPts2 = game.HandyFunctionsObj.GetGroupPowerPoints(Id)
@@ -711,12 +711,12 @@ Partial Public Class ProcessingClass
                         game.Data.LocObj(LocId).TempProdPredict(Count2) = x
 
                         If game.Data.ItemTypeObj(SlotCost).IsRegimeSlot > -1 Then
-                            tmpRegimeSlotIncrease(game.Data.ItemTypeObj(SlotCost).IsRegimeSlot) += game.Data.ItemTypeObj(SlotCost).Multiplier * x
+                            tmpRegimeSlotIncrease(game.Data.ItemTypeObj(SlotCost).IsRegimeSlot) += x
                         End If
 
 
                         If game.Data.ItemTypeObj(SlotCost).IsResPt = True Then
-                            game.Data.RegimeObj(Regime1).TempPPIncrease += game.Data.ItemTypeObj(SlotCost).Multiplier * x
+                            game.Data.RegimeObj(Regime1).TempPPIncrease += x
                         End If
 
 
