@@ -329,7 +329,7 @@ SkipConquestCard:
                                 If game.Data.UnitObj(unr).moveMode = 1 Then z1 *= 2 'forced march
                                 ' Capacity is CarryCap times Qty. Data1 and Data5 hold the
                                 ' readiness loss and Data3 holds the SF type.
-                                loadSL.Add(s1, game.Data.SFTypeObj(sfType).CarryCap * game.Data.SFObj(s1).Qty, game.Data.SFTypeObj(sfType).ReadinessLoss, game.Data.SFTypeObj(sfType).CarryCap, sfType, 0, game.Data.SFTypeObj(sfType).ReadinessLoss, False, False)    'add sftype with selected data
+                                loadSL.Add(s1, game.Data.SFTypeObj(sfType).CarryCap * game.Data.SFObj(s1).Qty, z1, game.Data.SFTypeObj(sfType).CarryCap, sfType, 0, z1, False, False)    'add sftype with selected data
                             End If
                         End If
                     Next
