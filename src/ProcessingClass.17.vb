@@ -203,7 +203,7 @@ Skiprest:
             If game.Data.Round > 0 Then game.Data.SFObj(game.Data.UnitObj(Unr).SFList(SFCounter)).Ap = 0
             If game.Data.Round > 0 Then game.Data.SFObj(game.Data.UnitObj(Unr).SFList(SFCounter)).EP = 0
         Next
-        If game.HandyFunctionsObj.IsHexPort(game.Data.UnitObj(OnUnr).X, game.Data.UnitObj(OnUnr).Y, 0) = False And game.Data.RuleVar(882) > 0 Then
+        If game.HandyFunctionsObj.IsHexPort(game.Data.UnitObj(OnUnr).X, game.Data.UnitObj(OnUnr).Y, game.Data.UnitObj(OnUnr).Map) = False And game.Data.RuleVar(882) > 0 Then
             If game.Data.UnitObj(OnUnr).SFCount > -1 Then
                 For SFCounter = 0 To game.Data.UnitObj(OnUnr).SFCount
                     counter = game.Data.UnitObj(OnUnr).SFList(SFCounter)
@@ -515,7 +515,7 @@ Skiprest:
                                         g = Math.Ceiling(g * (1 - Baf))
                                         Baft = Baft * (1 - Baf) Mod 1
                                         If Baft > 0 Then
-                                            If DrawMod.RandyNumber.Next() / 100 > Baft Then g = g - 1
+                                            If DrawMod.RandyNumber.Next(100) / 100 > Baft Then g = g - 1
                                         End If
                                         If (0 > g) Then g = 0
                                         game.Data.SFObj(a).Xp = g
@@ -631,8 +631,8 @@ Skiprest:
                 game.Data.AddHistoricalUnit()
                 'RECRUIT THE OFFICER AS NEWCOMER UNIT
                 game.Data.UnitObj(unr).Historical = game.Data.HistoricalUnitCounter
-                game.Data.HistoricalUnitObj(game.Data.HistoricalUnitCounter).TempRegime = game.Data.Turn
-                game.ProcessingObj.RecruitOfficer(game.Data.Turn, False, game.Data.HistoricalUnitCounter, -1)
+                game.Data.HistoricalUnitObj(game.Data.HistoricalUnitCounter).TempRegime = regime
+                game.ProcessingObj.RecruitOfficer(regime, False, game.Data.HistoricalUnitCounter, -1)
             End If
         End If
 
