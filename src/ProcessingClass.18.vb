@@ -372,7 +372,7 @@ Partial Public Class ProcessingClass
                             ' raised to 4.
                             fuelCost = CInt(game.Data.SFTypeObj(typ).FuelForMove * (game.EditObj.TempValue(targetMap).Value(game.Data.UnitObj(unrT).X, game.Data.UnitObj(unrT).Y) / 10))
                             If game.Data.SFTypeObj(typ).FuelForMove > fuelCost And game.EditObj.TempValue(targetMap).Value(game.Data.UnitObj(unrT).X, game.Data.UnitObj(unrT).Y) > 0 Then fuelCost = game.Data.SFTypeObj(typ).FuelForMove
-                            fuelCost = fuelCost * game.Data.SFObj(SfNr).Qty
+                            fuelCost = fuelCost * Qty
                             ' Unit fuel is clamped at 0, but FuelUsedMove still records the full
                             ' cost.
                             game.Data.UnitObj(unr).Fuel -= fuelCost
@@ -400,6 +400,7 @@ Partial Public Class ProcessingClass
                     End If
                 End If
             Else
+                If p = -1 Then p = unr
                 If game.Data.RuleVar(852) > 0 And theater = 0 And TCost > 0 Then
                     ' The cost is charged in units of 1000 TCost, with CInt rounding half to even,
                     ' and at least 1. Example: TCost 4600 gives CInt 5, times a rate of 2 gives
@@ -407,8 +408,8 @@ Partial Public Class ProcessingClass
                     qTra = Int(CInt(TCost / 1000) * game.Data.RuleVar(852))
                     If qTra < 1 Then qTra = 1
                     eCost = game.Data.RuleVar(851)
-                    ' p is used here as the paying HQ. It is set only from the HQ flags or byHQ,
-                    ' so it stays -1 when neither unit is an HQ.
+                    ' p is used here as the paying HQ. It is set from the HQ flags or byHQ,
+                    ' and falls back to the source unit when neither unit is an HQ.
                     If game.Data.RuleVar(949) > 0 Then eCost = game.HandyFunctionsObj.GetFuelSlot949(eCost, game.Data.UnitObj(p).RealX(game), game.Data.UnitObj(p).RealY(game))
                     game.Data.RegimeObj(game.Data.Turn).RegimeSlot(eCost) -= qTra
                 End If
@@ -424,7 +425,7 @@ Partial Public Class ProcessingClass
                     If qTra < 1 Then qTra = 1
                     sCost = game.Data.RuleVar(851)
                     If game.Data.RuleVar(949) > 0 Then sCost = game.HandyFunctionsObj.GetFuelSlot949(sCost, game.Data.UnitObj(p).RealX(game), game.Data.UnitObj(p).RealY(game))
-                    game.Data.RegimeObj(game.Data.Turn).RegimeSlot(game.Data.RuleVar(sCost)) -= qTra
+                    game.Data.RegimeObj(game.Data.Turn).RegimeSlot(sCost) -= qTra
                 End If
             End If
         End If
