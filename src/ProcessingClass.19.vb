@@ -97,7 +97,7 @@ Partial Public Class ProcessingClass
                                   game.Data.UnitObj(unrS).X, game.Data.UnitObj(unrS).Y, game.Data.UnitObj(unrS).Map)
             rs = x
             If x > 0 Then
-                game.EditObj.TransferLostQty = game.HandyFunctionsObj.DoDestroyRandom(unrS, -1, x, _
+                game.EditObj.TransferLostQty = game.EditObj.TransferLostQty + game.HandyFunctionsObj.DoDestroyRandom(unrS, -1, x, _
                                       game.Data.UnitObj(unrH).X, game.Data.UnitObj(unrH).Y, game.Data.UnitObj(unrH).Map, _
                                       game.Data.UnitObj(unrS).X, game.Data.UnitObj(unrS).Y, game.Data.UnitObj(unrS).Map)
             End If
@@ -222,7 +222,7 @@ skip:
                 End If
                 game.Data.RegimeObj(game.Data.Turn).RegimeSlot(num2) = game.Data.RegimeObj(game.Data.Turn).RegimeSlot(num2) - n
             End If
-            If game.Data.RuleVar(856) > 0 And theater = 0 And eh > 0 Then
+            If game.Data.RuleVar(856) > 0 And theater = 2 And eh > 0 Then
                 n = Math.Max(1, Int(CInt(eh / 1000) * game.Data.RuleVar(856)))
                 num3 = game.Data.RuleVar(851)
                 If game.Data.RuleVar(949) > 0 Then
