@@ -294,7 +294,7 @@ Partial Public Class ProcessingClass
         ' An officer record with no commander name (Nothing or empty) counts as a vacant slot. It
         ' is flagged here, before the swap, because afterwards his2 holds that vacant data and is
         ' then removed.
-        If IsNothing(tData.HistoricalUnitObj(his1).CommanderName) Then ustart = True Else If tData.HistoricalUnitObj(his1).CommanderName.Length < 1 Then ustart = True
+        If his1 > -1 AndAlso IsNothing(tData.HistoricalUnitObj(his1).CommanderName) Then ustart = True Else If his1 > -1 AndAlso tData.HistoricalUnitObj(his1).CommanderName.Length < 1 Then ustart = True
 
         ' Charges and resets apply only once Round is above 0. Swaps made before that cost
         ' nothing.
@@ -307,7 +307,7 @@ Partial Public Class ProcessingClass
                 If regnr > -1 Then
                     'pay base swap cost
                     tData.RegimeObj(regnr).ResPts = tData.RegimeObj(regnr).ResPts - tData.RuleVar(904)
-                    If tData.HistoricalUnitObj(his1).PP < 0 Then
+                    If his1 > -1 AndAlso tData.HistoricalUnitObj(his1).PP < 0 Then
                         tData.RegimeObj(regnr).ResPts = tData.RegimeObj(regnr).ResPts - Abs(tData.HistoricalUnitObj(his1).PP)
                     End If
                     'if his2<>0 then if he comes from pool then also pay his pp
@@ -322,6 +322,7 @@ Partial Public Class ProcessingClass
             'also check for a var if variables should be reset.
             If tData.RuleVar(907) > 0 Then
                 'only reset variables in the 'real' officer in historical unit:
+                If his1 > -1 Then
                 For b = 0 To tData.HistoricalUnitObj(his1).HisVarCount
                     ' These values are zeroed before the swap, so the reset values move along with
                     ' the exchanged records.
@@ -329,6 +330,7 @@ Partial Public Class ProcessingClass
                         tData.HistoricalUnitObj(his1).HisVarValue(b) = 0
                     End If
                 Next
+                End If
                 If his2 > -1 Then
                     For b = 0 To tData.HistoricalUnitObj(his2).HisVarCount
                         If tData.HistoricalUnitObj(his2).HisVarType(b) = tData.RuleVar(907) Then
@@ -418,7 +420,7 @@ Partial Public Class ProcessingClass
             tData.HistoricalUnitObj(his2).AutoEventCounter = tlong
             ' A counter of -1 means no entries. The array still gets one slot and the copy loop
             ' runs zero times.
-            If tData.HistoricalUnitObj(his2).AutoEventCounter > -1 Then
+            If tData.HistoricalUnitObj(his1).AutoEventCounter > -1 Then
                 tData.HistoricalUnitObj(his1).AutoEvent = New Integer(tData.HistoricalUnitObj(his1).AutoEventCounter) {}
                 tData.HistoricalUnitObj(his1).AutoChance = New Integer(tData.HistoricalUnitObj(his1).AutoEventCounter) {}
             Else
