@@ -112,7 +112,7 @@ gta:
         End If
         Dim u As Integer
         Dim xpea As Integer
-        xpea = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Location
+        xpea = game.Data.MapObj(map).HexObj(x, y).Location
         Dim ppl As Integer
         ppl = -1
         If xpea > -1 Then
@@ -200,7 +200,7 @@ jumpsk:
             ' Engineer points are spent in proportion. Example: EPCost 30 against 60 total EP
             ' gives 0.5, so a subformation with 20 EP keeps 10. A cost at or above the total uses
             ' all of it.
-            ct = temppp / totep
+            If totep = 0 Then ct = 0 Else ct = temppp / totep
             If ct > 1 Then ct = 1
             For u = 0 To game.Data.UnitObj(unr).SFCount
                 xpea = game.Data.UnitObj(unr).SFList(u)
@@ -355,7 +355,7 @@ jumpsk:
             'if road is upgraded then pay upgrade cost, otherwise free.
             Dim ac As Integer
             ac = game.HandyFunctionsObj.HexFacing(rz.x, rz.y, rz.map, x, y, map) - 1
-            If game.Data.MapObj(map).HexObj(x, y).RoadType(facing) = -1 Or pz Then
+            If game.Data.MapObj(map).HexObj(x, y).RoadType(facing) = -1 Then
                 If game.Data.MapObj(map).HexObj(x, y).RoadType(facing) = -1 Then
                     game.Data.MapObj(map).HexObj(x, y).RoadType(facing) = game.Data.RuleVar(32)
                     game.Data.MapObj(map).HexObj(rz.x, rz.y).RoadType(ac) = game.Data.RuleVar(32)
@@ -426,7 +426,7 @@ jumpsk:
             If game.Data.Product >= 6 Then
                 game.EditObj.FeedBackString = "Bridge constructed! Cost was " & Trim(Str(rx)) & " engineer points."
             Else
-                game.EditObj.FeedBackString = "Bridge constructed! Cost was " & Trim(Str(uap)) & " action points and " & Trim(Str(rx)) & " engineer points."
+                game.EditObj.FeedBackString = "Bridge constructed! Cost was " & apstring & " action points and " & Trim(Str(rx)) & " engineer points."
             End If
         End If
         If game.Data.MapObj(map).HexObj(x, y).CardUponConquest > -1 Then
