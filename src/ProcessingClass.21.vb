@@ -147,9 +147,13 @@ Partial Public Class ProcessingClass
                         ' A supply base may hold at most its fill share of full strength, using
                         ' the fuller of supply and fuel. E.g. max 100, supply 30 of 100 and fuel
                         ' 50 of 200 give factor 0.3 and a cap of 30.
-                        factor = Math.Max(game.Data.LocObj(b).supply / game.Data.LocTypeObj(loctype).maxSupply, game.Data.LocObj(b).fuel / game.Data.LocTypeObj(loctype).maxFuel)
-                        newsb = Math.Floor(newsb * factor)
-                        If newsb < game.Data.LocObj(b).StructuralPts Then game.Data.LocObj(b).StructuralPts = newsb
+                        If game.Data.LocTypeObj(loctype).maxSupply > 0 Or game.Data.LocTypeObj(loctype).maxFuel > 0 Then
+                            factor = 0
+                            If game.Data.LocTypeObj(loctype).maxSupply > 0 Then factor = game.Data.LocObj(b).supply / game.Data.LocTypeObj(loctype).maxSupply
+                            If game.Data.LocTypeObj(loctype).maxFuel > 0 Then factor = Math.Max(factor, game.Data.LocObj(b).fuel / game.Data.LocTypeObj(loctype).maxFuel)
+                            newsb = Math.Floor(newsb * factor)
+                            If newsb < game.Data.LocObj(b).StructuralPts Then game.Data.LocObj(b).StructuralPts = newsb
+                        End If
                     End If
 
                 End If
@@ -292,9 +296,15 @@ jump:   LocationProductionPrognosis()
 
             game.Data.RegimeObj(r).UnitNumber = game.Data.RegimeObj(r).UnitNumber + 1
             name = Trim(Str(game.Data.RegimeObj(r).UnitNumber))
-            If game.Data.RegimeObj(r).UnitNumber = 1 Then name = name & "st"
-            If game.Data.RegimeObj(r).UnitNumber = 2 Then name = name & "nd"
-            If game.Data.RegimeObj(r).UnitNumber > 2 Then name = name & "th"
+            If game.Data.RegimeObj(r).UnitNumber Mod 10 = 1 And game.Data.RegimeObj(r).UnitNumber Mod 100 <> 11 Then
+                name = name & "st"
+            ElseIf game.Data.RegimeObj(r).UnitNumber Mod 10 = 2 And game.Data.RegimeObj(r).UnitNumber Mod 100 <> 12 Then
+                name = name & "nd"
+            ElseIf game.Data.RegimeObj(r).UnitNumber Mod 10 = 3 And game.Data.RegimeObj(r).UnitNumber Mod 100 <> 13 Then
+                name = name & "rd"
+            Else
+                name = name & "th"
+            End If
             name = name & " " & game.Data.RegimeObj(r).UnitName
             game.Data.UnitObj(unr).Name = name
 
