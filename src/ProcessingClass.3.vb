@@ -14,9 +14,9 @@ Partial Public Class ProcessingClass
         Dim remove As Boolean
         ' A missing or empty commander name on his1 marks its record for deletion once the
         ' swap is done.
-        If IsNothing(game.Data.HistoricalUnitObj(his1).CommanderName) = True Then
+        If his1 > -1 AndAlso IsNothing(game.Data.HistoricalUnitObj(his1).CommanderName) = True Then
             remove = True
-        ElseIf game.Data.HistoricalUnitObj(his1).CommanderName.Length < 1 Then
+        ElseIf his1 > -1 AndAlso game.Data.HistoricalUnitObj(his1).CommanderName.Length < 1 Then
             remove = True
         End If
         ' Round 0 charges no cost and keeps promotion counts.
@@ -28,7 +28,7 @@ Partial Public Class ProcessingClass
                 ' 10+3+5=18 ResPts.
                 game.Data.RegimeObj(regnr).ResPts -= game.Data.RuleVar(904)
 
-                If game.Data.HistoricalUnitObj(his1).PP < 0 Then
+                If his1 > -1 AndAlso game.Data.HistoricalUnitObj(his1).PP < 0 Then
                     game.Data.RegimeObj(regnr).ResPts -= Math.Abs(game.Data.HistoricalUnitObj(his1).PP)
                 End If
                 If his2 > -1 Then
@@ -41,11 +41,13 @@ Partial Public Class ProcessingClass
             If game.Data.RuleVar(907) > 0 Then
                 ' Counters are highest indexes, so the loop is inclusive, and a count of -1
                 ' runs no iterations.
-                For i As Integer = 0 To game.Data.HistoricalUnitObj(his1).HisVarCount
-                    If game.Data.HistoricalUnitObj(his1).HisVarType(i) = game.Data.RuleVar(907) Then
-                        game.Data.HistoricalUnitObj(his1).HisVarValue(i) = 0
-                    End If
-                Next
+                If his1 > -1 Then
+                    For i As Integer = 0 To game.Data.HistoricalUnitObj(his1).HisVarCount
+                        If game.Data.HistoricalUnitObj(his1).HisVarType(i) = game.Data.RuleVar(907) Then
+                            game.Data.HistoricalUnitObj(his1).HisVarValue(i) = 0
+                        End If
+                    Next
+                End If
                 If his2 > -1 Then
                     For i As Integer = 0 To game.Data.HistoricalUnitObj(his2).HisVarCount
                         If game.Data.HistoricalUnitObj(his2).HisVarType(i) = game.Data.RuleVar(907) Then
