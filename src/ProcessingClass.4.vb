@@ -559,11 +559,11 @@ Partial Public Class ProcessingClass
                             For e = 0 To game.Data.UnitCounter - 1 'UnitCounter -1 can never be a disbanded unit
                                 If game.Data.UnitObj(e).Historical = newhis And game.Data.UnitObj(e).HQ > -1 Then
                                     'This is the first unit with the same historical unit - if this unit have a HQ than coppy data from there
-                                    game.Data.UnitObj(newunr).HQ = game.Data.UnitObj(e).HQ
                                     game.Data.UnitObj(newunr).SODefendPercent = game.Data.UnitObj(e).SODefendPercent
                                     If OverWriteUnr = -1 Then
                                         game.Data.UnitObj(newunr).HQ = HQunit
                                     End If
+                                    game.Data.UnitObj(newunr).HQ = game.Data.UnitObj(e).HQ
                                     game.Data.UnitObj(newunr).SOSupReqPercent = game.Data.UnitObj(e).SOSupReqPercent
                                     game.Data.UnitObj(newunr).SOReplacementPercent = game.Data.UnitObj(e).SOReplacementPercent
                                     game.Data.UnitObj(newunr).SOInterceptRdnStop = game.Data.UnitObj(e).SOInterceptRdnStop
