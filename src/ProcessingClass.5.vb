@@ -39,6 +39,8 @@ Partial Public Class ProcessingClass
 								
 								If game.Data.Round = 0 Or game.Data.FOWOn = False Then
 									r.x = 3
+									r.y = 999
+									tr = 999
 								Else
                                     r = game.HandyFunctionsObj.GetReconMinusHide(u, game.Data.Turn, False)
 								End If
@@ -79,6 +81,8 @@ Partial Public Class ProcessingClass
 					
 					If game.Data.Round = 0 Or game.Data.FOWOn = False Then
 						r.x = 3
+						r.y = 999
+						tr = 999
 					Else
 						r = game.HandyFunctionsObj.GetReconMinusHide(u, game.Data.Turn, False)
 					End If
