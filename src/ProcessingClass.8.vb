@@ -294,6 +294,7 @@ Partial Public Class ProcessingClass
                                                 Next MapY
                                             Next MapX
                                         Next Map
+                                        Map = 0
                                     End If
                                     For counter = 0 To BesMoveForthList.Counter
                                         ' Data2 = 1 marks a unit beyond the trace limit
@@ -338,6 +339,9 @@ Partial Public Class ProcessingClass
                                                                 game.Data.MapObj(0).HexObj(apList.coord(MapY).x, apList.coord(MapY).y).FuzzyBlock = 1
                                                                 game.HandyFunctionsObj.MakeFuzzyOwner(False, False, game.Data.Turn)
                                                                 MyPath = game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, TrafficCost, 99, CInt(game.Data.RuleVar(3)), game.Data.UnitObj(j).X, game.Data.UnitObj(j).Y, game.Data.UnitObj(j).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, DoNewMethod, False, 0, 1.0!, 0, 0, False, 0)
+                                                                If UnitChain(j) > 0 Then
+                                                                    AddTraceOffset(UnitChain(j))
+                                                                End If
                                                                 CanMove = True
                                                                 Exit For
                                                             End If
@@ -562,6 +566,18 @@ Partial Public Class ProcessingClass
 
         End If
 
+    End Sub
+    Private Sub AddTraceOffset(ByVal offset As Integer)
+        Dim m As Integer
+        Dim mx As Integer
+        Dim my As Integer
+        For m = 0 To game.Data.MapCounter
+            For mx = 0 To game.Data.MapObj(m).MapWidth
+                For my = 0 To game.Data.MapObj(m).MapHeight
+                    game.EditObj.TempValue(m).Value(mx, my) = game.EditObj.TempValue(m).Value(mx, my) + offset
+                Next my
+            Next mx
+        Next m
     End Sub
     ''' <summary>
     ''' Appends a row to the string list named by RuleVar(499), and does nothing when the rule is
