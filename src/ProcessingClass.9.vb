@@ -1188,6 +1188,7 @@ Partial Public Class ProcessingClass
 
 
                             Else
+                                current = simplelist2.Id(l2)
                                 If depleteMode = True Then
                                     StartCount = supplyMaxNeed(current)
                                 ElseIf supplySourceMode = True Then
@@ -1228,13 +1229,13 @@ Partial Public Class ProcessingClass
                                 End If
                                 If ThisSingleSupply > 0 Then
                                     If depleteMode = True Then
-                                        AddSupplyLog(0, game.Data.LocObj(l).ID, game.Data.UnitObj(current).Historical, 0, 8, i2, ThisSingleSupply, StartCount, game.EditObj.TempValue(0).Value(game.Data.UnitObj(simplelist2.Id(l2)).X, game.Data.UnitObj(simplelist2.Id(l2)).Y), LogText)
+                                        AddSupplyLog(0, game.Data.LocObj(l).ID, game.Data.UnitObj(current).Historical * 10 + game.Data.UnitObj(current).HistoricalSubPart, 0, 7, i2, ThisSingleSupply, StartCount, game.EditObj.TempValue(0).Value(game.Data.UnitObj(simplelist2.Id(l2)).X, game.Data.UnitObj(simplelist2.Id(l2)).Y), LogText)
                                     ElseIf supplySourceMode = True Then
-                                        AddSupplyLog(0, game.Data.LocObj(l).ID, game.Data.UnitObj(current).Historical, 0, 2, i2, ThisSingleSupply, StartCount, game.EditObj.TempValue(0).Value(game.Data.UnitObj(simplelist2.Id(l2)).X, game.Data.UnitObj(simplelist2.Id(l2)).Y), LogText)
+                                        AddSupplyLog(0, game.Data.LocObj(l).ID, game.Data.UnitObj(current).Historical * 10 + game.Data.UnitObj(current).HistoricalSubPart, 0, 1, i2, ThisSingleSupply, StartCount, game.EditObj.TempValue(0).Value(game.Data.UnitObj(simplelist2.Id(l2)).X, game.Data.UnitObj(simplelist2.Id(l2)).Y), LogText)
                                     ElseIf evacuateMode = True Then
-                                        AddSupplyLog(0, game.Data.LocObj(l).ID, game.Data.LocObj(current).ID, 0, 6, i2, ThisSingleSupply, StartCount, game.EditObj.TempValue(0).Value(game.Data.LocObj(simplelist2.Id(l2)).X, game.Data.LocObj(simplelist2.Id(l2)).Y), LogText)
+                                        AddSupplyLog(0, game.Data.LocObj(l).ID, game.Data.LocObj(current).ID, 0, 5, i2, ThisSingleSupply, StartCount, game.EditObj.TempValue(0).Value(game.Data.LocObj(simplelist2.Id(l2)).X, game.Data.LocObj(simplelist2.Id(l2)).Y), LogText)
                                     ElseIf buildUpMode = True Then
-                                        AddSupplyLog(0, game.Data.LocObj(l).ID, game.Data.LocObj(current).ID, 0, 12, i2, ThisSingleSupply, StartCount, game.EditObj.TempValue(0).Value(game.Data.LocObj(simplelist2.Id(l2)).X, game.Data.LocObj(simplelist2.Id(l2)).Y), LogText)
+                                        AddSupplyLog(0, game.Data.LocObj(l).ID, game.Data.LocObj(current).ID, 0, 11, i2, ThisSingleSupply, StartCount, game.EditObj.TempValue(0).Value(game.Data.LocObj(simplelist2.Id(l2)).X, game.Data.LocObj(simplelist2.Id(l2)).Y), LogText)
                                     End If
                                 End If
 
