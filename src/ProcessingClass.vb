@@ -21,7 +21,7 @@ Partial Public Class ProcessingClass
             ' Only placed, non-predefined units are changed. When setting, a unit already on the
             ' target is cleared rather than given a destination and is not counted. When clearing,
             ' every matching unit counts.
-            If i = unr Or (game.Data.UnitObj(i).HQ = headid And subordinates = True) Then
+            If i = unr Or (headid > -1 And game.Data.UnitObj(i).HQ = headid And subordinates = True) Then
                 If game.Data.UnitObj(i).PreDef = -1 And game.Data.UnitObj(i).X > -1 Then
                     If setAutoMove = True Then
                         If game.Data.UnitObj(i).X <> targetX Or game.Data.UnitObj(i).Y <> targetY Then
