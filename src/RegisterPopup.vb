@@ -89,6 +89,7 @@ Public Class RegisterPopup
 
         cancelid = AddSubPart(New TextButtonPartClass("Already Registered user", 200, "Click to go directly to PBEM++ screen for login with an existing account.", OwnBitmap, 80, 410, False, False, 35, 13, game.BradatroFont3, True, True, "", Nothing, False, 0, 0, 0, 0), 80, 410, 200, 36, 1)
         okid = AddSubPart(New TextButtonPartClass("Register User", 200, "Register with the PBEM++ server if you do not have an existing user account yet.", OwnBitmap, 320, 410, False, False, 35, 13, game.BradatroFont3, True, True, "", Nothing, False, 0, 0, 0, 0), 320, 410, 200, 36, 1)
+        g.Dispose()
     End Sub
 
     Public Overrides Function HandleKeyPress(ByVal nr As Integer, Optional ByVal fromTimer As Boolean = False) As WindowReturnClass
