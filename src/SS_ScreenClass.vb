@@ -178,7 +178,7 @@ Public Class SS_ScreenClass
 
                                     If WR.CommandData(i) = 94 And WEditMenu > -1 Then Me.WindowList(GetNr(WEditMenu)).DoRefresh() : WindowFlag(GetNr(WEditMenu)) = True
                                     If (WR.CommandData(i) = 20 Or WR.CommandData(i) = 69) And Wmiddle > -1 Then Me.WindowList(GetNr(Wmiddle)).DoRefresh() : WindowFlag(GetNr(Wmiddle)) = True
-                                    If WR.CommandData(i) = 12 And Wmiddle > -1 Then Me.WindowList(GetNr(wdown)).DoRefresh() : WindowFlag(GetNr(wdown)) = True
+                                    If WR.CommandData(i) = 12 And Wmiddle > -1 Then Me.WindowList(GetNr(Wmiddle)).DoRefresh() : WindowFlag(GetNr(Wmiddle)) = True
 
 
                                 End If
