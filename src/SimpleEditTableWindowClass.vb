@@ -92,10 +92,15 @@ Partial Public Class SimpleEditTableWindowClass
             Return returner
         End If
 
-        ' Up arrow. The matrix is refreshed in place instead of calling DoStuff, so the screen is
-        ' not rebuilt on every key press.
+        ' Up arrow. In grid mode the matrix is refreshed in place instead of calling DoStuff, so the
+        ' screen is not rebuilt on every key press.
         If (nr = 38) And (detailx > 0) Then
             detailx = detailx - 1
+            If mode <> 1 Then
+                DoStuff()
+                returner.SetFlag(True)
+                Return returner
+            End If
             RefreshCellInfo()
             Dim nr2 As Integer = SubpartNr(tableId)
             If nr2 > -1 Then SubPartFlag(nr2) = True
@@ -106,6 +111,11 @@ Partial Public Class SimpleEditTableWindowClass
         ' Down arrow. Stopping at Length lets detailx reach the last row index and no further.
         If (nr = 40) And (detailx < game.Data.StringListObj(strId).Length) Then
             detailx = detailx + 1
+            If mode <> 1 Then
+                DoStuff()
+                returner.SetFlag(True)
+                Return returner
+            End If
             RefreshCellInfo()
             Dim nr2 As Integer = SubpartNr(tableId)
             If nr2 > -1 Then SubPartFlag(nr2) = True
@@ -284,6 +294,7 @@ Partial Public Class SimpleEditTableWindowClass
             Tabby()
             If (detailx > -1) And (detaily > -1) And (Not IsNothing(tableId)) Then RefreshCellInfo()
         End If
+        gr.Dispose()
     End Sub
 
     ''' <summary>
@@ -340,7 +351,7 @@ Partial Public Class SimpleEditTableWindowClass
 
         str1 = ""
         addId = AddSubPart(New TextButtonPartClass("Add row", 150, str1, OwnBitmap, 510 + extrax, ycoor, False, False, 35, 13, game.BradatroFont3, True, True, "", Nothing, False, 0, 0, 0, 0), 510 + extrax, ycoor, 150, 35, 1)
-        If detaily > -1 Then
+        If detailx > -1 Then
             str1 = ""
             remId = AddSubPart(New TextButtonPartClass("Remove row", 150, str1, OwnBitmap, 670 + extrax, ycoor, False, False, 35, 13, game.BradatroFont3, True, True, "", Nothing, False, 0, 0, 0, 0), 670 + extrax, ycoor, 150, 35, 1)
         Else
