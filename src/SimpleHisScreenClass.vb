@@ -19,6 +19,8 @@ Public Class SimpleHisScreenClass
         OffSetX = iOffsetX
         AllowRightMouse = True
         Game.EditObj.SimpleEditWindow = 104
+        wdown = -1
+        wup = -1
         ' The first panel fills the whole screen and is held in Wmiddle, so a remove command with
         ' data 3 or 4 takes it away before the editor panels are added.
         Wmiddle = AddWindow(New SimpleHisWindowClass(tgame), 0, 0, Game.ScreenWidth, Game.ScreenHeight)
@@ -179,7 +181,7 @@ Public Class SimpleHisScreenClass
                                     WindowList(GetNr(Wmiddle)).DoRefresh()
                                     WindowFlag(GetNr(Wmiddle)) = True
                                 End If
-                                If w.CommandData(i2) = 12 And Wmiddle > -1 Then
+                                If w.CommandData(i2) = 12 And wdown > -1 Then
                                     WindowList(GetNr(wdown)).DoRefresh()
                                     WindowFlag(GetNr(wdown)) = True
                                 End If
@@ -295,7 +297,7 @@ Public Class SimpleHisScreenClass
                     If w.Counter > -1 Then
                         For i2 = 0 To w.Counter
                             If w.CommandType(i2) = 4 Then
-                                If w.CommandData(i2) = 29 Then
+                                If w.CommandData(i2) = 29 And wup > -1 Then
                                     WindowList(GetNr(wup)).DoRefresh()
                                     WindowFlag(GetNr(wup)) = True
                                     rt.flag = True
@@ -400,7 +402,7 @@ Public Class SimpleHisScreenClass
                                 WindowList(GetNr(Wmiddle)).DoRefresh()
                                 WindowFlag(GetNr(Wmiddle)) = True
                             End If
-                            If wRT.CommandData(i2) = 12 And Wmiddle > -1 Then
+                            If wRT.CommandData(i2) = 12 And wdown > -1 Then
                                 WindowList(GetNr(wdown)).DoRefresh()
                                 WindowFlag(GetNr(wdown)) = True
                             End If
