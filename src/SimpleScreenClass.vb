@@ -23,6 +23,8 @@ Public Class SimpleOfficerScreenClass
         ' The officer screen starts with a single full-screen window. WEditMenu, wdown and the
         ' others are filled only when a command adds them.
         Wmiddle = AddWindow(New SimpleOfficerWindowClass(tgame), 0, 0, ScreenWidth, ScreenHeight)
+        wdown = -1
+        wup = -1
 
     End Sub
 
@@ -194,7 +196,7 @@ Public Class SimpleOfficerScreenClass
                                     WindowList(GetNr(Wmiddle)).DoRefresh()
                                     WindowFlag(GetNr(Wmiddle)) = True
                                 End If
-                                If wret.CommandData(k2) = 12 And Wmiddle > -1 Then
+                                If wret.CommandData(k2) = 12 And wdown > -1 Then
                                     WindowList(GetNr(wdown)).DoRefresh()
                                     WindowFlag(GetNr(wdown)) = True
                                 End If
@@ -298,7 +300,7 @@ Public Class SimpleOfficerScreenClass
                         For k2 = 0 To wret.Counter
 
 
-                            If (wret.CommandType(k2) = 4) AndAlso (wret.CommandData(k2) = 29) Then
+                            If (wret.CommandType(k2) = 4) AndAlso (wret.CommandData(k2) = 29) AndAlso wup > -1 Then
                                 WindowList(GetNr(wup)).DoRefresh()
                                 WindowFlag(GetNr(wup)) = True
                                 tret.flag = True
@@ -411,7 +413,7 @@ Public Class SimpleOfficerScreenClass
                                 WindowList(GetNr(Wmiddle)).DoRefresh()
                                 WindowFlag(GetNr(Wmiddle)) = True
                             End If
-                            If wret.CommandData(k2) = 12 And Wmiddle > -1 Then
+                            If wret.CommandData(k2) = 12 And wdown > -1 Then
                                 WindowList(GetNr(wdown)).DoRefresh()
                                 WindowFlag(GetNr(wdown)) = True
                             End If
@@ -470,6 +472,8 @@ Public Class SimpleMapScreenClass
         ' filling the rest.
         WEditMenu = AddWindow(New SimpleEditMapOptionsWindowClass(tgame, ownBackground, 0, 0), 0, 0, ScreenWidth, 50)
         Wmiddle = AddWindow(New SimpleMapDashboardWindowClass(tgame), 0, 50, ScreenWidth, ScreenHeight - 50)
+        wdown = -1
+        wup = -1
 
     End Sub
 
@@ -622,7 +626,7 @@ Public Class SimpleMapScreenClass
                                     WindowList(GetNr(Wmiddle)).DoRefresh()
                                     WindowFlag(GetNr(Wmiddle)) = True
                                 End If
-                                If wret.CommandData(k2) = 12 And Wmiddle > -1 Then
+                                If wret.CommandData(k2) = 12 And wdown > -1 Then
                                     WindowList(GetNr(wdown)).DoRefresh()
                                     WindowFlag(GetNr(wdown)) = True
                                 End If
@@ -722,7 +726,7 @@ Public Class SimpleMapScreenClass
                         For k2 = 0 To wret.Counter
 
 
-                            If (wret.CommandType(k2) = 4) AndAlso (wret.CommandData(k2) = 29) Then
+                            If (wret.CommandType(k2) = 4) AndAlso (wret.CommandData(k2) = 29) AndAlso wup > -1 Then
                                 WindowList(GetNr(wup)).DoRefresh()
                                 WindowFlag(GetNr(wup)) = True
                                 tret.flag = True
@@ -833,7 +837,7 @@ Public Class SimpleMapScreenClass
                                 WindowList(GetNr(Wmiddle)).DoRefresh()
                                 WindowFlag(GetNr(Wmiddle)) = True
                             End If
-                            If wret.CommandData(k2) = 12 And Wmiddle > -1 Then
+                            If wret.CommandData(k2) = 12 And wdown > -1 Then
                                 WindowList(GetNr(wdown)).DoRefresh()
                                 WindowFlag(GetNr(wdown)) = True
                             End If
