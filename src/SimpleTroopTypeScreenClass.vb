@@ -164,7 +164,7 @@ Public Class SimpleTroopTypeScreenClass
                                     WindowList(GetNr(Wmiddle)).DoRefresh()
                                     WindowFlag(GetNr(Wmiddle)) = True
                                 End If
-                                If tempw.CommandData(x3) = 12 And Wmiddle > -1 Then 'refresh
+                                If tempw.CommandData(x3) = 12 And wdown > -1 Then 'refresh
                                     WindowList(GetNr(wdown)).DoRefresh()
                                     WindowFlag(GetNr(wdown)) = True
                                 End If
@@ -361,7 +361,7 @@ Public Class SimpleTroopTypeScreenClass
                                 WindowList(GetNr(Wmiddle)).DoRefresh()
                                 WindowFlag(GetNr(Wmiddle)) = True
                             End If
-                            If tempw.CommandData(x3) = 12 And Wmiddle > -1 Then 'refresh
+                            If tempw.CommandData(x3) = 12 And wdown > -1 Then 'refresh
                                 WindowList(GetNr(wdown)).DoRefresh()
                                 WindowFlag(GetNr(wdown)) = True
                             End If
