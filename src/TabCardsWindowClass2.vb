@@ -246,9 +246,9 @@ Public Class TabCardsWindowClass2
 
         Dim line1 As Integer = 5
 
-        ' b holds per-category counts in slots 0 to 5, so only categories 1 to 5 are counted.
+        ' b holds per-category counts, with a slot for every category below 99 and every listed category.
         ' Cards with quickButton 2 or higher, or category 99 or above, are not listed in this tab.
-        Dim b(5) As Integer
+        Dim b(Math.Max(98, CInt(game.Data.RuleVar(905)))) As Integer
         For o = 0 To game.Data.RegimeObj(game.Data.Turn).ActionCardCounter
             s = game.Data.ActionCardObj(game.Data.RegimeObj(game.Data.Turn).ActionCard(o)).ColorScheme * 1000
             s += game.Data.RegimeObj(game.Data.Turn).ActionCard(o)
@@ -905,6 +905,7 @@ Public Class TabCardsWindowClass2
                                     returnvalue.SetFlag(True)
                                     Return returnvalue
                                 End If
+                                Calculations()
                                 DoRefresh()
                                 returnvalue.SetFlag(True)
                                 Return returnvalue
