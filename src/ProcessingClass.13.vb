@@ -459,16 +459,16 @@ Partial Public Class ProcessingClass
                             alreadyTransfered = 0
                             If itemWeight = 0 Then alreadyTransfered = alreadyTransfered
                             k = 0 'no action as this step
-                          ElseIf alreadyTransfered < points Then
+                          ElseIf alreadyTransfered < points * itemWeight Then
                             If itemWeight > 0 Then
                               ' Applies the same scaling against the lowest remaining points on
-                              ' the path, then caps points at that value.
+                              ' the path, so the cost stays within that value.
                               k = Math.Floor((k * alreadyTransfered) / (itemWeight * points))
                               If itemWeight = 0 Then alreadyTransfered = alreadyTransfered
                             Else
                               k = k
                             End If
-                            points = alreadyTransfered 'it cannot transfer more than what is available through this "shortest" trajectory to this particular location to the shq
+                            points = k 'it cannot transfer more than what is available through this "shortest" trajectory to this particular location to the shq
                           ElseIf itemWeight > 0 And flag1 = False And alreadyTransfered < 1 Then
                             alreadyTransfered = 0
                             k = 0
