@@ -156,4 +156,44 @@ Public Class TurnTests
         g.ProcessingObj.EndTurn()
         Assert.Equal(0, g.Data.Turn)
     End Sub
+
+    ''' <summary>A location of a new type producing 100 points at 1, 1 (regime 0's), its slot 0 set to a new item type; returns the item type.</summary>
+    Private Function ProducingLocation(ByVal g As GameClass, ByVal noHQ As Boolean) As Integer
+        g.Data.AddLocType()
+        g.Data.LocTypeObj(g.Data.LocTypeCounter).MaxProd = 100
+        g.Data.LocTypeObj(g.Data.LocTypeCounter).NoHQ = noHQ
+        g.Data.AddLoc(1, 1, 0)
+        g.Data.LocObj(g.Data.LocCounter).Type = g.Data.LocTypeCounter
+        g.Data.LocObj(g.Data.LocCounter).People = 0
+        g.Data.MapObj(0).HexObj(1, 1).Location = g.Data.LocCounter
+        g.Data.AddItemType()
+        g.Data.LocObj(g.Data.LocCounter).Production(0) = g.Data.ItemTypeCounter
+        g.Data.LocObj(g.Data.LocCounter).ProdPercent(0) = 100
+        Return g.Data.ItemTypeCounter
+    End Function
+
+    <Fact>
+    Public Sub InTerritoryModeALocationWithoutHQProducesItsSupply()
+        Dim g As GameClass = NewGame()
+        g.Data.RuleVar(332) = 1
+        Dim item As Integer = ProducingLocation(g, False)
+        g.Data.ItemTypeObj(item).IsSupply = True
+        g.ProcessingObj.LocationProduction()
+        Assert.Equal(100, g.Data.RegimeObj(0).SProd(item, 1))
+    End Sub
+
+    <Fact>
+    Public Sub TheForecastShowsTheResearchAndSlotPointsTheTurnProduces()
+        Dim g As GameClass = NewGame()
+        Dim item As Integer = ProducingLocation(g, True)
+        g.Data.ItemTypeObj(item).IsResPt = True
+        g.Data.ItemTypeObj(item).IsRegimeSlot = 3
+        g.Data.ItemTypeObj(item).Multiplier = 2
+        g.ProcessingObj.LocationProductionPrognosis()
+        g.ProcessingObj.LocationProduction()
+        Assert.Equal(200, g.Data.RegimeObj(0).ResPts)
+        Assert.Equal(200, g.Data.RegimeObj(0).RegimeSlot(3))
+        Assert.Equal(200, g.Data.RegimeObj(0).TempPPIncrease)
+        Assert.Equal(200, g.Data.RegimeObj(0).TempRegimeSlotIncrease(3))
+    End Sub
 End Class
