@@ -196,4 +196,42 @@ Public Class TurnTests
         Assert.Equal(200, g.Data.RegimeObj(0).TempPPIncrease)
         Assert.Equal(200, g.Data.RegimeObj(0).TempRegimeSlotIncrease(3))
     End Sub
+
+    ''' <summary>
+    ''' LIS auto-reinforcement: a subordinate on its supply HQ's hex, 5 short of its template of 10,
+    ''' is sent troops at no point cost, even with the HQ's budget at 0 (no LIS instructions).
+    ''' </summary>
+    <Fact>
+    Public Sub LISAutoReinforceSendsTroopsOnTheHQsHexWithoutPoints()
+        Dim g As GameClass = NewGame()
+        g.Data.RuleVar(337) = 1
+        g.Data.PeopleObj(0).tv1 = 1
+        g.Data.SFTypeObj(0).ReinforcementType = 0
+        g.Data.SFTypeObj(0).Weight = 5
+        g.Data.AddStringList() ' qualities: all universal
+        With g.Data.StringListObj(0)
+            For c As Integer = 0 To 2
+                .AddCol(c, "Col " & c)
+            Next
+            .AddRowWithData(CStr(g.Data.SFTypeObj(0).Id), CStr(g.Data.RegimeObj(0).id), "0")
+        End With
+        g.Data.RuleVar(412) = g.Data.StringListObj(0).ID
+        Dim model As Integer = AddTroops(g, -1, -1, 0, 10)
+        g.Data.UnitObj(model).PreDef = 5
+        g.Data.AddHistoricalUnit()
+        g.Data.HistoricalUnitObj(0).Type = 8
+        g.Data.AddHistoricalUnit()
+        g.Data.HistoricalUnitObj(1).SubParts(0) = 5
+        g.Data.HistoricalUnitObj(1).People = 0
+        Dim hq As Integer = AddTroops(g, 2, 2, 0, 10)
+        g.Data.UnitObj(hq).IsHQ = True
+        g.Data.UnitObj(hq).Historical = 0
+        g.Data.MapObj(0).HexObj(2, 2).LISpoints(6) = 100
+        Dim u As Integer = AddTroops(g, 2, 2, 0, 5)
+        g.Data.UnitObj(u).HQ = hq
+        g.Data.UnitObj(u).Historical = 1
+        g.Data.UnitObj(u).items = New ItemList
+        g.ProcessingObj.LIS_UnitAutoReinforce()
+        Assert.Equal(5, g.Data.SFObj(g.Data.UnitObj(hq).SFList(0)).Qty) ' the 5 missing were sent
+    End Sub
 End Class
