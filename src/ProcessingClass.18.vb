@@ -420,7 +420,7 @@ Partial Public Class ProcessingClass
                     If game.Data.RuleVar(949) > 0 Then g = game.HandyFunctionsObj.GetFuelSlot949(g, game.Data.UnitObj(p).RealX(game), game.Data.UnitObj(p).RealY(game))
                     game.Data.RegimeObj(game.Data.Turn).RegimeSlot(g) -= qTra
                 End If
-                If game.Data.RuleVar(856) > 0 And theater = 0 And TCost > 0 Then
+                If game.Data.RuleVar(856) > 0 And theater = 2 And TCost > 0 Then
                     qTra = Int(CInt(TCost / 1000) * game.Data.RuleVar(856))
                     If qTra < 1 Then qTra = 1
                     sCost = game.Data.RuleVar(851)
