@@ -24,7 +24,7 @@ Partial Public Class ProcessingClass
         temp1.OK = True
         tempSL = New SimpleList
         Dim onSea As Boolean
-        onSea = game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y).LandscapeType).IsSea
+        onSea = game.Data.LandscapeTypeObj(game.Data.MapObj(game.Data.UnitObj(unr).Map).HexObj(game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y).LandscapeType).IsSea
 
         For i1 = 0 To game.Data.MapCounter
             ValueObj(i1) = New MapMatrix2(game.Data.MapObj(i1).MapWidth, game.Data.MapObj(i1).MapHeight)
@@ -188,8 +188,8 @@ MarkAgainContinue:
                 If Not hiddenMovementSFgoing Or (curX = x1 And curY = y1 And curMap = map1) Then game.HandyFunctionsObj.HistoryAddHex(curX, curY, curMap, rog, 2, 0, unr, Nothing, -1, historyText, -1, -1, allowHistoryForOwnRegime, "Unknown unit moves...", "Unseen unit moves...")
 
                 ' With RuleVar(881), passengers lose all AP when their carrier leaves a port hex,
-                ' if the move began on a non-sea hex of map 0.
-                If game.Data.UnitObj(unr).PassengerCounter > -1 AndAlso game.Data.RuleVar(881) > 0 AndAlso game.HandyFunctionsObj.IsHexPort(curX, curY, 0) And Not onSea Then
+                ' if the move began on a non-sea hex.
+                If game.Data.UnitObj(unr).PassengerCounter > -1 AndAlso game.Data.RuleVar(881) > 0 AndAlso game.HandyFunctionsObj.IsHexPort(curX, curY, curMap) And Not onSea Then
                     For i = 0 To game.Data.UnitObj(unr).PassengerCounter
                         sf = game.Data.UnitObj(unr).PassengerList(i)
                         For ii = 0 To game.Data.UnitObj(sf).SFCount
