@@ -156,4 +156,44 @@ Public Class TransportTests
         Assert.Equal(3, g.Data.UnitObj(u).X)
         Assert.Equal(1000 - forecast, g.Data.RegimeObj(0).RegimeSlot(0))
     End Sub
+
+    <Fact>
+    Public Sub CarriedTransferBetweenTwoPlainUnitsPaysTheLandFuelRuleWithRegionalFuelOn()
+        Dim g As GameClass = NewGame()
+        g.Data.SFTypeObj(0).Weight = 10
+        g.Data.RuleVar(852) = 1 ' 1 of regime slot 0 per 1000 LandCap points
+        g.Data.RuleVar(949) = 1 ' the fuel slot is looked up at the paying unit's hex
+        g.Data.RegimeObj(0).RegimeSlot(0) = 1000
+        Dim a As Integer = AddTroops(g, 1, 2, 0, 3)
+        Dim b As Integer = AddTroops(g, 2, 2, 0, 1)
+        g.ProcessingObj.DoTransfer(a, b, 0, g.Data.UnitObj(a).SFList(0), 3) ' neither unit is an HQ
+        Assert.Equal(4, g.Data.SFObj(g.Data.UnitObj(b).SFList(0)).Qty)
+        Assert.Equal(999, g.Data.RegimeObj(0).RegimeSlot(0))
+    End Sub
+
+    <Fact>
+    Public Sub OwnPowerTransferBurnsFuelForTheTroopsMovedNotThoseLeftBehind()
+        Dim g As GameClass = NewGame()
+        g.Data.SFTypeObj(0).FuelForMove = 4
+        g.Data.SFTypeObj(0).FuelRegimeVar = 0
+        g.Data.RegimeObj(0).RegimeSlot(0) = 1000
+        Dim a As Integer = AddTroops(g, 1, 2, 0, 3)
+        Dim b As Integer = AddTroops(g, 2, 2, 0, 1)
+        g.ProcessingObj.DoTransfer(a, b, 0, g.Data.UnitObj(a).SFList(0), 1, True) ' 1 of 3, one step of 10 AP
+        Assert.Equal(996, g.Data.RegimeObj(0).RegimeSlot(0))
+    End Sub
+
+    <Fact>
+    Public Sub AirStrategicTransferPaysTheRailCapFuelRule()
+        Dim g As GameClass = NewGame()
+        g.Data.SFTypeObj(0).Weight = 10
+        g.Data.RuleVar(856) = 1 ' 1 of regime slot 0 per 1000 rail (air) CAP points
+        g.Data.RegimeObj(0).RegimeSlot(0) = 1000
+        Dim hq As Integer = AddTroops(g, 1, 1, 0, 1)
+        g.Data.UnitObj(hq).IsHQ = True
+        Dim u As Integer = AddTroops(g, 1, 2, 0, 10)
+        g.ProcessingObj.DoStrategicTransfer(hq, u, 2, 3, 3, 0)
+        Assert.Equal(3, g.Data.UnitObj(u).X)
+        Assert.Equal(996, g.Data.RegimeObj(0).RegimeSlot(0)) ' (30 AP to 3,3 and 10 to the unit) x weight 100 = 4000 points
+    End Sub
 End Class
