@@ -389,7 +389,7 @@ jumpsk:
             elf += game.Data.SFObj(sf).EP
         Next
         ' EP is spent in proportion, as in Build.
-        yf = CSng(rx / elf)
+        If elf = 0 Then yf = 0 Else yf = CSng(rx / elf)
         If yf > 1 Then yf = 1
         For sfi = 0 To game.Data.UnitObj(unr).SFCount
             sf = game.Data.UnitObj(unr).SFList(sfi)
