@@ -321,9 +321,15 @@ jump:   LocationProductionPrognosis()
             game.Data.RegimeObj(r).HQNumber = game.Data.RegimeObj(r).HQNumber + 1
 
             name = Trim(Str(game.Data.RegimeObj(r).HQNumber))
-            If game.Data.RegimeObj(r).HQNumber = 1 Then name = name & "st"
-            If game.Data.RegimeObj(r).HQNumber = 2 Then name = name & "nd"
-            If game.Data.RegimeObj(r).HQNumber > 2 Then name = name & "th"
+            If game.Data.RegimeObj(r).HQNumber Mod 10 = 1 And game.Data.RegimeObj(r).HQNumber Mod 100 <> 11 Then
+                name = name & "st"
+            ElseIf game.Data.RegimeObj(r).HQNumber Mod 10 = 2 And game.Data.RegimeObj(r).HQNumber Mod 100 <> 12 Then
+                name = name & "nd"
+            ElseIf game.Data.RegimeObj(r).HQNumber Mod 10 = 3 And game.Data.RegimeObj(r).HQNumber Mod 100 <> 13 Then
+                name = name & "rd"
+            Else
+                name = name & "th"
+            End If
             name = name & " " & game.Data.RegimeObj(r).HQName
             game.Data.UnitObj(unr).Name = name
 
