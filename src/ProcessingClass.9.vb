@@ -184,11 +184,12 @@ Partial Public Class ProcessingClass
                             ' The logistical level scales with fill as Floor(Logistical * stock /
                             ' capacity). Example: Logistical 10, supply 150 and maxSupply 1000
                             ' give 1. This runs after the mode-5 destruction above, so a base can
-                            ' be emptied and scrapped in the same call. Base types need nonzero
-                            ' maxSupply and maxFuel; a zero makes the quotient infinite or NaN and
-                            ' CInt throws.
-                            tempvar = CInt(Floor(game.Data.LocTypeObj(loctype).Logistical * game.Data.LocObj(l).supply / game.Data.LocTypeObj(loctype).maxSupply))
-                            tempvar2 = CInt(Floor(game.Data.LocTypeObj(loctype).Logistical * game.Data.LocObj(l).fuel / game.Data.LocTypeObj(loctype).maxFuel))
+                            ' be emptied and scrapped in the same call. A capacity of zero counts
+                            ' as empty.
+                            tempvar = 0
+                            tempvar2 = 0
+                            If game.Data.LocTypeObj(loctype).maxSupply > 0 Then tempvar = CInt(Floor(game.Data.LocTypeObj(loctype).Logistical * game.Data.LocObj(l).supply / game.Data.LocTypeObj(loctype).maxSupply))
+                            If game.Data.LocTypeObj(loctype).maxFuel > 0 Then tempvar2 = CInt(Floor(game.Data.LocTypeObj(loctype).Logistical * game.Data.LocObj(l).fuel / game.Data.LocTypeObj(loctype).maxFuel))
                             If tempvar <= 0 And tempvar2 <= 0 And (basemode = 4 Or basemode = 5) Then
                                 Found = True
                             End If
