@@ -234,4 +234,26 @@ Public Class TurnTests
         g.ProcessingObj.LIS_UnitAutoReinforce()
         Assert.Equal(5, g.Data.SFObj(g.Data.UnitObj(hq).SFList(0)).Qty) ' the 5 missing were sent
     End Sub
+
+    ''' <summary>
+    ''' A supply base that holds fuel only (no supply capacity) is held at its fuel share of full
+    ''' strength at its regime's turn start: 50 of 200 fuel caps 100 points at 25.
+    ''' </summary>
+    <Fact>
+    Public Sub AFuelOnlySupplyBaseIsHeldAtItsFuelShareAtTheTurnStart()
+        Dim g As GameClass = NewGame()
+        g.Data.RuleVar(462) = 1
+        g.Data.AddLocType()
+        g.Data.LocTypeObj(0).isSupplyBase = True
+        g.Data.LocTypeObj(0).StructuralPts = 100
+        g.Data.LocTypeObj(0).maxFuel = 200
+        g.Data.AddLoc(1, 1, 0)
+        g.Data.LocObj(0).Type = 0
+        g.Data.LocObj(0).StructuralPts = 100
+        g.Data.LocObj(0).fuel = 50
+        g.Data.MapObj(0).HexObj(1, 1).Location2 = 0
+        g.ProcessingObj.EndTurn()
+        g.ProcessingObj.EndTurn()
+        Assert.Equal(25, g.Data.LocObj(0).StructuralPts)
+    End Sub
 End Class
