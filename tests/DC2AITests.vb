@@ -95,6 +95,33 @@ Public Class DC2AITests
         Assert.True(g.Data.MapObj(0).HexObj(5, 7).Bridge(1))
     End Sub
 
+    ''' <summary>
+    ''' Bridging a river edge that carries a road of the upgradable type (RuleVar 821) also upgrades
+    ''' the road (to RuleVar 820); the bridge cost covers it.
+    ''' </summary>
+    <Fact>
+    Public Sub ABridgeOverAnUpgradableRoadUpgradesTheRoad()
+        Dim g As GameClass = NewGame()
+        g.Data.AddRoadType()
+        g.Data.RuleVar(820) = 1
+        g.Data.RuleVar(821) = 0
+        g.Data.RegimeObj(0).RegimeSlot(0) = 100
+        g.Data.RuleVar(825) = 10
+        g.Data.RuleVar(823) = 5
+        ' A road over a river between 2,3 and 2,4 (facing 3 is south, 0 north).
+        g.Data.MapObj(0).HexObj(2, 3).RoadType(3) = 0
+        g.Data.MapObj(0).HexObj(2, 3).RiverType(3) = 0
+        g.Data.MapObj(0).HexObj(2, 4).RoadType(0) = 0
+        g.Data.MapObj(0).HexObj(2, 4).RiverType(0) = 0
+        Dim engineer As Integer = AddTroops(g, 2, 3, 0, 10)
+        g.Data.SFObj(g.Data.UnitObj(engineer).SFList(0)).EP = 20
+        g.ProcessingObj.BuildInfra(engineer, 2, 3, 0, 3)
+        Assert.True(g.Data.MapObj(0).HexObj(2, 3).Bridge(3))
+        Assert.Equal(1, g.Data.MapObj(0).HexObj(2, 3).RoadType(3))
+        Assert.Equal(1, g.Data.MapObj(0).HexObj(2, 4).RoadType(0))
+        Assert.Equal(90, g.Data.RegimeObj(0).RegimeSlot(0)) ' the bridge only
+    End Sub
+
     <Fact>
     Public Sub DC2AIDoesNotSendItsHQOntoAnEnemyUnit()
         Dim g As GameClass = NewGame(12, 10, 6)
