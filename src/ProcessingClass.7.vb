@@ -1206,7 +1206,7 @@ Partial Public Class ProcessingClass
                                                                 ' After a jam the prediction from the HQ is
                                                                 ' recomputed, so later path walks read the changed
                                                                 ' traffic.
-                                                                game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, ShortPts, 99, CInt(game.Data.RuleVar(3)), game.Data.UnitObj(HQID).X, game.Data.UnitObj(HQID).Y, game.Data.UnitObj(HQID).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, NavDevSMSup, False, 0, 1, 0, 0, False, 0)
+                                                                game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, CInt(game.Data.RuleVar(99)), 99, CInt(game.Data.RuleVar(339)), game.Data.UnitObj(HQID).X, game.Data.UnitObj(HQID).Y, game.Data.UnitObj(HQID).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, NavDevSMSup, False, 0, 1, 0, 0, False, 0)
                                                             End If
 
                                                         End If
