@@ -256,4 +256,19 @@ Public Class TurnTests
         g.ProcessingObj.EndTurn()
         Assert.Equal(25, g.Data.LocObj(0).StructuralPts)
     End Sub
+
+    ''' <summary>With fog of war off, every enemy unit is spotted and identified, also where no recon reaches.</summary>
+    <Fact>
+    Public Sub WithoutFogOfWarEnemyUnitsStaySpottedAndIdentified()
+        Dim g As GameClass = NewGame()
+        g.Data.FOWOn = False
+        g.Data.RuleVar(419) = 1
+        g.Data.Product = 6
+        Dim u As Integer = AddTroops(g, 6, 6, 1, 10)
+        For turnStart As Integer = 1 To 2
+            g.ProcessingObj.SpottedAndIdentifiedUpdate(0)
+            Assert.True(g.Data.UnitObj(u).Spotted)
+            Assert.True(g.Data.UnitObj(u).Identified)
+        Next
+    End Sub
 End Class
