@@ -271,4 +271,28 @@ Public Class TurnTests
             Assert.True(g.Data.UnitObj(u).Identified)
         Next
     End Sub
+
+    ''' <summary>
+    ''' Supply with fuzzy ownership (RuleVar 455) and traces counted from the top HQ (RuleVar 324):
+    ''' a sub-HQ reached over a distance supplies the units under it.
+    ''' </summary>
+    <Fact>
+    Public Sub ASubHQReachedOverADistanceSuppliesItsUnitsUnderFuzzyOwnership()
+        Dim g As GameClass = NewGame()
+        g.Data.RuleVar(455) = 1
+        g.Data.RuleVar(324) = 1
+        g.Data.RuleVar(887) = 0 ' each HQ supplies only the units directly under it
+        g.Data.SFTypeObj(0).SupplyCarry = 1
+        Dim top As Integer = AddTroops(g, 0, 3, 0, 10)
+        g.Data.UnitObj(top).IsHQ = True
+        g.Data.UnitObj(top).Supply = 1000
+        Dim subHQ As Integer = AddTroops(g, 2, 3, 0, 10)
+        g.Data.UnitObj(subHQ).IsHQ = True
+        g.Data.UnitObj(subHQ).HQ = top
+        Dim u As Integer = AddTroops(g, 3, 3, 0, 10)
+        g.Data.UnitObj(u).HQ = subHQ
+        g.ProcessingObj.EndTurn()
+        g.ProcessingObj.EndTurn()
+        Assert.True(g.Data.UnitObj(u).Supply > 0)
+    End Sub
 End Class
