@@ -486,6 +486,7 @@ Partial Public Class ProcessingClass
                                                 ' this HQ use the updated state.
                                                 If ExpandingMove = True Then
                                                     MyPath = game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, TrafficCost, 99, CInt(game.Data.RuleVar(3)), game.Data.UnitObj(j).X, game.Data.UnitObj(j).Y, game.Data.UnitObj(j).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, DoNewMethod, False, 0, 1.0!, 0, 0, False, 0)
+                                                    If UnitChain(j) > 0 Then AddTraceOffset(UnitChain(j))
                                                 End If
                                             End If
                                         End If
