@@ -194,4 +194,30 @@ Public Class EventsAndScreensTests
         g.EventRelatedObj.DoCheckSpecificEvent(ev)
         Assert.Equal(-1, g.Data.MapObj(0).HexObj(2, 2).UnitCounter)
     End Sub
+
+    <Fact>
+    Public Sub AddHistoricalUnitPutsANewPartUnderTheHQOfItsFormation()
+        Dim g As GameClass = NewGame()
+        Dim model As Integer = AddTroops(g, -1, -1, 0, 10)
+        g.Data.UnitObj(model).PreDef = 5
+        For h As Integer = 0 To 2
+            g.Data.AddHistoricalUnit()
+            g.Data.HistoricalUnitObj(h).TempRegime = 0
+            g.Data.HistoricalUnitObj(h).Type = If(h < 2, 8, 5) ' two corps and a division
+        Next
+        g.Data.HistoricalUnitObj(2).SubParts(0) = 5
+        Dim corpsA As Integer = AddTroops(g, 0, 0, 0, 10)
+        Dim corpsB As Integer = AddTroops(g, 3, 6, 0, 10)
+        For Each hq As Integer In {corpsA, corpsB}
+            g.Data.UnitObj(hq).IsHQ = True
+            g.Data.UnitObj(hq).Historical = hq - corpsA
+        Next
+        Dim part As Integer = AddTroops(g, 0, 1, 0, 10)
+        g.Data.UnitObj(part).Historical = 2
+        g.Data.UnitObj(part).HQ = corpsA
+        Dim ev As Integer = MessageScreensTests.AddExecEvent(g, 110, "3", "6", g.Data.HistoricalUnitObj(2).ID.ToString, "0") ' ExecAddHistoricalUnit: the division's part, at corps B
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(part + 1, g.Data.UnitCounter)
+        Assert.Equal(corpsA, g.Data.UnitObj(g.Data.UnitCounter).HQ)
+    End Sub
 End Class
