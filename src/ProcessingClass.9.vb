@@ -1219,9 +1219,9 @@ Partial Public Class ProcessingClass
                                 LogText2 += "Nothing delivered. "
                                 If ThisSingleFuel > 0 Then
                                     If depleteMode = True Then
-                                        AddSupplyLog(0, game.Data.LocObj(l).ID, game.Data.UnitObj(current).Historical, 0, 8, i2, ThisSingleFuel, FuelCount, game.EditObj.TempValue(0).Value(game.Data.UnitObj(simplelist2.Id(l2)).X, game.Data.UnitObj(simplelist2.Id(l2)).Y), LogText2)
+                                        AddSupplyLog(0, game.Data.LocObj(l).ID, game.Data.UnitObj(current).Historical * 10 + game.Data.UnitObj(current).HistoricalSubPart, 0, 8, i2, ThisSingleFuel, FuelCount, game.EditObj.TempValue(0).Value(game.Data.UnitObj(simplelist2.Id(l2)).X, game.Data.UnitObj(simplelist2.Id(l2)).Y), LogText2)
                                     ElseIf supplySourceMode = True Then
-                                        AddSupplyLog(0, game.Data.LocObj(l).ID, game.Data.UnitObj(current).Historical, 0, 2, i2, ThisSingleFuel, FuelCount, game.EditObj.TempValue(0).Value(game.Data.UnitObj(simplelist2.Id(l2)).X, game.Data.UnitObj(simplelist2.Id(l2)).Y), LogText2)
+                                        AddSupplyLog(0, game.Data.LocObj(l).ID, game.Data.UnitObj(current).Historical * 10 + game.Data.UnitObj(current).HistoricalSubPart, 0, 2, i2, ThisSingleFuel, FuelCount, game.EditObj.TempValue(0).Value(game.Data.UnitObj(simplelist2.Id(l2)).X, game.Data.UnitObj(simplelist2.Id(l2)).Y), LogText2)
                                     ElseIf evacuateMode = True Then
                                         AddSupplyLog(0, game.Data.LocObj(l).ID, game.Data.LocObj(current).ID, 0, 6, i2, ThisSingleFuel, FuelCount, game.EditObj.TempValue(0).Value(game.Data.LocObj(simplelist2.Id(l2)).X, game.Data.LocObj(simplelist2.Id(l2)).Y), LogText2)
                                     ElseIf buildUpMode = True Then
