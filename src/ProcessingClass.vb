@@ -89,7 +89,7 @@ Partial Public Class ProcessingClass
         ' its siblings under the same HQ.
         If unr > -1 Then If game.Data.UnitObj(unr).IsHQ = True Then headid = unr Else headid = game.Data.UnitObj(unr).HQ
         For i As Integer = 0 To game.Data.UnitCounter
-            If unr = -1 Or i = unr Or (game.Data.UnitObj(i).HQ = headid And alsoSubordinates = True) Then
+            If unr = -1 Or i = unr Or (headid > -1 And game.Data.UnitObj(i).HQ = headid And alsoSubordinates = True) Then
                 ' With unr = -1, every unit of the regime whose turn it is gets processed. Units
                 ' of other regimes are never moved here.
                 If game.Data.UnitObj(i).PreDef = -1 And game.Data.UnitObj(i).X > -1 And game.Data.UnitObj(i).Regime = game.Data.Turn Then
