@@ -277,6 +277,10 @@ Public Class RightSideBar
             RemoveSubPart(autoMoveButtonId)
             autoMoveButtonId = 0
         End If
+        If autoMoveButtonId2 > 0 Then
+            RemoveSubPart(autoMoveButtonId2)
+            autoMoveButtonId2 = 0
+        End If
 
         If expand1id > 0 Then
             RemoveSubPart(expand1id)
@@ -404,20 +408,20 @@ Public Class RightSideBar
             Next
         End If
         ' The same limit applies to the three hex sections. They are closed in the order 3, 2, 1,
-        ' and each is skipped when lastOpened holds the value tested beside it.
+        ' skipping the one held in lastOpened.
         If game.EditObj.rightSideBarMode = 3 Then
             If game.EditObj.Dc4_RightWindow_Expand1 = True Then e3 = e3 + 1
             If game.EditObj.Dc4_RightWindow_Expand2 = True Then e3 = e3 + 1
             If game.EditObj.Dc4_RightWindow_Expand3 = True Then e3 = e3 + 1
             For i = 1 To 2
                 If e3 > maxExpanded Then
-                    If game.EditObj.Dc4_RightWindow_Expand3 = True And lastOpened <> 1 Then
+                    If game.EditObj.Dc4_RightWindow_Expand3 = True And lastOpened <> 3 Then
                         game.EditObj.Dc4_RightWindow_Expand3 = False
                         e3 = e3 - 1
                     ElseIf game.EditObj.Dc4_RightWindow_Expand2 = True And lastOpened <> 2 Then
                         game.EditObj.Dc4_RightWindow_Expand2 = False
                         e3 = e3 - 1
-                    ElseIf game.EditObj.Dc4_RightWindow_Expand1 = True And lastOpened <> 3 Then
+                    ElseIf game.EditObj.Dc4_RightWindow_Expand1 = True And lastOpened <> 1 Then
                         game.EditObj.Dc4_RightWindow_Expand1 = False
                         e3 = e3 - 1
                     End If
@@ -1567,7 +1571,7 @@ Public Class RightSideBar
                                 as1 = 1.0F
                                 as1 = CSng(alps / sfnumber) - 1.0F 'e.g. 200%=1.00
                                 as2 = (game.Data.RuleVar(490) / 100.0F) 'e.g. 5%=0.05
-                                sp1 = (1 - (as1 / as2)) * 100
+                                If sfnumber > 0 And as2 > 0 Then sp1 = (1 - (as1 / as2)) * 100 Else sp1 = 0
                                 If sp1 < 0 Then sp1 = 0
                                 If sp1 > 100 Then sp1 = 100
                             End If
@@ -1575,7 +1579,7 @@ Public Class RightSideBar
                                 bs2 = 1.0F
                                 bs2 = CSng(details / loopz) - 1.0F 'e.g. 200%=1.00
                                 as2 = (game.Data.RuleVar(490) / 100.0F) 'e.g. 5%=0.05
-                                sp2 = (1 - (bs2 / as2)) * 100
+                                If loopz > 0 And as2 > 0 Then sp2 = (1 - (bs2 / as2)) * 100 Else sp2 = 0
                                 If sp2 < 0 Then sp2 = 0
                                 If sp2 > 100 Then sp2 = 100
                             End If
@@ -2426,7 +2430,6 @@ Public Class RightSideBar
                                     DrawMod.DrawBlock(g3, Rect58.X, Rect58.Y, Rect58.Width, Rect58.Height, 80, 80, 80, 255)
 
                                 End If
-                                DrawMod.DrawBlock(g3, Rect58.X, Rect58.Y, Rect58.Width, Rect58.Height, 80, 80, 80, 255)
                                 DrawMod.DrawTextColouredBradatroCenter(g3, s, DrawMod.TGame.BradatroFont8c, CInt(Rect58.Width / 2) + Rect58.X, Rect58.Y + 2, Color.White)
                             Else
                                 If foundFogLoc = True Then
