@@ -49,6 +49,40 @@ Public Class CombatRulesTests
     End Sub
 
     <Fact>
+    Public Sub CardsTabShowsACardOfCategorySix()
+        Dim g As GameClass = NewGame()
+        DrawMod.TGame = g
+        g.Data.AddActionCard()
+        g.Data.ActionCardObj(0).Category = 6
+        g.Data.RegimeObj(0).AddActionCard(0)
+        Dim tab As New TabCardsWindowClass2(g, Nothing, New Rectangle(0, 0, 1024, 600), New Rectangle(0, 0, 1024, 600))
+        Assert.Contains(100, tab.MouseData)
+    End Sub
+
+    <Fact>
+    Public Sub CardPlayedFromTheTabThatDealsTwoCardsLeavesTheTabShowingBoth()
+        Dim g As GameClass = NewGame()
+        DrawMod.TGame = g
+        g.FormRef = New Form1()
+        g.Data.AddActionCard() ' 0, dealing two of card 1
+        g.Data.AddActionCard() ' 1
+        g.Data.AddEvent()
+        Dim ev As EventClass = g.Data.EventObj(g.Data.EventCounter)
+        ev.CommandCounter = 1
+        ReDim ev.CommandList(1)
+        EventsAndScreensTests.ExecLine(ev, 0, 34, "1", "0") ' ExecGiveActionCard: card 1 to regime 0
+        EventsAndScreensTests.ExecLine(ev, 1, 34, "1", "0")
+        g.Data.ActionCardObj(0).ExecuteEvent = g.Data.EventCounter
+        g.Data.RegimeObj(0).AddActionCard(0)
+        Dim tab As New TabCardsWindowClass2(g, Nothing, New Rectangle(0, 0, 1024, 600), New Rectangle(0, 0, 1024, 600))
+        Dim r As Integer = Array.IndexOf(tab.MouseData, 100)
+        tab.HandleMouseClick(tab.MouseRect(r).X + 2, tab.MouseRect(r).Y + 2, 1)
+        ClickPart(tab, "Info1Id") ' PLAY CARD
+        Assert.Equal(1, g.Data.RegimeObj(0).ActionCardCounter)
+        Assert.Contains(101, tab.MouseData)
+    End Sub
+
+    <Fact>
     Public Sub CardTargetsAreTheMarkedUnitsAndTheHexesOfTheArea()
         Dim g As GameClass = NewGame()
         Dim u As Integer = AddTroops(g, 1, 1, 0, 10)
