@@ -59,6 +59,34 @@ Public Class PopupTests
     End Sub
 
     <Fact>
+    Public Sub SideBarKeepsTheHexSectionJustOpenedWhenOverTheLimit()
+        Dim f As Form1 = PlayShown(NewGame())
+        Dim g As GameClass = DrawMod.TGame
+        g.EditObj.Dc4_RightWindow_Expand1 = True : g.EditObj.Dc4_RightWindow_Expand2 = True
+        g.EditObj.Dc4_RightWindow_Expand3 = False
+        ClickAt(f, HexAt(2, 2))
+        ClickAt(f, New Point(g.ScreenWidth - 320 - 3 * 84 + 40, 15)) ' Hex
+        Dim side As RightSideBar = CType(f.Screeny.GetWindow(GetType(RightSideBar)), RightSideBar)
+        ClickAt(f, PartAt(f.Screeny, side, Field(side, "expand3id")))
+        Assert.True(g.EditObj.Dc4_RightWindow_Expand3, "screen height " & g.ScreenHeight)
+    End Sub
+
+    <Fact>
+    Public Sub SideBarWeightSectionOfAUnitWithNothingToCarryItDraws()
+        Dim t As GameClass = NewGame()
+        t.Data.SFTypeObj(0).Weight = 10 ' and no carry capacity
+        Dim u As Integer = AddTroops(t, 2, 2, 0, 10)
+        Dim f As Form1 = PlayShown(t)
+        Dim g As GameClass = DrawMod.TGame
+        g.EditObj.Dc4_RightWindow_Expand4 = False : g.EditObj.Dc4_RightWindow_Expand5 = True
+        g.EditObj.Dc4_RightWindow_Expand6 = False : g.EditObj.Dc4_RightWindow_Expand7 = False
+        ClickAt(f, HexAt(2, 2))
+        ClickAt(f, New Point(g.ScreenWidth - 320 - 4 * 84 + 40, 15)) ' Unit, drawing the weight section
+        Assert.Equal(u, g.EditObj.UnitSelected)
+        Assert.True(g.EditObj.Dc4_RightWindow_Expand5)
+    End Sub
+
+    <Fact>
     Public Sub BattlegroupTransferMakesANewGroupHoldingTheMovedTroops()
         Dim g As GameClass = NewGame()
         Dim a As Integer = AddTroops(g, 2, 2, 0, 10)
