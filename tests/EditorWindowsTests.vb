@@ -43,6 +43,31 @@ Public Class EditorWindowsTests
     End Sub
 
     <Fact>
+    Public Sub TableRecordViewFollowsTheDownArrowAndRemovesTheShownRow()
+        Dim g As GameClass = NewGame()
+        g.Data.AddStringList()
+        With g.Data.StringListObj(0)
+            .Editable = True
+            .AddCol(0, "Name")
+            .AddCol(1, "Size")
+            .AddRowWithData("First", "1")
+            .AddRowWithData("Second", "2")
+        End With
+        Dim w As New SimpleEditTableWindowClass(g)
+        Dim x0 As Integer = (g.ScreenWidth - 1024) \ 2, y As Integer = 460 + CInt((g.ScreenHeight - 768) * 0.66) + 17
+        Dim table As New Rectangle(10, 72, 600, 64)
+        w.HandleMouseClick(x0 + 400, y, 1) ' => Records
+        w.HandleKeyPress(40) ' down to the second record
+        Dim byKey As New Bitmap(w.Paint())
+        w.HandleMouseClick(x0 + 70, y, 1) ' <
+        w.HandleMouseClick(x0 + 250, y, 1) ' >, the second record again
+        Assert.Equal(0, MessageScreensTests.DifferingPixels(byKey, w.Paint(), table))
+        w.HandleMouseClick(x0 + 740, y, 1) ' Remove row, the record shown
+        Assert.Equal(0, g.Data.StringListObj(0).Length)
+        Assert.Equal("First", g.Data.StringListObj(0).Data(0, 0))
+    End Sub
+
+    <Fact>
     Public Sub ResearchWindowBuysTheClickedField()
         Dim g As GameClass = NewGame()
         g.Data.RegimeObj(0).People = 0
