@@ -19,6 +19,7 @@ Public Class SimpleTroopTypeScreenClass
         ' Set before the troop window below is created.
         Game.EditObj.SimpleEditWindow = 103
         Wmiddle = AddWindow(New SimpleTroopTypeWindowClass(tgame), 0, 0, Game.ScreenWidth, Game.ScreenHeight) 'init troops
+        wup = -1
 
     End Sub
 
@@ -269,7 +270,7 @@ Public Class SimpleTroopTypeScreenClass
                     If tempw.Counter > -1 Then
                         For x3 = 0 To tempw.Counter
                             If tempw.CommandType(x3) = 4 Then ' refresh window
-                                If tempw.CommandData(x3) = 29 Then ' refresh order
+                                If tempw.CommandData(x3) = 29 And wup > -1 Then ' refresh order
                                     WindowList(GetNr(wup)).DoRefresh()
                                     WindowFlag(GetNr(wup)) = True
                                     ScreenReturn.flag = True
