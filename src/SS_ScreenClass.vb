@@ -44,6 +44,7 @@ Public Class SS_ScreenClass
         Game.EditObj.SimpleEditWindow = 95
         WEditMenu = AddWindow(New SSEditOptionsWindowClass(tgame, OwnBackground, 0, 0), 0, 0, Game.ScreenWidth, 50)
         Wmiddle = AddWindow(New SSMapDashboardWindowClass(tgame), 0, 50, Game.ScreenWidth, Game.ScreenHeight - 50)
+        wup = -1
 
     End Sub
     Public Overrides Function HandleTimer() As ScreenReturnClass
@@ -260,7 +261,7 @@ Public Class SS_ScreenClass
                         If WR.Counter > -1 Then
                             For i = 0 To WR.Counter
                                 If WR.CommandType(i) = 4 Then
-                                    If WR.CommandData(i) = 29 Then
+                                    If WR.CommandData(i) = 29 And wup > -1 Then
                                         Me.WindowList(GetNr(wup)).DoRefresh()
                                         WindowFlag(GetNr(wup)) = True
                                         res.flag = True
