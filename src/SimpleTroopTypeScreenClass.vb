@@ -19,6 +19,7 @@ Public Class SimpleTroopTypeScreenClass
         ' Set before the troop window below is created.
         Game.EditObj.SimpleEditWindow = 103
         Wmiddle = AddWindow(New SimpleTroopTypeWindowClass(tgame), 0, 0, Game.ScreenWidth, Game.ScreenHeight) 'init troops
+        wdown = -1
         wup = -1
 
     End Sub
