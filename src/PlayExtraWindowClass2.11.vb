@@ -168,10 +168,12 @@ Partial Public Class PlayExtraWindowClass2
             'logistical---------------------------------------------------------------------------------------
             i2 = i2 + 52
 
-            ' The same nonzero rule applies to the type's maxFuel and maxSupply, and again these
-            ' divisions run before the values are masked.
-            s1 = CInt(100 * (Game.Data.LocObj(locNr).fuel / Game.Data.LocTypeObj(locType).maxFuel)).ToString & "%"
-            s2 = CInt(100 * (Game.Data.LocObj(locNr).supply / Game.Data.LocTypeObj(locType).maxSupply)).ToString & "%"
+            ' A type's maxFuel or maxSupply of 0 shows as 0%. These divisions run before the values
+            ' are masked.
+            s1 = "0%"
+            If Game.Data.LocTypeObj(locType).maxFuel > 0 Then s1 = CInt(100 * (Game.Data.LocObj(locNr).fuel / Game.Data.LocTypeObj(locType).maxFuel)).ToString & "%"
+            s2 = "0%"
+            If Game.Data.LocTypeObj(locType).maxSupply > 0 Then s2 = CInt(100 * (Game.Data.LocObj(locNr).supply / Game.Data.LocTypeObj(locType).maxSupply)).ToString & "%"
             s5 = CInt(100 * (Game.Data.LocObj(locNr).StructuralPts / Game.Data.LocTypeObj(locType).StructuralPts)).ToString & "%"
             ' The shown bonus scales only with the structural ratio, while the supply and fuel
             ' percentages appear only in the hover text. For example, Logistical 8 at 30/40 gives

@@ -179,8 +179,10 @@ Partial Public Class PlayExtraWindowClass2
 
             qn += 52
             'Draw Logistical Bonus
-            st = CInt(100 * (game.Data.LocObj(LocNr).fuel / game.Data.LocTypeObj(LocType).maxFuel)).ToString & "%"
-            newstring = CInt(100 * (game.Data.LocObj(LocNr).supply / game.Data.LocTypeObj(LocType).maxSupply)).ToString & "%"
+            st = "0%"
+            If game.Data.LocTypeObj(LocType).maxFuel > 0 Then st = CInt(100 * (game.Data.LocObj(LocNr).fuel / game.Data.LocTypeObj(LocType).maxFuel)).ToString & "%"
+            newstring = "0%"
+            If game.Data.LocTypeObj(LocType).maxSupply > 0 Then newstring = CInt(100 * (game.Data.LocObj(LocNr).supply / game.Data.LocTypeObj(LocType).maxSupply)).ToString & "%"
 
             uc = CInt(100 * (game.Data.LocObj(LocNr).StructuralPts / game.Data.LocTypeObj(LocType).StructuralPts)).ToString & "%"
 
