@@ -286,16 +286,7 @@ Partial Public Class ProcessingClass
                                     ' top. Example: an HQ reached at 40 and a unit 30 beyond it
                                     ' are compared as 70. UnitChain is only filled when
                                     ' RuleVar(324) = 1 for a non-AI regime.
-                                    If UnitChain(j) > 0 Then
-                                        For Map = 0 To game.Data.MapCounter
-                                            For MapX = 0 To game.Data.MapObj(Map).MapWidth
-                                                For MapY = 0 To game.Data.MapObj(Map).MapHeight
-                                                    game.EditObj.TempValue(Map).Value(MapX, MapY) = game.EditObj.TempValue(Map).Value(MapX, MapY) + UnitChain(j)
-                                                Next MapY
-                                            Next MapX
-                                        Next Map
-                                        Map = 0
-                                    End If
+                                    If UnitChain(j) > 0 Then AddTraceOffset(UnitChain(j))
                                     For counter = 0 To BesMoveForthList.Counter
                                         ' Data2 = 1 marks a unit beyond the trace limit
                                         ' RuleVar(3). Such a unit gets nothing from this HQ this
@@ -339,9 +330,7 @@ Partial Public Class ProcessingClass
                                                                 game.Data.MapObj(0).HexObj(apList.coord(MapY).x, apList.coord(MapY).y).FuzzyBlock = 1
                                                                 game.HandyFunctionsObj.MakeFuzzyOwner(False, False, game.Data.Turn)
                                                                 MyPath = game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, TrafficCost, 99, CInt(game.Data.RuleVar(3)), game.Data.UnitObj(j).X, game.Data.UnitObj(j).Y, game.Data.UnitObj(j).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, DoNewMethod, False, 0, 1.0!, 0, 0, False, 0)
-                                                                If UnitChain(j) > 0 Then
-                                                                    AddTraceOffset(UnitChain(j))
-                                                                End If
+                                                                If UnitChain(j) > 0 Then AddTraceOffset(UnitChain(j))
                                                                 CanMove = True
                                                                 Exit For
                                                             End If
