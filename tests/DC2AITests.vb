@@ -3,7 +3,7 @@
 ''' (played by DC2AIClass) has land units at the border, an HQ, an engineer, an air unit and an
 ''' air transport; one AI turn moves each of the last four by its own theater routine, and
 ''' attacks where that scores better than making no move; an engineer with EP bridges the broken
-''' bridge it is sent to; an HQ is not sent onto a hex held by an enemy unit. A turn also runs on
+''' bridge it is sent to, and a bridge over an upgradable road upgrades the road; an HQ is not sent onto a hex held by an enemy unit. A turn also runs on
 ''' a looping map whose front window wraps over the edge, and with an attacker of no readiness.
 ''' </summary>
 Public Class DC2AITests

@@ -2,7 +2,8 @@ Imports System.Reflection
 
 ''' <summary>
 ''' Transport, the classic order bar, air supply and the fuel forecast (issue 25), driven through
-''' the windows' own click and mouse handlers on a small scenario (TestGame.NewGame).
+''' the windows' own click and mouse handlers, and the fuel rules of transfers, on a small scenario
+''' (TestGame.NewGame).
 ''' </summary>
 Public Class TransportTests
     ''' <summary>Air troops of type 0 carrying 100 weight each; unit a (1 strong) carries, unit b (qty strong, weight 10 each) is the cargo, both at 2,2.</summary>

@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The turn as ProcessingClass.EndTurn runs it: messages, auto-move, the first turn, recon and fog,
-''' movement penalties, move prediction and auto-reinforcement, on the small two-regime test scenario.
+''' movement penalties, move prediction, auto-reinforcement (also LIS), production and its forecast,
+''' supply bases and sub-HQ supply, on the small two-regime test scenario.
 ''' </summary>
 Public Class TurnTests
     <Fact>
