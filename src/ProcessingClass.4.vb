@@ -560,9 +560,6 @@ Partial Public Class ProcessingClass
                                 If game.Data.UnitObj(e).Historical = newhis And game.Data.UnitObj(e).HQ > -1 Then
                                     'This is the first unit with the same historical unit - if this unit have a HQ than coppy data from there
                                     game.Data.UnitObj(newunr).SODefendPercent = game.Data.UnitObj(e).SODefendPercent
-                                    If OverWriteUnr = -1 Then
-                                        game.Data.UnitObj(newunr).HQ = HQunit
-                                    End If
                                     game.Data.UnitObj(newunr).HQ = game.Data.UnitObj(e).HQ
                                     game.Data.UnitObj(newunr).SOSupReqPercent = game.Data.UnitObj(e).SOSupReqPercent
                                     game.Data.UnitObj(newunr).SOReplacementPercent = game.Data.UnitObj(e).SOReplacementPercent
