@@ -432,7 +432,7 @@ Partial Public Class ProcessingClass
                                         'get available naval unit if any
                                         B = game.HandyFunctionsObj.GetNavyUnitForProduction(game.Data.LocObj(LocId).X, game.Data.LocObj(LocId).Y, game.Data.LocObj(LocId).Map, game.Data.ItemTypeObj(SlotCost).IsSFType, game.Data.LocObj(LocId).People, MoveTypeMod)
                                         If B > -1 Then
-                                            game.HandyFunctionsObj.AddTroops3(B, game.Data.ItemTypeObj(SlotCost).IsSFType, PeopleMod, CInt(x), XpMod, 100, 100, PeopleGroup, -1, 0, 0, 0, MoveTypeMod, 0, 100)
+                                            game.HandyFunctionsObj.AddTroops3(B, game.Data.ItemTypeObj(SlotCost).IsSFType, PeopleMod, x, XpMod, 100, 100, PeopleGroup, -1, 0, 0, 0, MoveTypeMod, 0, 100)
 
                                             'add carry supply if ai
                                             If game.Data.RegimeObj(game.Data.Turn).AI Then
@@ -470,7 +470,7 @@ Partial Public Class ProcessingClass
                                             game.Data.UnitObj(Id).SOInterceptRdnStop = 100
                                         End If
 
-                                        game.HandyFunctionsObj.AddTroops3(Id, game.Data.ItemTypeObj(SlotCost).IsSFType, PeopleMod, CInt(x), XpMod, CInt(100 * GrowthFactor), 0, PeopleGroup, -1, 0, 0, 0, MoveTypeMod, 0, 100)
+                                        game.HandyFunctionsObj.AddTroops3(Id, game.Data.ItemTypeObj(SlotCost).IsSFType, PeopleMod, x, XpMod, CInt(100 * GrowthFactor), 0, PeopleGroup, -1, 0, 0, 0, MoveTypeMod, 0, 100)
 
                                         If TempProd = 0 Then
                                             game.Data.RegimeObj(Regime1).SProd(SlotCost, game.Data.Round) += x
@@ -482,7 +482,7 @@ Partial Public Class ProcessingClass
 
                                     B = game.HandyFunctionsObj.GetAnyUnitForProduction(game.Data.LocObj(LocId).X, game.Data.LocObj(LocId).Y, game.Data.LocObj(LocId).Map, game.Data.ItemTypeObj(SlotCost).IsSFType, game.Data.LocObj(LocId).People, MoveTypeMod)
                                     If B > -1 Then
-                                        game.HandyFunctionsObj.AddTroops3(B, game.Data.ItemTypeObj(SlotCost).IsSFType, PeopleMod, CInt(x), XpMod, 100, 0, PeopleGroup, -1, 0, 0, 0, MoveTypeMod, 0, 100)
+                                        game.HandyFunctionsObj.AddTroops3(B, game.Data.ItemTypeObj(SlotCost).IsSFType, PeopleMod, x, XpMod, 100, 0, PeopleGroup, -1, 0, 0, 0, MoveTypeMod, 0, 100)
 
                                         If game.Data.RegimeObj(game.Data.Turn).AI Then
                                             game.Data.UnitObj(B).Supply += game.Data.SFTypeObj(game.Data.ItemTypeObj(SlotCost).IsSFType).SupplyCarry * x
