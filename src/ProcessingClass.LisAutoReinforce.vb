@@ -120,7 +120,7 @@ Partial Public Class ProcessingClass
         For ShqNr = 0 To game.Data.UnitCounter
             If Me.game.Data.UnitObj(ShqNr).IsHQ = True And Me.game.Data.UnitObj(ShqNr).Regime = Me.game.Data.Turn Then
                 'first hq check.. if there are not subordinates coming Then remove lis
-                HisNr = CInt(Me.game.Data.UnitObj(ShqNr).Historical)
+                HisNr = Me.game.Data.UnitObj(ShqNr).Historical
                 If HisNr > -1 Then
                     If Me.game.Data.HistoricalUnitObj(HisNr).Type = 8 Then
                         'bigger hq

@@ -449,7 +449,7 @@ Partial Public Class ProcessingClass
                                                     ' 701 log.
                                                     If bestCoord.data2 < 2 * tempListMovingRange Then
 
-                                                        If CInt(game.Data.UnitObj(uuInHisunitnr).tempRequestItems.Id(j)) = 7 Then
+                                                        If game.Data.UnitObj(uuInHisunitnr).tempRequestItems.Id(j) = 7 Then
                                                             uu = CInt(Math.Floor(game.Data.UnitObj(uuInHisunitnr).tempRequestItems.Weight(j)))
                                                             itemGone = True
 
