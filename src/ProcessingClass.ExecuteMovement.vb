@@ -1,6 +1,6 @@
 Partial Public Class ProcessingClass
     Public Function ExecuteMovement(ByVal unr As Integer, ByVal x1 As Integer, ByVal y1 As Integer, ByVal map1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer, ByVal map2 As Integer, Optional ByVal immediateBattleExecute As Boolean = False, Optional ByVal allowHistoryForOwnRegime As Boolean = False) As OrderResult 'moves unit along its path
-        Dim r, w, rog, i, ii, j, tacos, x, y, apUsed As Integer
+        Dim r, w, rog, i, ii, j, previousOwner, x, y, apUsed As Integer
         Dim sLastA, sLast As Integer
         Dim MoveToCoords(250) As Coordinate
         Dim s, sf, re, ownerChanged As Integer
@@ -98,7 +98,7 @@ MarkAgainContinue:
             ' Air units without navy SFs ignore visible enemies in the hex.
             If Not game.HandyFunctionsObj.VisibleEnemyUnitsInHex(MoveToCoords(w).x, MoveToCoords(w).y, MoveToCoords(w).map, rog, True, True, False) Or (game.HandyFunctionsObj.HasUnitAirSF(unr, False, False, False) And Not game.HandyFunctionsObj.HasUnitNavySF(unr)) Then
                 'new regime-gain for first hex
-                tacos = game.Data.MapObj(MoveToCoords(w).map).HexObj(MoveToCoords(w).x, MoveToCoords(w).y).Regime
+                previousOwner = game.Data.MapObj(MoveToCoords(w).map).HexObj(MoveToCoords(w).x, MoveToCoords(w).y).Regime
                 ' Only units with neither air nor navy SFs take hexes, and only hexes not owned by
                 ' the regime whose turn it is.
                 If Not game.HandyFunctionsObj.HasUnitAirSF(unr, False, False, False) AndAlso Not game.HandyFunctionsObj.HasUnitNavySF(unr) AndAlso game.Data.MapObj(MoveToCoords(w).map).HexObj(MoveToCoords(w).x, MoveToCoords(w).y).Regime <> game.Data.Turn Then
@@ -257,8 +257,8 @@ MarkAgainContinue:
                     ' A card is queued through DoCardSlot only if the previous owner exists and is
                     ' not AI. If the previous owner is AI, PlayCard runs it after movement
                     ' instead.
-                    If tacos > -1 Then
-                        If game.Data.RegimeObj(tacos).AI Then GoTo SkipConquestCard
+                    If previousOwner > -1 Then
+                        If game.Data.RegimeObj(previousOwner).AI Then GoTo SkipConquestCard
                         game.EditObj.DoCardSlot = game.Data.MapObj(curMap).HexObj(curX, curY).CardUponConquest 'autoplayed cards mustnt immediately be called
                     End If
 SkipConquestCard:
@@ -686,8 +686,8 @@ SkipConquestCard:
         If unr > -1 Then
             game.ProcessingObj.MaxReadinessRule(unr)
             If game.Data.MapObj(curMap).HexObj(curX, curY).CardUponConquest > -1 And (game.HandyFunctionsObj.HasUnitlandSF(unr) Or game.HandyFunctionsObj.HasUnitNavySF(unr)) Then  'play conquest-card if AI
-                If tacos > -1 Then
-                    If game.Data.RegimeObj(tacos).AI Then
+                If previousOwner > -1 Then
+                    If game.Data.RegimeObj(previousOwner).AI Then
                         PlayCard(game.Data.MapObj(curMap).HexObj(curX, curY).CardUponConquest)
                     End If
                 End If
