@@ -169,7 +169,7 @@ Partial Public Class ProcessingClass
     Dim j As Integer
     Dim shqNr As Integer
     Dim alreadyhandled As Integer
-    Dim WhKladr As Integer
+    Dim itemCostList As Integer
     Dim tq As Integer
     Dim x As Integer
     Dim y As Integer
@@ -197,18 +197,18 @@ Partial Public Class ProcessingClass
     If mode = 1 Then isReturn = True
     If mode = 2 Then isSupply = True
 
-    Dim usesAir As Integer
+    Dim itemCostListId As Integer
 
-    usesAir = game.Data.RuleVar(404)
+    itemCostListId = game.Data.RuleVar(404)
 
     'first load values in array
-    WhKladr = game.HandyFunctionsObj.GetStringListByID(usesAir)
+    itemCostList = game.HandyFunctionsObj.GetStringListByID(itemCostListId)
     ' Sized one past the highest item id in column 0. Each item id indexes its column 3 value,
     ' which is used as the per-unit point cost, itemWeight.
-    ReDim itemMultiplier(game.Data.StringListObj(WhKladr).GetHighestValue(0, False) + 1)
+    ReDim itemMultiplier(game.Data.StringListObj(itemCostList).GetHighestValue(0, False) + 1)
 
-    For tr = 0 To game.Data.StringListObj(WhKladr).Length
-      itemMultiplier(Val(game.Data.StringListObj(WhKladr).Data(tr, 0))) = Val(game.Data.StringListObj(WhKladr).Data(tr, 3))
+    For tr = 0 To game.Data.StringListObj(itemCostList).Length
+      itemMultiplier(Val(game.Data.StringListObj(itemCostList).Data(tr, 0))) = Val(game.Data.StringListObj(itemCostList).Data(tr, 3))
     Next
 
 
