@@ -81,14 +81,14 @@ Partial Public Class ProcessingClass
         tmr = eh
 
         ' Scattering of transports
-        Dim x, eups As Integer
+        Dim x, targetLegPercent As Integer
         ' Interception always applies to naval transfers, applies to land only when RuleVar(309) =
         ' 1, and never applies to air.
         If theater = 1 Or (theater = 0 And game.Data.RuleVar(309) = 1) Then
             ' Two legs are checked: carrier to target and carrier to unrS's origin. Each leg's
-            ' value is kept in eups or rs for the transport losses below.
+            ' value is kept in targetLegPercent or rs for the transport losses below.
             x = game.HandyFunctionsObj.GetAntiSupply(game.Data.UnitObj(unrH).X, game.Data.UnitObj(unrH).Y, game.Data.UnitObj(unrH).Map, tarx, tary, tarmap)
-            eups = x
+            targetLegPercent = x
             If x > 0 Then
                 game.EditObj.TransferLostQty = game.HandyFunctionsObj.DoDestroyRandom(unrS, -1, x, _
                                       game.Data.UnitObj(unrH).X, game.Data.UnitObj(unrH).Y, game.Data.UnitObj(unrH).Map, tarx, tary, tarmap)
@@ -113,12 +113,12 @@ Partial Public Class ProcessingClass
         End If
 
 
-        ' eups and rs act as percentages of eh. Example: eh 200 with eups 15 loses Int(200 * 0.15)
+        ' targetLegPercent and rs act as percentages of eh. Example: eh 200 with targetLegPercent 15 loses Int(200 * 0.15)
         ' = 30 transports, and the rs leg adds to that total. Both stay 0 when interception was
         ' not checked.
-        If eups > 0 Then
+        If targetLegPercent > 0 Then
             game.EditObj.TransferLostTransports = game.HandyFunctionsObj.DoDestroyTransporters( _
-                                  unrH, theater, Int(eh * (eups / 100)), _
+                                  unrH, theater, Int(eh * (targetLegPercent / 100)), _
                                   game.Data.UnitObj(unrH).X, game.Data.UnitObj(unrH).Y, game.Data.UnitObj(unrH).Map, _
                                   tarx, tary, tarmap)
         End If
