@@ -253,10 +253,10 @@ jumpsk:
         ' A partial repair scales with the EP available. Example: 15 of the 30 needed restores
         ' half the missing 60 points, so 40 becomes 70.
         percentrepair = cpts / rm
-        Dim toeadd As Integer
-        toeadd = (game.Data.LocTypeObj(y0).StructuralPts - game.Data.LocObj(loc).StructuralPts) * percentrepair
-        game.EditObj.FeedBackString &= "We repaired " & Str(toeadd) & " structural points of dammage."
-        game.Data.LocObj(loc).StructuralPts += toeadd
+        Dim repairedPts As Integer
+        repairedPts = (game.Data.LocTypeObj(y0).StructuralPts - game.Data.LocObj(loc).StructuralPts) * percentrepair
+        game.EditObj.FeedBackString &= "We repaired " & Str(repairedPts) & " structural points of dammage."
+        game.Data.LocObj(loc).StructuralPts += repairedPts
         If game.Data.LocObj(loc).StructuralPts > game.Data.LocTypeObj(y0).StructuralPts Then game.Data.LocObj(loc).StructuralPts = game.Data.LocTypeObj(y0).StructuralPts
         Dim v As Integer = cpts
         Dim loc2 As Integer
@@ -313,7 +313,7 @@ jumpsk:
         Dim rv As Integer
         Dim lnr As Integer
         Dim tco As Integer
-        Dim elf As Integer
+        Dim totalEP As Integer
         Dim yf As Single
         Dim rz As Coordinate
         ' Directions passed to HexNeighbourSameMap are 1-based while facing is 0-based. HexFacing
@@ -386,10 +386,10 @@ jumpsk:
                 game.Data.SFObj(sf).Ap -= rv
             End If
             If 0 > game.Data.SFObj(sf).Ap Then game.Data.SFObj(sf).Ap = 0
-            elf += game.Data.SFObj(sf).EP
+            totalEP += game.Data.SFObj(sf).EP
         Next
         ' EP is spent in proportion, as in Build.
-        If elf = 0 Then yf = 0 Else yf = CSng(rx / elf)
+        If totalEP = 0 Then yf = 0 Else yf = CSng(rx / totalEP)
         If yf > 1 Then yf = 1
         For sfi = 0 To game.Data.UnitObj(unr).SFCount
             sf = game.Data.UnitObj(unr).SFList(sfi)
