@@ -327,7 +327,6 @@ Partial Public Class ProcessingClass
     ''' mover's units.
     ''' </summary>
     Sub DoTraining(ByVal regnr As Integer)
-        Dim codex As Integer
         Dim x As Integer
         Dim t As Integer
         Dim y As Integer
@@ -349,7 +348,6 @@ Partial Public Class ProcessingClass
                 If game.Data.UnitObj(t).SFCount > - 1 Then
                     For y = 0 To game.Data.UnitObj(t).SFCount
                         x = game.Data.UnitObj(t).SFList(y)
-                        codex = game.Data.SFObj(x).Ap
                         s = game.Data.SFObj(x).Mor
                         code = game.Data.SFObj(x).Type
                         r = game.Data.SFObj(x).People
