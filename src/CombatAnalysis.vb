@@ -14,7 +14,7 @@ Public Class CombatAnalysis
         game = tgame
     End Sub
     Sub analyse(ByVal attlog As Boolean, ByVal deflog As Boolean)
-        Dim target As Integer
+        Dim side As Integer
         Dim reg_ATT As Integer = game.TempCombat.AttackerRegime
         Dim reg_DEF As Integer = game.TempCombat.DefenderRegime
         Dim i, t As Integer
@@ -27,7 +27,7 @@ Public Class CombatAnalysis
         Dim d2 As Integer = game.TempCombat.ICounter
         ' The bounds are inclusive, so ICounter is the last index read.
         For i = d1 To d2
-            target = game.TempCombat.IList(i).IAttacker
+            side = game.TempCombat.IList(i).IAttacker
             uid = game.TempCombat.IList(i).IUlistNr
             type = game.TempCombat.IList(i).ISFType
             gr = game.Data.SFTypeObj(type).UnitGroup
@@ -35,32 +35,32 @@ Public Class CombatAnalysis
             ' Categories are 4 for killed, 1 for retreated, 5 for IRetreat set with IRetreated 0,
             ' and 6 for everything else. Each entry falls into exactly one of these.
             If game.TempCombat.IList(i).IKilled > 0 Then
-                stats(target, gr, 4) += 1
-                stats(target, 40, 4) += 1
-                stats(target, gr, 7) += 1
+                stats(side, gr, 4) += 1
+                stats(side, 40, 4) += 1
+                stats(side, gr, 7) += 1
 
                 ustats(uid, gr, 4) += 1
                 ustats(uid, 40, 4) += 1
                 ustats(uid, gr, 7) += 1
             ElseIf game.TempCombat.IList(i).IRetreated = 1 Then
-                stats(target, gr, 1) += 1
-                stats(target, 40, 1) += 1
-                stats(target, gr, 7) += 1
+                stats(side, gr, 1) += 1
+                stats(side, 40, 1) += 1
+                stats(side, gr, 7) += 1
 
                 ustats(uid, gr, 1) += 1
                 ustats(uid, 40, 1) += 1
                 ustats(uid, gr, 7) += 1
             ElseIf game.TempCombat.IList(i).IRetreat > 0 And game.TempCombat.IList(i).IRetreated = 0 Then
-                stats(target, gr, 5) += 1
-                stats(target, 40, 5) += 1
-                stats(target, gr, 7) += 1
+                stats(side, gr, 5) += 1
+                stats(side, 40, 5) += 1
+                stats(side, gr, 7) += 1
                 ustats(uid, gr, 5) += 1
                 ustats(uid, 40, 5) += 1
                 ustats(uid, gr, 7) += 1
             Else
-                stats(target, gr, 6) += 1
-                stats(target, 40, 6) += 1
-                stats(target, gr, 7) += 1
+                stats(side, gr, 6) += 1
+                stats(side, 40, 6) += 1
+                stats(side, gr, 7) += 1
                 ustats(uid, gr, 6) += 1
                 ustats(uid, 40, 6) += 1
                 ustats(uid, gr, 7) += 1
@@ -69,9 +69,9 @@ Public Class CombatAnalysis
             ' A breakthrough only counts when the else branch applies, so it is also counted in
             ' category 6 and adds 2 to category 7.
             If game.TempCombat.IList(i).IBreakTrough > 0 And game.TempCombat.IList(i).IRetreated = 0 And game.TempCombat.IList(i).IKilled = 0 And game.TempCombat.IList(i).IRetreat = 0 Then
-                stats(target, gr, 0) += 1
-                stats(target, 40, 0) += 1
-                stats(target, gr, 7) += 1
+                stats(side, gr, 0) += 1
+                stats(side, 40, 0) += 1
+                stats(side, gr, 7) += 1
 
                 ustats(uid, gr, 0) += 1
                 ustats(uid, 40, 0) += 1
