@@ -171,7 +171,7 @@ Partial Public Class ProcessingClass
         Dim txt As String
         Dim newCounterString As String
         Dim NrInNewUnit As Integer
-        Dim stro As Integer
+        Dim oldNumberReused As Integer
         Dim HisUnitModelCounterList As SimpleList
         Dim HisUnitModelCounterAvailable As SimpleList
         Dim HisUnitModelCounterSorted As SimpleList
@@ -243,7 +243,7 @@ Partial Public Class ProcessingClass
             If game.Data.HistoricalUnitObj(his).UseModelCounter > -1 Then
                 NrInNewUnit = game.Data.HistoricalUnitObj(his).UseModelCounter
             End If
-            stro = 0
+            oldNumberReused = 0
             ' Reuse is only tried when NameCounter is above 0. A PercentOldName of 30, compared
             ' against Rnd() * 100 rounded, gives about a 30% chance of reusing a free number.
             If game.Data.HistoricalUnitObj(NrInNewUnit).PercentOldName > CInt(Rnd() * 100) And game.Data.HistoricalUnitObj(NrInNewUnit).NameCounter > 0 Then
@@ -264,7 +264,7 @@ Partial Public Class ProcessingClass
                 Next
                 HisUnitModelCounterAvailable = New SimpleList
                 ' Every number from 1 to NameCounter missing from that list is a candidate, and
-                ' one is picked with equal chance. With none free, stro stays 0 and a fresh number
+                ' one is picked with equal chance. With none free, oldNumberReused stays 0 and a fresh number
                 ' is issued below.
                 For e = 1 To game.Data.HistoricalUnitObj(NrInNewUnit).NameCounter
                     If HisUnitModelCounterList.FindNr(e, -1, -1, -1, -1, -1) = -1 Then
@@ -276,12 +276,12 @@ Partial Public Class ProcessingClass
                 If HisUnitModelCounterAvailable.Counter > -1 Then
                     ' Int(Rnd() * (Counter + 1)) yields an index from 0 to Counter inclusive.
                     dummyvalue = HisUnitModelCounterAvailable.Id(Int(Rnd() * (HisUnitModelCounterAvailable.Counter + 1)))
-                    stro = 1
+                    oldNumberReused = 1
                 Else
-                    stro = 0
+                    oldNumberReused = 0
                 End If
             End If
-            If stro = 0 Then
+            If oldNumberReused = 0 Then
                 ' NameCounter -1 turns numbering off: it is not incremented, dummyvalue becomes
                 ' -1, and the template name and CounterString are used unchanged.
                 If game.Data.HistoricalUnitObj(NrInNewUnit).NameCounter > -1 Then
