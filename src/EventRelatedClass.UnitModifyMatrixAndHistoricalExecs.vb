@@ -109,7 +109,7 @@ Partial Public Class EventRelatedClass
             If (a = dat1 Or dat1 = -1) AndAlso (dat2 = -1 Or game.Data.SFTypeObj(a).UnitGroup = dat2) Then 'find type
                 For tcou = 0 To 99
                     If tcou = dat3 Or dat3 = -1 Then 'find attack
-                        game.Data.SFTypeObj(a).AttackArt(tcou) = CInt(CInt(game.Data.SFTypeObj(a).AttackArt(tcou)) * (dat4 / 100)) 'change attack
+                        game.Data.SFTypeObj(a).AttackArt(tcou) = CInt(game.Data.SFTypeObj(a).AttackArt(tcou) * (dat4 / 100)) 'change attack
                         game.Data.SFTypeObj(a).AttackPower(tcou) = CInt(game.Data.SFTypeObj(a).AttackPower(tcou) * (dat4 / 100)) 'change attack
                         game.Data.SFTypeObj(a).AttackPowerDef(tcou) = CInt(game.Data.SFTypeObj(a).AttackPowerDef(tcou) * (dat4 / 100)) 'change attack
                     End If
@@ -129,7 +129,7 @@ Partial Public Class EventRelatedClass
                 If dat2 = 1 Then
                     For tcou = 0 To 99
                         If tcou = dat3 Or dat3 = -1 Then 'find attack
-                            game.Data.SFTypeObj(a).AttackArt(tcou) = CInt(CInt(game.Data.SFTypeObj(a).AttackArt(tcou)) * dat4 / 100) 'change attack
+                            game.Data.SFTypeObj(a).AttackArt(tcou) = CInt(game.Data.SFTypeObj(a).AttackArt(tcou) * dat4 / 100) 'change attack
                             game.Data.SFTypeObj(a).AttackPower(tcou) = CInt(game.Data.SFTypeObj(a).AttackPower(tcou) * dat4 / 100) 'change attack
                         End If
                     Next
@@ -153,7 +153,7 @@ Partial Public Class EventRelatedClass
             If (a = dat1 Or dat1 = -1) AndAlso dat2 = 1 Then 'find type
                 For tcou = 0 To 99
                     If tcou = dat3 Or dat3 = -1 Then 'find attack
-                        game.Data.SFTypeObj(a).AttackArt(tcou) = CInt(CInt(game.Data.SFTypeObj(a).AttackArt(tcou)) * dat4 / 100) 'change attack
+                        game.Data.SFTypeObj(a).AttackArt(tcou) = CInt(game.Data.SFTypeObj(a).AttackArt(tcou) * dat4 / 100) 'change attack
                     End If
                 Next
             End If
