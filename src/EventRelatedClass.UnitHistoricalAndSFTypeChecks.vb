@@ -93,7 +93,7 @@ Partial Public Class EventRelatedClass
                         ' Partial fill: the level rises by the fraction of the step that the
                         ' remaining water buys. With Weights 100 and 110, a cost of 500 and 200
                         ' water left, the result is 100 + CInt(10 × 0.4) = 104.
-                        pxc = list.Weight(i) + CInt((list.Weight(i + 1) - list.Weight(i)) * CDbl(totalwater / calc))
+                        pxc = list.Weight(i) + CInt((list.Weight(i + 1) - list.Weight(i)) * (totalwater / calc))
                         totalwater = 0
                         done = False
                     End If
