@@ -193,11 +193,11 @@ Partial Public Class EventRelatedClass
             ' evaluating both sides, as VB's And does, has no side effect.
             If t1 = 162 And enr > -1 Then
                 ' While RuleVar(966) is below 1, the call is bracketed by the shared functioncall
-                ' flag. The first event to get here records its number in fuctioncallsetbyenr.
+                ' flag. The first event to get here records its number in functioncallsetbyenr.
                 ' Events reached from inside the running function find the flag already True and
                 ' keep the recorded number, so only the outermost caller owns the flag.
                 If game.Data.RuleVar(966) < 1 Then
-                    If functioncall = False Then fuctioncallsetbyenr = enr
+                    If functioncall = False Then functioncallsetbyenr = enr
                     functioncall = True
                 End If
                 ' val1 goes through unconverted and may hold any text. Only val2 to val4 must
@@ -209,7 +209,7 @@ Partial Public Class EventRelatedClass
                 ' clears it. RuleVar(966) is read again here, so a function that raises it to 1 or
                 ' more leaves the flag set. An exception thrown from ExecCallFunction also skips
                 ' this line and leaves functioncall True.
-                If game.Data.RuleVar(966) < 1 And enr = fuctioncallsetbyenr Then functioncall = False
+                If game.Data.RuleVar(966) < 1 And enr = functioncallsetbyenr Then functioncall = False
             End If
             If t1 = 163 Then ExecSFTypedescription(CInt(val1), val2, CInt(val3), CInt(val4), datastring)
             ' Code 164 calls the same ExecSFTypeHP as code 160, with the same arguments. Both
@@ -297,7 +297,7 @@ Partial Public Class EventRelatedClass
                 ' Code 233 uses the same ownership of functioncall as code 162. The outermost
                 ' event records its number, and only that event clears the flag when it returns.
                 If game.Data.RuleVar(966) < 1 Then
-                    If functioncall = False Then fuctioncallsetbyenr = enr
+                    If functioncall = False Then functioncallsetbyenr = enr
                     functioncall = True
                 End If
                 ' val1 and val2 both reach the library call as text. Only val3 and val4 pass
@@ -306,7 +306,7 @@ Partial Public Class EventRelatedClass
                 ' The flag is cleared only by the event that set it. A nested event, a
                 ' RuleVar(966) raised during the call, or an exception from the call leaves
                 ' functioncall True.
-                If game.Data.RuleVar(966) < 1 And enr = fuctioncallsetbyenr Then functioncall = False
+                If game.Data.RuleVar(966) < 1 And enr = functioncallsetbyenr Then functioncall = False
             End If
             If t1 = 234 Then ExecModifyAttackScore2(CInt(val1), CInt(val2), CInt(val3), CInt(val4), datastring)
             If t1 = 235 Then  ExecModifyHitPoints2(CInt(val1), CInt(val2), CInt(val3), CInt(val4), datastring)

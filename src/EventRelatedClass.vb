@@ -3,7 +3,7 @@ Partial Public Class EventRelatedClass
     Private profileFunctionCall As Boolean
 
     Private functioncall As Boolean
-    Private fuctioncallsetbyenr As Integer
+    Private functioncallsetbyenr As Integer
     Private functiontemp(999) As Integer
     Private functiontemps(999) As String
     Private logCounter As Integer
@@ -69,7 +69,7 @@ Partial Public Class EventRelatedClass
             Exit Sub
         End If
         functioncall = False
-        fuctioncallsetbyenr = -1
+        functioncallsetbyenr = -1
         logCounter = -1
         ' Set for the whole phase so nested event calls neither reset nor write the log. The phase
         ' writes one log at the end.
@@ -139,7 +139,7 @@ Partial Public Class EventRelatedClass
         ' function call is in progress.
         If fromPhase = False AndAlso (functioncall = False OrElse game.Data.RuleVar(966) >= 1) Then
             If game.Data.RuleVar(966) < 1 Then functioncall = False
-            fuctioncallsetbyenr = -1
+            functioncallsetbyenr = -1
             logCounter = -1
         End If
         If enr = 67 Then    'leaderborder
