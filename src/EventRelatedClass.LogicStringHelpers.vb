@@ -8,12 +8,12 @@ Partial Public Class EventRelatedClass
     End Function
 
     Function Helper_ChangeStringBrackets(ByVal logicString As String, ByVal starty As String) As String
-        Dim number2 As String
+        Dim startName As String
         Dim number4, number5, number6, number7 As Integer
         Dim NEWSTARTSUCH, LOOPENDEORTAG As Boolean
         Dim ANDMAN, ENDMAN As Integer
 
-        number2 = Strings.Left(starty, starty.Length - 1)
+        startName = Strings.Left(starty, starty.Length - 1)
         NEWSTARTSUCH = True
         ' This repeats until no starty remains, and each pass removes one occurrence's "(".
         Do While NEWSTARTSUCH = True
@@ -49,7 +49,7 @@ Partial Public Class EventRelatedClass
                     NEWSTARTSUCH = True
                     ' The fixed +4 assumes starty is four characters long. For example, with
                     ' "dth(", "dth(a(b))" becomes "dth[a(b)]", keeping the inner brackets.
-                    logicString = Strings.Left(logicString, number4 - 1) & number2 & "[" & Strings.Mid(logicString, number4 + 4, ENDMAN - number4 - 4) & "]" & Strings.Mid(logicString, ENDMAN + 1)
+                    logicString = Strings.Left(logicString, number4 - 1) & startName & "[" & Strings.Mid(logicString, number4 + 4, ENDMAN - number4 - 4) & "]" & Strings.Mid(logicString, ENDMAN + 1)
                 End If
             End If
         Loop
