@@ -132,8 +132,7 @@ Partial Public Class EventRelatedClass
         Dim difference As Integer = maxScoreToBeUsed - currentScore
         Dim ratio As Double = difference * percent / 100
         ' For example, 30 with 25% gives 70 * 25 / 100 = 17.5, rounded up to 18.
-        Dim resultWithDisablingRest As Integer = Math.Ceiling(ratio)
-        Return resultWithDisablingRest
+        Return Math.Ceiling(ratio)
     End Function
 
     Function CintVal(ByVal s As String) As Integer
