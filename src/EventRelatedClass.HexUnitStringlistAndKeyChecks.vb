@@ -802,22 +802,20 @@ Partial Public Class EventRelatedClass
     End Sub
 
     Public Function CheckRandomStringlist(ByVal id As Integer, ByVal colweight As Integer, dat3 As Integer, dat4 As Integer) As Integer
-        Dim tempid, value As Integer
+        Dim tempid As Integer
         tempid = game.HandyFunctionsObj.GetStringListByID(id)
         If tempid = -1 Then Return -1
         ' A Length below 0 means the list has no rows, so -1 is returned before any random pick.
         If game.Data.StringListObj(tempid).Length < 0 Then Return -1
-        value = game.ProcessingObj.GetRandomFromStringList(tempid, colweight)
-        Return value
+        Return game.ProcessingObj.GetRandomFromStringList(tempid, colweight)
     End Function
 
     Public Function CheckRandomStringlist2(ByVal id As Integer, colweight As Integer, ByVal colblocked As Integer, dat4 As Integer) As Integer
-        Dim tempid, value As Integer
+        Dim tempid As Integer
         tempid = game.HandyFunctionsObj.GetStringListByID(id)
         If tempid = -1 Then Return -1
         If game.Data.StringListObj(tempid).Length < 0 Then Return -1
-        value = game.ProcessingObj.GetRandomFromStringList2(tempid, colweight, colblocked)
-        Return value
+        Return game.ProcessingObj.GetRandomFromStringList2(tempid, colweight, colblocked)
     End Function
 
 
