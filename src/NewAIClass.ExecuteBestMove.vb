@@ -37,7 +37,7 @@ Partial Public Class NewAIClass
                         NewString = NewString + game.Data.UnitObj(game.EditObj.TempUnitList.unr(k)).Name
                     Next k
                     Me.AddLog(NewString)
-                    game.TempCombat.Init(AttackPos, 1, game.EditObj.TempUnitList, Me.ROLETACTICALBOMBER, False, False)
+                    game.TempCombat.Init(AttackPos, 1, game.EditObj.TempUnitList, 14, False, False)
                     game.TempCombat.DoBattle()
                     game.TempCombat.EndBattle()
                     ReturnValue = True
@@ -74,7 +74,7 @@ Partial Public Class NewAIClass
                         NewString = NewString + game.Data.UnitObj(game.EditObj.TempUnitList.unr(k)).Name
                     Next k
                     Me.AddLog(NewString)
-                    game.TempCombat.Init(AttackPos, 1, game.EditObj.TempUnitList, Me.ROLEPARATROOP, False, False)
+                    game.TempCombat.Init(AttackPos, 1, game.EditObj.TempUnitList, 11, False, False)
                     game.TempCombat.DoBattle()
                     game.TempCombat.EndBattle()
                     ReturnValue = True
