@@ -139,7 +139,7 @@ Partial Public Class NewAIClass
                                 NewString = NewString + game.Data.UnitObj(game.EditObj.TempUnitList.unr(k)).Name
                             Next k
                             Me.AddLog(NewString)
-                            game.TempCombat.Init(AttackPos, 1, game.EditObj.TempUnitList, 2, False, False)
+                            game.TempCombat.Init(AttackPos, 1, game.EditObj.TempUnitList, CombatClass.CombatTypeEnum.IsAttack, False, False)
                             game.TempCombat.DoBattle()
                             game.TempCombat.EndBattle()
                             ReturnValue = True
