@@ -182,9 +182,9 @@ Partial Public Class NewAIClass
                 If game.Data.AreaObj(areanr).Code = game.Data.MapObj(0).HexObj(j, h).AreaCode(game.Data.AreaObj(areanr).Slot) Then
                     tvp = 0
                     i += 1
-                    If game.Data.MapObj(0).HexObj(j, h).Location > -1 Then tvp = ROLEARMOUR
+                    If game.Data.MapObj(0).HexObj(j, h).Location > -1 Then tvp = 10
                     If game.Data.MapObj(0).HexObj(j, h).VP > 0 Then
-                        tvp += game.Data.MapObj(0).HexObj(j, h).VP * ROLEARMOUR
+                        tvp += game.Data.MapObj(0).HexObj(j, h).VP * 10
                     End If
                     valuelist.Add(i, tvp, j, h, 0, 0, 0, True, False)
                 End If

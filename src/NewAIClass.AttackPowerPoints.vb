@@ -262,9 +262,9 @@ Partial Public Class NewAIClass
                                 End If
                                 ' With ForContainment, a unit that consumes supply but gets under
                                 ' a quarter of its SupplyInReq has its power multiplied by
-                                ' ROLEARMOUR (10).
+                                ' 10.
                                 If ForContainment AndAlso game.Data.UnitObj(unr).SupplyConsume > 0 AndAlso game.Data.UnitObj(unr).SupplyIn < game.Data.UnitObj(unr).SupplyInReq * 0.25 Then
-                                    popavnorm *= ROLEARMOUR
+                                    popavnorm *= 10
                                 End If
                                 power += popavnorm
                                 stackpoints.add(unr, -1, -1, -1)
@@ -398,7 +398,7 @@ Partial Public Class NewAIClass
                                     End If
                                 End If
                                 If ForContainment AndAlso game.Data.UnitObj(c).SupplyConsume > 0 AndAlso game.Data.UnitObj(c).SupplyIn < game.Data.UnitObj(c).SupplyInReq * 0.25 Then
-                                    popavnorm *= ROLEARMOUR
+                                    popavnorm *= 10
                                 End If
                                 power += popavnorm
                                 stackpoints.add(c, -1, -1, -1)
@@ -458,12 +458,12 @@ Partial Public Class NewAIClass
                         interAirP += CInt(popavnorm * (GetAIRolePercent(unr, ROLESTRATEGICBOMBER) / 100))
                         If AdjustedForAp Then
                             oldap = game.HandyFunctionsObj.GetLowestAirAp(unr)
-                            ' ROLEARMOUR serves as a 10 AP threshold here. 40 AP keeps 30/40 of
+                            ' 10 AP is the threshold here. 40 AP keeps 30/40 of
                             ' power; 10 or less keeps none.
-                            If oldap <= ROLEARMOUR Then
+                            If oldap <= 10 Then
                                 popavnorm = 0
                             Else
-                                popavnorm = CInt(popavnorm * ((oldap - ROLEARMOUR) / oldap))
+                                popavnorm = CInt(popavnorm * ((oldap - 10) / oldap))
                             End If
                         End If
                         defendingstack += game.HandyFunctionsObj.GetUnitairStackPts(unr)
@@ -533,10 +533,10 @@ Partial Public Class NewAIClass
                         popavnorm = GetUnitPower(unr, True, x, y, -1, -1, True, 5.0F, False, False, False)
                         If AdjustedForAp Then
                             ABC = game.HandyFunctionsObj.GetLowestAirAp(unr)
-                            If ABC <= ROLEARMOUR Then
+                            If ABC <= 10 Then
                                 popavnorm = 0
                             Else
-                                popavnorm = CInt(popavnorm * ((ABC - ROLEARMOUR) / ABC))
+                                popavnorm = CInt(popavnorm * ((ABC - 10) / ABC))
                             End If
                         End If
                         ' Role shares here are taken after the AP adjustment.
@@ -594,10 +594,10 @@ Partial Public Class NewAIClass
                         popavnorm = GetUnitPower(a, True, x, y, -1, -1, False, 2.0F, False, False, False)
                         If AdjustedForAp Then
                             ABC = game.HandyFunctionsObj.GetLowestAirAp(a)
-                            If ABC <= ROLEARMOUR Then
+                            If ABC <= 10 Then
                                 popavnorm = 0
                             Else
-                                popavnorm = CInt(popavnorm * ((ABC - ROLEARMOUR) / ABC))
+                                popavnorm = CInt(popavnorm * ((ABC - 10) / ABC))
                             End If
                         End If
                         power += popavnorm

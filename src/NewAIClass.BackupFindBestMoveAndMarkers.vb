@@ -879,7 +879,7 @@ Partial Public Class NewAIClass
                 ' bottleneck branch.
                 If AverageSupplyPercentage < 40 And tempmarkerlist.Data3(a) > -1 Then
                     If DistanceFromSuppliedHex(tempmarkerlist.Data3(a), tempmarkerlist.Data4(a)) <= 1 Then
-                        slist.Add(a, (MinimumMarkerDistance * ROLEARMOUR) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
+                        slist.Add(a, (MinimumMarkerDistance * 10) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
                     ElseIf DistanceFromSuppliedHex(tempmarkerlist.Data3(a), tempmarkerlist.Data4(a)) <= 2 Then
                         slist.Add(a, (MinimumMarkerDistance * STRATEGY_MOVEDIVIDER) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
                     Else
@@ -890,10 +890,10 @@ Partial Public Class NewAIClass
                     ' above 35 gives ×10, above 20 ×15, above 10 ×20, above 5 ×25, else ×50.
                     ' Example: distance 4 with bottleneck 12 gives 80 plus noise.
                     If BottleNeckMatrix(tempmarkerlist.Data1(a), tempmarkerlist.Data2(a)) > 35 Then
-                        slist.Add(a, (MinimumMarkerDistance * ROLEARMOUR) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
+                        slist.Add(a, (MinimumMarkerDistance * 10) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
                     ElseIf BottleNeckMatrix(tempmarkerlist.Data1(a), tempmarkerlist.Data2(a)) > STRATEGY_MOVEDIVIDER Then
-                        slist.Add(a, (MinimumMarkerDistance * ROLESTRATEGICBOMBER) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
-                    ElseIf BottleNeckMatrix(tempmarkerlist.Data1(a), tempmarkerlist.Data2(a)) > ROLEARMOUR Then
+                        slist.Add(a, (MinimumMarkerDistance * 15) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
+                    ElseIf BottleNeckMatrix(tempmarkerlist.Data1(a), tempmarkerlist.Data2(a)) > 10 Then
                         slist.Add(a, (MinimumMarkerDistance * STRATEGY_MOVEDIVIDER) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
                     ElseIf BottleNeckMatrix(tempmarkerlist.Data1(a), tempmarkerlist.Data2(a)) > 5 Then
                         slist.Add(a, (MinimumMarkerDistance * 25) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)

@@ -123,9 +123,9 @@ Partial Public Class NewAIClass
             Next iy
         Next ix
         ua = EnemyMatrixUnit(Slot)
-        ' Only hexes within ROLEARMOUR (10) hexes of the enemy unit, clamped to the map, are
+        ' Only hexes within 10 hexes of the enemy unit, clamped to the map, are
         ' expanded. Neighbours just outside the box can receive a cost but never spread it.
-        a = ROLEARMOUR
+        a = 10
         Dim xmin As Integer = Math.Max(game.Data.UnitObj(ua).X - a, 0)
         Dim xmax As Integer = Math.Min(game.Data.UnitObj(ua).X + a, game.Data.MapObj(0).MapWidth)
         Dim ymin As Integer = Math.Max(game.Data.UnitObj(ua).Y - a, 0)
@@ -415,7 +415,7 @@ Partial Public Class NewAIClass
             ' Outside every zone but 1 to 9 hexes from one, the score decays with distance to the
             ' nearest zone. An attack zone 4 hexes away gives 100 / 4 = 25. Counter-attack scoring
             ' skips this.
-            If tArea(ix, iy) = 0 And DistToTArea(ix, iy) < ROLEARMOUR And DistToTArea(ix, iy) > 0 And IsCounterAttack = False Then
+            If tArea(ix, iy) = 0 And DistToTArea(ix, iy) < 10 And DistToTArea(ix, iy) > 0 And IsCounterAttack = False Then
                 If DistFromTArea(ix, iy) = 1 Then ReturnVal = 100 / DistToTArea(ix, iy)
                 If DistFromTArea(ix, iy) = 5 Then ReturnVal = STRATEGY_MINIMUMEPATURN / DistToTArea(ix, iy)
                 If DistFromTArea(ix, iy) = 2 Then ReturnVal = STRATEGY_MINIMUMEPATURN / DistToTArea(ix, iy)
@@ -433,7 +433,7 @@ Partial Public Class NewAIClass
             End If
 
             If tArea(ix, iy) = 3 Then ReturnVal = 24 / (SupplyMatrixDistance(ix, iy) + 1)
-            If tArea(ix, iy) = 0 And DistToTArea(ix, iy) < ROLEARMOUR And DistToTArea(ix, iy) > 0 And IsCounterAttack = False Then
+            If tArea(ix, iy) = 0 And DistToTArea(ix, iy) < 10 And DistToTArea(ix, iy) > 0 And IsCounterAttack = False Then
                 If DistFromTArea(ix, iy) = 6 Then ReturnVal = STRATEGY_MOVEDIVIDER / DistToTArea(ix, iy)
                 If DistFromTArea(ix, iy) = 2 Then ReturnVal = STRATEGY_MINIMUMEPATURN / DistToTArea(ix, iy)
             End If

@@ -209,7 +209,7 @@ Partial Public Class NewAIClass
                 ' powers 100 and 300 at 100% and 0% give 10000 / 400 = 25, so the mark is 1. Below
                 ' 10 gives 2, below 50 gives 1; the constants are used only as plain numbers here.
                 n = CInt(tempstrength(i) / Me.AreaStrength(i))
-                If n < ROLEARMOUR Then
+                If n < 10 Then
                     StartEnemySupplyGone(i) = 2
                 ElseIf n < STRATEGY_MINIMUMEPATURN Then
                     StartEnemySupplyGone(i) = 1

@@ -56,7 +56,7 @@ Partial Public Class NewAIClass
                             ' positions.
                             If GetRegime(TempCounterOwner(game.Data.UnitObj(i).TempX, game.Data.UnitObj(i).TempY)) = GetGameDataTurn() Then
                                 'one can travel thorugh this unit
-                                If game.HandyFunctionsObj.GetPowerPtsAbsolute(i, True, False) > ROLEARMOUR Then
+                                If game.HandyFunctionsObj.GetPowerPtsAbsolute(i, True, False) > 10 Then
                                     ptemp2(game.Data.UnitObj(i).TempX, game.Data.UnitObj(i).TempY) += 1
                                     pmatrix.Value(game.Data.UnitObj(i).TempX, game.Data.UnitObj(i).TempY) = True
                                 End If
@@ -68,7 +68,7 @@ Partial Public Class NewAIClass
                                 ' Units of other groups block only when their defend or fallback
                                 ' area matches the narrow area at their hex.
                                 If game.Data.UnitObj(i).AIDefend = AreaMatrixNarrow(game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y) Or game.Data.UnitObj(i).AIFallback = AreaMatrixNarrow(game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y) Then
-                                    If game.HandyFunctionsObj.GetPowerPtsAbsolute(i, True, False) > ROLEARMOUR Then
+                                    If game.HandyFunctionsObj.GetPowerPtsAbsolute(i, True, False) > 10 Then
                                         ptemp2(game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y) += 1
                                         pmatrix.Value(game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y) = True
                                     End If
@@ -141,11 +141,11 @@ Partial Public Class NewAIClass
                                     movescore = Min(BestScore, game.HandyFunctionsObj.GetAverageRdn(u) + 25)
                                 End If
                             ElseIf game.Data.UnitObj(u).SupplyConsume > STRATEGY_MINIMUMEPATURN Then
-                                movescore = Max(ROLEARMOUR, game.HandyFunctionsObj.GetAverageRdn(u) - 25)
+                                movescore = Max(10, game.HandyFunctionsObj.GetAverageRdn(u) - 25)
                             Else
-                                movescore = Max(ROLEARMOUR, game.HandyFunctionsObj.GetAverageRdn(u) - STRATEGY_MINIMUMEPATURN)
+                                movescore = Max(10, game.HandyFunctionsObj.GetAverageRdn(u) - STRATEGY_MINIMUMEPATURN)
                             End If
-                            movescore += ROLESTRATEGICBOMBER
+                            movescore += 15
                             ' Drop the hex when the enemy power reaching it is above that cap.
                             If EnemyMatrix(ma, x, y) > movescore Then pos = 0 'not worth to counter
                             ' Units for which HasUnitAirSF is true never score here.
@@ -182,7 +182,7 @@ Partial Public Class NewAIClass
                                     If CheckHex = True Then
                                         edist = GetTscore(x, y, -1, True, False)
                                     Else
-                                        edist = ROLEARMOUR
+                                        edist = 10
                                     End If
                                     ' edist is an Integer, so each Sqrt result is rounded on
                                     ' assignment. Example: CheckHex false gives 10, Sqrt(10)*4 =
@@ -199,7 +199,7 @@ Partial Public Class NewAIClass
                                         ' final square root.
                                         If game.HandyFunctionsObj.GetRegimeVP(GetGameDataTurn()) - game.Data.MapObj(0).HexObj(x, y).VP < game.Data.RuleVar(265) Then
                                             edist = edist + 200
-                                            edist = edist * ROLEARMOUR
+                                            edist = edist * 10
                                         End If
                                     End If
 

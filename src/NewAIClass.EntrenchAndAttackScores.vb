@@ -36,7 +36,7 @@ Partial Public Class NewAIClass
                                 ' 200) * 10. For example 20 becomes 2200.
                                 If game.HandyFunctionsObj.GetRegimeVP(GetGameDataTurn()) + game.Data.MapObj(0).HexObj(b.x, b.y).VP > game.Data.RuleVar(266) Then
                                     x += 200
-                                    x *= ROLEARMOUR
+                                    x *= 10
                                 End If
                             End If
 
@@ -696,9 +696,9 @@ Partial Public Class NewAIClass
 
                     End If
                     ' The nearer the hex is to a supplied hex, the larger the multiplier for low
-                    ' average supply. The lowest band is below ROLEARMOUR, that is below 10.
+                    ' average supply. The lowest band is below 10.
                     If DistanceFromSuppliedHex(ix, iy) <= 1 Then
-                        If AverageSupplyPercentage < ROLEARMOUR Then
+                        If AverageSupplyPercentage < 10 Then
                             t = t * 8
                             If MakeLog Then AddLog("points multiplied due to out of supply situation *8")
                         ElseIf AverageSupplyPercentage < 30 Then
@@ -709,7 +709,7 @@ Partial Public Class NewAIClass
                             If MakeLog Then AddLog("points multiplied due to out of supply situation *2")
                         End If
                     ElseIf DistanceFromSuppliedHex(ix, iy) <= 2 Then
-                        If AverageSupplyPercentage < ROLEARMOUR Then
+                        If AverageSupplyPercentage < 10 Then
                             t = t * 4
                             If MakeLog Then AddLog("points multiplied due to out of supply situation *4")
                         ElseIf AverageSupplyPercentage < 30 Then
@@ -717,7 +717,7 @@ Partial Public Class NewAIClass
                             If MakeLog Then AddLog("points multiplied due to out of supply situation *2")
                         End If
                     ElseIf DistanceFromSuppliedHex(ix, iy) <= 3 Then
-                        If AverageSupplyPercentage < ROLEARMOUR Then
+                        If AverageSupplyPercentage < 10 Then
                             t = t * 2
                             If MakeLog Then AddLog("points multiplied due to out of supply situation *2")
                         End If

@@ -288,7 +288,7 @@ Partial Public Class NewAIClass
                                             If game.EditObj.TempValue(0).Value(tx2, ty2) < 9999 Then
                                                 Me.AddLog("MOVING " + game.Data.UnitObj(tu).Name + " TO <" + Str(tx2) + "," + Str(ty2) + ">")
                                                 game.ProcessingObj.ExecuteMovement(tu, tx, ty, 0, tx2, ty2, 0, False, False)
-                                                If game.Data.MapObj(0).HexObj(tx2, ty2).UnitCounter > Me.ROLESTRATEGICBOMBER Then
+                                                If game.Data.MapObj(0).HexObj(tx2, ty2).UnitCounter > 15 Then
                                                 End If
                                             End If
                                             ' Building happens only if the engineer actually

@@ -65,15 +65,15 @@ Partial Public Class NewAIClass
         'lets create the bounderies for possible markers for the move
         CMS1.x = game.Data.MapObj(0).MapWidth : CMS1.y = game.Data.MapObj(0).MapHeight
         CMS2.x = -1 : CMS2.y = -1
-        ' Each enemy and each moving unit widens the box by ROLEARMOUR on every side, clamped to
+        ' Each enemy and each moving unit widens the box by 10 on every side, clamped to
         ' the map. For a margin of 3, a unit at x = 2 covers 0 to 5.
         For t = 1 To EnemyMatrixCounter
             q = EnemyMatrixUnit(t)
             x = game.Data.UnitObj(q).X : y = game.Data.UnitObj(q).Y
-            If Math.Max(0, x - ROLEARMOUR) < CMS1.x Then CMS1.x = Math.Max(0, x - ROLEARMOUR)
-            If Math.Max(0, y - ROLEARMOUR) < CMS1.y Then CMS1.y = Math.Max(0, y - ROLEARMOUR)
-            If Math.Min(game.Data.MapObj(0).MapWidth, x + ROLEARMOUR) > CMS2.x Then CMS2.x = Math.Min(game.Data.MapObj(0).MapWidth, x + ROLEARMOUR)
-            If Math.Min(game.Data.MapObj(0).MapHeight, y + ROLEARMOUR) > CMS2.y Then CMS2.y = Math.Min(game.Data.MapObj(0).MapHeight, y + ROLEARMOUR)
+            If Math.Max(0, x - 10) < CMS1.x Then CMS1.x = Math.Max(0, x - 10)
+            If Math.Max(0, y - 10) < CMS1.y Then CMS1.y = Math.Max(0, y - 10)
+            If Math.Min(game.Data.MapObj(0).MapWidth, x + 10) > CMS2.x Then CMS2.x = Math.Min(game.Data.MapObj(0).MapWidth, x + 10)
+            If Math.Min(game.Data.MapObj(0).MapHeight, y + 10) > CMS2.y Then CMS2.y = Math.Min(game.Data.MapObj(0).MapHeight, y + 10)
         Next t
 
         SupplyCounter = 0 : SupplyCounterNeed = 0
@@ -82,10 +82,10 @@ Partial Public Class NewAIClass
             SupplyCounter = SupplyCounter + game.Data.UnitObj(q).SupplyIn
             SupplyCounterNeed = SupplyCounterNeed + game.Data.UnitObj(q).SupplyInReq
             x = game.Data.UnitObj(q).X : y = game.Data.UnitObj(q).Y
-            If Math.Max(0, x - ROLEARMOUR) < CMS1.x Then CMS1.x = Math.Max(0, x - ROLEARMOUR)
-            If Math.Max(0, y - ROLEARMOUR) < CMS1.y Then CMS1.y = Math.Max(0, y - ROLEARMOUR)
-            If Math.Min(game.Data.MapObj(0).MapWidth, x + ROLEARMOUR) > CMS2.x Then CMS2.x = Math.Min(game.Data.MapObj(0).MapWidth, x + ROLEARMOUR)
-            If Math.Min(game.Data.MapObj(0).MapHeight, y + ROLEARMOUR) > CMS2.y Then CMS2.y = Math.Min(game.Data.MapObj(0).MapHeight, y + ROLEARMOUR)
+            If Math.Max(0, x - 10) < CMS1.x Then CMS1.x = Math.Max(0, x - 10)
+            If Math.Max(0, y - 10) < CMS1.y Then CMS1.y = Math.Max(0, y - 10)
+            If Math.Min(game.Data.MapObj(0).MapWidth, x + 10) > CMS2.x Then CMS2.x = Math.Min(game.Data.MapObj(0).MapWidth, x + 10)
+            If Math.Min(game.Data.MapObj(0).MapHeight, y + 10) > CMS2.y Then CMS2.y = Math.Min(game.Data.MapObj(0).MapHeight, y + 10)
         Next t
         ' The +1 keeps the division defined when no unit requires supply. Example: 50 supplied
         ' against 99 required gives 100 * 50 / 100 = 50%.
@@ -163,11 +163,11 @@ Partial Public Class NewAIClass
         'find best move
         Counter = 0
 
-        ' Example with a base of 400: a group larger than ROLESTRATEGICBOMBER with 60 units gets
+        ' Example with a base of 400: a group larger than 15 with 60 units gets
         ' 400 * sqrt(4) = 800. Round 2 halves that. A single unit gets 400 / 4 = 100, or 25 for
-        ' GroupType 5 and up. The result never drops below ROLEARMOUR.
+        ' GroupType 5 and up. The result never drops below 10.
         MaxMove = DIFFICULTY_LEVEL_MOVES_FOR_BEST_MOVE
-        If MoveMatrixCounter > ROLESTRATEGICBOMBER Then
+        If MoveMatrixCounter > 15 Then
             MaxMove = CInt(MaxMove * (Math.Sqrt(MoveMatrixCounter / 15)))
         End If
         If MoveAndAttackRound > 1 Then MaxMove = CInt(MaxMove / MoveAndAttackRound)
@@ -184,7 +184,7 @@ Partial Public Class NewAIClass
             MaxMove = CInt(MaxMove / 1.5)
         End If
 
-        If MaxMove < ROLEARMOUR Then MaxMove = ROLEARMOUR
+        If MaxMove < 10 Then MaxMove = 10
 
         ' Each LastScore value holds the iteration in which its doctrine last ran, and a doctrine
         ' fires while the value is >= Move. Once a doctrine fires it stores Move, so the test
@@ -216,10 +216,10 @@ Partial Public Class NewAIClass
             End If
 
             ComputeAllAIFromScratch = False
-            ' Only while at least ROLEARMOUR iterations remain, about 2% of iterations reopen the
+            ' Only while at least 10 iterations remain, about 2% of iterations reopen the
             ' center-target doctrine and force an exploratory plan. Another roughly 2% reopen
             ' closest-target instead.
-            If Move + ROLEARMOUR < MaxMove Then
+            If Move + 10 < MaxMove Then
                 If Rnd() < 0.02 Then
                     LastScoreCenterTargetDoctrine = 9999
                     ComputeAllAIFromScratch = True

@@ -140,8 +140,8 @@ label2:
                     ' Each step allocates a new plan list that is kept in HistoryMove, so a
                     ' collection is forced every 80 steps.
                     If stepcounter Mod 80 = 0 Then GC.Collect()
-                    ' Progress is updated only every ROLEARMOUR steps.
-                    If stepcounter Mod ROLEARMOUR = 0 Then
+                    ' Progress is updated only every 10 steps.
+                    If stepcounter Mod 10 = 0 Then
                         Game.EditObj.AIProgressMax = maxstepcounter
                         Game.EditObj.AIProgressNow = stepcounter
                         If AreaGroupCount > 1 Then Game.EditObj.TempAIString = "Prelimenary initializations. Round " + Trim(Str(ROUNDSCOUNTER)) Else Game.EditObj.TempAIString = "Final initialization"

@@ -910,11 +910,11 @@ Partial Public Class NewAIClass
                 For y = 0 To game.Data.MapObj(0).MapHeight
                     If ptemp(x, y) = cycles Then
                         ' A hex passes half its score to neighbours that have less, but only while
-                        ' that half exceeds ROLEARMOUR (10). Example: 100 gives 50, then 25, then
+                        ' that half exceeds 10. Example: 100 gives 50, then 25, then
                         ' 12, and 12 would pass 6, so spreading stops. Raised hexes are marked for
                         ' the next cycle. Scores only rise, so the loop ends.
                         v = CInt(TscoreCounterMatrix(x, y) * 0.5)
-                        If v > ROLEARMOUR Then
+                        If v > 10 Then
                             For i = 1 To 6
                                 p = game.HandyFunctionsObj.HexNeighbour(x, y, 0, i)
                                 If p.onmap Then
@@ -947,7 +947,7 @@ Partial Public Class NewAIClass
                 For y = 0 To game.Data.MapObj(0).MapHeight
                     If ptemp(x, y) = cycles Then
                         v = CInt(TscoreMatrix(x, y) * 0.5)
-                        If v > ROLEARMOUR Then
+                        If v > 10 Then
                             For i = 1 To 6
                                 p = game.HandyFunctionsObj.HexNeighbour(x, y, 0, i)
                                 If p.onmap Then
@@ -1132,7 +1132,7 @@ Partial Public Class NewAIClass
     ''' <summary>
     ''' Returns hexes per 100 move points on road type 0, averaged over the group's non-HQ,
     ''' non-predefined units with TempTheater 0. Regime is not checked. Off friendly territory each
-    ''' unit's cost rises by ROLEARMOUR (10). Returns 0 when no unit qualifies.
+    ''' unit's cost rises by 10. Returns 0 when no unit qualifies.
     ''' </summary>
     Public Function GetAverageHexSpeedofCorpsUnit(ByVal grp As Integer, ByVal friendlyter As Boolean) As Integer
         Dim n As Integer
@@ -1157,7 +1157,7 @@ Partial Public Class NewAIClass
                 c = game.Data.SFTypeObj(c).MoveType
                 tot = tot + game.Data.RoadTypeObj(0).MoveCostOverrule(c)
                 If Not friendlyter Then
-                    tot = tot + ROLEARMOUR
+                    tot = tot + 10
                 End If
                 n = n + 1
             End If
@@ -1257,7 +1257,7 @@ Partial Public Class NewAIClass
                 c = game.Data.SFTypeObj(c).MoveType
                 tot = tot + game.Data.RoadTypeObj(0).MoveCostOverrule(c)
                 If Not friendlyter Then
-                    tot = tot + ROLEARMOUR
+                    tot = tot + 10
                 End If
                 n = n + 1
             End If

@@ -34,13 +34,13 @@ Partial Public Class NewAIClass
                                     tFriendStack += game.HandyFunctionsObj.GetUnitStackPts(u)
                                     If adjustedforap = True Then
                                         toap = game.HandyFunctionsObj.GetLowestAp(u, False)
-                                        If toap <= ROLEARMOUR Then
+                                        If toap <= 10 Then
                                             tPow2 = 0
                                         Else
                                             ' A unit with 10 AP or less adds nothing. Above that,
                                             ' power scales by the AP left after 10: 40 AP gives 30
                                             ' / 40 = 75%.
-                                            tPow2 = CInt(tPow2 * ((toap - ROLEARMOUR) / toap))
+                                            tPow2 = CInt(tPow2 * ((toap - 10) / toap))
                                         End If
                                     End If
                                     tPow += tPow2
@@ -118,7 +118,7 @@ Partial Public Class NewAIClass
                                 Else
                                     unap = game.Data.UnitObj(i).SupplyConsume
                                 End If
-                                uplus = ROLEARMOUR
+                                uplus = 10
                                 If unap >= uplus Then
                                     upow2 = GetUnitPower(i, True, x, y, -1, -1, True, 5, False, False, False)
                                     ptempb(i) = True
@@ -189,9 +189,9 @@ Partial Public Class NewAIClass
                                 If .PreDef = -1 AndAlso .x = hex.x And .Y = hex.y AndAlso .TempSlot > -1 And .TempCategory = 2 AndAlso IsUnitPartOfMarker(i2, x, y) And utempb(i2) = False AndAlso .aigroup = OpGroup Then
                                     ' Uses the real position and requires a firing hex within 2 of
                                     ' the target.
-                                    If game.HandyFunctionsObj.GetLowestAp(i2, False) >= ROLEARMOUR And game.HandyFunctionsObj.Distance(x, y, 0, hex.x, hex.y, 0, 9999) <= 2 Then
+                                    If game.HandyFunctionsObj.GetLowestAp(i2, False) >= 10 And game.HandyFunctionsObj.Distance(x, y, 0, hex.x, hex.y, 0, 9999) <= 2 Then
                                         unap = game.HandyFunctionsObj.GetLowestAp(i2, False)
-                                        uplus = ROLEARMOUR
+                                        uplus = 10
                                         If unap >= uplus Then
                                             utempb(i2) = True
                                             tempArt = GetUnitPower(i2, True, x, y, -1, -1, True, 5, False, False, False)
@@ -272,7 +272,7 @@ Partial Public Class NewAIClass
                                     ' Hexes two away are reached through several neighbours, so
                                     ' the presence check is what keeps units from being added
                                     ' twice.
-                                    If game.HandyFunctionsObj.GetLowestAp(u, False) >= ROLEARMOUR And game.HandyFunctionsObj.Distance(oHex.x, oHex.y, 0, x, y, 0, 9999) <= 2 AndAlso TempUnitList.CheckIfPresent(u) = False Then
+                                    If game.HandyFunctionsObj.GetLowestAp(u, False) >= 10 And game.HandyFunctionsObj.Distance(oHex.x, oHex.y, 0, x, y, 0, 9999) <= 2 AndAlso TempUnitList.CheckIfPresent(u) = False Then
                                         TempUnitList.add(u, -1, -1, -1)
                                     End If
                                 End If
@@ -505,14 +505,13 @@ Partial Public Class NewAIClass
         Next
 
         ' Picks the search radius in hexes: 4 for group types 5 and up with at most one own unit
-        ' in the move matrix, 16 or 10 by ProdBonus, otherwise 8. ROLETRANSPORTER and ROLEARMOUR
-        ' are used here only as the numbers 16 and 10.
+        ' in the move matrix, 16 or 10 by ProdBonus, otherwise 8.
         If GroupType(OpGroup) >= 5 And MoveMatrixCounter <= 1 Then
             SetEnemyMatrixUnits(4)
         ElseIf game.Data.RegimeObj(game.Data.Turn).ProdBonus >= 250 Then
-            SetEnemyMatrixUnits(ROLETRANSPORTER)
+            SetEnemyMatrixUnits(16)
         ElseIf game.Data.RegimeObj(game.Data.Turn).ProdBonus >= 100 Then
-            SetEnemyMatrixUnits(ROLEARMOUR)
+            SetEnemyMatrixUnits(10)
         Else
             SetEnemyMatrixUnits(8)
         End If
@@ -539,7 +538,7 @@ Partial Public Class NewAIClass
 
                     ' A second prediction, with 15 passed in place of 0, is kept separately in
                     ' EnemyMatrix2. CompleteEnemyMoveMatrix runs only on the first.
-                    game.HandyFunctionsObj.MakeMovePrediction3(u, .X, .Y, 0, True, False, False, False, True, Min(.SupplyConsume, game.HandyFunctionsObj.GetAverageRdn(u)), False, False, False, False, False, False, False, 999999, ROLESTRATEGICBOMBER, Nothing, 9999, Nothing)
+                    game.HandyFunctionsObj.MakeMovePrediction3(u, .X, .Y, 0, True, False, False, False, True, Min(.SupplyConsume, game.HandyFunctionsObj.GetAverageRdn(u)), False, False, False, False, False, False, False, 999999, 15, Nothing, 9999, Nothing)
                     For x = 0 To game.Data.MapObj(0).MapWidth
                         For y = 0 To game.Data.MapObj(0).MapHeight
                             EnemyMatrix2(n, x, y) = game.EditObj.TempValue(0).Value(x, y)

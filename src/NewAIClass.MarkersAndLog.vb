@@ -555,10 +555,10 @@ Partial Public Class NewAIClass
         g = Graphics.FromImage(world)
         ' Any other typ saves an image with no drawing on it.
         If typ = 1 Then
-            ' ROLEARMOUR and ROLESTRATEGICBOMBER serve here as pixel offsets: x 10, and 15 px
+            ' Pixel offsets: x 10, and 15 px
             ' above the bottom edge.
-            DrawMod.DrawText(g, "Matrix", New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), ROLEARMOUR,
-                world.Height - ROLESTRATEGICBOMBER)
+            DrawMod.DrawText(g, "Matrix", New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), 10,
+                world.Height - 15)
 
 
             Screenshotgrid(g)
@@ -585,14 +585,14 @@ Partial Public Class NewAIClass
         For i = 0 To game.Data.MapObj(0).MapWidth
             For j = 0 To game.Data.MapObj(0).MapHeight
                 miniTile1 = game.CustomBitmapObj.DrawHex(i, j, 0, False, False, False, Nothing, 0, 0, 255, 0, False, True, False, Nothing, False)
-                ' Odd columns are shifted down by ROLETRANSPORTER (16 px), half a row, to follow
+                ' Odd columns are shifted down by 16 px, half a row, to follow
                 ' the hex layout.
                 If i = 0 Or i Mod 2 = 0 Then
                     DrawMod.DrawScaled(g, miniTile1, (i * 40), (j * 32), 40, 32, False)
                     DrawMod.DrawRectangle(g, (i * 40), (j * 32), 40, 32, 255, 255, 255, 255, 1)
                 Else
-                    DrawMod.DrawScaled(g, miniTile1, (i * 40), (j * 32) + ROLETRANSPORTER, 40, 32, False)
-                    DrawMod.DrawRectangle(g, (i * 40), (j * 32) + ROLETRANSPORTER, 40, 32, 255, 255, 255, 255, 1)
+                    DrawMod.DrawScaled(g, miniTile1, (i * 40), (j * 32) + 16, 40, 32, False)
+                    DrawMod.DrawRectangle(g, (i * 40), (j * 32) + 16, 40, 32, 255, 255, 255, 255, 1)
                 End If
             Next
         Next
@@ -609,7 +609,7 @@ Partial Public Class NewAIClass
                     If i = 0 Or i Mod 2 = 0 Then
                         DrawMod.DrawTextOutline(g, Str(tObj(i, j)), tFont, (i * 40) + 2, (j * 32) + 2)
                     Else
-                        DrawMod.DrawTextOutline(g, Str(tObj(i, j)), tFont, (i * 40) + 2, (j * 32) + 2 + ROLETRANSPORTER)
+                        DrawMod.DrawTextOutline(g, Str(tObj(i, j)), tFont, (i * 40) + 2, (j * 32) + 2 + 16)
                     End If
                 End If
             Next

@@ -378,7 +378,7 @@ Partial Public Class NewAIClass
                 powerpts = game.HandyFunctionsObj.GetGroupPowerPoints(id)
                 ' The swing is capped at the running total, so this term can never exceed the
                 ' score built so far.
-                powerpts = powerpts * ROLEFIGHTER
+                powerpts = powerpts * 13
                 If powerpts > totscore Then powerpts = Math.Max(0, totscore)
                 If MakeLog = True Then AddLog("Full Matrix score. Hexes. Started with " & Str(totstartadvvalue) & ", Ended with " & Str(totnewadvvalue) & " of total " & Str(totadvvalue))
 

@@ -84,7 +84,7 @@ Partial Public Class NewAIClass
                 ' Example: weight 40 and allowcount 4 give Sqrt(40 * 10 * 2) = 28.3, stored as 28.
                 ' allowcount includes assigned units that did not close in.
                 If mlist.Data5(i) > -1 Then
-                    thisscore = Math.Sqrt(mlist.Data5(i) * ROLEARMOUR * Math.Sqrt(allowcount))
+                    thisscore = Math.Sqrt(mlist.Data5(i) * 10 * Math.Sqrt(allowcount))
                 Else
                     thisscore = 0
                 End If
@@ -138,7 +138,7 @@ Partial Public Class NewAIClass
 
                         ' The unit starts outside tArea and the marker lies in the defend or
                         ' fallback area.
-                        If tArea(game.Data.UnitObj(ptid).X, game.Data.UnitObj(ptid).Y) < 1 AndAlso (Me.AreaMatrixNarrow(mlist.Data1(i), mlist.Data2(i)) = game.Data.UnitObj(thq).AIDefend Or Me.AreaMatrixNarrow(mlist.Data1(i), mlist.Data2(i)) = game.Data.UnitObj(thq).AIFallback) Then thisscore = thisscore * ROLEARMOUR
+                        If tArea(game.Data.UnitObj(ptid).X, game.Data.UnitObj(ptid).Y) < 1 AndAlso (Me.AreaMatrixNarrow(mlist.Data1(i), mlist.Data2(i)) = game.Data.UnitObj(thq).AIDefend Or Me.AreaMatrixNarrow(mlist.Data1(i), mlist.Data2(i)) = game.Data.UnitObj(thq).AIFallback) Then thisscore = thisscore * 10
 
                         ' Rewards pulling units from the fallback area toward a defend-area
                         ' marker.
@@ -319,7 +319,7 @@ Partial Public Class NewAIClass
                         Dim tdhq As Integer = game.HandyFunctionsObj.Gethqpowifhqis(hqid, thq, True)
                         ' A unit with no power from thq as its HQ instead adds minus 10 per hex of
                         ' distance to thq. For example, 7 hexes adds -70.
-                        If tdhq < 1 Then tdhq = 0 - (ROLEARMOUR * game.HandyFunctionsObj.Distance(game.Data.UnitObj(hqid).X, game.Data.UnitObj(hqid).Y, 0, game.Data.UnitObj(thq).X, game.Data.UnitObj(thq).Y, 0, 9999))
+                        If tdhq < 1 Then tdhq = 0 - (10 * game.HandyFunctionsObj.Distance(game.Data.UnitObj(hqid).X, game.Data.UnitObj(hqid).Y, 0, game.Data.UnitObj(thq).X, game.Data.UnitObj(thq).Y, 0, 9999))
                         hq_divpowthreat += tdhq
                     End If
                 End If
@@ -503,7 +503,7 @@ Partial Public Class NewAIClass
                         ' Group types above 5 use a limit of 10. Otherwise the limit is 6 for air
                         ' (RuleVar(361) if set) or 4 for other units (RuleVar(362) if set).
                         If Me.GroupType(game.Data.UnitObj(tid).AIGroup) > 5 Then
-                            maxdist = ROLEARMOUR
+                            maxdist = 10
                         Else
                             If game.Data.UnitObj(tid).TempCategory = 3 Then
                                 maxdist = 6

@@ -137,11 +137,11 @@ Partial Public Class NewAIClass
             ' Orders the copies by the weight given to Add, which is the move cost from
             ' MoveMatrix, so the window below only looks at the front of that order.
             tArmorList.Sort()
-            ' Picks a random slot among the first Min(ROLEARMOUR, Counter) + 1 sorted entries, so
+            ' Picks a random slot among the first Min(10, Counter) + 1 sorted entries, so
             ' at most 11 slots. With Counter = 3 the slot is 0 to 3; with Counter = 40 it is 0 to
             ' 10. Rnd() stays below 1, so the index never passes the window.
-            i = (Int(Rnd() * (Min(ROLEARMOUR, tArmorList.Counter) + 1)))
-            For i2 = 0 To Min(ROLEARMOUR, tArmorList.Counter)
+            i = (Int(Rnd() * (Min(10, tArmorList.Counter) + 1)))
+            For i2 = 0 To Min(10, tArmorList.Counter)
                 ' Every window entry that shares the chosen slot's Data3/Data4 pair is added. The
                 ' result can therefore hold the same tlist index several times, once per copy in
                 ' the window.

@@ -201,8 +201,8 @@ Partial Public Class NewAIClass
                 StrengthNotUsed = StrengthNotUsed + CorpsStrength(i)
             Else
 
-                ' Used air strength is weighted by ROLEARMOUR (10).
-                StrengthUsed += (1 * CorpsStrength(i)) + (CorpsTempAirStrength(i) * ROLEARMOUR)
+                ' Used air strength is weighted by 10.
+                StrengthUsed += (1 * CorpsStrength(i)) + (CorpsTempAirStrength(i) * 10)
 
                 If makelog Then AddLog(GroupName(i) & " IS NOT USED")
 
@@ -328,7 +328,7 @@ Partial Public Class NewAIClass
         ' A defender at or below the RuleVar(265) threshold loses 2000 points. This applies only
         ' when there is a single area group.
         If Attacker = False AndAlso game.Data.RuleVar(265) > 0 And OurVP <= game.Data.RuleVar(265) And AreaGroupCount = 1 Then
-            CurVPasScore -= ROLEARMOUR * 200
+            CurVPasScore -= 10 * 200
             ma = True
             If makelog Then AddLog("CONSIDER LOST. subtracted -2000. ")
 
@@ -341,14 +341,14 @@ Partial Public Class NewAIClass
         If game.Data.Round + round > game.Data.RuleVar(844) And game.Data.RuleVar(844) > 0 Then
             If Attacker = True And ma = False Then
 
-                CurVPasScore -= ROLEARMOUR * 200
+                CurVPasScore -= 10 * 200
                 ma = True
                 If makelog Then AddLog("CONSIDER LOST DUE TO PAST END OF SCENARIO DURATION. subtracted -2000. ")
 
 
             End If
             If Attacker = False And ma = False Then
-                Return ROLEARMOUR * 200
+                Return 10 * 200
             End If
 
         End If

@@ -395,7 +395,7 @@ Partial Public Class NewAIClass
                                 destination.map = 0
                                 destination.onmap = True
 
-                                If destination.onmap AndAlso game.Data.MapObj(0).HexObj(destination.x, destination.y).UnitCounter <= ROLETACTICALBOMBER Then
+                                If destination.onmap AndAlso game.Data.MapObj(0).HexObj(destination.x, destination.y).UnitCounter <= 14 Then
                                     ' The prediction starts at the unit's hex, so the cost read at
                                     ' the destination measures this unit's own trip.
                                     DrawMod.TGame.HandyFunctionsObj.MakeMovePrediction2(game.Data.UnitObj(shq).Regime, game.Data.RuleVar(CAPTYPE), runtype, game.Data.RuleVar(78), game.Data.UnitObj(targ).X, game.Data.UnitObj(targ).Y, 0, True, True, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0, False, False, False, False, False, 0, 1, 0, 0, False, 0)

@@ -43,9 +43,9 @@ Partial Public Class NewAIClass
         If FriendlySupply.GetUpperBound(0) < AreaCount Or AreaCounterPower.GetUpperBound(0) < AreaCount Then
             ReDim AreaOwner(AreaCount)
             ReDim AreaCounterPower(AreaCount)
-            ' The second dimension runs 0 to ROLEARMOUR - 1, which is 0 to 9.
-            ReDim AreaCounterDirections(AreaCount, ROLEARMOUR - 1)
-            ReDim AreaCounterRegime(AreaCount, ROLEARMOUR - 1)
+            ' The second dimension runs 0 to 9.
+            ReDim AreaCounterDirections(AreaCount, 9)
+            ReDim AreaCounterRegime(AreaCount, 9)
             ReDim AreaCounterStep(AreaCount)
             ReDim AreaEnemy(AreaCount)
             ReDim FriendlySupply(AreaCount)
@@ -54,7 +54,7 @@ Partial Public Class NewAIClass
         Else
             For loop1 = 0 To AreaCount
                 AreaCounterPower(loop1) = 0
-                For loop2 = 0 To ROLEARMOUR - 1
+                For loop2 = 0 To 9
                     AreaCounterDirections(loop1, loop2) = 0
                     AreaCounterRegime(loop1, loop2) = 0
                 Next loop2
@@ -106,7 +106,7 @@ Partial Public Class NewAIClass
         If AreaGroupRound = 1 And AreaGroupCount > 1 Then
             howmanyturns = 4
         ElseIf AreaGroupCount <= 1 Then
-            howmanyturns = ROLEARMOUR
+            howmanyturns = 10
         ElseIf AreaGroupCount <= 3 Then
             howmanyturns = 7
         Else

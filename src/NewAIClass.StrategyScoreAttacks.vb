@@ -554,7 +554,7 @@ Partial Public Class NewAIClass
 
                                             If AreaNarrowBorder(tab, tdc) > 0 And AreaBorderNoBridge(tab, tdc) < 1 Then
                                                 'WHEN GEOGRAPHICALLY THE ATTACK RODE OVER LAND, ADD POINTS FROM MORE SOURCES IF BORDER MOBILITY IS DIFFERENT
-                                                If StrCounterAttack(tdc, tab) - game.Data.RuleVar(831) >= ROLEARMOUR + AreaBorder(tab, tdc) Then
+                                                If StrCounterAttack(tdc, tab) - game.Data.RuleVar(831) >= 10 + AreaBorder(tab, tdc) Then
                                                     ' The neighbour's strength is spread over its enemy
                                                     ' neighbours, weighted by this area's AreaFuzzyVP.
                                                     ' Strength 300, weight 2 and a count of 4 add 150.
@@ -830,7 +830,7 @@ Partial Public Class NewAIClass
 
                             If AreaNarrowBorder(tab, tdc) > 0 And AreaBorderNoBridge(tab, tdc) < 1 Then
                                 'WHEN GEOGRAPHICALLY THE ATTACK RODE OVER LAND, ADD POINTS FROM MORE SOURCES IF BORDER MOBILITY IS DIFFERENT
-                                If StrCounterAttack(tdc, tab) - game.Data.RuleVar(831) >= AreaBorder(tab, tdc) + ROLEARMOUR Then
+                                If StrCounterAttack(tdc, tab) - game.Data.RuleVar(831) >= AreaBorder(tab, tdc) + 10 Then
                                     tpw = totdam2 * ((AreaEnemy(tdc) * AreaFuzzyVP(tab)) / Math.Max(1, GetAreaEnemyNeighbourCountFuzzyVP(tdc)) / TempPower2)
                                 ElseIf StrCounterAttack(tdc, tab) - game.Data.RuleVar(831) >= AreaBorder(tab, tdc) Then
                                     tpw = totdam2 * (AreaEnemy(tdc) * 0.2 * AreaFuzzyVP(tab) / Math.Max(1, GetAreaEnemyNeighbourCountFuzzyVP(tdc)) / TempPower2)

@@ -581,7 +581,7 @@ Partial Public Class NewAIClass
 
                     'Entrench if no target
                     If CorpsTarget(a) <= 0 And Attacker = False Then
-                        CorpsEntrench(a) += ROLESTRATEGICBOMBER
+                        CorpsEntrench(a) += 15
                         If CorpsEntrench(a) > 100 Then
                             CorpsEntrench(a) = 100
                         End If

@@ -310,12 +310,12 @@ Partial Public Class NewAIClass
                                     If AreaNarrowBorder(i, w) > 0 Then
                                         t = tl.FindNr(g, -1, -1, -1, -1, -1)
                                         ' Shared narrow border pairs score 100 toward a
-                                        ' higher-numbered group but only ROLEARMOUR (10) toward a
+                                        ' higher-numbered group but only 10 toward a
                                         ' lower-numbered one, so a group merges into a later group
                                         ' whenever one borders it.
                                         tldoe = 100
                                         If g < a Then
-                                            tldoe = ROLEARMOUR
+                                            tldoe = 10
                                         End If
                                         If t = -1 Then
                                             tl.Add(g, tldoe, 0, 0, 0, 0, 0, True, False)

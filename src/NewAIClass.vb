@@ -50,7 +50,7 @@ Partial Public Class NewAIClass
         ReDim tareavp(Game.Data.AreaCounter)
 
         TotalSave = True
-        tpvc = ROLEARMOUR
+        tpvc = 10
 
 
         AreaCount = 0
@@ -322,7 +322,7 @@ Partial Public Class NewAIClass
                         ' Links two areas through a common neighbour q when they have no link yet,
                         ' or when the route via q is shorter than the stored value.
                         If AreaBroadBorder(i, q) > 0 And AreaBroadBorder(k, q) > 0 And (AreaBroadBorder(i, k) = 0 Or AreaBroadBorder(i, k) > AreaBroadBorder(i, q) + AreaBroadBorder(k, q)) Then
-                            If AreaBroadBorder(i, q) + AreaBroadBorder(k, q) < ROLESTRATEGICBOMBER Then
+                            If AreaBroadBorder(i, q) + AreaBroadBorder(k, q) < 15 Then
                                 ' Multiplication binds before addition, so only the second leg is
                                 ' scaled: legs of 6 and 8 give 6 + 8 * 0.7 = 11.6. The cap test
                                 ' above uses the unscaled sum, 14. The matrix is updated in place,
@@ -972,7 +972,7 @@ Partial Public Class NewAIClass
 
                     End If
                 ElseIf AreaMatrixNarrow(i, k) = 0 And AreaMatrixWide(i, k) > 0 And AreaNotInAreaMatrix(i, k) = 1 Then
-                    ' A marked hex joins the area of the nearest hex, at distance 1 to ROLEARMOUR
+                    ' A marked hex joins the area of the nearest hex, at distance 1 to 10
                     ' - 1, whose area centre has the same owner by GetRegime. If none qualifies,
                     ' the hex is left for the later step that copies its wide number. This scans
                     ' the whole map for each such hex, so cost grows with the square of the map
@@ -986,7 +986,7 @@ Partial Public Class NewAIClass
                             If GetRegime(Game.Data.MapObj(0).HexObj(AreaCenter(ij).x, AreaCenter(ij).y).Regime) = GetRegime(Game.Data.MapObj(0).HexObj(i, k).Regime) Then
                                 t = Game.HandyFunctionsObj.Distance(i, k, 0, m, kl, 0, 9)
 
-                                If t > 0 And t < ROLEARMOUR Then
+                                If t > 0 And t < 10 Then
                                     If t < dist Then
                                         dist = t
                                         sindex = ij
@@ -1204,23 +1204,23 @@ Partial Public Class NewAIClass
                         If AreaBorder(k, q) > 0 Or k = q Then ' -> k = q only if we are looking at own area
                             ' Only areas worth at least as much as this one are averaged in, so
                             ' smoothing can pull an area up toward richer neighbours but never
-                            ' down. Weights fall with border distance: ROLEARMOUR for the area
-                            ' itself and for borders up to 5, then 6 up to ROLEARMOUR, then 3 up
-                            ' to ROLESTRATEGICBOMBER, and none beyond. Own value 2 at weight W
+                            ' down. Weights fall with border distance: 10 for the area
+                            ' itself and for borders up to 5, then 6 up to 10, then 3 up
+                            ' to 15, and none beyond. Own value 2 at weight W
                             ' plus one neighbour worth 10 at weight 6 gives (2W + 60) / (W + 6).
                             If TempAreaVP(q) >= TempAreaVP(k) Then
                                 If k = q Then
-                                    fuzzyvp += ROLEARMOUR * TempAreaVP(q)
-                                    actualvp += ROLEARMOUR
+                                    fuzzyvp += 10 * TempAreaVP(q)
+                                    actualvp += 10
 
                                 ElseIf AreaBorder(k, q) <= 5 Then
-                                    fuzzyvp += ROLEARMOUR * TempAreaVP(q)
-                                    actualvp += ROLEARMOUR
+                                    fuzzyvp += 10 * TempAreaVP(q)
+                                    actualvp += 10
 
-                                ElseIf AreaBorder(k, q) <= ROLEARMOUR Then
+                                ElseIf AreaBorder(k, q) <= 10 Then
                                     fuzzyvp += 6 * TempAreaVP(q)
                                     actualvp += 6
-                                ElseIf AreaBorder(k, q) <= ROLESTRATEGICBOMBER Then
+                                ElseIf AreaBorder(k, q) <= 15 Then
                                     fuzzyvp += 3 * TempAreaVP(q)
                                     actualvp += 3
                                 End If
