@@ -545,7 +545,7 @@ Partial Public Class NewAIClass
             ' At most 50 tries, and at most MoveMatrixCounter*3+1 tries (31 when MoveMatrixCounter
             ' is 10); stops earlier once power is spent. Power can end below zero because the last
             ' copy's points are subtracted in full.
-            Do While counter < STRATEGY_MINIMUMEPATURN And power > 0 And counter <= MoveMatrixCounter * 3
+            Do While counter < 50 And power > 0 And counter <= MoveMatrixCounter * 3
                 counter += 1
                 ' CInt rounds, so the index runs from 0 to Templist.counter and the two end
                 ' entries are half as likely. With 3 entries, Rnd below 0.25 gives 0, 0.25 to 0.75

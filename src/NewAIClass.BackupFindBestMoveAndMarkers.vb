@@ -680,11 +680,11 @@ Partial Public Class NewAIClass
                 HistoryScoreList.Add(HistoryMoveCounter, CurrentScore, 0, 0, 0, 0, 0, False, False)
                 HistoryScoreList.Sort()
                 HistoryMoveCounter = HistoryMoveCounter + 1
-                ' The score list keeps at most 51 entries (STRATEGY_MINIMUMEPATURN is 50). On
+                ' The score list keeps at most 51 entries. On
                 ' overflow a random entry from the first half of the sorted list is dropped.
                 ' HistoryMove still grows by one per stored plan, so it must hold as many plans as
                 ' there are rounds.
-                If HistoryScoreList.Counter > STRATEGY_MINIMUMEPATURN Then
+                If HistoryScoreList.Counter > 50 Then
                     HistoryScoreList.Remove(HistoryScoreList.Id(CInt(Rnd() * HistoryScoreList.Counter * 0.5)))
                 End If
                 ' The markers are snapshotted here because MoveMatrixUnitMarker is reset every
@@ -883,7 +883,7 @@ Partial Public Class NewAIClass
                     ElseIf DistanceFromSuppliedHex(tempmarkerlist.Data3(a), tempmarkerlist.Data4(a)) <= 2 Then
                         slist.Add(a, (MinimumMarkerDistance * STRATEGY_MOVEDIVIDER) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
                     Else
-                        slist.Add(a, (MinimumMarkerDistance * STRATEGY_MINIMUMEPATURN) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
+                        slist.Add(a, (MinimumMarkerDistance * 50) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
                     End If
                 Else
                     ' Otherwise the multiplier comes from BottleNeckMatrix on the marker hex:
@@ -898,7 +898,7 @@ Partial Public Class NewAIClass
                     ElseIf BottleNeckMatrix(tempmarkerlist.Data1(a), tempmarkerlist.Data2(a)) > 5 Then
                         slist.Add(a, (MinimumMarkerDistance * 25) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
                     Else
-                        slist.Add(a, (MinimumMarkerDistance * STRATEGY_MINIMUMEPATURN) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
+                        slist.Add(a, (MinimumMarkerDistance * 50) + CInt(Rnd() * 10), 0, 0, 0, 0, 0, True, False)
                     End If
                 End If
             End If

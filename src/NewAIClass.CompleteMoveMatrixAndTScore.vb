@@ -71,7 +71,7 @@ Partial Public Class NewAIClass
                                         steps2 = Math.Max(100 + 5, MoveMatrix(Slot, ix, iy) + 100)
                                         If steps2 > 300 And FullAdvanceMatrix(ix, iy) = 0 And TscoreMatrix(ix, iy) <= 0 Then steps2 = 9999
                                     Else
-                                        steps2 = Math.Max(100 + 5, MoveMatrix(Slot, ix, iy) + STRATEGY_MINIMUMEPATURN)
+                                        steps2 = Math.Max(100 + 5, MoveMatrix(Slot, ix, iy) + 50)
                                         If steps2 > 300 And FullAdvanceMatrix(ix, iy) = 0 And TscoreMatrix(ix, iy) <= 0 Then steps2 = 9999
                                     End If
                                 Else
@@ -377,7 +377,7 @@ Partial Public Class NewAIClass
                 If IsCounterAttack = True Then
                     ReturnVal = 100
                 Else
-                    ReturnVal = STRATEGY_MINIMUMEPATURN
+                    ReturnVal = 50
                 End If
             End If
             If tArea(ix, iy) = 2 Then
@@ -385,7 +385,7 @@ Partial Public Class NewAIClass
                     If IsCounterAttack = True Then
                         ReturnVal = 150
                     Else
-                        ReturnVal = STRATEGY_MINIMUMEPATURN
+                        ReturnVal = 50
                     End If
                 End If
                 If MoveMatrixCounter > 0 And FrontlineCount > 0 Then
@@ -417,11 +417,11 @@ Partial Public Class NewAIClass
             ' skips this.
             If tArea(ix, iy) = 0 And DistToTArea(ix, iy) < 10 And DistToTArea(ix, iy) > 0 And IsCounterAttack = False Then
                 If DistFromTArea(ix, iy) = 1 Then ReturnVal = 100 / DistToTArea(ix, iy)
-                If DistFromTArea(ix, iy) = 5 Then ReturnVal = STRATEGY_MINIMUMEPATURN / DistToTArea(ix, iy)
-                If DistFromTArea(ix, iy) = 2 Then ReturnVal = STRATEGY_MINIMUMEPATURN / DistToTArea(ix, iy)
+                If DistFromTArea(ix, iy) = 5 Then ReturnVal = 50 / DistToTArea(ix, iy)
+                If DistFromTArea(ix, iy) = 2 Then ReturnVal = 50 / DistToTArea(ix, iy)
             End If
         ElseIf game.Data.UnitObj(opgrouphq).AIAttackStyle = 1 Then
-            If tArea(ix, iy) = 2 Then ReturnVal = STRATEGY_MINIMUMEPATURN
+            If tArea(ix, iy) = 2 Then ReturnVal = 50
             If tArea(ix, iy) = 6 Then ReturnVal = STRATEGY_MOVEDIVIDER
             ' The upper bound keeps AreaCenter indexing within AreaCount.
             If game.Data.UnitObj(opgrouphq).AIDefend > -1 And game.Data.UnitObj(opgrouphq).AIDefend <= AreaCount Then
@@ -435,7 +435,7 @@ Partial Public Class NewAIClass
             If tArea(ix, iy) = 3 Then ReturnVal = 24 / (SupplyMatrixDistance(ix, iy) + 1)
             If tArea(ix, iy) = 0 And DistToTArea(ix, iy) < 10 And DistToTArea(ix, iy) > 0 And IsCounterAttack = False Then
                 If DistFromTArea(ix, iy) = 6 Then ReturnVal = STRATEGY_MOVEDIVIDER / DistToTArea(ix, iy)
-                If DistFromTArea(ix, iy) = 2 Then ReturnVal = STRATEGY_MINIMUMEPATURN / DistToTArea(ix, iy)
+                If DistFromTArea(ix, iy) = 2 Then ReturnVal = 50 / DistToTArea(ix, iy)
             End If
         End If
         ' All later multipliers and the area-centre bonuses apply only to positive scores, so a
@@ -456,7 +456,7 @@ Partial Public Class NewAIClass
                 ' A defend hex with its own road scores at least 50 × 1.5 = 75. With a road only
                 ' in a neighbour, it scores at least 25 × 1.25 = 31.
                 If ClosertoRoad = 1 Then
-                    If ReturnVal < STRATEGY_MINIMUMEPATURN Then ReturnVal = STRATEGY_MINIMUMEPATURN
+                    If ReturnVal < 50 Then ReturnVal = 50
                     ReturnVal = ReturnVal * 1.5
                 ElseIf ClosertoTownRoad = 1 Then
                     If ReturnVal < 25 Then ReturnVal = 25

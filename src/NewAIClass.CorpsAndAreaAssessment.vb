@@ -106,7 +106,7 @@ Partial Public Class NewAIClass
                 Me.CorpsBottleneck(i) = 75
             ElseIf CInt(StartX / StartY) < 30 Then
                 Me.CorpsBottleneck(i) = 60
-            ElseIf CInt(StartX / StartY) < STRATEGY_MINIMUMEPATURN Then
+            ElseIf CInt(StartX / StartY) < 50 Then
                 Me.CorpsBottleneck(i) = 40
             ElseIf CInt(StartX / StartY) < 80 Then
                 Me.CorpsBottleneck(i) = 25
@@ -211,7 +211,7 @@ Partial Public Class NewAIClass
                 n = CInt(tempstrength(i) / Me.AreaStrength(i))
                 If n < 10 Then
                     StartEnemySupplyGone(i) = 2
-                ElseIf n < STRATEGY_MINIMUMEPATURN Then
+                ElseIf n < 50 Then
                     StartEnemySupplyGone(i) = 1
                 End If
             End If

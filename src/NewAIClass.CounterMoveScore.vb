@@ -140,10 +140,10 @@ Partial Public Class NewAIClass
                                 Else
                                     movescore = Min(BestScore, game.HandyFunctionsObj.GetAverageRdn(u) + 25)
                                 End If
-                            ElseIf game.Data.UnitObj(u).SupplyConsume > STRATEGY_MINIMUMEPATURN Then
+                            ElseIf game.Data.UnitObj(u).SupplyConsume > 50 Then
                                 movescore = Max(10, game.HandyFunctionsObj.GetAverageRdn(u) - 25)
                             Else
-                                movescore = Max(10, game.HandyFunctionsObj.GetAverageRdn(u) - STRATEGY_MINIMUMEPATURN)
+                                movescore = Max(10, game.HandyFunctionsObj.GetAverageRdn(u) - 50)
                             End If
                             movescore += 15
                             ' Drop the hex when the enemy power reaching it is above that cap.

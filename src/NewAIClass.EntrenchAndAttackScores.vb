@@ -466,7 +466,7 @@ Partial Public Class NewAIClass
 
         If plant > 0 And pdef > 0 Then
 
-            pts = (Math.Min(1, plant / pdef)) * STRATEGY_MINIMUMEPATURN
+            pts = (Math.Min(1, plant / pdef)) * 50
             If makelog Then AddLog("Containment on Hex <" & Str(ix) & "," & Str(iy) & ">, Att= " & Str(plant) & ", Def= " & Str(pdef) & ". Gave points for hypothetical attack = " & Str(pts))
         End If
 
@@ -604,7 +604,7 @@ Partial Public Class NewAIClass
                 End If
                 ' The threshold is the smaller of the minimum and the minimum scaled by supply /
                 ' 75. For example supply 60 lowers it to 0.8 of the minimum.
-                If t >= Math.Min(minimumattack, CInt(minimumattack * (AverageSupplyPercentage / (STRATEGY_MINIMUMEPATURN * 1.5)))) Then
+                If t >= Math.Min(minimumattack, CInt(minimumattack * (AverageSupplyPercentage / (50 * 1.5)))) Then
                     ' The two checks in each band run one after the other. A t that the first
                     ' multiplier lifts past the minimum is multiplied again by the second.
                     If Attacker = True Then
@@ -641,7 +641,7 @@ Partial Public Class NewAIClass
 
                     ' Keeps 20% of the points and scales 80% by ad.y / ad.x. For example t 100,
                     ' ad.x 10 and ad.y 5 give 20 + 40 = 60.
-                    If ad.x > ad.y AndAlso AverageSupplyPercentage > STRATEGY_MINIMUMEPATURN Then
+                    If ad.x > ad.y AndAlso AverageSupplyPercentage > 50 Then
                         If MakeLog = True Then AddLog("Stacking mod " & Str(ad.y / ad.x))
                         t = CInt(0.2 * t) + CInt(0.8 * (t * (ad.y / ad.x)))
                     End If
@@ -704,7 +704,7 @@ Partial Public Class NewAIClass
                         ElseIf AverageSupplyPercentage < 30 Then
                             t = t * 4
                             If MakeLog Then AddLog("points multiplied due to out of supply situation *4")
-                        ElseIf AverageSupplyPercentage < STRATEGY_MINIMUMEPATURN Then
+                        ElseIf AverageSupplyPercentage < 50 Then
                             t = t * 2
                             If MakeLog Then AddLog("points multiplied due to out of supply situation *2")
                         End If

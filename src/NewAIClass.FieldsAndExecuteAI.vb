@@ -142,7 +142,7 @@ Partial Public Class NewAIClass
     Public GroupHQNeed(1) As Integer
     Public SeaBorder(1, 1) As Integer
     Public SeaMatrix(1, 1) As Integer
-    Public DIFFICULTY_LEVEL_MOVES_FOR_BEST_MOVE As Integer = STRATEGY_MINIMUMEPATURN
+    Public DIFFICULTY_LEVEL_MOVES_FOR_BEST_MOVE As Integer = 50
     Public DIFFICULTY_LEVEL_STRATEGY_MOVES As Integer = 500
     Public CONST_ARTMULTI As Single = 2.0F
     Public CONST_AIRMULTI As Single = 1.5F
@@ -501,7 +501,7 @@ Partial Public Class NewAIClass
                             If Rnd() > 0.5 Then
                                 game.Data.UnitObj(i).SOInterceptRdnStop = 75
                             Else
-                                game.Data.UnitObj(i).SOInterceptRdnStop = STRATEGY_MINIMUMEPATURN
+                                game.Data.UnitObj(i).SOInterceptRdnStop = 50
                             End If
 
                         Else

@@ -490,7 +490,7 @@ Partial Public Class NewAIClass
                                 MutationTreshHold = 1
                                 MyMoveAttackT0 = 1
                                 If Logging Then AddLog2("MODE: Mutate top record")
-                            ElseIf RNDRes.Next(0, 100) < STRATEGY_MINIMUMEPATURN Then
+                            ElseIf RNDRes.Next(0, 100) < 50 Then
                                 If Rnd() > 0.5 Then MutationTreshHold = 1
                                 If Logging Then AddLog2("MODE: Mix old record with top record OR Doctrine")
                             Else
@@ -592,12 +592,12 @@ Partial Public Class NewAIClass
                                             LastMoveUnitFound = -1
                                         End If
                                     ElseIf MyMoveAttackT0 = 0 Then
-                                        ' Scope below STRATEGY_MINIMUMEPATURN applies the doctrine
+                                        ' Scope below 50 applies the doctrine
                                         ' to this unit only; otherwise every unit from 1 to
                                         ' MoveMatrixCounter is considered.
                                         DoctrineChoice = CInt(Rnd() * 100)
                                         DoctrineScope = CInt(Rnd() * 100)
-                                        If DoctrineScope < STRATEGY_MINIMUMEPATURN Then
+                                        If DoctrineScope < 50 Then
                                             Direction1 = t : Direction2 = t : DoctrineType = 0
                                             If Logging Then AddLog2(game.Data.UnitObj(UnitNr).Name & " => DOCTRINE. JUST THIS UNIT.")
                                         Else
@@ -625,12 +625,12 @@ Partial Public Class NewAIClass
                                                 MarkerID2 = -1
                                                 ' CInt(Rnd() * 100) gives 0 to 100. Below 25 is
                                                 ' shock and awe, then stay put up to
-                                                ' STRATEGY_MINIMUMEPATURN, then the attack center up
+                                                ' 50, then the attack center up
                                                 ' to 75, then the closest enemy.
                                                 If DoctrineChoice < 25 Then
                                                     MarkerID2 = ReturnShockAndAweMarker(markerlist1, ShockAndAweRnd, t, UnitNr)
                                                     If Logging Then AddLog2(game.Data.UnitObj(MoveMatrixUnit(lvl)).Name & " => SHOCK&AWE")
-                                                ElseIf DoctrineChoice < STRATEGY_MINIMUMEPATURN Then
+                                                ElseIf DoctrineChoice < 50 Then
                                                     MarkerID2 = GetSameCoordinateMarker(MoveMatrixUnit(lvl), markerlist1)
                                                     If Logging Then AddLog2(game.Data.UnitObj(MoveMatrixUnit(lvl)).Name & " => STAY PUT")
                                                 ElseIf DoctrineChoice < 75 Then

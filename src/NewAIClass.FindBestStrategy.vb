@@ -218,12 +218,12 @@ label2:
                                             End If
                                         End If
                                     End If
-                                    ' Example: with STRATEGY_MINIMUMEPATURN at 30, 69 of 100
-                                    ' draws pass each test. That gives stance 1 about 48
-                                    ' percent of the time, stance 2 about 21 percent and
-                                    ' stance 3 31 percent.
-                                    If r.Next(0, 100) > STRATEGY_MINIMUMEPATURN Then
-                                        If r.Next(0, 100) > STRATEGY_MINIMUMEPATURN Then eventtype = 1 Else eventtype = 2
+                                    ' Each test passes 49 of 100 draws (51 to 99). That
+                                    ' gives stance 1 about 24
+                                    ' percent of the time, stance 2 about 25 percent and
+                                    ' stance 3 51 percent.
+                                    If r.Next(0, 100) > 50 Then
+                                        If r.Next(0, 100) > 50 Then eventtype = 1 Else eventtype = 2
                                     Else
                                         eventtype = 3
                                     End If
@@ -442,8 +442,8 @@ label2:
                                         End If
                                     End If
                                 End If
-                                If r.Next(0, 100) > STRATEGY_MINIMUMEPATURN Then
-                                    If r.Next(0, 100) > STRATEGY_MINIMUMEPATURN Then eventtype = 1 Else eventtype = 2
+                                If r.Next(0, 100) > 50 Then
+                                    If r.Next(0, 100) > 50 Then eventtype = 1 Else eventtype = 2
                                 Else
                                     eventtype = 3
                                 End If
@@ -452,7 +452,7 @@ label2:
                                 ' start area in 9.
                                 If Attacker = True Then eventtype = 3
                                 If Attacker = False And r.Next(0, 100) > 40 Then
-                                    If r.Next(0, 100) > STRATEGY_MINIMUMEPATURN Then eventtype = 1 Else eventtype = 2
+                                    If r.Next(0, 100) > 50 Then eventtype = 1 Else eventtype = 2
                                 End If
                                 If Attacker = False And r.Next(0, 100) > 90 Then
                                     wararea = targetarea
@@ -619,9 +619,9 @@ label2:
                                                                 End If
                                                             Else
                                                                 ' The last split keeps three steps with chance
-                                                                ' STRATEGY_MINIMUMEPATURN percent and four steps
+                                                                ' 50 percent and four steps
                                                                 ' otherwise.
-                                                                If r.Next(0, 100) < STRATEGY_MINIMUMEPATURN Then
+                                                                If r.Next(0, 100) < 50 Then
                                                                     If alllog = True Then AddLog("copies 3 moves from previous")
                                                                     wararea = HistoryMove(topmove).Data1(string1)
                                                                     wararea2 = HistoryMove(topmove).Data2(string1)

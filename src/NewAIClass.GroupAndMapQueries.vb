@@ -10,11 +10,6 @@ Partial Public Class NewAIClass
     Public ATTACKERRATIO As Single
 
     ''' <summary>
-    ''' Base weight for road hexes found without a unit slot. One is subtracted for each ring.
-    ''' </summary>
-    Private Const STRATEGY_MINIMUMEPATURN As Integer = 50
-
-    ''' <summary>
     ''' Picks an own hex with no location, allowed for loctyp, that has the highest tdone score,
     ''' meaning it lies nearest to hostile, foreign or sea hexes. Also writes TempValue(0) as a 1/0
     ''' map of eligible hexes. When nothing qualifies, returns onmap False with x and y set to -1.
@@ -779,7 +774,7 @@ Partial Public Class NewAIClass
                 If game.Data.MapObj(0).HexObj(x, y).RoadType(ii) = 0 Then
                     ds = ds + 1
                     If unitslot = -1 Then
-                        sl.Add(ds, STRATEGY_MINIMUMEPATURN, x, y, 0, 0, 0, True, False)
+                        sl.Add(ds, 50, x, y, 0, 0, 0, True, False)
                     Else
                         sl.Add(ds, ptemp2(x, y), x, y, 0, 0, 0, True, False)
                     End If
@@ -816,7 +811,7 @@ Partial Public Class NewAIClass
                                                     ' The weight falls by one per ring. Example: a hex
                                                     ' first reached in cycle 3 weighs 50 - 3 = 47, while
                                                     ' the start hex weighs 50.
-                                                    sl.Add(ds, STRATEGY_MINIMUMEPATURN - cycles, p.x, p.y, 0, 0, 0, True, False)
+                                                    sl.Add(ds, 50 - cycles, p.x, p.y, 0, 0, 0, True, False)
                                                 Else
                                                     sl.Add(ds, ptemp2(p.x, p.y), p.x, p.y, 0, 0, 0, True, False)
                                                 End If

@@ -739,10 +739,10 @@ Partial Public Class NewAIClass
                                                 If game.Data.UnitObj(i).X > -1 And game.Data.UnitObj(i).PreDef = -1 Then
 
                                                     ' The receiving group takes units only while
-                                                    ' GetGroupUnits(g) is under STRATEGY_MINIMUMEPATURN
-                                                    ' (50), or under 60 for TempCategory 2 and 3. The
+                                                    ' GetGroupUnits(g) is under 50,
+                                                    ' or under 60 for TempCategory 2 and 3. The
                                                     ' count is re-read for each unit.
-                                                    If GetGroupUnits(g) < STRATEGY_MINIMUMEPATURN And Not (game.Data.UnitObj(i).TempCategory = 2 Or game.Data.UnitObj(i).TempCategory = 3) Then
+                                                    If GetGroupUnits(g) < 50 And Not (game.Data.UnitObj(i).TempCategory = 2 Or game.Data.UnitObj(i).TempCategory = 3) Then
                                                         ' g2's HQ stays with g2 unless the unit in that slot
                                                         ' is not an HQ.
                                                         If i <> attackGroupHQ Or game.Data.UnitObj(attackGroupHQ).IsHQ = False Then

@@ -291,9 +291,9 @@ Partial Public Class NewAIClass
                         If SupplyMatrixReal(x2, y2) > game.Data.RuleVar(52) Then r += 500
                         If SupplyMatrixReal(x2, y2) > game.Data.RuleVar(53) Then r += 1250
                         If game.HandyFunctionsObj.HasHexRoad(x2, y2, 0) = False Then r += 1000
-                        If AdvanceAxisMatrix(x2, y2) < 0 Then r += STRATEGY_MINIMUMEPATURN
+                        If AdvanceAxisMatrix(x2, y2) < 0 Then r += 50
                         ' Adds 50 per step of advance axis. For example, 3 adds 150.
-                        If AdvanceAxisMatrix(x2, y2) > 0 Then r += (STRATEGY_MINIMUMEPATURN * AdvanceAxisMatrix(x2, y2))
+                        If AdvanceAxisMatrix(x2, y2) > 0 Then r += (50 * AdvanceAxisMatrix(x2, y2))
                         ' RuleVar(365) is a percentage. For example, 50 halves the penalty. Zero
                         ' or negative leaves it unchanged.
                         If game.Data.RuleVar(365) > 0 Then r = CInt(r * game.Data.RuleVar(365) / 100)
@@ -531,7 +531,7 @@ Partial Public Class NewAIClass
                                         ' weaker unit still counts when the scoring unit's AIGroup
                                         ' type is above 5.
                                         If GetUnitPower(game.Data.MapObj(0).HexObj(x, y).UnitList(h), False, -1, -1, -1, -1, False, 5, False, False, False) > tharmourpow / 10 Then
-                                            If game.Data.UnitObj(game.Data.MapObj(0).HexObj(x, y).UnitList(h)).SupplyConsume > STRATEGY_MINIMUMEPATURN Then
+                                            If game.Data.UnitObj(game.Data.MapObj(0).HexObj(x, y).UnitList(h)).SupplyConsume > 50 Then
                                                 enemypow = 1
                                                 Exit For
                                             Else

@@ -78,7 +78,7 @@ Partial Public Class NewAIClass
                                     tArmorList.Add(b, MoveMatrix(movematrixnr, tlist.Data1(b), tlist.Data2(b)), tlist.Data1(b), tlist.Data2(b), tlist.Data3(b), tlist.Data4(b), 0, True, False)
                                     tArmorList.Add(b, MoveMatrix(movematrixnr, tlist.Data1(b), tlist.Data2(b)), tlist.Data1(b), tlist.Data2(b), tlist.Data3(b), tlist.Data4(b), 0, True, False)
                                 Else
-                                    If AverageSupplyPercentage < STRATEGY_MINIMUMEPATURN And DistanceFromSuppliedHex(tlist.Data3(b), tlist.Data4(b)) <= 1 Then
+                                    If AverageSupplyPercentage < 50 And DistanceFromSuppliedHex(tlist.Data3(b), tlist.Data4(b)) <= 1 Then
                                         tArmorList.Add(b, MoveMatrix(movematrixnr, tlist.Data1(b), tlist.Data2(b)), tlist.Data1(b), tlist.Data2(b), tlist.Data3(b), tlist.Data4(b), 0, True, False)
                                         tArmorList.Add(b, MoveMatrix(movematrixnr, tlist.Data1(b), tlist.Data2(b)), tlist.Data1(b), tlist.Data2(b), tlist.Data3(b), tlist.Data4(b), 0, True, False)
                                         tArmorList.Add(b, MoveMatrix(movematrixnr, tlist.Data1(b), tlist.Data2(b)), tlist.Data1(b), tlist.Data2(b), tlist.Data3(b), tlist.Data4(b), 0, True, False)

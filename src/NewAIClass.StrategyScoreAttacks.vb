@@ -268,7 +268,7 @@ Partial Public Class NewAIClass
                         ElseIf StrAreaEntrench(tab) > 100 Then
                             temsng = temsng * 1.44
                             If makelog = True Then AddLog("TSng For defender casualties after entrench= " & Str(temsng))
-                        ElseIf StrAreaEntrench(tab) > STRATEGY_MINIMUMEPATURN Then
+                        ElseIf StrAreaEntrench(tab) > 50 Then
                             temsng = temsng * 1.22
                             If makelog = True Then AddLog("TSng For defender casualties after entrench= " & Str(temsng))
                         End If
@@ -279,7 +279,7 @@ Partial Public Class NewAIClass
                         ElseIf AreaDefensive(tab) > 100 Then
                             temsng = temsng * 1.44
                             If makelog = True Then AddLog("TSng For defender casualties after areadef= " & Str(temsng))
-                        ElseIf AreaDefensive(tab) > STRATEGY_MINIMUMEPATURN Then
+                        ElseIf AreaDefensive(tab) > 50 Then
                             temsng = temsng * 1.22
                             If makelog = True Then AddLog("TSng For defender casualties after areadef= " & Str(temsng))
                         End If
@@ -305,7 +305,7 @@ Partial Public Class NewAIClass
                             temsng = temsng * 1.66
                         ElseIf StrAreaEntrench(tab) > 100 Then
                             temsng = temsng * 1.44
-                        ElseIf StrAreaEntrench(tab) > STRATEGY_MINIMUMEPATURN Then
+                        ElseIf StrAreaEntrench(tab) > 50 Then
                             temsng = temsng * 1.22
                         End If
 
@@ -313,7 +313,7 @@ Partial Public Class NewAIClass
                             temsng = temsng * 1.66
                         ElseIf AreaDefensive(tab) > 100 Then
                             temsng = temsng * 1.44
-                        ElseIf AreaDefensive(tab) > STRATEGY_MINIMUMEPATURN Then
+                        ElseIf AreaDefensive(tab) > 50 Then
                             temsng = temsng * 1.22
                         End If
 
