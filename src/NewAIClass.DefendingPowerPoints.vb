@@ -275,7 +275,6 @@ Partial Public Class NewAIClass
         Dim Sftype As Integer
         Dim atts As Integer
         Dim TotAttPower As Single = 0
-        Dim AvgCombatScore As Single = 0
         Dim baseatts As Integer = 0
         Dim TotPower As Integer = 0
         If EnemyVersusTempLocs = False Then
@@ -334,8 +333,7 @@ Partial Public Class NewAIClass
         End If
         ' An empty stack, or a zero matrix total, returns the neutral 1 rather than 0.
         If TotPower = 0 Or TotAttPower = 0 Then Return 1
-        AvgCombatScore = TotAttPower / TotPower
-        Return AvgCombatScore
+        Return TotAttPower / TotPower
     End Function
 
     ''' <summary>
