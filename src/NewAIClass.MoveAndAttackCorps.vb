@@ -39,7 +39,7 @@ Partial Public Class NewAIClass
             ' Percent is AIProgressNow / AIProgressMax * 100, rounded by CInt. For example, 1 of 4
             ' gives 25 and 2 of 4 gives 50.
             game.EditObj.TempAIString = game.Data.UnitObj(TempGroupHQ(OpGroup)).Name & ". Round " & Str(MoveAndAttackRound) & ". " & Trim(Str(CInt(game.EditObj.AIProgressNow / game.EditObj.AIProgressMax * 100))) & "% completed."
-            Dim CorpsDefArea As Boolean = False
+            Dim AttackExecuted As Boolean = False
             MadeMove = False
             If FullLog Then AddLog("")
             If FullLog Then AddLog("Move And Attack Round #" & Str(MoveAndAttackRound))
@@ -227,7 +227,7 @@ Partial Public Class NewAIClass
                 ExecuteBestMove(BestMove, False)
 
                 ' The result, together with MadeMove, decides whether another round runs.
-                CorpsDefArea = MaybeeExecuteAttackMarkers()
+                AttackExecuted = MaybeeExecuteAttackMarkers()
 
                 If FullLog Then WriteLog("30_" & GroupName(OpGroup) & "_20_Round_" & MoveAndAttackRound.ToString)
                 LogCounter = -1
@@ -241,17 +241,17 @@ Partial Public Class NewAIClass
             ' most 5 rounds; with ProdBonus 0 to 99 only round 1 may continue, giving at most 2;
             ' with negative ProdBonus rounds 1 and 2 may continue, giving at most 3.
             If game.Data.RegimeObj(game.Data.Turn).ProdBonus >= 100 And MoveAndAttackRound <= 4 Then '33 
-                If CorpsDefArea Or MadeMove Then
+                If AttackExecuted Or MadeMove Then
                     T = 1
                     'Do not exit. Basically Keep doing this until you either dont move, win or are defending, or only one round occurs
                 End If
             ElseIf game.Data.RegimeObj(game.Data.Turn).ProdBonus >= 0 And MoveAndAttackRound <= 1 Then '33 
-                If CorpsDefArea Or MadeMove Then
+                If AttackExecuted Or MadeMove Then
                     T = 1
                     'Do not exit. Basically Keep doing this until you either dont move, win or are defending, or only one round occurs
                 End If
             Else
-                If MoveAndAttackRound <= 2 And (CorpsDefArea And CorpsStance(OpGroup) = 3) Then
+                If MoveAndAttackRound <= 2 And (AttackExecuted And CorpsStance(OpGroup) = 3) Then
                     T = 1
                 End If
             End If
