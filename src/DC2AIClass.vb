@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The DC2-style AI (Data.UseAI = 2). It keeps the settings (VAR_*, most read from the "DC2 AI"
 ''' rule vars) and the full-map matrices the fronts, theaters and world simulation read, builds
-''' the planners' matrices (DC2AIClass.2) and runs an AI regime's turn (DC2AIClass.3).
+''' the planners' matrices (DC2AIClass.PlannerMatrices) and runs an AI regime's turn (DC2AIClass.Turn).
 ''' Matrices are full map (AIMatrix(ai)) unless a window (Left, Top, Width, Height) is given.
 ''' </summary>
 Partial Public Class DC2AIClass
