@@ -80,43 +80,43 @@ Partial Public Class AITheater
         Dim cnt2, cnt3 As Integer
         Dim maxval, bestx, besty, bestval As Integer
         Dim bestx2, besty2, occupySupply As Integer
-        Dim askysdf As Boolean = False
-        Dim askysdf2 As Boolean = False
-        Dim askysdf3 As Boolean = False
+        Dim addAdvance As Boolean = False
+        Dim addEnemyBottleneck As Boolean = False
+        Dim addEnemyMoveLimit As Boolean = False
         Dim bestValFound As Boolean = False
-        askysdf = False
-        askysdf2 = False
-        askysdf3 = False
+        addAdvance = False
+        addEnemyBottleneck = False
+        addEnemyMoveLimit = False
         bestValFound = False
         ' Stronger fronts get the occupy target (bestValFound) at a lower UnitCountRatio: 0.33 at
-        ' an average of 4.8 and up, 0.4 from 4.3, 0.5 from 4, and 1.0 below that. askysdf adds the
-        ' Advance value to the main score, askysdf2 adds the enemy bottleneck terms and askysdf3
-        ' adds the enemy move limit terms. At 4.8 and up, askysdf3 is never set and askysdf is set
+        ' an average of 4.8 and up, 0.4 from 4.3, 0.5 from 4, and 1.0 below that. addAdvance adds the
+        ' Advance value to the main score, addEnemyBottleneck adds the enemy bottleneck terms and addEnemyMoveLimit
+        ' adds the enemy move limit terms. At 4.8 and up, addEnemyMoveLimit is never set and addAdvance is set
         ' only together with the occupy target.
         If front.AverageStrength >= 4.8 Then
-            askysdf2 = True
+            addEnemyBottleneck = True
             If front.UnitCountRatio >= 0.33 Then
                 bestValFound = True
-                askysdf = True
+                addAdvance = True
             End If
         ElseIf front.AverageStrength >= 4.3 Then
-            askysdf2 = True
-            askysdf3 = False
-            If ai.VAR_ZONES_TYPE = 2 Then askysdf3 = True
+            addEnemyBottleneck = True
+            addEnemyMoveLimit = False
+            If ai.VAR_ZONES_TYPE = 2 Then addEnemyMoveLimit = True
             If front.UnitCountRatio >= 0.4 Then
                 bestValFound = True
-                askysdf = True
+                addAdvance = True
             End If
         ElseIf front.AverageStrength >= 4 Then
-            askysdf = True
-            askysdf2 = True
-            If ai.VAR_ZONES_TYPE = 2 Then askysdf3 = True
+            addAdvance = True
+            addEnemyBottleneck = True
+            If ai.VAR_ZONES_TYPE = 2 Then addEnemyMoveLimit = True
             If front.UnitCountRatio >= 0.5 Then
                 bestValFound = True
             End If
         Else
-            askysdf = True
-            askysdf3 = True
+            addAdvance = True
+            addEnemyMoveLimit = True
             If front.UnitCountRatio >= 1.0 Then
                 bestValFound = True
             End If
@@ -169,14 +169,14 @@ Partial Public Class AITheater
                     ' the occupy target.
                     cs.x = 0
                     cs.y = 0
-                    If askysdf Then cs.x += schwerpunktMatrix.Value(xpos, ypos)
-                    If askysdf3 And schwerpunktMatrix.Value(xpos, ypos) > 0 Then
+                    If addAdvance Then cs.x += schwerpunktMatrix.Value(xpos, ypos)
+                    If addEnemyMoveLimit And schwerpunktMatrix.Value(xpos, ypos) > 0 Then
                         ' Example: a BaseEnemyMoveLimit of 40 adds CInt(60 / 3) = 20 to the main
                         ' score and 60 to the occupy score.
                         cs.x += CInt((100 - BaseEnemyMoveLimit.Value(xpos, ypos)) / 3)
                         cs.y += (100 - BaseEnemyMoveLimit.Value(xpos, ypos))
                     End If
-                    If askysdf2 And schwerpunktMatrix.Value(xpos, ypos) > 0 Then
+                    If addEnemyBottleneck And schwerpunktMatrix.Value(xpos, ypos) > 0 Then
                         ' Example: a bottleneck of 100 adds 20 to the main score and 40 to the
                         ' occupy score.
                         cs.x += CInt(Sqrt(EnemyBottleneckOwnFrontOnly.Value(xpos, ypos)) * 2)
