@@ -193,9 +193,9 @@ Partial Public Class AITheater
             tSupply.Value(bestVPsourceX, bestVPsourceY) = 0
         End If
 
-        Dim oldOnwer As AIMatrix
+        Dim oldOwner As AIMatrix
         If onlyForFrontID > -1 Then
-            oldOnwer = tOwner.Clone
+            oldOwner = tOwner.Clone
             For x = 0 To Me.Width Step 1
                 For y = 0 To Me.Height Step 1
                     ' Hexes of other fronts are marked as the opposing side during expansion so
@@ -230,7 +230,7 @@ Partial Public Class AITheater
         If onlyForFrontID > -1 Then
             ' tOwner is ByRef, so the caller's variable now refers to the clone. Other references
             ' to the original object still see the overwritten owners.
-            tOwner = oldOnwer
+            tOwner = oldOwner
         End If
 
     End Sub
