@@ -691,7 +691,7 @@ exitUnit:
         Dim hexIsEnemy As Boolean
         Dim hexIsOk As Boolean
         Dim numberOfBrokenBridgesNear As Integer
-        Dim bridgeDirecton As Integer
+        Dim bridgeDirection As Integer
         Dim mv As AIMove
         Dim unitIndex As Integer
         Dim unitID As Integer
@@ -836,12 +836,12 @@ exitUnit:
                     End If
 
                     If bestX > -1 Then
-                        bridgeDirecton = -1
+                        bridgeDirection = -1
                         ' The bridge direction is the first of the six sides that has both river
                         ' and road but no bridge, or -1 if there is none.
                         For z = 0 To 5
                             If ai.map.HexObj(GetRealX(bestX), bestY + Top).RiverType(z) > -1 And ai.map.HexObj(GetRealX(bestX), bestY + Top).RoadType(z) > -1 And ai.map.HexObj(GetRealX(bestX), bestY + Top).Bridge(z) = False Then
-                                bridgeDirecton = z
+                                bridgeDirection = z
                                 Exit For
                             End If
                         Next z
@@ -883,7 +883,7 @@ exitUnit:
                                 mv.MoveTo.x = GetRealX(bestX)
                                 mv.MoveTo.y = bestY + Top
                                 mv.MoveTo.onmap = True
-                                mv.BridgeToo = bridgeDirecton
+                                mv.BridgeToo = bridgeDirection
                                 Me.MoveList.AddMove(mv)
                             End If
                             ' When no step back was needed and the target is a known broken
@@ -893,7 +893,7 @@ exitUnit:
                                 If hexIsEnemy = False Then
                                     mv = New AIMove
                                     mv.UnitAIid = ai.game.Data.UnitObj(unitID).AIid
-                                    mv.BridgeToo = bridgeDirecton
+                                    mv.BridgeToo = bridgeDirection
                                     Me.MoveList.AddMove(mv)
                                 End If
                             End If
@@ -903,7 +903,7 @@ exitUnit:
                             If hexIsEnemy = False Then
                                 mv = New AIMove
                                 mv.UnitAIid = ai.game.Data.UnitObj(unitID).AIid
-                                mv.BridgeToo = bridgeDirecton
+                                mv.BridgeToo = bridgeDirection
                                 Me.MoveList.AddMove(mv)
                             End If
                         End If
