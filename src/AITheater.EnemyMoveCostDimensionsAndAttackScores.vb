@@ -6,7 +6,7 @@ Partial Public Class AITheater
     ''' </summary>
     Public Sub SetEnemyMoveCost(extraAP As Integer, maxAp As Integer)
         Dim x, y As Integer
-        Dim acsund As Integer
+        Dim unitSlot As Integer
         Dim lowestAp As Integer
         Dim rdn As Integer
         Dim xtargetcheck, ytargetcheck As Integer
@@ -29,8 +29,8 @@ Partial Public Class AITheater
                 xtargetcheck = GetRealX(x)
                 ytargetcheck = y + Top
                 If Owner.Value(x, y) = 2 Then 'enemy
-                    For acsund = 0 To ai.game.Data.MapObj(0).HexObj(xtargetcheck, ytargetcheck).UnitCounter
-                        z = ai.game.Data.MapObj(0).HexObj(xtargetcheck, ytargetcheck).UnitList(acsund)
+                    For unitSlot = 0 To ai.game.Data.MapObj(0).HexObj(xtargetcheck, ytargetcheck).UnitCounter
+                        z = ai.game.Data.MapObj(0).HexObj(xtargetcheck, ytargetcheck).UnitList(unitSlot)
                         ' Only in stance 3 with average strength 4.2 or more are enemy units
                         ' counted, and only those in this front's area with friendlyDistance from
                         ' 1 to 4. Every unit in an enemy hex is still recorded below.
