@@ -3,7 +3,7 @@ Partial Public Class AITheater
     ''' The parameter EnemyMoveLimit shadows the field of the same name. Every use below is the
     ''' parameter.
     ''' </summary>
-    Public Sub propUpWithFantasticUnits(ByVal EnemyMoveLimit As AIMatrix, ByVal tTroops As AIMatrix, ByVal ByValtOwner As AIMatrix)
+    Public Sub propUpWithFantasticUnits(ByVal EnemyMoveLimit As AIMatrix, ByVal tTroops As AIMatrix, ByVal tOwner As AIMatrix)
         If front.addedFictivePower <= front.enemyPower / 2 Then
             Exit Sub
         End If
@@ -112,7 +112,7 @@ Partial Public Class AITheater
                 ii = -1
                 For i = 0 To Width
                     For j = 0 To Height
-                        If (FrontAreaForAttack.Value(i, j) = front.frontId Or frontAreaForExtraDefend.Value(i, j) = front.frontId) And TroopsReach.Value(i, j) >= ActionPointsUsed And ByValtOwner.Value(i, j) = 2 And (tmatrix.Value(i, j) = 0 Or tmatrix.Value(i, j) > 2) And (vpMatrix.Value(i, j) > 0 Or Advance.Value(i, j) > 0 Or True) And tTroops.Value(i, j) < 1 AndAlso ai.game.HandyFunctionsObj.HasHexRoad(GetRealX(i), j + Top, 0) Then
+                        If (FrontAreaForAttack.Value(i, j) = front.frontId Or frontAreaForExtraDefend.Value(i, j) = front.frontId) And TroopsReach.Value(i, j) >= ActionPointsUsed And tOwner.Value(i, j) = 2 And (tmatrix.Value(i, j) = 0 Or tmatrix.Value(i, j) > 2) And (vpMatrix.Value(i, j) > 0 Or Advance.Value(i, j) > 0 Or True) And tTroops.Value(i, j) < 1 AndAlso ai.game.HandyFunctionsObj.HasHexRoad(GetRealX(i), j + Top, 0) Then
                             ' Score is the largest of the schwerpunkt (floored at 0), advance and
                             ' VP values, times 100. Hexes in the outer rings of an earlier
                             ' placement are divided by their ring mark, e.g. 120 at ring 3 becomes
