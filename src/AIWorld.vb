@@ -76,7 +76,7 @@ Public Class AIWorld
 
             For ownerX = 0 To ai.map.MapWidth
                 For ownerY = 0 To ai.map.MapHeight
-                    If owner.Value(ownerX, ownerY) = 2 Then
+                    If owner.Value(ownerX, ownerY) = REGIME_ENEMY Then
                         If ai.map.HexObj(ownerX, ownerY).UnitCounter > -1 Then
                             totalHexes = totalHexes + 1
                             If ai.enemyBoostMatrix.Value(ownerX, ownerY) > ownerStack Then
@@ -520,7 +520,7 @@ Public Class AIWorld
         Dim x, y As Integer
 
         tOwner = owner.Clone
-        tOwner.SetAllValuesNotValueXTo(0, 2)
+        tOwner.SetAllValuesNotValueXTo(0, REGIME_ENEMY)
         tOwner.ExpandAndAddValueForAnyRegime(9999, False)
         tOwner.SetAllValuesSubtractWith(2)
         For x = 0 To ai.map.MapWidth
@@ -546,9 +546,9 @@ Public Class AIWorld
 
         encircleId = New AIMatrix(ai)
         tOwner = owner.Clone
-        ' The mask keeps owner value 1. In-supply hexes that touch an unsupplied hex are removed
+        ' The mask keeps REGIME_SELF hexes. In-supply hexes that touch an unsupplied hex are removed
         ' below, so a pocket's flood fill cannot run out into the supplied area.
-        tOwner.SetAllValuesNotValueXTo(0, 1)
+        tOwner.SetAllValuesNotValueXTo(0, REGIME_SELF)
 
         For x = 0 To ai.map.MapWidth
             For y = 0 To ai.map.MapHeight
@@ -602,7 +602,7 @@ Public Class AIWorld
         Dim x, y As Integer
 
         retreatOwner = owner.Clone
-        retreatOwner.SetAllValuesNotValueXTo(0, 1)
+        retreatOwner.SetAllValuesNotValueXTo(0, REGIME_SELF)
         For x = 0 To ai.map.MapWidth
             For y = 0 To ai.map.MapHeight
                 If encircleId.Value(x, y) > 0 Or friendlySupply.Value(x, y) >= 999 Then
@@ -712,7 +712,7 @@ Public Class AIWorld
         Dim temp() As Integer
 
         tOwner = owner.Clone
-        tOwner.SetAllValuesNotValueXTo(0, 2)
+        tOwner.SetAllValuesNotValueXTo(0, REGIME_ENEMY)
         tOwner.ExpandAndAddValueForAnyRegime(9999, False)
 
         sl = New SimpleList
@@ -771,7 +771,7 @@ Public Class AIWorld
         Dim temp() As Integer
 
         tOwner = owner.Clone
-        tOwner.SetAllValuesNotValueXTo(0, 1)
+        tOwner.SetAllValuesNotValueXTo(0, REGIME_SELF)
         tOwner.ExpandAndAddValueForAnyRegime(9999, False)
 
         tFrontline = frontline.Clone
@@ -2238,7 +2238,7 @@ Public Class AIWorld
         run = 5
 
         owner2 = owner.Clone
-        owner2.SetAllValuesNotValueXTo(0, 2)
+        owner2.SetAllValuesNotValueXTo(0, REGIME_ENEMY)
         owner2.ExpandAndAddValueForAnyRegime(9999, False)
 
         temp = New AIMatrix(ai)
@@ -2321,7 +2321,7 @@ Public Class AIWorld
         run = 5
 
         owner2 = owner.Clone
-        owner2.SetAllValuesNotValueXTo(0, 1)
+        owner2.SetAllValuesNotValueXTo(0, REGIME_SELF)
         owner2.ExpandAndAddValueForAnyRegime(25, False)
 
         temp = New AIMatrix(ai)
