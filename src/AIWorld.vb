@@ -323,7 +323,7 @@ Public Class AIWorld
         startRatioVP = startFriendlyVP / startEnemyVP
         EndRatioVP = friendlyVP / enemyVP
         score2 = CInt((EndRatioVP - startRatioVP) * 100)
-        score2 = CInt(score2 * 1)
+        score2 = score2 * 1
         score = score1 + score2
 
 
@@ -1756,7 +1756,7 @@ Public Class AIWorld
             ElseIf supply > ai.VAR_SUPPLY_50PERCENT_RANGE Then
                 power = CInt(power * 0.9)
             ElseIf supply > ai.VAR_SUPPLY_75PERCENT_RANGE Then
-                power = CInt(power * 1)
+                power = power * 1
             End If
         Else
             If supply > ai.VAR_SUPPLY_MAXIMUM_RANGE Then
@@ -2726,8 +2726,8 @@ Public Class AIWorld
                                                 'this value goes upwards. lower = better
                                                 value2f = 10
 
-                                                If value2 > 0 Then value2f = value2f + CSng(value2 / 1.25F)
-                                                If value2 < 0 Then value2f = value2f - CSng(Math.Abs(value2) / 1.25F)
+                                                If value2 > 0 Then value2f = value2f + value2 / 1.25F
+                                                If value2 < 0 Then value2f = value2f - Math.Abs(value2) / 1.25F
 
                                                 If (temp.Value(j, f) * 100 / (value2f)) < val Then
                                                     val = CInt(temp.Value(j, f) * 100 / (value2f))
