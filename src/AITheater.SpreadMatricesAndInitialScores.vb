@@ -715,7 +715,6 @@ Partial Public Class AITheater
     ''' </summary>
     Public Function GetTroopsRatioOutOfSupply(ByRef tSupply As AIMatrix, ByRef tTroops As AIMatrix, ByRef tOwner As AIMatrix, ByVal USEOWNER As Integer) As Single
         Dim xpos, ypos, isOOS As Integer
-        Dim realRatio As Single
         Dim supTroops, supTroops2 As Integer
         ' find first the total friendly object of specifc regime in area in our supply
         supTroops = 0
@@ -730,8 +729,7 @@ Partial Public Class AITheater
             Next
         Next
         If supTroops <= 0 Then Return 0
-        realRatio = isOOS / supTroops
-        Return realRatio
+        Return isOOS / supTroops
     End Function
     ''' <summary>
     ''' Same share limited to the front: owner 1 uses FrontArea and any other owner uses
@@ -739,7 +737,6 @@ Partial Public Class AITheater
     ''' </summary>
     Public Function GetTroopsFrontRatioOutOfSupply(ByRef tSupply As AIMatrix, ByRef tTroops As AIMatrix, ByRef tOwner As AIMatrix, ByVal USEOWNER As Integer) As Single
         Dim xpos, ypos, isOOS As Integer
-        Dim realRatio As Single
         Dim supTroops, firsttroops As Integer
         ' find first the total friendly object of specifc regime in area in our supply
         supTroops = 0
@@ -764,8 +761,7 @@ Partial Public Class AITheater
             Next
         Next
         If supTroops <= 0 Then Return 0
-        realRatio = isOOS / supTroops
-        Return realRatio
+        Return isOOS / supTroops
     End Function
 
 #End Region
