@@ -42,10 +42,10 @@ Partial Public Class PlayExtraWindowClass2
                     If .HandyFunctionsObj.CanUnitMoveFreeCheck(unr, False) = False Then lowEnoughFuel = True
                 End If
                 If lowEnoughFuel = True Then
-                    DrawMod.DrawSimple(g, CType(BitmapStore.GetBitmap(moveTypeLogo.x, 0), Bitmap), ww + 25, 10)
-                    DrawMod.DrawSimple(g, CType(BitmapStore.GetBitmap(.SUPPLIESSYMBOL, 0), Bitmap), ww + 25, 30)
+                    DrawMod.DrawSimple(g, BitmapStore.GetBitmap(moveTypeLogo.x, 0), ww + 25, 10)
+                    DrawMod.DrawSimple(g, BitmapStore.GetBitmap(.SUPPLIESSYMBOL, 0), ww + 25, 30)
                 Else
-                    DrawMod.DrawSimple(g, CType(BitmapStore.GetBitmap(moveTypeLogo.x, 0), Bitmap), ww + 25, 18)
+                    DrawMod.DrawSimple(g, BitmapStore.GetBitmap(moveTypeLogo.x, 0), ww + 25, 18)
 
                 End If
                 Dim s As String
@@ -61,7 +61,7 @@ Partial Public Class PlayExtraWindowClass2
                 Me.AddMouse(New Rectangle(ww + 25, 10, 37, 37), "MOVE TYPE", "This unit normally moves as movetype:" & vbNewLine & s, 0, -1)
 
             ElseIf moveTypeLogo.x > -1 Then
-                DrawMod.DrawSimple(g, CType(BitmapStore.GetBitmap(moveTypeLogo.x, 0), Bitmap), ww + 25, 18)
+                DrawMod.DrawSimple(g, BitmapStore.GetBitmap(moveTypeLogo.x, 0), ww + 25, 18)
                 Me.AddMouse(New Rectangle(ww + 25, 10, 37, 37), "SUPPLY DUMP MOVE TYPE", "This unit is overstacked with supply." & vbNewLine & "It moves with supplydump speed.", 0, -1)
 
             Else
@@ -88,7 +88,7 @@ Partial Public Class PlayExtraWindowClass2
                                 Dim pieceHeight As Integer = BitmapStore.Getheight(.Data.SmallPicNr(sml), 0)
 
                                 totalHisWidth += pieceWidth
-                                DrawMod.DrawSimple(g, CType(BitmapStore.GetBitmap(.Data.SmallPicNr(sml), 0), Bitmap), ww + 70 + 250 - totalHisWidth, 10)
+                                DrawMod.DrawSimple(g, BitmapStore.GetBitmap(.Data.SmallPicNr(sml), 0), ww + 70 + 250 - totalHisWidth, 10)
                                 Me.AddMouse(New Rectangle(ww + 70 + 250 - totalHisWidth, 10, pieceWidth, pieceHeight), "", .Data.TempString(1200 + hisType), -1, -1)
                             End If
                         End If
@@ -185,7 +185,7 @@ Partial Public Class PlayExtraWindowClass2
                 DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont13, x1, 89, Color.White, False)
 
                 x2 += 35
-                DrawMod.DrawSimple(g, CType(BitmapStore.GetBitmap(.ICONAP1, 0), System.Drawing.Bitmap), x2, 54)
+                DrawMod.DrawSimple(g, BitmapStore.GetBitmap(.ICONAP1, 0), x2, 54)
                 Me.AddMouse(New Rectangle(x2 - 4, 50, 35, 50), "ACTION POINTS", "You have " & .Data.UnitObj(unr).apReserve.ToString & " AP Reserve points that can help with lowering AP costs for the first Hex moved.", 0, -1)
             Else
 
@@ -199,7 +199,7 @@ Partial Public Class PlayExtraWindowClass2
                 DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
 
                 x2 += 35
-                DrawMod.DrawSimple(g, CType(BitmapStore.GetBitmap(.ICONAP1, 0), System.Drawing.Bitmap), x2, 54)
+                DrawMod.DrawSimple(g, BitmapStore.GetBitmap(.ICONAP1, 0), x2, 54)
                 Me.AddMouse(New Rectangle(x2 - 4, 50, 35, 50), "ACTION POINTS", "Neccessary for movement and combat.", 0, -1)
             End If
 
@@ -211,7 +211,7 @@ Partial Public Class PlayExtraWindowClass2
             DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
 
             x2 += 35
-            DrawMod.DrawSimple(g, CType(BitmapStore.GetBitmap(.ICONSU1, 0), System.Drawing.Bitmap), x2, 54)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(.ICONSU1, 0), x2, 54)
             Me.AddMouse(New Rectangle(x2 - 4, 50, 35, 50), "SUPPLY CONSUMPTION", "Percentage of supply consumed for optimal functioning.", 0, -1)
 
 
@@ -231,7 +231,7 @@ Partial Public Class PlayExtraWindowClass2
             DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
 
             x2 += 35
-            DrawMod.DrawSimple(g, CType(BitmapStore.GetBitmap(.ICONIN1, 0), System.Drawing.Bitmap), x2, 54)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(.ICONIN1, 0), x2, 54)
             Me.AddMouse(New Rectangle(x2 - 4, 50, 35, 50), "INTEGRITY", "If unit drops below " & Trim(Str(break)) & "%" & vbNewLine & "it can break.", 0, -1)
 
 
@@ -266,7 +266,7 @@ Partial Public Class PlayExtraWindowClass2
             DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
 
             x2 += 35
-            DrawMod.DrawSimple(g, CType(BitmapStore.GetBitmap(.ICONRD1, 0), System.Drawing.Bitmap), x2, 54)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(.ICONRD1, 0), x2, 54)
             Me.AddMouse(New Rectangle(x2 - 4, 50, 35, 50), "READINESS", "Vital for offensive combat.", 0, -1)
 
             stat = .HandyFunctionsObj.GetAverageXp(unr)
@@ -291,7 +291,7 @@ Partial Public Class PlayExtraWindowClass2
             DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
 
             x2 += 35
-            DrawMod.DrawSimple(g, CType(BitmapStore.GetBitmap(.ICONEX1, 0), System.Drawing.Bitmap), x2, 54)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(.ICONEX1, 0), x2, 54)
             Me.AddMouse(New Rectangle(x2 - 4, 50, 35, 50), "EXPERIENCE", "Improves combat stats.", 0, -1)
 
 
@@ -317,7 +317,7 @@ Partial Public Class PlayExtraWindowClass2
             DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
 
             x2 += 35
-            DrawMod.DrawSimple(g, CType(BitmapStore.GetBitmap(.ICONMO1, 0), System.Drawing.Bitmap), x2, 54)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(.ICONMO1, 0), x2, 54)
             Me.AddMouse(New Rectangle(x2 - 4, 50, 35, 50), "MORALE", "High morale reduces chance on unit panicking." & vbNewLine & "Base morale is " & .HandyFunctionsObj.GetAverageBaseMor(unr).ToString & ".", 0, -1)
 
 
@@ -345,7 +345,7 @@ Partial Public Class PlayExtraWindowClass2
             DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
 
             x2 += 35
-            DrawMod.DrawSimple(g, CType(BitmapStore.GetBitmap(.ICONEN1, 0), System.Drawing.Bitmap), x2, 54)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(.ICONEN1, 0), x2, 54)
             Me.AddMouse(New Rectangle(x2 - 4, 50, 35, 50), "ENTRENCHMENT", "Improves defensive combat stats.", 0, -1)
 
 
