@@ -158,11 +158,11 @@ Partial Public Class CustomBitmapClass
 
                 ' One-pixel copies left, right, up and down form the outline, and the main colour
                 ' is drawn last on top.
-                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, CInt(xf - 1), 23, Color.FromArgb(255, CInt(r), CInt(b), CInt(g)))
-                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, CInt(xf + 1), 23, Color.FromArgb(255, CInt(r), CInt(b), CInt(g)))
-                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, CInt(xf), 22, Color.FromArgb(255, CInt(r), CInt(b), CInt(g)))
-                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, CInt(xf), 24, Color.FromArgb(255, CInt(r), CInt(b), CInt(g)))
-                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, CInt(xf), 23, Color.FromArgb(255, CInt(x1), CInt(y1), CInt(rad)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, xf - 1, 23, Color.FromArgb(255, r, b, g))
+                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, xf + 1, 23, Color.FromArgb(255, r, b, g))
+                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, xf, 22, Color.FromArgb(255, r, b, g))
+                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, xf, 24, Color.FromArgb(255, r, b, g))
+                DrawMod.DrawTextColoured(g2, Trim(Str(frc)), fnt, xf, 23, Color.FromArgb(255, CInt(x1), CInt(y1), CInt(rad)))
                 fnt.Dispose()
 
 

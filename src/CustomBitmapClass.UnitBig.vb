@@ -213,7 +213,7 @@ Partial Public Class CustomBitmapClass
       End If
 
       regime = game.Data.UnitObj(nr).Regime
-      people = CInt(game.HandyFunctionsObj.GetUnitPeople(nr))
+      people = game.HandyFunctionsObj.GetUnitPeople(nr)
       ' colRegime picks the counter art, national icon, HQ sprite and text colours. A people's
       ' RegCol overrides it. regime stays the owner and is used for symbol colours and mirroring.
       colRegime = regime

@@ -1425,7 +1425,7 @@ Partial Public Class CustomBitmapClass
                 If game.Data.UnitObj(nr).IsHQ = False Then
                     i = game.HandyFunctionsObj.GetAverageRdn(nr)
                     nFriendly = game.HandyFunctionsObj.GetBreakPercent(nr)
-                    colorID2 = CInt(game.HandyFunctionsObj.GetPowerPtsAbsolute(nr, True, True))
+                    colorID2 = game.HandyFunctionsObj.GetPowerPtsAbsolute(nr, True, True)
                     flagID = CInt(game.Data.RuleVar(307))
                     nPower = game.HandyFunctionsObj.GetStartPower(nr)
                     r = CInt(nPower * (nFriendly / 100))

@@ -175,7 +175,7 @@ Partial Public Class CustomBitmapClass
             End If
 
             Regimenr = game.Data.UnitObj(nr).Regime
-            pcta = CInt(game.HandyFunctionsObj.GetUnitPeople(nr))
+            pcta = game.HandyFunctionsObj.GetUnitPeople(nr)
 
             ' eri picks the colours and cached counters. A people's RegCol overrides the unit's
             ' own regime, while Regimenr stays the owner for mirroring and extra graphics.
