@@ -14,13 +14,10 @@ Partial Public Class CustomBitmapClass
     Public Function DrawUnit(ByVal nr As Integer, Optional ByVal forcehighlight As Boolean = False, Optional ByVal toG As Graphics = Nothing, Optional ByVal tx As Integer = 0, Optional ByVal ty As Integer = 0, Optional ByVal ShowAttacker As Boolean = False, Optional ByVal OverruleHis As Integer = -1, Optional ByVal OverrulePower As Integer = -1, Optional ByVal OverruleRegime As Integer = -1, Optional ByVal FullRecon As Boolean = False, Optional ByVal ForceHideUnitMode As Integer = -1) As Bitmap
 
 
-        Dim DC4bitmap As Bitmap
-        DC4bitmap = Nothing
         ' Hands the whole job to DrawUnit_DC4 and returns before HideUnit is saved or g2 is set,
         ' so nothing below runs for that style.
         If (game.Data.RuleVar(492) > 0 And game.Data.Product >= 6) Then
-            DC4bitmap = DrawUnit_DC4(nr, 0, forcehighlight, toG, tx, ty, ShowAttacker, FullRecon, OverruleHis, OverrulePower, OverruleRegime, -1, False)
-            Return DC4bitmap
+            Return DrawUnit_DC4(nr, 0, forcehighlight, toG, tx, ty, ShowAttacker, FullRecon, OverruleHis, OverrulePower, OverruleRegime, -1, False)
         End If
 
 
