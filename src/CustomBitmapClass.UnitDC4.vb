@@ -14,7 +14,7 @@ Partial Public Class CustomBitmapClass
                                     Optional ByVal ShowAttacker As Boolean = False, Optional ByVal FullRecon As Boolean = False, Optional ByVal OverruleHis As Integer = -1, Optional ByVal OverrulePower As Integer = -1,
                                     Optional ByVal OverruleRegime As Integer = -1, Optional ByVal overruleSfType As Integer = -1, Optional ByVal hideRectangles As Boolean = False) As Bitmap
 
-        Dim atOverrule As Bitmap
+        Dim resultBitmap As Bitmap
         ' Several locals are reused for unrelated values. recon holds a people index during symbol
         ' selection and the raw strength afterwards. flagID holds an SF type index. colorID2 and
         ' nFriendly are loop bounds and later readiness figures. i is a loop counter, then
@@ -1059,13 +1059,13 @@ Partial Public Class CustomBitmapClass
 
                 If IsNothing(toG) Then
                     If useZoom = 1 Then
-                        atOverrule = tmpbmp2b
+                        resultBitmap = tmpbmp2b
                     Else
-                        atOverrule = tmpbmp2
+                        resultBitmap = tmpbmp2
                     End If
                     g2.Dispose()
                 End If
-                Return atOverrule
+                Return resultBitmap
             End If
         End If
 
@@ -1216,13 +1216,13 @@ Partial Public Class CustomBitmapClass
         If OverruleHis > -1 Or overruleSfType > -1 Then
             If IsNothing(toG) Then
                 If useZoom = 1 Then
-                    atOverrule = tmpbmp2b
+                    resultBitmap = tmpbmp2b
                 Else
-                    atOverrule = tmpbmp2
+                    resultBitmap = tmpbmp2
                 End If
                 g2.Dispose()
             End If
-            Return atOverrule
+            Return resultBitmap
         End If
 
 
@@ -1629,17 +1629,17 @@ Partial Public Class CustomBitmapClass
 
         End If
 
-        ' With toG given, atOverrule stays Nothing, and Nothing is what is returned.
+        ' With toG given, resultBitmap stays Nothing, and Nothing is what is returned.
         If IsNothing(toG) Then
             If useZoom = 1 Then
-                atOverrule = tmpbmp2b
+                resultBitmap = tmpbmp2b
             Else
-                atOverrule = tmpbmp2
+                resultBitmap = tmpbmp2
             End If
             g2.Dispose()
         End If
 
-        Return atOverrule
+        Return resultBitmap
 
     End Function
 
