@@ -15,15 +15,15 @@ Partial Public Class PlayExtraWindowClass2
             ' ww centres the 1024-wide layout. For example, w = 1280 gives ww = 128.
             Dim ww As Integer = CInt((w - 1024) / 2)
 
-            Dim reconPluHide2 As Coordinate
-            ' reconPluHide2.x sets how much the panel reveals. Below 2, values show as "?". At
+            Dim reconMinusHide As Coordinate
+            ' reconMinusHide.x sets how much the panel reveals. Below 2, values show as "?". At
             ' exactly 2, readiness, experience, morale and entrenchment are fuzzed and the rest
             ' show "?". At 3 or more, everything is exact. Own units, round 0 and FOW off always
             ' get 3.
             If .Data.UnitObj(unr).Regime = .Data.Turn Or .Data.Round = 0 Or .Data.FOWOn = False Then
-                reconPluHide2.x = 3
+                reconMinusHide.x = 3
             Else
-                reconPluHide2 = .HandyFunctionsObj.GetReconMinusHide(unr, .Data.Turn, False)
+                reconMinusHide = .HandyFunctionsObj.GetReconMinusHide(unr, .Data.Turn, False)
             End If
 
 
@@ -31,7 +31,7 @@ Partial Public Class PlayExtraWindowClass2
             DrawMod.DrawFrame(Me.OwnBitmap, Me.BackBitmap, g, ww + 20, 5, 300, 100, -1, -1)
 
             'move type logo
-            Dim moveTypeLogo As Coordinate = .HandyFunctionsObj.GetMoveTypeLogo(unr, reconPluHide2, True)
+            Dim moveTypeLogo As Coordinate = .HandyFunctionsObj.GetMoveTypeLogo(unr, reconMinusHide, True)
             ' x is the logo bitmap and y the SF index. A logo with no SF is the supply-dump case,
             ' and no logo means recon is too low.
             If moveTypeLogo.x > -1 And moveTypeLogo.y > -1 Then
@@ -102,7 +102,7 @@ Partial Public Class PlayExtraWindowClass2
 
             'unit name
             Dim s3 As String = .Data.UnitObj(unr).Name
-            If reconPluHide2.x < 2 Then s3 = "?"
+            If reconMinusHide.x < 2 Then s3 = "?"
             s3 = UCase(s3)
             size = g.MeasureString(s3, .BradatroFont8b)
             Dim addThree As Integer = 0
@@ -127,10 +127,10 @@ Partial Public Class PlayExtraWindowClass2
             'unit HQ
             If .Data.UnitObj(unr).HQ > -1 Then
                 s3 = "HQ: " & .Data.UnitObj(.Data.UnitObj(unr).HQ).Name
-                If reconPluHide2.x < 2 Then s3 = "HQ: ?"
+                If reconMinusHide.x < 2 Then s3 = "HQ: ?"
             Else
                 s3 = "(has no HQ)"
-                If reconPluHide2.x < 2 Then s3 = "HQ: ?"
+                If reconMinusHide.x < 2 Then s3 = "HQ: ?"
             End If
             s3 = UCase(s3)
             DrawMod.DrawTextColouredBradatro(g, s3, .BradatroFont13, ww + 70, 30, Color.White, False)
@@ -171,7 +171,7 @@ Partial Public Class PlayExtraWindowClass2
 
             ' With full recon and a positive AP reserve, the lowest AP is raised to y 74 so that
             ' "+reserve" fits below it at y 89.
-            If .Data.Product >= 6 And .Data.UnitObj(unr).apReserve > 0 And reconPluHide2.x >= 3 Then
+            If .Data.Product >= 6 And .Data.UnitObj(unr).apReserve > 0 And reconMinusHide.x >= 3 Then
                 s2 = Trim(Str(.HandyFunctionsObj.GetLowestAp(unr, False)))
                 size = g.MeasureString(s2, .BradatroFont8b)
                 ' Each value is centred on its column midpoint, which is ww + 72 + 35 * column +
@@ -192,8 +192,8 @@ Partial Public Class PlayExtraWindowClass2
                 s2 = Trim(Str(.HandyFunctionsObj.GetLowestAp(unr, False)))
                 ' Both the 2 and below-2 cases hide AP, supply use and integrity, so only full
                 ' recon shows these exactly.
-                If reconPluHide2.x = 2 Then s2 = "?"
-                If reconPluHide2.x < 2 Then s2 = "?"
+                If reconMinusHide.x = 2 Then s2 = "?"
+                If reconMinusHide.x < 2 Then s2 = "?"
                 size = g.MeasureString(s2, .BradatroFont8b)
                 x1 = ww + 72 + 0 + 18 - size.Width / 2
                 DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
@@ -204,8 +204,8 @@ Partial Public Class PlayExtraWindowClass2
             End If
 
             s2 = Trim(Str(.Data.UnitObj(unr).SupplyConsume))
-            If reconPluHide2.x = 2 Then s2 = "?"
-            If reconPluHide2.x < 2 Then s2 = "?"
+            If reconMinusHide.x = 2 Then s2 = "?"
+            If reconMinusHide.x < 2 Then s2 = "?"
             size = g.MeasureString(s2, .BradatroFont8b)
             x1 = ww + 72 + 35 + 18 - size.Width / 2
             DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
@@ -224,8 +224,8 @@ Partial Public Class PlayExtraWindowClass2
             Dim strp As Integer = .HandyFunctionsObj.GetStartPower(unr)
             Dim brp2 As Integer = CInt(strp * (break / 100))
             If strp = 0 Then s2 = "100" Else s2 = CStr(Math.Min(100, CInt(sp / strp * 100)))
-            If reconPluHide2.x = 2 Then s2 = "?"
-            If reconPluHide2.x < 2 Then s2 = "?"
+            If reconMinusHide.x = 2 Then s2 = "?"
+            If reconMinusHide.x < 2 Then s2 = "?"
             size = g.MeasureString(s2, .BradatroFont8b)
             x1 = ww + 72 + 70 + 18 - size.Width / 2
             DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
@@ -237,14 +237,14 @@ Partial Public Class PlayExtraWindowClass2
 
             Dim stat As Integer
             stat = .HandyFunctionsObj.GetAverageRdn(unr)
-            If reconPluHide2.x = 2 Then
+            If reconMinusHide.x = 2 Then
                 .HandyFunctionsObj.RandomizeForUnit(unr, stat)
 
                 ' The fuzz multiplier is uniform in [cMin, 2 - cMin). For example, y = 5 with
                 ' RuleVar(56) - RuleVar(55) = 10 gives cMin 0.5 and a range of 1.0, so a true 60
                 ' shows as 30 to 89. RandomizeForUnit runs before Rnd, and that order must be
                 ' kept.
-                Dim cMin As Single = reconPluHide2.y / (.Data.RuleVar(56) - .Data.RuleVar(55))
+                Dim cMin As Single = reconMinusHide.y / (.Data.RuleVar(56) - .Data.RuleVar(55))
                 Dim cMinMaxRange As Single = (1 - cMin) * 2
 
                 Dim cRangeBreakLimit As Single = Rnd() * (cMinMaxRange) + cMin
@@ -260,7 +260,7 @@ Partial Public Class PlayExtraWindowClass2
             ' Str puts a leading space before non-negative numbers, and the centring measures it
             ' too.
             s2 = Str(stat)
-            If reconPluHide2.x < 2 Then s2 = "?"
+            If reconMinusHide.x < 2 Then s2 = "?"
             size = g.MeasureString(s2, .BradatroFont8b)
             x1 = ww + 72 + 105 + 18 - size.Width / 2
             DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
@@ -270,10 +270,10 @@ Partial Public Class PlayExtraWindowClass2
             Me.AddMouse(New Rectangle(x2 - 4, 50, 35, 50), "READINESS", "Vital for offensive combat.", 0, -1)
 
             stat = .HandyFunctionsObj.GetAverageXp(unr)
-            If reconPluHide2.x = 2 Then
+            If reconMinusHide.x = 2 Then
                 .HandyFunctionsObj.RandomizeForUnit(unr, stat)
 
-                Dim cMin As Single = reconPluHide2.y / (.Data.RuleVar(56) - .Data.RuleVar(55))
+                Dim cMin As Single = reconMinusHide.y / (.Data.RuleVar(56) - .Data.RuleVar(55))
                 Dim cMinMaxRange As Single = (1 - cMin) * 2
 
                 Dim cRangeBreakLimit As Single = Rnd() * (cMinMaxRange) + cMin
@@ -285,7 +285,7 @@ Partial Public Class PlayExtraWindowClass2
             End If
 
             s2 = Str(stat)
-            If reconPluHide2.x < 2 Then s2 = "?"
+            If reconMinusHide.x < 2 Then s2 = "?"
             size = g.MeasureString(s2, .BradatroFont8b)
             x1 = ww + 72 + 140 + 18 - size.Width / 2
             DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
@@ -296,10 +296,10 @@ Partial Public Class PlayExtraWindowClass2
 
 
             stat = .HandyFunctionsObj.GetAverageMor(unr)
-            If reconPluHide2.x = 2 Then
+            If reconMinusHide.x = 2 Then
                 .HandyFunctionsObj.RandomizeForUnit(unr, stat)
 
-                Dim cMin As Single = reconPluHide2.y / (.Data.RuleVar(56) - .Data.RuleVar(55))
+                Dim cMin As Single = reconMinusHide.y / (.Data.RuleVar(56) - .Data.RuleVar(55))
                 Dim cMinMaxRange As Single = (1 - cMin) * 2
 
                 Dim cRangeBreakLimit As Single = Rnd() * (cMinMaxRange) + cMin
@@ -311,7 +311,7 @@ Partial Public Class PlayExtraWindowClass2
             End If
 
             s2 = Str(stat)
-            If reconPluHide2.x < 2 Then s2 = "?"
+            If reconMinusHide.x < 2 Then s2 = "?"
             size = g.MeasureString(s2, .BradatroFont8b)
             x1 = ww + 72 + 175 + 18 - size.Width / 2
             DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
@@ -322,10 +322,10 @@ Partial Public Class PlayExtraWindowClass2
 
 
             stat = .HandyFunctionsObj.GetAverageEntrench(unr)
-            If reconPluHide2.x = 2 Then
+            If reconMinusHide.x = 2 Then
                 .HandyFunctionsObj.RandomizeForUnit(unr, stat)
 
-                Dim cMin As Single = reconPluHide2.y / (.Data.RuleVar(56) - .Data.RuleVar(55))
+                Dim cMin As Single = reconMinusHide.y / (.Data.RuleVar(56) - .Data.RuleVar(55))
                 Dim cMinMaxRange As Single = (1 - cMin) * 2
 
                 Dim cRangeBreakLimit As Single = Rnd() * (cMinMaxRange) + cMin
@@ -339,7 +339,7 @@ Partial Public Class PlayExtraWindowClass2
             End If
 
             s2 = Str(stat)
-            If reconPluHide2.x < 2 Then s2 = "?"
+            If reconMinusHide.x < 2 Then s2 = "?"
             size = g.MeasureString(s2, .BradatroFont8b)
             x1 = ww + 72 + 210 + 18 - size.Width / 2
             DrawMod.DrawTextColouredBradatro(g, s2, .BradatroFont8b, x1, 78, Color.White, False)
