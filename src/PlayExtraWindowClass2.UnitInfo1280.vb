@@ -270,8 +270,7 @@ Partial Public Class PlayExtraWindowClass2
                 DrawMod.DrawTextColouredBradatro(g, rt, game.BradatroFont13, posy, 88 + 16 + y, Color.LightGray, False)
                 ' The first icon sits 35 px past the column start. Every later icon adds skipx.
                 posx += 35
-                Dim bmp1 As Bitmap = BitmapStore.GetBitmap(game.ICONAP1, 0)
-                DrawMod.DrawSimple(g, bmp1, posx, 60 + 4 + y)
+                DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.ICONAP1, 0), posx, 60 + 4 + y)
                 AddMouse(New Rectangle(posx - 4, 60 + y, 35, 50), "ACTION POINTS", "You have " & game.Data.UnitObj(unr).apReserve.ToString & " AP Reserve points that can help with lowering AP costs for the first Hex moved.", 0, -1)
             Else
                 trounds = game.HandyFunctionsObj.GetLowestAp(unr, False)
@@ -282,8 +281,7 @@ Partial Public Class PlayExtraWindowClass2
                 posy = CInt(x + 72 + 36 + skipx * 0 + (18 - textSize.Width / 2))
                 DrawMod.DrawTextColouredBradatro(g, rt, game.BradatroFont8b, posy, 88 + y, Color.White, False)
                 posx += 35
-                Dim bmp1 As Bitmap = BitmapStore.GetBitmap(game.ICONAP1, 0)
-                DrawMod.DrawSimple(g, bmp1, posx, 60 + 4 + y)
+                DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.ICONAP1, 0), posx, 60 + 4 + y)
                 AddMouse(New Rectangle(posx - 4, 60 + y, 35, 50), "ACTION POINTS", "Neccessary for movement and combat.", 0, -1)
             End If
 
@@ -297,8 +295,7 @@ Partial Public Class PlayExtraWindowClass2
             posy = CInt(x + 72 + 36 + skipx * 1 + (18 - textSize.Width / 2))
             DrawMod.DrawTextColouredBradatro(g, rt, game.BradatroFont8b, posy, 88 + y, Color.White, False)
             posx += skipx
-            Dim bmp1a As Bitmap = BitmapStore.GetBitmap(game.ICONHQPOW, 0)
-            DrawMod.DrawSimple(g, bmp1a, posx, 60 + 4 + y)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.ICONHQPOW, 0), posx, 60 + 4 + y)
             AddMouse(New Rectangle(posx - 4, 60 + y, 35, 50), "HQ POWER", "The % of control power the HQ has over the Unit. Lower than 100% reduces HQ bonuses.", 0, -1)
             'supply consmp per turn
             trounds = game.Data.UnitObj(unr).SupplyConsume
@@ -309,8 +306,7 @@ Partial Public Class PlayExtraWindowClass2
             posy = CInt(x + 72 + 36 + skipx * 2 + (18 - textSize.Width / 2))
             DrawMod.DrawTextColouredBradatro(g, rt, game.BradatroFont8b, posy, 88 + y, Color.White, False)
             posx += skipx
-            Dim bmp2 As Bitmap = BitmapStore.GetBitmap(game.ICONSU1, 0)
-            DrawMod.DrawSimple(g, bmp2, posx, 60 + 4 + y)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.ICONSU1, 0), posx, 60 + 4 + y)
             AddMouse(New Rectangle(posx - 4, 60 + y, 35, 50), "SUPPLY CONSUMPTION", "Percentage of supply consumed for optimal functioning.", 0, -1)
 
             'cbt supply level
@@ -327,8 +323,7 @@ Partial Public Class PlayExtraWindowClass2
                 DrawMod.DrawTextColouredBradatro(g, rt, game.BradatroFont8b, posy, 88 + y, Color.OrangeRed, False)
             End If
             posx += skipx
-            Dim bmp2a As Bitmap = BitmapStore.GetBitmap(game.ICONSUPATT, 0)
-            DrawMod.DrawSimple(g, bmp2a, posx, 60 + 4 + y)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.ICONSUPATT, 0), posx, 60 + 4 + y)
             AddMouse(New Rectangle(posx - 4, 60 + y, 35, 50), "SUPPLY ATTACK MODIFIER", "The percentage of effectiveness of the Unit in offensive operations. If below 0 the unit is low on supplies/fuel.", 0, -1)
 
             'def supply level
@@ -343,8 +338,7 @@ Partial Public Class PlayExtraWindowClass2
                 DrawMod.DrawTextColouredBradatro(g, rt, game.BradatroFont8b, posy, 88 + y, Color.LightSteelBlue, False)
             End If
             posx += skipx
-            Dim bmp2aa As Bitmap = BitmapStore.GetBitmap(game.ICONSUPDEF, 0)
-            DrawMod.DrawSimple(g, bmp2aa, posx, 60 + 4 + y)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.ICONSUPDEF, 0), posx, 60 + 4 + y)
             AddMouse(New Rectangle(posx - 4, 60 + y, 35, 50), "SUPPLY DEFENSIVE MODIFIER", "The percentage of effectiveness of the Unit in defensive operations.  If below 0 the unit is low on supplies/fuel.", 0, -1)
 
 
@@ -372,8 +366,7 @@ Partial Public Class PlayExtraWindowClass2
             posy = CInt(x + 72 + 36 + skipx * 5 + (18 - textSize.Width / 2))
             DrawMod.DrawTextColouredBradatro(g, rt, game.BradatroFont8b, posy, 88 + yOff + y, Color.White, False)
             posx += skipx
-            Dim bmp3 As Bitmap = BitmapStore.GetBitmap(game.ICONIN1, 0)
-            DrawMod.DrawSimple(g, bmp3, posx, 60 + 4 + y)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.ICONIN1, 0), posx, 60 + 4 + y)
             AddMouse(New Rectangle(posx - 4, 60 + y, 35, 50), "INTEGRITY", "If unit drops below " & Trim(Str(brkper)) & "%" & vbCrLf & "it can break.", 0, -1)
             If game.Data.RuleVar(399) > 0 Then
                 'vigor 
@@ -403,8 +396,7 @@ Partial Public Class PlayExtraWindowClass2
                 yOff = -1
                 DrawMod.DrawTextColouredBradatro(g, rt, game.BradatroFont8b, posy, 88 + yOff + y, Color.White, False)
                 posx += skipx
-                Dim bmp3a As Bitmap = BitmapStore.GetBitmap(game.ICONVIGOR, 0)
-                DrawMod.DrawSimple(g, bmp3a, posx, 60 + 4 + y)
+                DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.ICONVIGOR, 0), posx, 60 + 4 + y)
                 AddMouse(New Rectangle(posx - 4, 60 + y, 35, 50), "MAX READINESS", "Vigor (" & trounds.ToString & ") limits the maximum readiness. Vigor can be recovered by not moving and not initiating combat, preferably without being attacked and outside enemy ZOC and at night.", 0, -1)
             End If
 
@@ -428,8 +420,7 @@ Partial Public Class PlayExtraWindowClass2
             yOff = -1
             DrawMod.DrawTextColouredBradatro(g, rt, game.BradatroFont8b, posy, 88 + yOff + y, Color.White, False)
             posx += skipx
-            Dim bmp4 As Bitmap = BitmapStore.GetBitmap(game.ICONRD1, 0)
-            DrawMod.DrawSimple(g, bmp4, posx, 60 + 4 + y)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.ICONRD1, 0), posx, 60 + 4 + y)
             AddMouse(New Rectangle(posx - 4, 60 + y, 35, 50), "READINESS", "Vital for offensive combat.", 0, -1)
             'avg xp
             trounds = game.HandyFunctionsObj.GetAverageXp(unr)
@@ -464,8 +455,7 @@ Partial Public Class PlayExtraWindowClass2
                 iconRect = New Rectangle(32 * num, 0, 32, 44)
                 DrawMod.DrawSimplePart2(g, bmp5, iconRect, New Rectangle(posx, 60 + 4 + y, 32, 44))
             Else
-                Dim bmp5 As Bitmap = BitmapStore.GetBitmap(game.ICONEX1, 0)
-                DrawMod.DrawSimple(g, bmp5, posx, 60 + 4 + yOff + y)
+                DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.ICONEX1, 0), posx, 60 + 4 + yOff + y)
             End If
             AddMouse(New Rectangle(posx - 4, 60 + y, 35, 50), "EXPERIENCE", "Improves combat stats.", 0, -1)
             'avg mor
@@ -485,8 +475,7 @@ Partial Public Class PlayExtraWindowClass2
             posy = CInt(x + 72 + 36 + skipx * 9 + (18 - textSize.Width / 2))
             DrawMod.DrawTextColouredBradatro(g, rt, game.BradatroFont8b, posy, 88 + yOff + y, Color.White, False)
             posx += skipx
-            Dim bmp6 As Bitmap = BitmapStore.GetBitmap(game.ICONMO1, 0)
-            DrawMod.DrawSimple(g, bmp6, posx, 60 + 4 + y)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.ICONMO1, 0), posx, 60 + 4 + y)
             AddMouse(New Rectangle(posx - 4, 60 + y, 35, 50), "MORALE", "High morale reduces chance on unit panicking." & vbCrLf & "Base morale is " & game.HandyFunctionsObj.GetAverageBaseMor(unr).ToString & ".", 0, -1)
             'avg entr
             trounds = game.HandyFunctionsObj.GetAverageEntrench(unr)
@@ -506,8 +495,7 @@ Partial Public Class PlayExtraWindowClass2
             posy = CInt(x + 72 + 36 + skipx * 10 + (15 - textSize.Width / 2))
             DrawMod.DrawTextColouredBradatro(g, rt, game.BradatroFont8b, posy, 88 + yOff + y, Color.White, False)
             posx += skipx
-            Dim bmp7 As Bitmap = BitmapStore.GetBitmap(game.ICONEN1, 0)
-            DrawMod.DrawSimple(g, bmp7, posx, 60 + 4 + y)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.ICONEN1, 0), posx, 60 + 4 + y)
             AddMouse(New Rectangle(posx - 4, 60 + y, 35, 50), "ENTRENCHMENT", "Improves defensive combat stats.", 0, -1)
 
             'unit engineer points
@@ -535,8 +523,7 @@ Partial Public Class PlayExtraWindowClass2
             posy = CInt(x + 72 + 36 + skipx * 11 + (15 - textSize.Width / 2))
             DrawMod.DrawTextColouredBradatro(g, rt, game.BradatroFont8b, posy, 88 + yOff + y + i, Color.White, False)
             posx += skipx
-            Dim bmp9 As Bitmap = BitmapStore.GetBitmap(game.ICONEP, 0)
-            DrawMod.DrawSimple(g, bmp9, posx, 60 + 4 + y)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.ICONEP, 0), posx, 60 + 4 + y)
 
             Dim epstring$ = "EP are needed to repair bridges."
             ' seenCost marks the costs already listed, so rivers that share a bridge cost add one
