@@ -182,8 +182,7 @@ Partial Public Class PlayExtraWindowClass2
         ' The bar bitmap is tiled every 256 px until the screen width is covered. At 1280 wide it
         ' is drawn at 0, 256, 512, 768 and 1024. The last tile may run past the edge.
         Do While f < game.ScreenWidth
-            Dim cb As Drawing.Bitmap = BitmapStore.GetBitmap(game.DC4_SMALLBARHORIZ, 0)
-            DrawMod.DrawSimple(g, cb, f, g2)
+            DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.DC4_SMALLBARHORIZ, 0), f, g2)
             f += 256
         Loop
 
