@@ -431,8 +431,7 @@ Partial Public Class PlayExtraWindowClass2
                     loopLim = game.Data.RegimeObj(game.Data.Turn).MessCounter
                 End If
                 Dim txt As String
-                Dim j As Integer = loopLim
-                txt = game.Data.RegimeObj(game.Data.Turn).MessString(j)
+                txt = game.Data.RegimeObj(game.Data.Turn).MessString(loopLim)
 
                 extraTabId = AddSubPart(New DynamicArea(game, 1000, 200, txt, OwnBitmap, xoff + 12, 10, True, False, False), xoff + 12, 10, 1000, 200, 0)
 
