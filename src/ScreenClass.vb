@@ -3,7 +3,7 @@
 ''' id (ids start at 1; 0 and -1 mean none). Paint puts the windows over the background, plus the
 ''' tooltip, in OwnBitmap. Input is passed to the top window under the mouse (clicks, moves,
 ''' wheel, tooltips) or to all windows (keys, ticks, mouse up); their commands 3, 5 and 6 become
-''' the ScreenReturnClass Form1 acts on (RunCommands, ScreenClass.2.vb). Screens with their own
+''' the ScreenReturnClass Form1 acts on (RunCommands, ScreenClass.CommandLoop.vb). Screens with their own
 ''' layout override the handlers.
 ''' </summary>
 Public Class ScreenClass
