@@ -1,5 +1,5 @@
 ''' <summary>
-''' The command loop the screens written beside the first commit share. A window's return is taken
+''' The command loop that PlayScreenClass2 and SimpleEditScreenClass share. A window's return is taken
 ''' as in PlayScreenClass: its commands run in order, 3 switches screen, 5 opens a popup and 6
 ''' closes it (each ends the event), and the others (1 remove, 2 add, 4 refresh, 7) go to
 ''' WindowCommand, which each screen answers for its own windows.
