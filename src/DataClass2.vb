@@ -96,12 +96,9 @@ Partial Public Class DataClass
         If namesonly = False Then RuleVar(78) = 1000
         RuleGroup(78) = 1
 
-        ' MoveGroup2 serves as a slot index just like the literal numbers. If it equals a literal
-        ' index used elsewhere in this method, whichever write comes later decides that slot's
-        ' text, value and group.
-        RuleString(MoveGroup2) = "Supply Movement Type Nr used"
-        If namesonly = False Then RuleVar(MoveGroup2) = 9
-        RuleGroup(MoveGroup2) = 1
+        RuleString(99) = "Supply Movement Type Nr used"
+        If namesonly = False Then RuleVar(99) = 9
+        RuleGroup(99) = 1
 
         RuleString(148) = "Show Big VPs on Mini & Strategic Map (=>x vp)"
         If namesonly = False Then RuleVar(148) = 5
@@ -119,7 +116,7 @@ Partial Public Class DataClass
         RuleGroup(306) = 14
 
         ' Air supply reuses movement type 9, the same default as the supply movement type written
-        ' through MoveGroup2. Its range in slot 858 is also 9 AP.
+        ' in slot 99. Its range in slot 858 is also 9 AP.
         RuleString(857) = "Airsupply Supply MovementType"
         If namesonly = False Then RuleVar(857) = 9
         RuleGroup(857) = 1
@@ -291,12 +288,10 @@ Partial Public Class DataClass
         RuleString(309) = "Enable transfer losses for Anti Supply on land transfers too (0=no, 1=yes)"
         If namesonly = False Then RuleVar(309) = 0
         RuleGroup(309) = 3
-        ' Indexed by the named constant CONSTVERSIONDISPLAYMINUS rather than a literal; the same
-        ' last-write-wins rule applies. The 250 AP in the text matches the default supply range in
-        ' slot 3.
-        RuleString(CONSTVERSIONDISPLAYMINUS) = "Enable Hardcore Supply rules, only 250ap from High Hq (1=yes, 0=no)"
-        If namesonly = False Then RuleVar(CONSTVERSIONDISPLAYMINUS) = 0
-        RuleGroup(CONSTVERSIONDISPLAYMINUS) = 3
+        ' The 250 AP in the text matches the default supply range in slot 3.
+        RuleString(324) = "Enable Hardcore Supply rules, only 250ap from High Hq (1=yes, 0=no)"
+        If namesonly = False Then RuleVar(324) = 0
+        RuleGroup(324) = 3
         ' Slot 336 packs several modes into one number. The values 1 and 2 choose whether removal
         ' happens after or before supply is given. Any value above 100 enables removal after
         ' supply and also acts as the threshold: 150 removes only supply above 150 at the high
@@ -486,11 +481,9 @@ Partial Public Class DataClass
         RuleString(70) = "Panic chance if more casualties than morale can cope"
         If namesonly = False Then RuleVar(70) = 0.25
         RuleGroup(70) = 9
-        ' LandscapeGroup1 is a slot index here, like the literal numbers. A clash with another
-        ' index written in this method is settled by whichever write comes later.
-        RuleString(LandscapeGroup1) = "Allow Air Move/Bombing/Recon/Paradrop missions into shroud? (1=yes)"
-        If namesonly = False Then RuleVar(LandscapeGroup1) = 1
-        RuleGroup(LandscapeGroup1) = 9
+        RuleString(100) = "Allow Air Move/Bombing/Recon/Paradrop missions into shroud? (1=yes)"
+        If namesonly = False Then RuleVar(100) = 1
+        RuleGroup(100) = 9
         RuleString(101) = "Counter Attack modifier for attacker on land"
         If namesonly = False Then RuleVar(101) = 0.5
         RuleGroup(101) = 9
@@ -642,12 +635,12 @@ Partial Public Class DataClass
         RuleString(147) = "Intercept range as 0.x of normal range"
         If namesonly = False Then RuleVar(147) = 0.5
         RuleGroup(147) = 9
-        ' ItemGroup1 is a slot index here. Reading its description together with slot 31's
+        ' Reading its description together with slot 31's
         ' frontage cap, the default 3 limits how far the attack value is divided when a hex is
         ' max-attacked.
-        RuleString(ItemGroup1) = "Max division of attackval due to maxattacked"
-        If namesonly = False Then RuleVar(ItemGroup1) = 3
-        RuleGroup(ItemGroup1) = 9
+        RuleString(300) = "Max division of attackval due to maxattacked"
+        If namesonly = False Then RuleVar(300) = 3
+        RuleGroup(300) = 9
         ' Read together with slot 37. The value 0 turns surrender on retreat off entirely.
         RuleString(301) = "If retreat with rdn <x chance for surrender (0=never)"
         If namesonly = False Then RuleVar(301) = 25
@@ -980,12 +973,12 @@ Partial Public Class DataClass
         If namesonly = False Then RuleVar(395) = 0
         RuleGroup(395) = 18
 
-        ' ItemGroup2 is written again inside the second AllowHeightMap block as the vigor rule,
+        ' Slot 399 is written again inside the second AllowHeightMap block as the vigor rule,
         ' with group 21. When height maps are allowed, that later write replaces this one.
         ' Otherwise this OBSOLETE entry with group 0 is what the slot keeps.
-        RuleString(ItemGroup2) = "OBSOLETE"
-        If namesonly = False Then RuleVar(ItemGroup2) = 0
-        RuleGroup(ItemGroup2) = 0
+        RuleString(399) = "OBSOLETE"
+        If namesonly = False Then RuleVar(399) = 0
+        RuleGroup(399) = 0
 
         RuleString(800) = "NEW AI. Allow joining of non kampfgruppes. 0=dont. 1=do."
         If namesonly = False Then RuleVar(800) = 0
@@ -1581,8 +1574,8 @@ Partial Public Class DataClass
             RuleGroup(418) = 21
         End If
         ' Same condition as the block above, read a second time. This block names 419 to 423, 425
-        ' to 438, 467 to 499, 439, 455, 456, 458 to 464, 393, 396 to 398, CONSTVERSION and
-        ' ItemGroup2. Slots 467 and 468 sit in this block but are filed in group 9 with the combat
+        ' to 438, 467 to 499, 439, 455, 456, 458 to 464, 393, 396 to 398, 424 and
+        ' 399. Slots 467 and 468 sit in this block but are filed in group 9 with the combat
         ' rules. Without height maps they are therefore missing from that group as well.
         If DrawMod.TGame.AllowHeightMap = True Then
             RuleString(419) = "Use Advanced Recon Rules (LOS) System 0/1. Also enables Direct Fire. "
@@ -1605,12 +1598,9 @@ Partial Public Class DataClass
             If namesonly = False Then RuleVar(423) = 0
             RuleGroup(423) = 21
 
-            ' CONSTVERSION is used as a slot index here, so this height rule lives wherever that
-            ' constant points. If it matches another index written in this method, the later write
-            ' wins.
-            RuleString(CONSTVERSION) = "Height Map Rules. Base Height Level Defending Units Hitpoint Modifier for being lower"
-            If namesonly = False Then RuleVar(CONSTVERSION) = 0
-            RuleGroup(CONSTVERSION) = 21
+            RuleString(424) = "Height Map Rules. Base Height Level Defending Units Hitpoint Modifier for being lower"
+            If namesonly = False Then RuleVar(424) = 0
+            RuleGroup(424) = 21
 
             RuleString(425) = "Height Map Rules. Base Height Level Defending Units Hitpoint Modifier for being higher"
             If namesonly = False Then RuleVar(425) = 0
@@ -1804,11 +1794,11 @@ Partial Public Class DataClass
             RuleString(499) = "Supply Log Stringlist ID"
             If namesonly = False Then RuleVar(499) = 0
             RuleGroup(499) = 21
-            ' Replaces the OBSOLETE text and group 0 given to ItemGroup2 earlier in the method.
+            ' Replaces the OBSOLETE text and group 0 given to slot 399 earlier in the method.
             ' This only happens when AllowHeightMap is True.
-            RuleString(ItemGroup2) = "Vigor rules. 0=off , >0 is the number of points recovered for no move/no attack (15)"
-            If namesonly = False Then RuleVar(ItemGroup2) = 0
-            RuleGroup(ItemGroup2) = 21
+            RuleString(399) = "Vigor rules. 0=off , >0 is the number of points recovered for no move/no attack (15)"
+            If namesonly = False Then RuleVar(399) = 0
+            RuleGroup(399) = 21
             RuleString(398) = "Vigor reduction in points if did move/attack (5)"
             If namesonly = False Then RuleVar(398) = 0
             RuleGroup(398) = 21
