@@ -229,12 +229,7 @@ Partial Public Class DataClass
         CheckTypeNames(96) = "CheckSFTypeVar" : CheckTypeVarCount(96) = 2 : CheckTypeVarName(96, 1) = "SFType" : CheckTypeVarName(96, 2) = "Var#" : CheckCategory(96) = 7
         CheckTypeNames(97) = "CheckSFTypeItem" : CheckTypeVarCount(97) = 1 : CheckTypeVarName(97, 1) = "SFType#" : CheckCategory(97) = 7
         CheckTypeNames(98) = "CheckHexVP" : CheckTypeVarCount(98) = 2 : CheckTypeVarName(98, 1) = "X" : CheckTypeVarName(98, 2) = "Y" : CheckCategory(98) = 4
-        ' The slot comes from the member MoveGroup2, not from a literal, so this check's number is
-        ' whatever that member holds. If that value matches a literal slot written elsewhere in
-        ' the check list, whichever assignment runs later replaces the other's name, count, labels
-        ' and category. The same applies to the command entries placed by MoveGroup2,
-        ' LandscapeGroup1, LandscapeGroup2 and PeopleGroup1.
-        CheckTypeNames(MoveGroup2) = "CheckDipOffer" : CheckTypeVarCount(MoveGroup2) = 2 : CheckTypeVarName(MoveGroup2, 1) = "From Regime" : CheckTypeVarName(MoveGroup2, 2) = "Too Regime" : CheckCategory(MoveGroup2) = 2
+        CheckTypeNames(99) = "CheckDipOffer" : CheckTypeVarCount(99) = 2 : CheckTypeVarName(99, 1) = "From Regime" : CheckTypeVarName(99, 2) = "Too Regime" : CheckCategory(99) = 2
         CheckTypeNames(101) = "CheckDefinedAreaID" : CheckTypeVarCount(101) = 2 : CheckTypeVarName(101, 1) = "Slot#(0-9)" : CheckTypeVarName(101, 2) = "Value#" : CheckCategory(101) = 3
         CheckDesc(101) = "Returns first Defined area with that slot&value coupled to it."
         CheckTypeNames(102) = "CheckHexPeople" : CheckTypeVarCount(102) = 2 : CheckTypeVarName(102, 1) = "X" : CheckTypeVarName(102, 2) = "Y" : CheckCategory(102) = 4
@@ -834,18 +829,18 @@ Partial Public Class DataClass
         ExecTypeNames(98) = "ExecUnitApModify" : ExecTypeVarCount(98) = 4 : ExecTypeVarName(98, 1) = "Unit #" : ExecTypeVarName(98, 2) = "Absolute modifier pts +/-" : ExecTypeVarName(98, 3) = "MoveTypeGroup (-1=all)" : ExecTypeVarName(98, 4) = "SFTypeGroup (-1=all)"
         ExecDesc(98) = "Change stats of subformations in a specified unit." : ExecCategory(98) = 8
 
-        ExecTypeNames(MoveGroup2) = "ExecUnitGiveTroops" : ExecTypeVarCount(MoveGroup2) = 2 : ExecTypeVarName(MoveGroup2, 1) = "Unit #" : ExecTypeVarName(MoveGroup2, 2) = "Predef Unit#"
-        ExecDesc(MoveGroup2) = "Add all troops in PreDef unit to this Unit." : ExecCategory(MoveGroup2) = 8
+        ExecTypeNames(99) = "ExecUnitGiveTroops" : ExecTypeVarCount(99) = 2 : ExecTypeVarName(99, 1) = "Unit #" : ExecTypeVarName(99, 2) = "Predef Unit#"
+        ExecDesc(99) = "Add all troops in PreDef unit to this Unit." : ExecCategory(99) = 8
 
 
-        ExecTypeNames(LandscapeGroup1) = "ExecUnitOffensiveBonus" : ExecTypeVarCount(LandscapeGroup1) = 4 : ExecTypeVarName(LandscapeGroup1, 1) = "Unit #" : ExecTypeVarName(LandscapeGroup1, 2) = "Absolute modifier pts +/-"
+        ExecTypeNames(100) = "ExecUnitOffensiveBonus" : ExecTypeVarCount(100) = 4 : ExecTypeVarName(100, 1) = "Unit #" : ExecTypeVarName(100, 2) = "Absolute modifier pts +/-"
         ' The group argument packs three cases into one number. -1 means all groups, values below
         ' 100 are a group number, and 100 and above name a single SFType offset by 100, so 105
         ' targets SFType 5. 9001 is a separate case that only affects subformations with an
         ' artillery range above 0. ExecUnitDefensiveBonus (command 101) uses the same offset but
         ' not the 9001 case.
-        ExecTypeVarName(LandscapeGroup1, 3) = "People (-1=all)" : ExecTypeVarName(LandscapeGroup1, 4) = "SFTypeGroup (-1=all) (>=100 = specific sftype -100) (9001=only for artRange>0)" : ExecCategory(LandscapeGroup1) = 8
-        ExecDesc(LandscapeGroup1) = "Change stats of subformations in a specified unit. If you set modifier to 0 it resets the offmod to 0. Each point is a percentage point. If you specify a sftypegroup >=100 then you are actually specifiying a specific SFType Nr."
+        ExecTypeVarName(100, 3) = "People (-1=all)" : ExecTypeVarName(100, 4) = "SFTypeGroup (-1=all) (>=100 = specific sftype -100) (9001=only for artRange>0)" : ExecCategory(100) = 8
+        ExecDesc(100) = "Change stats of subformations in a specified unit. If you set modifier to 0 it resets the offmod to 0. Each point is a percentage point. If you specify a sftypegroup >=100 then you are actually specifiying a specific SFType Nr."
 
         ExecTypeNames(101) = "ExecUnitDefensiveBonus" : ExecTypeVarCount(101) = 4 : ExecTypeVarName(101, 1) = "Unit #" : ExecTypeVarName(101, 2) = "Absolute modifier pts +/-"
         ExecTypeVarName(101, 3) = "People (-1=all)" : ExecTypeVarName(101, 4) = "SFTypeGroup (-1=all)  (>=100 = specific sftype -100)" : ExecCategory(101) = 8
@@ -1112,14 +1107,14 @@ Partial Public Class DataClass
         ExecTypeNames(198) = "ExecClearAllLabels" : ExecTypeVarCount(198) = 0 : ExecCategory(198) = 4
 
 
-        ExecTypeNames(LandscapeGroup2) = "ExecMutateRandomSFType" : ExecTypeVarCount(LandscapeGroup2) = 4 : ExecTypeVarName(LandscapeGroup2, 1) = "People (-1=all)" : ExecTypeVarName(LandscapeGroup2, 2) = "Random percentage" : ExecTypeVarName(LandscapeGroup2, 3) = "From Sftype#"
-        ExecTypeVarName(LandscapeGroup2, 4) = "Too Sftype# (-1=remove)" : ExecCategory(LandscapeGroup2) = 2
-        ExecDesc(LandscapeGroup2) = "The random percentage determines ammount of sftype to mutate. After completion sets # of changed individuals in tempvar[999]."
+        ExecTypeNames(199) = "ExecMutateRandomSFType" : ExecTypeVarCount(199) = 4 : ExecTypeVarName(199, 1) = "People (-1=all)" : ExecTypeVarName(199, 2) = "Random percentage" : ExecTypeVarName(199, 3) = "From Sftype#"
+        ExecTypeVarName(199, 4) = "Too Sftype# (-1=remove)" : ExecCategory(199) = 2
+        ExecDesc(199) = "The random percentage determines ammount of sftype to mutate. After completion sets # of changed individuals in tempvar[999]."
 
 
-        ExecTypeNames(PeopleGroup1) = "ExecRemoveTroopsGlobal" : ExecTypeVarCount(PeopleGroup1) = 4 : ExecTypeVarName(PeopleGroup1, 1) = "SFType group (-1=all)" : ExecTypeVarName(PeopleGroup1, 2) = "People (-1=all)" : ExecTypeVarName(PeopleGroup1, 3) = "Reinforcement Type (-1=all)" : ExecTypeVarName(PeopleGroup1, 4) = "Percentage to remove"
-        ExecCategory(PeopleGroup1) = 2
-        ExecDesc(PeopleGroup1) = "Remove percentage is not exact in this function... its the chance for each individual that it will be removed. If it is set to 999 empty HQ units will also be removed. If not only empty normal units will be removed."
+        ExecTypeNames(200) = "ExecRemoveTroopsGlobal" : ExecTypeVarCount(200) = 4 : ExecTypeVarName(200, 1) = "SFType group (-1=all)" : ExecTypeVarName(200, 2) = "People (-1=all)" : ExecTypeVarName(200, 3) = "Reinforcement Type (-1=all)" : ExecTypeVarName(200, 4) = "Percentage to remove"
+        ExecCategory(200) = 2
+        ExecDesc(200) = "Remove percentage is not exact in this function... its the chance for each individual that it will be removed. If it is set to 999 empty HQ units will also be removed. If not only empty normal units will be removed."
 
         ExecTypeNames(201) = "ExecGiveReinforcement2" : ExecTypeVarCount(201) = 4 : ExecTypeVarName(201, 1) = "SFType#" : ExecTypeVarName(201, 2) = "People#" : ExecTypeVarName(201, 3) = "Experience" : ExecTypeVarName(201, 4) = "Multiplier" : ExecCategory(201) = 2
         ' The drop point is the coordinate set by SetCardXY (command 148), not an argument of this
