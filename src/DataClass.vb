@@ -274,32 +274,31 @@ Imports System.Runtime.Serialization
     Public StringIDCounter As Integer
 
     ''' <summary>
-    ''' These arrays are sized by a group constant minus one: SFTypeGroup1 - 1 gives indexes 0..399,
-    ''' ItemGroup1 - 1 gives 0..299.
+    ''' CheckTypeNames and the command tables hold indexes 0..399, the other check tables 0..299.
     ''' </summary>
-    Public CheckTypeNames(SFTypeGroup1 - 1) As String
-    Public ExecTypeNames(SFTypeGroup1 - 1) As String
-    Public CheckTypeVarName(ItemGroup1 - 1, 4) As String
-    Public CheckTypeVarCount(ItemGroup1 - 1) As Integer
+    Public CheckTypeNames(399) As String
+    Public ExecTypeNames(399) As String
+    Public CheckTypeVarName(299, 4) As String
+    Public CheckTypeVarCount(299) As Integer
     Public CheckTypeCount As Integer
 
-    Public CheckDesc(ItemGroup1 - 1) As String
+    Public CheckDesc(299) As String
 
-    Public CheckCategory(ItemGroup1 - 1) As Integer
-    Public CheckCategory2(ItemGroup1 - 1) As Integer
-    Public ExecCategory(SFTypeGroup1 - 1) As Integer
-    Public ExecCategory2(SFTypeGroup1 - 1) As Integer
+    Public CheckCategory(299) As Integer
+    Public CheckCategory2(299) As Integer
+    Public ExecCategory(399) As Integer
+    Public ExecCategory2(399) As Integer
 
-    Public ExecTypeVarName(SFTypeGroup1 - 1, 4) As String
-    Public ExecTypeVarCount(SFTypeGroup1 - 1) As Integer
-    Public ExecDesc(SFTypeGroup1 - 1) As String
+    Public ExecTypeVarName(399, 4) As String
+    Public ExecTypeVarCount(399) As Integer
+    Public ExecDesc(399) As String
     Public ExecTypeCount As Integer
-    Public ExecTypeString(SFTypeGroup1 - 1) As Integer
+    Public ExecTypeString(399) As Integer
 
     Public TempVar(999) As Integer
 
-    Public ExecCategoryName(LandscapeGroup1 - 1) As String
-    Public CheckCategoryName(LandscapeGroup1 - 1) As String
+    Public ExecCategoryName(99) As String
+    Public CheckCategoryName(99) As String
 
     Public AlternateRound As Integer
     Public AlternateRound2 As Integer
@@ -316,8 +315,7 @@ Imports System.Runtime.Serialization
     Public VariantEvent(11) As Integer
 
     ''' <summary>
-    ''' Each group covers 100 consecutive ids, e.g. landscape 100..199, and a group's start value is
-    ''' also used to size arrays.
+    ''' Each group covers 100 consecutive ids, e.g. landscape 100..199.
     ''' </summary>
     Public Const MoveGroup1 As Integer = 0
     Public Const MoveGroup2 As Integer = 99
@@ -335,8 +333,8 @@ Imports System.Runtime.Serialization
     ''' <summary>
     ''' Indexes 0..99, matching the 0 To MoveGroup2 loops in the constructor.
     ''' </summary>
-    Public MoveTypePenalty(LandscapeGroup1 - 1) As Integer
-    Public UnitTypePenalty(LandscapeGroup1 - 1) As Integer
+    Public MoveTypePenalty(MoveGroup2) As Integer
+    Public UnitTypePenalty(MoveGroup2) As Integer
 
     Public WheaterColor(2) As Integer
     Public MasterfileReadPeople As Boolean
@@ -364,7 +362,7 @@ Imports System.Runtime.Serialization
     Public PermanentOverlayName As String
     Public PermanentOverlaySpriteID As Integer
 
-    Public transportMovementType(LandscapeGroup1 - 1) As Integer
+    Public transportMovementType(MoveGroup2) As Integer
 
     Public PbemGameID As Integer
     Public PbemPlayer1 As String
@@ -517,9 +515,8 @@ Imports System.Runtime.Serialization
 
 
         For loc1 = 0 To MoveGroup2
-            ' Each of the 100 entries gets 100, the value of LandscapeGroup1.
-            MoveTypePenalty(loc1) = LandscapeGroup1
-            UnitTypePenalty(loc1) = LandscapeGroup1
+            MoveTypePenalty(loc1) = 100
+            UnitTypePenalty(loc1) = 100
         Next
 
         Designer = ""
