@@ -360,29 +360,29 @@ Partial Public Class DataClass
                 RegimeSlotShow2 = DirectCast(info.GetValue("RegimeSlotShow2", RegimeSlotShow2.GetType()), Integer())
             Catch ex As Exception
                 'Missing data, just add a new slot
-                ReDim RegimeSlotShow2(LocTypeGroup1 - 1)
+                ReDim RegimeSlotShow2(Slotcounter)
             End Try
             Try
                 'Integer slots
                 RegimeSlotNato = DirectCast(info.GetValue("RegimeSlotnato", RegimeSlotNato.GetType()), Integer())
             Catch
                 'Missing data, just add a new slot
-                ReDim RegimeSlotNato(LocTypeGroup1 - 1)
+                ReDim RegimeSlotNato(Slotcounter)
             End Try
             Try
                 'Integer slots
                 GameSlotNato = DirectCast(info.GetValue("GameSlotNato", GameSlotNato.GetType()), Integer())
             Catch
                 'Missing data, just add a new slot
-                ReDim GameSlotNato(LocTypeGroup1 - 1)
+                ReDim GameSlotNato(Slotcounter)
             End Try
 
             Try
 
                 RegimeSlotSmallGfx = DirectCast(info.GetValue("RegimeSlotSmallGfx", RegimeSlotSmallGfx.GetType()), Integer())
             Catch
-                ReDim RegimeSlotSmallGfx(LocTypeGroup1 - 1)
-                For A As Integer = 0 To 499
+                ReDim RegimeSlotSmallGfx(Slotcounter)
+                For A As Integer = 0 To Slotcounter
                     RegimeSlotSmallGfx(A) = -1
                 Next
             End Try
@@ -391,8 +391,8 @@ Partial Public Class DataClass
                 GameSlotSmallGfx = DirectCast(info.GetValue("GameSlotSmallGfx", GameSlotSmallGfx.GetType()), Integer())
             Catch
                 'Missing data, just add a new slot
-                ReDim GameSlotSmallGfx(LocTypeGroup1 - 1)
-                For A As Integer = 0 To 499
+                ReDim GameSlotSmallGfx(Slotcounter)
+                For A As Integer = 0 To Slotcounter
                     GameSlotSmallGfx(A) = -1
                 Next
             End Try
@@ -459,9 +459,9 @@ Partial Public Class DataClass
                 GameSlotSmallGfx = DirectCast(info.GetValue("GameSlotSmallGfx", GameSlotSmallGfx.GetType()), Integer())
             Catch
                 'Missing data, just add a new slot
-                ReDim RegimeSlotSmallGfx(LocTypeGroup1 - 1)
-                ReDim GameSlotSmallGfx(LocTypeGroup1 - 1)
-                For A As Integer = 0 To 499
+                ReDim RegimeSlotSmallGfx(Slotcounter)
+                ReDim GameSlotSmallGfx(Slotcounter)
+                For A As Integer = 0 To Slotcounter
                     RegimeSlotSmallGfx(A) = -1
                     GameSlotSmallGfx(A) = -1
                 Next
@@ -660,7 +660,7 @@ Partial Public Class DataClass
         End If
 
         If Version < 203 Then
-            If RuleVar(857) = 0 Then RuleVar(857) = RuleVar(MoveGroup2)
+            If RuleVar(857) = 0 Then RuleVar(857) = RuleVar(99)
             If RuleVar(858) = 0 Then RuleVar(858) = RuleVar(3)
         End If
 
@@ -889,7 +889,7 @@ Partial Public Class DataClass
         End If
 
         'Clear junk
-        For A As Integer = 440 To LocTypeGroup1
+        For A As Integer = 440 To 500
             If RuleString(A) = "" Then
                 RuleVar(A) = 0
             End If
