@@ -1016,7 +1016,7 @@ Partial Public Class Form1
             ' The rectangle is the whole window expressed in game pixels.
             PaintScreeny(New Rectangle(0, 0, CInt(Width * doubleModX), CInt(Height * doubleModY)))
         Else
-            PaintScreeny(New Rectangle(0, 0, CInt(Width), CInt(Height)))
+            PaintScreeny(New Rectangle(0, 0, Width, Height))
 
         End If
 
