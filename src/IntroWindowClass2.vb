@@ -555,7 +555,7 @@ Partial Public Class IntroWindowClass2
     Public Sub doregimelist()
         Dim exix As Integer = -1
         Dim listobj2 As ListClass
-        Dim na, [cstr] As String
+        Dim na, controlLabel As String
         Dim i, ai, k, m As Integer
         Dim klr As Drawing.Color
 
@@ -580,39 +580,39 @@ Partial Public Class IntroWindowClass2
 
                     If i = detailnr Then k = m
                     If game.Data.RegimeObj(i).Sleep = True Then
-                        If game.Data.RegimeObj(i).AI = True Then [cstr] = "FIXED AI" Else [cstr] = "FIXED HUMAN"
+                        If game.Data.RegimeObj(i).AI = True Then controlLabel = "FIXED AI" Else controlLabel = "FIXED HUMAN"
                     Else
                         If game.Data.RegimeObj(i).AI Then
                             ' With the built-in AI in use every AI side is just "AI". Otherwise
                             ' ProdBonus shows the AI's edge: 0 or less gives "AI", 1 to 100 gives
                             ' "AI+" and above 100 gives "AI++".
                             If game.Data.UseAI >= 1 Then
-                                [cstr] = "AI"
+                                controlLabel = "AI"
                             Else
-                                If game.Data.RegimeObj(i).ProdBonus <= 0 Then [cstr] = "AI"
-                                If game.Data.RegimeObj(i).ProdBonus <= 100 And game.Data.RegimeObj(i).ProdBonus > 0 Then [cstr] = "AI+"
-                                If game.Data.RegimeObj(i).ProdBonus > 100 Then [cstr] = "AI++"
+                                If game.Data.RegimeObj(i).ProdBonus <= 0 Then controlLabel = "AI"
+                                If game.Data.RegimeObj(i).ProdBonus <= 100 And game.Data.RegimeObj(i).ProdBonus > 0 Then controlLabel = "AI+"
+                                If game.Data.RegimeObj(i).ProdBonus > 100 Then controlLabel = "AI++"
                             End If
                         Else
-                            [cstr] = "HUMAN"
+                            controlLabel = "HUMAN"
                             ' In pbem phases humans are labelled by pbem player. Player 2 reads
                             ' "YOU" while inspecting, and also while playing a turn when the user
                             ' name matches PbemPlayer2, ignoring case.
                             If game.EditObj.PbemGameSetup = PbemGameSetupPhase.MakingChallenge _
                             Or game.EditObj.PbemGameSetup = PbemGameSetupPhase.Inspecting _
                             Or game.EditObj.PbemGameSetup = PbemGameSetupPhase.PlayTurn Then
-                                If game.Data.RegimeObj(i).PbemPlayer = 1 Then [cstr] = "CHALLENGER"
+                                If game.Data.RegimeObj(i).PbemPlayer = 1 Then controlLabel = "CHALLENGER"
                                 If game.Data.RegimeObj(i).PbemPlayer = 2 Then
-                                    [cstr] = "OPPONENT"
-                                    If game.EditObj.PbemGameSetup = PbemGameSetupPhase.Inspecting Then [cstr] = "YOU"
+                                    controlLabel = "OPPONENT"
+                                    If game.EditObj.PbemGameSetup = PbemGameSetupPhase.Inspecting Then controlLabel = "YOU"
                                     If game.EditObj.PbemGameSetup = PbemGameSetupPhase.PlayTurn Then
-                                        If LCase(game.EditObj.PbemUserName) = LCase(game.EditObj.PbemPlayer2) Then [cstr] = "YOU"
+                                        If LCase(game.EditObj.PbemUserName) = LCase(game.EditObj.PbemPlayer2) Then controlLabel = "YOU"
                                     End If
                                 End If
                             End If
                         End If
                     End If
-                    RegimeListObj.add(na, i, [cstr], "", "", "", -1, Nothing, -1)
+                    RegimeListObj.add(na, i, controlLabel, "", "", "", -1, Nothing, -1)
 
                 End If
             Next i
