@@ -66,7 +66,7 @@ Partial Public Class DynamicCinematicsScreenClass
         If Game.Data.Product >= 7 Then
 
             If (udsActive) Then
-                If (b = 1) Then
+                If (b = eMouseButton.Left) Then
                     If (udsContainsButton) Then
                         If IsNothing(UdsWindow) = False Then
                             ' This local shadows the field. The field is set only when the event
