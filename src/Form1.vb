@@ -900,13 +900,13 @@ Partial Public Class Form1
                 ' The checks run in a fixed order and later ones overwrite earlier ones. In a
                 ' corner, left (4) beats top (1), top beats bottom (3), and bottom beats right
                 ' (2).
-                If tempY >= Game.ScreenHeight - TempInt Then Game.EditObj.ScrollDir = 3 'was 2 before
+                If tempY >= Game.ScreenHeight - TempInt Then Game.EditObj.ScrollDir = 3
                 If tempY <= 1 Then Game.EditObj.ScrollDir = 1
                 If tempX <= 1 And tempY < Game.ScreenHeight - Td Then Game.EditObj.ScrollDir = 4
             Else
                 Game.EditObj.ScrollDir = 0
                 If tempX >= Game.ScreenWidth - TempInt Then Game.EditObj.ScrollDir = 2
-                If tempY >= Game.ScreenHeight - TempInt Then Game.EditObj.ScrollDir = 3 'was 2 before
+                If tempY >= Game.ScreenHeight - TempInt Then Game.EditObj.ScrollDir = 3
                 If tempY <= 1 Then Game.EditObj.ScrollDir = 1
                 If tempX <= 1 Then Game.EditObj.ScrollDir = 4
             End If
