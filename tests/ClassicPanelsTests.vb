@@ -1,5 +1,5 @@
 ''' <summary>
-''' The classic play screen's panels (issue 18): their results, driven through each panel's own
+''' The classic play screen's panels: their results, driven through each panel's own
 ''' HandleMouseClick on a small scenario, and the panels the screen's bars open.
 ''' </summary>
 Public Class ClassicPanelsTests

@@ -1,7 +1,7 @@
 Imports System.Reflection
 
 ''' <summary>
-''' Transport, the classic order bar, air supply and the fuel forecast (issue 25), driven through
+''' Transport, the classic order bar, air supply and the fuel forecast, driven through
 ''' the windows' own click and mouse handlers, and the fuel rules of transfers, on a small scenario
 ''' (TestGame.NewGame).
 ''' </summary>
