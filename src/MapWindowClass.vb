@@ -66,8 +66,6 @@ Partial Public Class MapWindowClass
     ''' it ends. The battle branch also runs while minimised, but only while the AI thread is idle.
     ''' </summary>
     Public Overrides Function handleTimer() As WindowReturnClass
-        Dim UserEffectLatitude As Integer
-        Dim UserEffectLongitude As Integer
         Dim tempwindowreturn As New WindowReturnClass
 
         ' At zoom 1 only every second tick does any work: ZoomTimer goes 1 (return at once), then
@@ -182,23 +180,18 @@ Partial Public Class MapWindowClass
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
         Dim Index1 As Integer
         Dim Index2 As Integer
-        Dim Index3 As Integer
         Dim CounterParts As Integer
         Dim c As Integer
         Dim r2 As Integer
         Dim c2 As Integer
-        Dim tstring As String
         Dim PtNr As Integer
         Dim TtNr As Integer
-        Dim NewCursorLevel As Integer
         Dim tempLong As Integer
         Dim tempBool As Boolean
-        Dim CoastKey As Integer
         Dim m As Coordinate
         Dim tempwindowreturn As New WindowReturnClass()
         Dim tempcoord As Coordinate
         Dim result As New OrderResult
-        Dim SoundFile As String
         Dim oldSX As Integer
         Dim oldSY As Integer
         Dim removedProd As Integer

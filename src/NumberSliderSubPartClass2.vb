@@ -80,9 +80,8 @@ Public Class NumberSliderSubPartClass2
 		Else
 			DrawBlock(g, 0, 20, Width, 20, 50, 70, 125, 255)
 		End If
-		Dim i, pos As Integer
+		Dim pos As Integer
 		Dim r As Integer = Width - 91
-		Dim x, y As Integer
 		If maxval > 0 Then
 			' The thumb offset is curval/maxval of the track. With Width 291, curval 50 and maxval
 			' 100 this is 100, minus 11, so the thumb is drawn at x=129.

@@ -448,7 +448,7 @@ Public Class RightSideBar
         v = game.HandyFunctionsObj.GetStringListByID(v)
         Dim s2List As New SimpleList
         Dim f1 As New SimpleStringList
-        Dim turnfound, mapfound, xfound, yfound As Int32
+        Dim turnfound, xfound, yfound As Int32
 
         Dim size As SizeF
         Dim loop2 As Int32

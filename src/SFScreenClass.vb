@@ -29,8 +29,6 @@ Public Class SFScreenClass
             wtop = addwindow(New SFWindowClass(tGame), CInt((Game.ScreenWidth - 1024) / 2), CInt((Game.ScreenHeight - 768) / 2), 1024, 768)
         End If
 
-        Dim c, q As Integer
-
     End Sub
 
     Sub New(ByRef tGame As GameClass, ByVal tformref As Form1, ByVal Bradatro As Boolean)

@@ -289,13 +289,9 @@ Public Class SS_ScreenClass
     End Function
 
     Public Overrides Function HandleKeyPress(ByVal nr As Integer) As ScreenReturnClass
-        Dim KeyDone As Boolean
-
         Dim t As Integer
         Dim WR As New WindowReturnClass
         Dim res As New ScreenReturnClass
-        Dim i As Integer
-        Dim ua As Integer
 
         If WindowCounter > -1 Then
 

@@ -25,7 +25,6 @@ Public Class SimpleTroopTypeScreenClass
     End Sub
 
     Public Overrides Function HandleTimer() As ScreenReturnClass
-        Dim tempflag As Boolean
         Dim tempreturn As WindowReturnClass
         Dim x, x2 As Integer
         Dim ScreenReturn As New ScreenReturnClass
@@ -70,7 +69,6 @@ Public Class SimpleTroopTypeScreenClass
 
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As ScreenReturnClass
         Dim tempw As WindowReturnClass
-        Dim tempflag As Boolean
         Dim x2, x3 As Integer
         Dim ScreenReturn As New ScreenReturnClass
         ' Minimise button at the top right: x strictly between ScreenWidth - 52 and ScreenWidth -
@@ -220,7 +218,6 @@ Public Class SimpleTroopTypeScreenClass
     Public Overrides Function HandleMouseMove(ByVal x As Integer, ByVal y As Integer) As ScreenReturnClass
         Dim x2, x3 As Integer
         Dim tempw As WindowReturnClass
-        Dim tempflag As Boolean
         Dim ScreenReturn As New ScreenReturnClass
 
         ' Hover state for the minimise button; the flag is raised only when the state changes, so
@@ -298,7 +295,6 @@ Public Class SimpleTroopTypeScreenClass
     Public Overrides Function HandleKeyPress(ByVal nr As Integer) As ScreenReturnClass
         Dim x2, x3 As Integer
         Dim tempw As New WindowReturnClass
-        Dim tempflag As Boolean
         Dim ScreenReturn As New ScreenReturnClass
         If WindowCounter > -1 Then
             ' Every window gets the key, not just the one under the pointer, from first to last.
