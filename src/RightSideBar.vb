@@ -1924,7 +1924,7 @@ Public Class RightSideBar
             userXPosition = 10
             userYPosition = 10
 
-            Dim picHeight, picWidth, cn, skyOffset, foundUnitOwD, foundUnit, exPosition, hexVP As Int32
+            Dim picHeight, picWidth, cn, skyOffset, locNr, locType, exPosition, hexVP As Int32
             Dim regimeNr, zocPen, stackLoop, stackUnit As Int32
             Dim ownHex, foreignHex As Boolean
             picWidth = 300
@@ -1977,10 +1977,10 @@ Public Class RightSideBar
 
 
             ' Location2 is the location drawn in the picture corner and listed under Hex Supply
-            ' Assets. foundUnit holds its location type, or -1 when there is none.
-            foundUnitOwD = game.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).Location2
-            foundUnit = -1
-            If foundUnitOwD > -1 Then foundUnit = game.Data.LocObj(foundUnitOwD).Type
+            ' Assets. locType holds its location type, or -1 when there is none.
+            locNr = game.Data.MapObj(0).HexObj(game.SelectX, game.SelectY).Location2
+            locType = -1
+            If locNr > -1 Then locType = game.Data.LocObj(locNr).Type
 
             ownHex = True
             foreignHex = True
@@ -1990,18 +1990,18 @@ Public Class RightSideBar
                 ownHex = False : foreignHex = True
             End If
 
-            If foundUnit > -1 Then
-                pic = game.Data.LocTypeObj(foundUnit).SmallGraphic
+            If locType > -1 Then
+                pic = game.Data.LocTypeObj(locType).SmallGraphic
                 ' The sprite sheet has 128-pixel frames chosen by supplyBaseMode. Mode 1 with full
                 ' supply and fuel uses frame 0, and a hex not owned by the current player always
                 ' uses frame 0.
-                px = game.Data.LocObj(foundUnitOwD).supplyBaseMode
-                If px = 1 AndAlso game.Data.LocObj(foundUnitOwD).supply >= game.Data.LocTypeObj(foundUnit).maxSupply AndAlso _
-                     game.Data.LocObj(foundUnitOwD).fuel >= game.Data.LocTypeObj(foundUnit).maxFuel Then px = 0
+                px = game.Data.LocObj(locNr).supplyBaseMode
+                If px = 1 AndAlso game.Data.LocObj(locNr).supply >= game.Data.LocTypeObj(locType).maxSupply AndAlso _
+                     game.Data.LocObj(locNr).fuel >= game.Data.LocTypeObj(locType).maxFuel Then px = 0
                 If foreignHex = True Then px = 0
                 DrawBlock(g3, ii, userYPosition + picHeight - 62, 300, 62, 0, 0, 0, 100)
                 DrawMod.DrawSimplePart2(g3, BitmapStore.GetBitmap(game.Data.SmallPicNr(pic), 1), New Rectangle(128 * px, 0, 128, 96), New Rectangle(ii - 16, userYPosition + picHeight - 90, 128, 96))
-                s = game.Data.LocTypeObj(foundUnit).Name
+                s = game.Data.LocTypeObj(locType).Name
                 DrawTextColouredBradatro(g3, s, game.BradatroFont8, ii - 16 + 108, userYPosition + picHeight - 82 + 40, Color.WhiteSmoke)
             End If
 
@@ -2367,7 +2367,7 @@ Public Class RightSideBar
 
             s = "Hex Supply Assets"
             ' The header shows the location type name when the hex has one.
-            If foundUnit > -1 Then s = game.Data.LocTypeObj(foundUnit).Name
+            If locType > -1 Then s = game.Data.LocTypeObj(locType).Name
             size = g3.MeasureString(s, game.BradatroFont6)
             DrawTextColouredBradatro(g3, s, game.BradatroFont6, ii + 36, userYPosition + 6, Color.LightGray)
             If game.EditObj.Dc4_RightWindow_Expand3 = True Then
@@ -2380,24 +2380,24 @@ Public Class RightSideBar
 
             If game.EditObj.Dc4_RightWindow_Expand3 = True Then
                 userYPosition = userYPosition + 1
-                If foundUnit < 0 Then
+                If locType < 0 Then
                     DrawBlock(g3, ii + 10, userYPosition, 290, 20, 0, 0, 0, 255)
                     s = "None"
                     DrawTextColouredBradatro(g3, s, game.BradatroFont8c, ii + 35, userYPosition + 3, Color.LightGray)
                     userYPosition = userYPosition + 20
                 End If
 
-                If foundUnit > -1 And foundUnitOwD > -1 Then
+                If locType > -1 And locNr > -1 Then
                     ' Mode buttons appear only for a supply base in a hex owned by the current
                     ' player.
-                    If game.Data.LocTypeObj(foundUnit).isSupplyBase = True And game.Data.MapObj(0).HexObj(game.Data.LocObj(foundUnitOwD).X, game.Data.LocObj(foundUnitOwD).Y).Regime = game.Data.Turn Then
+                    If game.Data.LocTypeObj(locType).isSupplyBase = True And game.Data.MapObj(0).HexObj(game.Data.LocObj(locNr).X, game.Data.LocObj(locNr).Y).Regime = game.Data.Turn Then
                         DrawBlock(g3, ii + 10, userYPosition, 290, 40, 0, 0, 0, 255)
                         For j = 1 To 5
                             fading = False
                             foundFogLoc = False
                             ' fading marks the current mode. foundFogLoc here means the mode is
                             ' fixed by supplyBaseFixed, so no mode is clickable.
-                            If j = game.Data.LocObj(foundUnitOwD).supplyBaseMode Then fading = True
+                            If j = game.Data.LocObj(locNr).supplyBaseMode Then fading = True
 
                             s = ""
                             s4 = ""
@@ -2406,8 +2406,8 @@ Public Class RightSideBar
                             If j = 3 Then s = "Deplete"
                             If j = 4 Then s = "Evacuate"
                             If j = 5 Then s = "Destroy"
-                            If game.Data.LocObj(foundUnitOwD).supplyBaseFixed > 0 And j = game.Data.LocObj(foundUnitOwD).supplyBaseMode Then s5 = "FIXED"
-                            If game.Data.LocObj(foundUnitOwD).supplyBaseFixed > 0 Then foundFogLoc = True
+                            If game.Data.LocObj(locNr).supplyBaseFixed > 0 And j = game.Data.LocObj(locNr).supplyBaseMode Then s5 = "FIXED"
+                            If game.Data.LocObj(locNr).supplyBaseFixed > 0 Then foundFogLoc = True
 
                             If j = 1 Then s2 = "The Supply Base functions as a Logistical Node. It will NOT request any missing Supply or Fuel."
                             If j = 2 Then s2 = "The Supply Base functions as a Logistical Node. It will request any missing Supply or Fuel."
@@ -2461,14 +2461,14 @@ Public Class RightSideBar
                             ' Structure is shown as a share of the type's maximum, and Logistics
                             ' is scaled by that share. 60 of 80 points with Logistical 20 give 75%
                             ' and +15.
-                            tempo = (100 * game.Data.LocObj(foundUnitOwD).StructuralPts / game.Data.LocTypeObj(foundUnit).StructuralPts)
+                            tempo = (100 * game.Data.LocObj(locNr).StructuralPts / game.Data.LocTypeObj(locType).StructuralPts)
                             s10 = tempo.ToString & "%"
                             If foreignHex = True Then
                                 s10 = "?"
                             End If
                             s = "Struc.Pts"
                             s5 = s10
-                            tempo = game.Data.LocTypeObj(foundUnit).Logistical * (game.Data.LocObj(foundUnitOwD).StructuralPts / game.Data.LocTypeObj(foundUnit).StructuralPts)
+                            tempo = game.Data.LocTypeObj(locType).Logistical * (game.Data.LocObj(locNr).StructuralPts / game.Data.LocTypeObj(locType).StructuralPts)
                             s10 = "+" & tempo.ToString
                             If foreignHex = True Then
                                 s10 = "?"
@@ -2477,13 +2477,13 @@ Public Class RightSideBar
                             s2 = s10
                         End If
                         If j = 2 Then
-                            s8 = CStr(game.Data.LocObj(foundUnitOwD).supply)
+                            s8 = CStr(game.Data.LocObj(locNr).supply)
                             If foreignHex = True Then
                                 s8 = "?"
                             End If
                             s = "Supply Pts"
                             s5 = s8
-                            s8 = CStr(game.Data.LocObj(foundUnitOwD).fuel)
+                            s8 = CStr(game.Data.LocObj(locNr).fuel)
                             If foreignHex = True Then
                                 s8 = "?"
                             End If
@@ -2491,13 +2491,13 @@ Public Class RightSideBar
                             s2 = s8
                         End If
                         If j = 3 Then
-                            s8 = CStr(game.Data.LocObj(foundUnitOwD).supplyIn)
+                            s8 = CStr(game.Data.LocObj(locNr).supplyIn)
                             If foreignHex = True Then
                                 s8 = "?"
                             End If
                             s = "Supply In"
                             s5 = s8
-                            s8 = CStr(game.Data.LocObj(foundUnitOwD).fuelIn)
+                            s8 = CStr(game.Data.LocObj(locNr).fuelIn)
                             If foreignHex = True Then
                                 s8 = "?"
                             End If
@@ -2505,13 +2505,13 @@ Public Class RightSideBar
                             s2 = s8
                         End If
                         If j = 4 Then
-                            s8 = CStr(game.Data.LocObj(foundUnitOwD).supplyOutUnits)
+                            s8 = CStr(game.Data.LocObj(locNr).supplyOutUnits)
                             If foreignHex = True Then
                                 s8 = "?"
                             End If
                             s = "Sup > Units"
                             s5 = s8
-                            s8 = CStr(game.Data.LocObj(foundUnitOwD).fuelOutUnits)
+                            s8 = CStr(game.Data.LocObj(locNr).fuelOutUnits)
                             If foreignHex = True Then
                                 s8 = "?"
                             End If
@@ -2519,13 +2519,13 @@ Public Class RightSideBar
                             s2 = s8
                         End If
                         If j = 5 Then
-                            s8 = CStr(game.Data.LocObj(foundUnitOwD).supplyEvacuated)
+                            s8 = CStr(game.Data.LocObj(locNr).supplyEvacuated)
                             If foreignHex = True Then
                                 s8 = "?"
                             End If
                             s = "Supply evac."
                             s5 = s8
-                            s8 = CStr(game.Data.LocObj(foundUnitOwD).fuelEvacuated)
+                            s8 = CStr(game.Data.LocObj(locNr).fuelEvacuated)
                             If foreignHex = True Then
                                 s8 = "?"
                             End If
