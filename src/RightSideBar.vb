@@ -2047,17 +2047,17 @@ Public Class RightSideBar
 
             'holder
             Dim fading As Boolean = False
-            Dim junk1x, junk11x As Int32
-            junk1x = game.SelectX : junk11x = game.SelectY
+            Dim selX, selY As Int32
+            selX = game.SelectX : selY = game.SelectY
             Dim foundFogLoc As Boolean = False
-            If game.Data.MapObj(0).HexObj(junk1x, junk11x).Location2 > -1 Then
-                If game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(0).HexObj(junk1x, junk11x).Location2).Type).isSupplyBase = True Then foundFogLoc = True
-                If game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(0).HexObj(junk1x, junk11x).Location2).Type).isSupplySource = True Then foundFogLoc = True
+            If game.Data.MapObj(0).HexObj(selX, selY).Location2 > -1 Then
+                If game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(0).HexObj(selX, selY).Location2).Type).isSupplyBase = True Then foundFogLoc = True
+                If game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(0).HexObj(selX, selY).Location2).Type).isSupplySource = True Then foundFogLoc = True
             End If
             ' The owner's HQ sprite is shown only for hexes with a supply base or source, with
             ' victory points, or with a landscape flagged FuzzyOwnerAssured.
-            If foundFogLoc = True Or game.Data.MapObj(0).HexObj(junk1x, junk11x).VP > 0 Or game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(junk1x, junk11x).LandscapeType).FuzzyOwnerAssured = True Then
-                pic = game.Data.MapObj(0).HexObj(junk1x, junk11x).Regime
+            If foundFogLoc = True Or game.Data.MapObj(0).HexObj(selX, selY).VP > 0 Or game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(selX, selY).LandscapeType).FuzzyOwnerAssured = True Then
+                pic = game.Data.MapObj(0).HexObj(selX, selY).Regime
                 DrawMod.DrawSimple(g3, BitmapStore.GetBitmap(game.Data.RegimeObj(pic).HQSpriteNr), ii + 265, userYPosition)
             End If
 
@@ -2177,10 +2177,10 @@ Public Class RightSideBar
                         s2a = s2a & vbNewLine & "Effective recon needed for full info on unit at hide 0: " & game.Data.RuleVar(56).ToString
                         s2 = "Hide"
                         ' Hide is RuleVar(9) plus the landscape's HidePts.
-                        tempo = CInt(game.Data.RuleVar(9)) + game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(junk1x, junk11x).LandscapeType).HidePts
+                        tempo = CInt(game.Data.RuleVar(9)) + game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(selX, selY).LandscapeType).HidePts
                         returnString2 = tempo.ToString
                         s3 = "Obstruct"
-                        s5 = game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(junk1x, junk11x).LandscapeType).Obstruction.ToString
+                        s5 = game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(selX, selY).LandscapeType).Obstruction.ToString
                     End If
                     If j = 2 Then
                         s = "Height"
@@ -2195,9 +2195,9 @@ Public Class RightSideBar
                         tempHexZocPenalty = 0 : tempHexZOC = 0
                         For regimeNr = 0 To game.Data.RegimeCounter
                             zocPen = 0
-                            If game.HandyFunctionsObj.IsHostileNotSelf(game.Data.Turn, regimeNr) AndAlso game.Data.MapObj(0).HexObj(junk1x, junk11x).ZocPts(regimeNr) > 0 Then
-                                If game.Data.MapObj(0).HexObj(junk1x, junk11x).ZocPts(regimeNr) > tempHexZOC Then tempHexZOC = game.Data.MapObj(0).HexObj(junk1x, junk11x).ZocPts(regimeNr)
-                                If game.HandyFunctionsObj.VisibleEnemyUnitsInOrAroundHEx(junk1x, junk11x, 0, game.Data.Turn, False, False) = True Then zocPen = zocPen + game.Data.RuleVar(323)
+                            If game.HandyFunctionsObj.IsHostileNotSelf(game.Data.Turn, regimeNr) AndAlso game.Data.MapObj(0).HexObj(selX, selY).ZocPts(regimeNr) > 0 Then
+                                If game.Data.MapObj(0).HexObj(selX, selY).ZocPts(regimeNr) > tempHexZOC Then tempHexZOC = game.Data.MapObj(0).HexObj(selX, selY).ZocPts(regimeNr)
+                                If game.HandyFunctionsObj.VisibleEnemyUnitsInOrAroundHEx(selX, selY, 0, game.Data.Turn, False, False) = True Then zocPen = zocPen + game.Data.RuleVar(323)
                             End If
                             If zocPen > tempHexZocPenalty Then tempHexZocPenalty = zocPen
                         Next
@@ -2206,9 +2206,9 @@ Public Class RightSideBar
 
                         ' Under fog of war the best enemy ZOC is hidden.
                         If game.Data.FOWOn = True Then
-                            s3a = "Best enemy ZOC: " & "?" & vbNewLine & "Your ZOC: " & game.Data.MapObj(0).HexObj(junk1x, junk11x).ZocPts(game.Data.Turn).ToString
+                            s3a = "Best enemy ZOC: " & "?" & vbNewLine & "Your ZOC: " & game.Data.MapObj(0).HexObj(selX, selY).ZocPts(game.Data.Turn).ToString
                         Else
-                            s3a = "Best enemy ZOC: " & tempHexZOC.ToString & vbNewLine & "Your ZOC: " & game.Data.MapObj(0).HexObj(junk1x, junk11x).ZocPts(game.Data.Turn).ToString
+                            s3a = "Best enemy ZOC: " & tempHexZOC.ToString & vbNewLine & "Your ZOC: " & game.Data.MapObj(0).HexObj(selX, selY).ZocPts(game.Data.Turn).ToString
                         End If
                     End If
                     If j = 3 Then
