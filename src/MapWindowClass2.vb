@@ -725,7 +725,7 @@ Partial Public Class MapWindowClass2
                                             End If
                                             If game.EditObj.OrderType = 1 Then
                                                 If game.Data.RuleVar(701) > 0 And game.EditObj.useLeftRightClickMode = True And game.EditObj.UnitSelected > -1 And game.EditObj.OrderUnit > -1 Then
-                                                    Dim walkabatt As Boolean = False
+                                                    Dim canAttackHex As Boolean = False
                                                     Dim unitX As Integer = game.Data.UnitObj(game.EditObj.OrderUnit).X
                                                     Dim unitY As Integer = game.Data.UnitObj(game.EditObj.OrderUnit).Y
                                                     If unitX > -1 Then
@@ -736,12 +736,12 @@ Partial Public Class MapWindowClass2
                                                         ' from it.
                                                         For LocT = 0 To 5
                                                             If game.EditObj.TempAttack(0).Value(game.SelectX, game.SelectY, LocT) = True Then
-                                                                walkabatt = True
+                                                                canAttackHex = True
                                                             End If
                                                         Next LocT
 
                                                         If game.HandyFunctionsObj.Distance(unitX, unitY, 0, game.SelectX, game.SelectY, 0, 1) = 1 Then
-                                                            If walkabatt = True Then
+                                                            If canAttackHex = True Then
                                                                 game.EditObj.PopupValue = 22
                                                                 game.EditObj.TempUnitList = New UnitList
                                                                 game.EditObj.TempUnitList.Add(game.EditObj.OrderUnit, -1, -1, -1)
@@ -799,17 +799,17 @@ Partial Public Class MapWindowClass2
 
                                             If game.EditObj.OrderType = 48 Then
                                                 If game.Data.RuleVar(701) > 0 And game.EditObj.useLeftRightClickMode = True And game.EditObj.UnitSelected > -1 And game.EditObj.OrderUnit > -1 Then
-                                                    Dim walkabatt As Boolean = False
+                                                    Dim canAttackHex As Boolean = False
                                                     Dim unitX As Integer = game.Data.UnitObj(game.EditObj.OrderUnit).X
                                                     Dim unitY As Integer = game.Data.UnitObj(game.EditObj.OrderUnit).Y
                                                     If unitX > -1 Then
                                                         If game.HandyFunctionsObj.Distance(unitX, unitY, 0, game.SelectX, game.SelectY, 0, 1) = 1 Then
                                                             For LocT = 0 To 5
                                                                 If game.EditObj.TempAttack(0).Value(game.SelectX, game.SelectY, LocT) = True Then
-                                                                    walkabatt = True
+                                                                    canAttackHex = True
                                                                 End If
                                                             Next LocT
-                                                            If walkabatt = True Then
+                                                            If canAttackHex = True Then
                                                                 game.EditObj.PopupValue = 22
                                                                 game.EditObj.TempUnitList = New UnitList
                                                                 game.EditObj.TempUnitList.Add(game.EditObj.OrderUnit, -1, -1, -1)
