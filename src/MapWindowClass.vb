@@ -247,7 +247,7 @@ Partial Public Class MapWindowClass
                                         ' selection.
                                         If game.EditObj.UnitSelected <> tempLong Then game.EditObj.SFSelected = -1
                                         game.EditObj.UnitSelected = tempLong
-                                        If b = 2 Then
+                                        If b = eMouseButton.Right Then
                                             If game.Data.Round = 0 Then
                                                 ' Right-click in the editor sets the anchor hex used
                                                 ' by the road, river and bridge pencils on the next
@@ -365,7 +365,7 @@ Partial Public Class MapWindowClass
                                             End If
                                         End If
 
-                                        If b = 1 Then
+                                        If b = eMouseButton.Left Then
                                             If game.Data.Round = 0 Then
                                                 If game.EditObj.PencilType = 1 Then
                                                     If game.EditObj.PencilMode = 0 Then

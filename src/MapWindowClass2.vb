@@ -659,12 +659,12 @@ Partial Public Class MapWindowClass2
                                     ' In left/right click mode a left click only reselects. The
                                     ' previous hex is passed as tx/ty so it joins the repaint
                                     ' list. History map mode (26) is excluded.
-                                    If b = 1 AndAlso game.EditObj.OrderType <> 26 Then
+                                    If b = eMouseButton.Left AndAlso game.EditObj.OrderType <> 26 Then
                                         DrawLayersAndSuch()
                                         ReturnObj = UdsClickUnit(keepselectedX, keepselectedY, keepselectedM, False)
                                         Return (ReturnObj)
                                     Else
-                                        If b = 2 Then
+                                        If b = eMouseButton.Right Then
                                             ' Right click on a hex marked in TempValue by the
                                             ' artillery scan opens the fire popup with the order
                                             ' unit as the only firer.
@@ -788,11 +788,11 @@ Partial Public Class MapWindowClass2
                                                     ' fall-through then reaches the OrderType 0 path
                                                     ' instead.
                                                     If game.HandyFunctionsObj.VisibleEnemyUnitsInHex(game.SelectX, game.SelectY, 0, game.Data.Turn, False, False, False) = False And game.EditObj.TempValue(0).Value(game.SelectX, game.SelectY) <= game.HandyFunctionsObj.GetLowestAp(game.EditObj.OrderUnit, False) Then
-                                                        b = 1
+                                                        b = eMouseButton.Left
                                                     Else
                                                         UdsClickUnit(game.SelectX, game.SelectY, 0, False)
                                                         game.EditObj.OrderType = 0
-                                                        b = 1
+                                                        b = eMouseButton.Left
                                                     End If
                                                 End If
                                             End If
@@ -825,13 +825,13 @@ Partial Public Class MapWindowClass2
                                                 End If
                                                 ' A group move right click always falls through to
                                                 ' the left-click move code.
-                                                b = 1
+                                                b = eMouseButton.Left
                                             End If
 
                                             ' b is 1 here only because of the reassignments above.
                                             ' Without an order unit, the pending move is dropped
                                             ' and the panels are refreshed.
-                                            If (game.EditObj.OrderType = 48 Or game.EditObj.OrderType = 1) AndAlso (b = 1 And game.EditObj.OrderUnit = -1) Then
+                                            If (game.EditObj.OrderType = 48 Or game.EditObj.OrderType = 1) AndAlso (b = eMouseButton.Left And game.EditObj.OrderUnit = -1) Then
                                                 game.EditObj.OrderType = 0
                                                 ReturnObj.AddCommand(4, 12)
                                                 ReturnObj.AddCommand(4, 68)
@@ -851,7 +851,7 @@ Partial Public Class MapWindowClass2
 
                                 ' In the editor (Round 0) a right click only sets the anchor hex
                                 ' for the road, river and bridge pencils.
-                                If b = 2 Then
+                                If b = eMouseButton.Right Then
                                     If game.Data.Round = 0 Then
                                         game.EditObj.RightClickX = game.SelectX
                                         game.EditObj.RightCLickY = game.SelectY
@@ -884,7 +884,7 @@ Partial Public Class MapWindowClass2
                                     End If
                                 End If
 
-                                If b = 1 Then
+                                If b = eMouseButton.Left Then
                                     If game.Data.Round = 0 Then
                                         If game.EditObj.PencilType = 1 Then
 

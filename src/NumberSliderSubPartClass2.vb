@@ -151,22 +151,22 @@ Public Class NumberSliderSubPartClass2
 		If y > 20 Then
 			If x < 20 Then
 				' Buttons other than 1 leave the value alone, but it is still clamped.
-				If b = 1 Then
+				If b = eMouseButton.Left Then
 					curval -= (10 * smallchange)
 				End If
 				If minval > curval Then curval = minval
 			ElseIf x < 40 Then
-				If b = 1 Then
+				If b = eMouseButton.Left Then
 					curval -= smallchange
 				End If
 				If minval > curval Then curval = minval
 			ElseIf x > Width - 40 And x <= Width - 20 Then
-				If b = 1 Then
+				If b = eMouseButton.Left Then
 					curval += smallchange
 				End If
 				If curval > maxval Then curval = maxval
 			ElseIf x > Width - 20 Then
-				If b = 1 Then
+				If b = eMouseButton.Left Then
 					curval += (10 * smallchange)
 					' A large step from 1 would land on 11 (or 101 with step 10). These are pulled
 					' back to 10 and 100 so stepping up from 1 reaches round numbers.
