@@ -890,7 +890,7 @@ Public Class RightSideBar
             userYPosition = 10
 
             Dim picHeight, picWidth, cn, skyOffset As Int32
-            Dim foundUnitOw As Coordinate
+            Dim unitRecon As Coordinate
             picWidth = 300
             picHeight = 171
             v = 200
@@ -904,14 +904,14 @@ Public Class RightSideBar
 
             g3.SetClip(New Rectangle(ii, userXPosition, picWidth, picHeight + skyOffset - 17))
             u = game.EditObj.UnitSelected
-            ' foundUnitOw.x uses the same scale as lvl in mode 1. Below 1 means not spotted, 1
+            ' unitRecon.x uses the same scale as lvl in mode 1. Below 1 means not spotted, 1
             ' unknown, 2 named, and 3 or more full details.
             If game.EditObj.UnitSelected = -1 Then
-                foundUnitOw.x = 0
+                unitRecon.x = 0
             ElseIf game.Data.UnitObj(u).Regime = game.Data.Turn Or (game.Data.Round = 0 Or Not game.Data.FOWOn) Then
-                foundUnitOw.x = 3
+                unitRecon.x = 3
             Else
-                foundUnitOw = game.HandyFunctionsObj.GetReconMinusHide(u, game.Data.Turn)
+                unitRecon = game.HandyFunctionsObj.GetReconMinusHide(u, game.Data.Turn)
             End If
 
             ' Layers are drawn back to front: sky, background, weather background, unit sprite,
@@ -940,7 +940,7 @@ Public Class RightSideBar
                     Dim loc9 As Coordinate
                     Dim typex, typey, typez As Int32
                     ' loc9.y is used as an SFObj index, and -1 skips the sprite.
-                    loc9 = game.HandyFunctionsObj.GetMoveTypeLogo(u, foundUnitOw, True)
+                    loc9 = game.HandyFunctionsObj.GetMoveTypeLogo(u, unitRecon, True)
                     If loc9.y > -1 Then
                         typez = game.Data.SFObj(loc9.y).Type
                         typex = game.Data.SFTypeObj(typez).SidewaysSpriteID
@@ -983,9 +983,9 @@ Public Class RightSideBar
             userYPosition = userYPosition + picHeight + skyOffset - 17 + 5
 
             ' The name is shown only at visibility 2 or more.
-            If game.EditObj.UnitSelected = -1 Or foundUnitOw.x < 1 Then
+            If game.EditObj.UnitSelected = -1 Or unitRecon.x < 1 Then
                 s = "No unit spotted"
-            ElseIf foundUnitOw.x = 1 Then
+            ElseIf unitRecon.x = 1 Then
                 s = "Unknown unit"
             Else
                 s = game.Data.UnitObj(game.EditObj.UnitSelected).Name
@@ -1016,7 +1016,7 @@ Public Class RightSideBar
             ' disables it. Each disabled action gets a reason that becomes the tooltip of its
             ' greyed copy. s5 is blow bridge, s transport, s3 HQ, s17 road or bridge building, s15
             ' battle group and s16 auto move.
-            If game.EditObj.UnitSelected > -1 And foundUnitOw.x > 0 Then
+            If game.EditObj.UnitSelected > -1 And unitRecon.x > 0 Then
                 If game.Data.Round > 0 And game.SelectX > -1 Then
                     If game.HandyFunctionsObj.CanWeBlowBridge(game.SelectX, game.SelectY, game.EditObj.MapSelected) = True Then
                         If game.HandyFunctionsObj.GetBlowBridgePts(game.EditObj.UnitSelected) > 0 Then
@@ -1251,7 +1251,7 @@ Public Class RightSideBar
 
             ' An open section still shows a placeholder row when the unit is not fully visible
             ' (level below 3).
-            If game.EditObj.Dc4_RightWindow_Expand4 = True And (game.EditObj.UnitSelected = -1 Or foundUnitOw.x < 3) Then
+            If game.EditObj.Dc4_RightWindow_Expand4 = True And (game.EditObj.UnitSelected = -1 Or unitRecon.x < 3) Then
                 userYPosition = userYPosition + 1
                 s = "No details available"
                 DrawBlock(g3, ii + 10, userYPosition, 290, 40, 0, 0, 0, 255)
@@ -1261,7 +1261,7 @@ Public Class RightSideBar
                 userYPosition = userYPosition + 40
             End If
 
-            If game.EditObj.Dc4_RightWindow_Expand4 = True And game.EditObj.UnitSelected > -1 And foundUnitOw.x > 2 Then
+            If game.EditObj.Dc4_RightWindow_Expand4 = True And game.EditObj.UnitSelected > -1 And unitRecon.x > 2 Then
                 Dim s23, s25, s26, s30 As String
                 Dim supplyTurns, fuelRange As Single
                 ' Three 40-pixel rows, of which only j 1 (supply) and j 2 (fuel) carry text.
@@ -1413,7 +1413,7 @@ Public Class RightSideBar
             End If
             userYPosition = userYPosition + 30
 
-            If game.EditObj.Dc4_RightWindow_Expand5 = True And (game.EditObj.UnitSelected = -1 Or foundUnitOw.x < 3) Then
+            If game.EditObj.Dc4_RightWindow_Expand5 = True And (game.EditObj.UnitSelected = -1 Or unitRecon.x < 3) Then
                 userYPosition = userYPosition + 1
                 s = "No details available"
                 DrawBlock(g3, ii + 10, userYPosition, 290, 40, 0, 0, 0, 255)
@@ -1423,7 +1423,7 @@ Public Class RightSideBar
                 userYPosition = userYPosition + 40
             End If
 
-            If game.EditObj.Dc4_RightWindow_Expand5 = True And game.EditObj.UnitSelected > -1 And foundUnitOw.x >= 3 Then
+            If game.EditObj.Dc4_RightWindow_Expand5 = True And game.EditObj.UnitSelected > -1 And unitRecon.x >= 3 Then
                 Dim sfList As New SimpleList
                 ' Sums are kept per MoveType in arrays covering indexes 0 to 99, so a MoveType
                 ' outside that range cannot be stored.
@@ -1608,7 +1608,7 @@ Public Class RightSideBar
             End If
             userYPosition = userYPosition + 30
 
-            If game.EditObj.Dc4_RightWindow_Expand6 = True And (game.EditObj.UnitSelected = -1 Or foundUnitOw.x < 3) Then
+            If game.EditObj.Dc4_RightWindow_Expand6 = True And (game.EditObj.UnitSelected = -1 Or unitRecon.x < 3) Then
                 userYPosition = userYPosition + 1
                 s = "No details available"
                 DrawBlock(g3, ii + 10, userYPosition, 290, 40, 0, 0, 0, 255)
@@ -1618,7 +1618,7 @@ Public Class RightSideBar
                 userYPosition = userYPosition + 40
             End If
 
-            If game.EditObj.Dc4_RightWindow_Expand6 = True And game.EditObj.UnitSelected > -1 And foundUnitOw.x >= 3 Then
+            If game.EditObj.Dc4_RightWindow_Expand6 = True And game.EditObj.UnitSelected > -1 And unitRecon.x >= 3 Then
                 Dim sfListe2 As New SimpleStringList
                 ' For every people and replacement type, the unit's log entries are summed by
                 ' LogType and scaled by ReinfRatio. Type 1 goes to Req, 2 to In and 9 to Miss.
@@ -1713,7 +1713,7 @@ Public Class RightSideBar
             End If
             userYPosition = userYPosition + 30
 
-            If game.EditObj.Dc4_RightWindow_Expand7 = True And (game.EditObj.UnitSelected = -1 Or foundUnitOw.x < 3) Then
+            If game.EditObj.Dc4_RightWindow_Expand7 = True And (game.EditObj.UnitSelected = -1 Or unitRecon.x < 3) Then
                 userYPosition = userYPosition + 1
                 s = "No details available"
                 DrawBlock(g3, ii + 10, userYPosition, 290, 40, 0, 0, 0, 255)
@@ -1723,7 +1723,7 @@ Public Class RightSideBar
                 userYPosition = userYPosition + 40
             End If
 
-            If game.EditObj.Dc4_RightWindow_Expand7 = True And game.EditObj.UnitSelected > -1 And foundUnitOw.x >= 3 Then
+            If game.EditObj.Dc4_RightWindow_Expand7 = True And game.EditObj.UnitSelected > -1 And unitRecon.x >= 3 Then
                 userYPosition = userYPosition + 1
                 DrawBlock(g3, ii + 10, userYPosition, 290, 20, 0, 0, 0, 255)
 
