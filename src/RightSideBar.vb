@@ -761,7 +761,7 @@ Public Class RightSideBar
                     userYPosition = userYPosition + 15
 
                     userYPosition = userYPosition + 28
-                    Dim apold, staffCommandLevel, cardToShowDeck As Int32
+                    Dim cardRowStep, staffCommandLevel, cardToShowDeck As Int32
                     Dim blockOfficer, showingDeck As Boolean
 
                     staffCommandLevel = 0
@@ -799,14 +799,14 @@ Public Class RightSideBar
                     blockOfficer = False
 
                     If blockOfficer = True Then
-                        apold = (oldY - 270) / Math.Max(1, ic - 1)
-                        If apold > 270 Then apold = 270
+                        cardRowStep = (oldY - 270) / Math.Max(1, ic - 1)
+                        If cardRowStep > 270 Then cardRowStep = 270
                     Else
                         ' Vertical step per card row: the space in oldY divided by the number of
                         ' rows, ceil((cards + 2) / 2), capped at 150. With 6 cards and 400 pixels
                         ' this is 400 / 4 = 100, so the 147-pixel cards overlap by 47.
-                        apold = oldY / Math.Max(1, Math.Ceiling((ic + 2) / 2))
-                        If apold > 150 Then apold = 150
+                        cardRowStep = oldY / Math.Max(1, Math.Ceiling((ic + 2) / 2))
+                        If cardRowStep > 150 Then cardRowStep = 150
                     End If
 
                     If staffCommandLevel = 1 Then
@@ -835,12 +835,12 @@ Public Class RightSideBar
                         For j = 0 To staffMushroom
                             If blockOfficer = False Then
                                 ' Two cards per row: odd j sits at x + 130 beside the previous
-                                ' card, and even j above 0 starts a new row apold lower.
+                                ' card, and even j above 0 starts a new row cardRowStep lower.
                                 If (j + 2) Mod 2 > 0 Then
                                     xfd = ii + 130
                                 Else
                                     If j > 0 Then
-                                        newy = newy + apold
+                                        newy = newy + cardRowStep
                                         xfd = ii + 12
                                     End If
                                 End If
@@ -871,7 +871,7 @@ Public Class RightSideBar
                                     DrawMod.DrawSimple(g3, game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(unitToUse).Regime, game.Data.HistoricalUnitObj(unitSelectedHistoricalID).HandCard(j), -1, 1), xfd, newy)
                                 End If
                                 AddMouse(New Rectangle(xfd, newy, 190, 266), "HAND CARD", game.Data.ActionCardObj(game.Data.HistoricalUnitObj(unitSelectedHistoricalID).HandCard(j)).Text & vbNewLine & vbNewLine & game.Data.ActionCardObj(game.Data.HistoricalUnitObj(unitSelectedHistoricalID).HandCard(j)).MouseOver & vbNewLine & vbNewLine & "Click for popup and choice to play it.", 5000 + j)
-                                newy = newy + apold
+                                newy = newy + cardRowStep
                             End If
                         Next
                     End If
