@@ -22,6 +22,7 @@ Partial Public Class DataClass
     Public Shared Function deserialize(ByVal fileloc As String) As DataClass
         Dim fsserial2 As IO.FileStream = New IO.FileStream(fileloc, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None)
         Dim binaryformatter2 = New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+        binaryformatter2.Binder = New GameFileBinder
         Dim dataatload2 As DataClass
         GC.Collect()
         Application.DoEvents()

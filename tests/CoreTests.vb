@@ -43,6 +43,17 @@ Public Class CoreTests
     End Sub
 
     <Fact>
+    Public Sub AGameFileHoldingATypeFromOutsideTheGameIsRefused()
+        Dim fn As String = IO.Path.GetTempFileName()
+        Using fs As New IO.FileStream(fn, IO.FileMode.Create)
+            Dim bf As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            bf.Serialize(fs, New ArrayList From {"Small Front"})
+        End Using
+        Assert.Throws(Of Runtime.Serialization.SerializationException)(Function() DataClass.deserialize(fn))
+        IO.File.Delete(fn)
+    End Sub
+
+    <Fact>
     Public Sub RemovingALibraryKeepsTheHexValuesOfAnotherLibrarysVariable()
         Dim g As GameClass = NewGame()
         g.Data.AddLibrary()
