@@ -188,8 +188,8 @@ Partial Public Class DataClass
         CheckTypeNames(73) = "CheckUnitTempOwner" : CheckTypeVarCount(73) = 1
         CheckTypeVarName(73, 1) = "Unit Nr" : CheckCategory(73) = 5
         CheckDesc(73) = "Returns the real owner. If this is a subregime it will actually give back the subregime regime # instead of the uberregime which the normal CheckUnitOwner will return."
-        ExecTypeNames(74) = "CheckPreDef" : ExecTypeVarCount(74) = 1
-        ExecTypeVarName(74, 1) = "Predef#" : ExecDesc(74) = "Returns unit# of this predef ID#." : ExecCategory(74) = 5
+        CheckTypeNames(74) = "CheckPreDef" : CheckTypeVarCount(74) = 1
+        CheckTypeVarName(74, 1) = "Predef#" : CheckDesc(74) = "Returns unit# of this predef ID#." : CheckCategory(74) = 5
         CheckTypeNames(75) = "CheckUnitPower" : CheckTypeVarCount(75) = 1
         CheckTypeVarName(75, 1) = "Unit Nr" : CheckCategory(75) = 5
         CheckDesc(75) = "Returns the real total power points in the unit."

@@ -196,6 +196,20 @@ Public Class EventsAndScreensTests
     End Sub
 
     <Fact>
+    Public Sub CheckPreDefInAnEventGetsItsPredefNumber()
+        Dim g As GameClass = NewGame()
+        AddTroops(g, 1, 1, 0, 10)
+        Dim u As Integer = AddTroops(g, 2, 2, 0, 10)
+        g.Data.UnitObj(u).PreDef = 5
+        Dim ev As Integer = MessageScreensTests.AddExecEvent(g, 0)
+        With g.Data.EventObj(ev).CommandList(0)
+            .Data(0, 0) = "2" : .Data(0, 1) = "74" ' CheckPreDef(5)
+            .Data(0, 4) = "4" : .Data(0, 5) = "5"
+        End With
+        Assert.Equal(u.ToString, g.EventRelatedObj.GetItemValue2(ev, 0, 0))
+    End Sub
+
+    <Fact>
     Public Sub AddHistoricalUnitPutsANewPartUnderTheHQOfItsFormation()
         Dim g As GameClass = NewGame()
         Dim model As Integer = AddTroops(g, -1, -1, 0, 10)
