@@ -400,7 +400,7 @@ Partial Public Class DataClass
         ' order has to be read per entry.
         CheckTypeNames(172) = "CheckLibVarHistorical" : CheckTypeVarCount(172) = 3 : CheckTypeVarName(172, 1) = "Historical Unit Slot (in this scenario)" : CheckTypeVarName(172, 2) = "Library Name" : CheckTypeVarName(172, 3) = "LibVar Name" : CheckCategory(172) = 10
         CheckDesc(172) = "Returns the value of specified Libvar for historical unit or historical model. "
-        CheckTypeNames(173) = "CheckLibVarLandscape" : CheckTypeVarCount(173) = 2 : CheckTypeVarName(173, 1) = "Landscape Slot (in this scenario)" : CheckTypeVarName(173, 2) = "Library Name" : CheckTypeVarName(173, 3) = "LibVar Name" : CheckCategory(173) = 10
+        CheckTypeNames(173) = "CheckLibVarLandscape" : CheckTypeVarCount(173) = 3 : CheckTypeVarName(173, 1) = "Landscape Slot (in this scenario)" : CheckTypeVarName(173, 2) = "Library Name" : CheckTypeVarName(173, 3) = "LibVar Name" : CheckCategory(173) = 10
         CheckDesc(173) = "Returns the value of specified Libvar. "
         CheckTypeNames(174) = "CheckLibVarPeople" : CheckTypeVarCount(174) = 3 : CheckTypeVarName(174, 1) = "People Slot (in this scenario)" : CheckTypeVarName(174, 2) = "Library Name" : CheckTypeVarName(174, 3) = "LibVar Name" : CheckCategory(174) = 10
         CheckDesc(174) = "Returns the value of specified Libvar. "
