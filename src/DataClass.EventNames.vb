@@ -408,7 +408,7 @@ Partial Public Class DataClass
         CheckDesc(175) = "Returns the value of specified Libvar. "
         CheckTypeNames(176) = "CheckLibVarRiver" : CheckTypeVarCount(176) = 3 : CheckTypeVarName(176, 1) = "River Slot (in this scenario)" : CheckTypeVarName(176, 2) = "Library Name" : CheckTypeVarName(176, 3) = "LibVar Name" : CheckCategory(176) = 10
         CheckDesc(176) = "Returns the value of specified Libvar. "
-        CheckTypeNames(177) = "CheckLibVarRoad" : CheckTypeVarCount(177) = 2 : CheckTypeVarName(177, 1) = "Road Slot (in this scenario)" : CheckTypeVarName(177, 2) = "Library Name" : CheckTypeVarName(177, 3) = "LibVar Name" : CheckCategory(177) = 10
+        CheckTypeNames(177) = "CheckLibVarRoad" : CheckTypeVarCount(177) = 3 : CheckTypeVarName(177, 1) = "Road Slot (in this scenario)" : CheckTypeVarName(177, 2) = "Library Name" : CheckTypeVarName(177, 3) = "LibVar Name" : CheckCategory(177) = 10
         CheckDesc(177) = "Returns the value of specified Libvar. "
         CheckTypeNames(178) = "CheckLibVarSFType" : CheckTypeVarCount(178) = 3 : CheckTypeVarName(178, 1) = "SFType Slot (in this scenario)" : CheckTypeVarName(178, 2) = "Library Name" : CheckTypeVarName(178, 3) = "LibVar Name" : CheckCategory(178) = 10
         CheckDesc(178) = "Returns the value of specified Libvar. "

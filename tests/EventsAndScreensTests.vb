@@ -227,6 +227,23 @@ Public Class EventsAndScreensTests
     End Sub
 
     <Fact>
+    Public Sub CheckLibVarRoadInAnEventReadsTheNamedVariable()
+        Dim g As GameClass = NewGame()
+        g.Data.AddLibrary()
+        g.Data.LibraryObj(0).name = "Terrain"
+        g.Data.AddLibVar(0)
+        With g.Data.LibVarObj(0)
+            .type = NewEnums.LibVarType.Road : .name = "Speed" : .value = 4 : .instanceId.id = 0
+        End With
+        Dim ev As Integer = MessageScreensTests.AddExecEvent(g, 0)
+        With g.Data.EventObj(ev).CommandList(0)
+            .Data(0, 0) = "2" : .Data(0, 1) = "177" ' CheckLibVarRoad(0, "Terrain", "Speed")
+            .Data(0, 4) = "4" : .Data(0, 5) = "0" : .Data(0, 7) = "8" : .Data(0, 8) = "Terrain" : .Data(0, 10) = "8" : .Data(0, 11) = "Speed"
+        End With
+        Assert.Equal("4", g.EventRelatedObj.GetItemValue2(ev, 0, 0))
+    End Sub
+
+    <Fact>
     Public Sub AddHistoricalUnitPutsANewPartUnderTheHQOfItsFormation()
         Dim g As GameClass = NewGame()
         Dim model As Integer = AddTroops(g, -1, -1, 0, 10)
