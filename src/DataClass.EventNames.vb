@@ -943,7 +943,7 @@ Partial Public Class DataClass
         ExecTypeNames(138) = "ExecModifySupplyStock" : ExecTypeVarCount(138) = 4 : ExecTypeVarName(138, 1) = "SFType # (-1=all)" : ExecTypeVarName(138, 2) = "SFTypeGroup # (-1=all)" : ExecTypeVarName(138, 3) = "Modifier (100=same, 50=half, 200=double) #"
         ExecTypeVarName(138, 4) = "For dc4+ only. Special Mode. <1=dont use. 1=Supply, 2=Fuel" : ExecDesc(138) = "Modifies supply and stockpile stats" : ExecCategory(138) = 9
 
-        ExecTypeNames(139) = "ExecModifyAttackScore" : ExecTypeVarCount(139) = 3 : ExecTypeVarName(139, 1) = "SFType # (-1=all)" : ExecTypeVarName(139, 2) = "SFTypeGroup # (-1=all)" : ExecTypeVarName(139, 3) = "Versus SFTypeGroup # (-1=all)" : ExecTypeVarName(139, 4) = "Modifier (100=same, 50=half, 200=double) #"
+        ExecTypeNames(139) = "ExecModifyAttackScore" : ExecTypeVarCount(139) = 4 : ExecTypeVarName(139, 1) = "SFType # (-1=all)" : ExecTypeVarName(139, 2) = "SFTypeGroup # (-1=all)" : ExecTypeVarName(139, 3) = "Versus SFTypeGroup # (-1=all)" : ExecTypeVarName(139, 4) = "Modifier (100=same, 50=half, 200=double) #"
         ExecDesc(139) = "Modifies AttackArt,AttackPower,AttackPowerDef all 3." : ExecCategory(139) = 9
 
         ExecTypeNames(140) = "ExecModifyUnitSupply" : ExecTypeVarCount(140) = 4 : ExecTypeVarName(140, 1) = "Regime (-1=none)" : ExecTypeVarName(140, 2) = "Specific Unit (-1=none)" : ExecTypeVarName(140, 3) = "Modifier % (100=keep same, 50=half, 200=double)" : ExecTypeVarName(140, 4) = "Modifier absolute (0=nill, -x , +x )"

@@ -244,6 +244,14 @@ Public Class EventsAndScreensTests
     End Sub
 
     <Fact>
+    Public Sub ModifyAttackScoreScalesByItsModifier()
+        Dim g As GameClass = NewGame()
+        Dim ev As Integer = MessageScreensTests.AddExecEvent(g, 139, "0", "-1", "0", "50") ' ExecModifyAttackScore: type 0 versus group 0 at half
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(20, g.Data.SFTypeObj(0).AttackPower(0))
+    End Sub
+
+    <Fact>
     Public Sub AddHistoricalUnitPutsANewPartUnderTheHQOfItsFormation()
         Dim g As GameClass = NewGame()
         Dim model As Integer = AddTroops(g, -1, -1, 0, 10)
