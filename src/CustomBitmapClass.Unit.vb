@@ -383,7 +383,7 @@ Partial Public Class CustomBitmapClass
                 ' The yellow attack frame is only drawn where the order frame above was not.
                 If game.Data.UnitObj(nr).tempCanAttack = True And RectangleUsed = False Then
                     If ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx, ty, mygrid, mygrid, 255, 255, 0, 255, 1)
-                    If ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 255, 0, 0, 0, 0, 255, 1)
+                    If ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, mygrid - 2, mygrid - 2, 0, 0, 0, 255, 1)
                 End If
 
             End If

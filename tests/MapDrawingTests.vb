@@ -27,4 +27,20 @@ Public Class MapDrawingTests
         Assert.True(t.Wait(30000))
         Assert.NotNull(t.Result)
     End Sub
+
+    <Fact>
+    Public Sub AnAttackersCounterHasItsInnerBlackFrameOnEverySide()
+        Dim g As GameClass = NewGame()
+        DrawMod.TGame = g
+        Dim u As Integer = AddTroops(g, 1, 1, 0, 10)
+        g.Data.UnitObj(u).tempCanAttack = True
+        Dim bmp As New Bitmap(80, 80)
+        Using gr As Graphics = Graphics.FromImage(bmp)
+            g.CustomBitmapObj.DrawUnit(u, False, gr, 0, 0, True)
+        End Using
+        ' Inside the yellow 37 px frame runs a black one, 1 px in: its right side is at x = 36.
+        Dim px As Color = bmp.GetPixel(36, 5)
+        Assert.Equal(255, CInt(px.A))
+        Assert.True(px.R < 40 And px.G < 40 And px.B < 40)
+    End Sub
 End Class
