@@ -1165,7 +1165,7 @@ Partial Public Class CustomBitmapClass
                         If Counter <> -9999 Then 'unknown unit
                             counterText = Trim(Str(Counter))
                             size = g2.MeasureString(counterText, stdFont2)
-                            DrawMod.DrawTextVert(g3, Trim(Str(Counter)), stdFont2, tx + 1, ty + 26 - size.Width / 2.0!)
+                            DrawMod.DrawTextVert(g2, Trim(Str(Counter)), stdFont2, tx + 1, ty + 26 - size.Width / 2.0!)
                         End If
                     End If
                 End If

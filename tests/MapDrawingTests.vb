@@ -43,4 +43,26 @@ Public Class MapDrawingTests
         Assert.Equal(255, CInt(px.A))
         Assert.True(px.R < 40 And px.G < 40 And px.B < 40)
     End Sub
+
+    <Fact>
+    Public Sub AHistoricalPreviewCounterShowsItsFigure()
+        Dim g As GameClass = NewGame()
+        DrawMod.TGame = g
+        g.Data.AddHistoricalUnit()
+        g.Data.AddHistoricalUnit()
+        g.Data.HistoricalUnitObj(0).Type = 1
+        g.Data.HistoricalUnitObj(0).CounterString = "Foo"
+        Dim bmp As New Bitmap(80, 80)
+        Using gr As Graphics = Graphics.FromImage(bmp)
+            g.CustomBitmapObj.DrawUnit(-1, False, gr, 0, 0, False, 0, 123, 0)
+        End Using
+        ' The figure 123 runs upwards along the left edge, centred on y = 26.
+        Dim inked As Integer = 0
+        For x As Integer = 0 To 12
+            For y As Integer = 14 To 38
+                If bmp.GetPixel(x, y).A > 0 Then inked += 1
+            Next
+        Next
+        Assert.True(inked > 10)
+    End Sub
 End Class
