@@ -1161,7 +1161,7 @@ Partial Public Class CustomBitmapClass
                         MainLimit = CInt(6 + (15 - size.Width / 2))
                     End If
                 Else
-                    If com < game.Data.HistoricalUnitObj.GetUpperBound(0) AndAlso (game.Data.HistoricalUnitObj(com).Type < 5 Or Counter = -9999) Then
+                    If com <= game.Data.HistoricalUnitObj.GetUpperBound(0) AndAlso (game.Data.HistoricalUnitObj(com).Type < 5 Or Counter = -9999) Then
                         If Counter <> -9999 Then 'unknown unit
                             counterText = Trim(Str(Counter))
                             size = g2.MeasureString(counterText, stdFont2)
