@@ -883,8 +883,8 @@ Partial Public Class CustomBitmapClass
                 DrawMod.DrawTextColouredBradatroCounter(g2, Trim(suffix), stdFont2, tx + textX, (ty + 2 + offby), System.Drawing.Color.FromArgb(128, CInt((colR)), CInt((colG)), CInt((colB))), False)
               End If
             Else
-              ' This changes ty itself, not a local offset. For an HQ, every element drawn after
-              ' this point, including later frames and bars, uses an origin 28 px lower.
+              ' An HQ's designation is drawn 28 px lower. ty is moved back once it is drawn, so
+              ' later text, frames and bars keep the counter's origin.
               If game.Data.UnitObj(nr).IsHQ Then ty += 28
               If canMove = True Or OverruleHis > -1 Or game.EditObj.PrefMinimalistCounter Then
                 If game.EditObj.PrefMinimalistCounter = False And game.Data.Turn = game.Data.UnitObj(nr).Regime And _
@@ -907,6 +907,7 @@ Partial Public Class CustomBitmapClass
               Else
                 DrawMod.DrawTextColouredBradatroCounter(g2, Trim(suffix), stdFont2, tx + textX, ty + 22, System.Drawing.Color.FromArgb(128, CInt((colR)), CInt((colG)), CInt((colB))), False)
               End If
+              If game.Data.UnitObj(nr).IsHQ Then ty -= 28
             End If
 
           Else

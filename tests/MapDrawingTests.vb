@@ -86,4 +86,29 @@ Public Class MapDrawingTests
         Next
         Assert.True(inked > 10)
     End Sub
+
+    <Fact>
+    Public Sub ABigHQCounterWithANumberedHistoricalStaysInside74Px()
+        Dim g As GameClass = NewGame()
+        DrawMod.TGame = g
+        Dim h As Integer = AddTroops(g, 1, 1, 0, 10)
+        g.Data.UnitObj(h).IsHQ = True
+        g.Data.AddHistoricalUnit()
+        g.Data.HistoricalUnitObj(0).CounterString = "12"
+        g.Data.UnitObj(h).Historical = 0
+        g.Data.RuleVar(344) = 1
+        g.EditObj.HideUnit = 2
+        Dim bmp As New Bitmap(150, 150)
+        Using gr As Graphics = Graphics.FromImage(bmp)
+            g.CustomBitmapObj.DrawUnitBig(h, False, gr, 0, 0)
+        End Using
+        ' "12th" sits low on the HQ counter; its power figure must still be drawn on the counter.
+        Dim below As Integer = 0
+        For x As Integer = 0 To 149
+            For y As Integer = 74 To 149
+                If bmp.GetPixel(x, y).A > 0 Then below += 1
+            Next
+        Next
+        Assert.Equal(0, below)
+    End Sub
 End Class
