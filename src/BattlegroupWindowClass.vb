@@ -1382,17 +1382,26 @@ Public Class BattlegroupWindowClass
                                 Dim refitavailable As SimpleList
                                 Dim refitattached As SimpleList
 
-                                ' The source's total supply and fuel lift is summed before any
-                                ' troops move. The proportional split further down divides by
+                                ' The source's total supply and fuel lift, and the refit items
+                                ' all its elements call for (refitavailable), are summed before
+                                ' any troops move. The proportional splits further down divide by
                                 ' these pre-transfer totals, so this loop must stay ahead of
-                                ' RemoveTroops.
+                                ' RemoveTroops. refitattached is the source's item stock at that
+                                ' moment.
+                                refitavailable = New SimpleList
                                 For i2 = 0 To game.Data.UnitObj(sourceUnr).SFCount
                                     sfnr = game.Data.UnitObj(sourceUnr).SFList(i2)
                                     qty = game.Data.SFObj(sfnr).Qty
                                     sftype = game.Data.SFObj(sfnr).Type
                                     fuelmaxhq += game.Data.SFTypeObj(sftype).FuelCarry * qty
                                     supmaxhq += game.Data.SFTypeObj(sftype).SupplyCarry * qty
+                                    refitavailable.AddWeight(game.Data.SFTypeObj(sftype).SFTypeVar(45), game.Data.SFTypeObj(sftype).SFTypeVar(52) * qty)
+                                    refitavailable.AddWeight(game.Data.SFTypeObj(sftype).SFTypeVar(47), game.Data.SFTypeObj(sftype).SFTypeVar(53) * qty)
+                                    refitavailable.AddWeight(game.Data.SFTypeObj(sftype).SFTypeVar(50), game.Data.SFTypeObj(sftype).SFTypeVar(54) * qty)
                                 Next
+                                If game.Data.RuleVar(403) = 1 Then
+                                    refitattached = game.Data.UnitObj(sourceUnr).items.list.Clone()
+                                End If
 
                                 If targetUnr = -3 Then ' this is a SCRAP transfer
 
