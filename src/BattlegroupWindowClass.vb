@@ -1400,6 +1400,7 @@ Public Class BattlegroupWindowClass
                                     refitavailable.AddWeight(game.Data.SFTypeObj(sftype).SFTypeVar(50), game.Data.SFTypeObj(sftype).SFTypeVar(54) * qty)
                                 Next
                                 If game.Data.RuleVar(403) = 1 Then
+                                    If IsNothing(game.Data.UnitObj(sourceUnr).items) Then game.Data.UnitObj(sourceUnr).items = New ItemList
                                     refitattached = game.Data.UnitObj(sourceUnr).items.list.Clone()
                                 End If
 
@@ -1658,6 +1659,7 @@ Public Class BattlegroupWindowClass
                                                 refitlist.Add(refitelement, refitamount, 0, 0, 0, 0, 0, True, False)
                                             End If
 
+                                            If IsNothing(game.Data.UnitObj(tempunr).items) Then game.Data.UnitObj(tempunr).items = New ItemList
                                             If game.Data.UnitObj(sourceUnr).items.List.CanRemoveWeight(refitlist) = True Then
                                                 game.Data.UnitObj(sourceUnr).items.List.RemoveWeight(refitlist)
                                                 game.Data.UnitObj(tempunr).items.List.AddWeight(refitlist)

@@ -116,6 +116,39 @@ Public Class PopupTests
         Assert.Equal(10, g.Data.SFObj(u.SFList(0)).Qty)
     End Sub
 
+    <Fact>
+    Public Sub BattlegroupTransferWithRefitItemsMovesTheTroopsShareOfThem()
+        Dim g As GameClass = NewGame()
+        Dim a As Integer = AddTroops(g, 2, 2, 0, 10)
+        g.Data.SFTypeObj(0).PowerPts = 1
+        g.Data.RuleVar(477) = 100
+        g.Data.RuleVar(403) = 1 ' refit items move with the troops
+        g.Data.SFTypeObj(0).SFTypeVar(45) = 7 ' each troop needs 2 of item 7
+        g.Data.SFTypeObj(0).SFTypeVar(52) = 2
+        g.Data.UnitObj(a).items = New ItemList
+        g.Data.UnitObj(a).items.list.Add(7, 10) ' half of the 20 the troops need
+        Dim source As UnitClass = g.Data.UnitObj(a) ' removed once its troops are gone
+        g.Data.AddHistoricalUnit()
+        g.Data.HistoricalUnitObj(0).Name = "Battlegroup"
+        g.Data.HistoricalUnitObj(0).BattleGroup = 1
+        g.Data.AddHistoricalUnit()
+        g.Data.HistoricalUnitObj(1).Name = "1st Division"
+        g.Data.HistoricalUnitObj(1).TempRegime = 0
+        g.Data.UnitObj(a).Historical = 1
+        g.EditObj.UnitSelected = a
+        g.SelectX = 2
+        g.SelectY = 2
+        Dim w As New BattlegroupWindowClass(g)
+        Dim m As Integer = Array.IndexOf(w.MouseData2, -2)
+        w.HandleMouseClick(w.MouseRect(m).X + 5, w.MouseRect(m).Y + 5, 1) ' New Battlegroup
+        Dim s As Integer = w.SubpartNr(CType(w.GetType().GetField("SlidersId", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(w), Integer())(0))
+        w.HandleMouseClick(w.SubPartX(s) + w.SubPartW(s) - 2, w.SubPartY(s) + 30, 1) ' all of the troops
+        Dim p As Integer = w.SubpartNr(Field(w, "transferid"))
+        w.HandleMouseClick(w.SubPartX(p) + 10, w.SubPartY(p) + 10, 1)
+        Assert.Equal(10, g.Data.UnitObj(g.Data.UnitCounter).items.list.FindWeight(7))
+        Assert.Equal(0, source.items.list.FindWeight(7))
+    End Sub
+
     ''' <summary>Selects the unit at x, y, shows the side bar's unit view and clicks its button in the field named button.</summary>
     Private Shared Sub SideBarButton(ByVal f As Form1, ByVal x As Integer, ByVal y As Integer, ByVal button As String)
         Dim g As GameClass = DrawMod.TGame
