@@ -710,15 +710,15 @@ Partial Public Class ProcessingClass
           If facIx2 > 5 Then facIx2 -= 6
         Else
           isAir = True
-          If unrForDam > -1 Then
-            dam = game.HandyFunctionsObj.Air_GetDamForAirBridge(value.x, value.y, oldValue.x, oldValue.y)
-            game.HandyFunctionsObj.Air_applyDamToUnit(unrForDam, dam)
-            If tempDam > 0 Then
-              ' Damage compounds rather than adds. 30 then 20 gives 30 + 70 * 20 / 100 = 44.
-              tempDam += (100 - tempDam) * dam / 100
-            Else
-              tempDam += dam
-            End If
+          ' The damage is returned in Data for item transfers too; only a unit given in
+          ' unrForDam loses troops to it here.
+          dam = game.HandyFunctionsObj.Air_GetDamForAirBridge(value.x, value.y, oldValue.x, oldValue.y)
+          If unrForDam > -1 Then game.HandyFunctionsObj.Air_applyDamToUnit(unrForDam, dam)
+          If tempDam > 0 Then
+            ' Damage compounds rather than adds. 30 then 20 gives 30 + 70 * 20 / 100 = 44.
+            tempDam += (100 - tempDam) * dam / 100
+          Else
+            tempDam += dam
           End If
           If game.HandyFunctionsObj.Air_removeLisFromAirBridge(value.x, value.y, oldValue.x, oldValue.y, pts) Then
             noMoreLISpoints = True

@@ -237,6 +237,22 @@ Public Class TurnTests
     End Sub
 
     ''' <summary>
+    ''' An LIS route whose step from 1,1 to 1,5 is an air bridge (the hexes are not adjacent), with
+    ''' 30 anti-supply of the enemy on 1,3, reports that 30% loss when no unit flies it, as item
+    ''' transfers between an SHQ and its locations or units use it.
+    ''' </summary>
+    <Fact>
+    Public Sub LISRouteOverAnAirBridgeReportsItsLossForItemTransfers()
+        Dim g As GameClass = NewGame()
+        g.EditObj.TempCameFrom(0) = New MapMatrix2Coordinate(g.Data.MapObj(0).MapWidth, g.Data.MapObj(0).MapHeight)
+        g.EditObj.TempCameFrom(0).Value(1, 1) = New Coordinate With {.x = 1, .y = 5, .onmap = True}
+        g.Data.MapObj(0).HexObj(1, 3).DammagePerRegime(1) = 30
+        g.Data.MapObj(0).HexObj(1, 1).LISpoints(6) = 100
+        g.Data.MapObj(0).HexObj(1, 5).LISpoints(6) = 100
+        Assert.Equal(30, g.ProcessingObj.LIS_RemovePointsFromTrajectory(1, 1, 10).Data)
+    End Sub
+
+    ''' <summary>
     ''' A supply base that holds fuel only (no supply capacity) is held at its fuel share of full
     ''' strength at its regime's turn start: 50 of 200 fuel caps 100 points at 25.
     ''' </summary>
