@@ -474,8 +474,11 @@ Partial Public Class IntroWindowClass2
         opt9 = AddSubPart(New BradatroRadioPartClass(0, game.Data.DontShowAIMove, "", OwnBitmap, 380, 288, False), 380, 288, 35, 35, 1)
         DrawMod.DrawTextColouredBradatro(windowobj, "HIDE AI MOVES", game.BradatroFont5, 430, 296, Color.White, False)
 
-        opt10 = AddSubPart(New BradatroRadioPartClass(0, game.Data.UncertaintyOn, "", OwnBitmap, 380, 328, False), 380, 328, 35, 35, 1)
-        DrawMod.DrawTextColouredBradatro(windowobj, "UNCERTAINTY", game.BradatroFont5, 430, 336, Color.White, False)
+        ' With SHROUD and SHROUD PEEK in rows 328 and 368, UNCERTAINTY takes the row below them,
+        ' at 404 so that its box ends above the description at y 440.
+        Dim uncertaintyY As Integer = If(game.Data.RuleVar(353) = 0, 404, 328)
+        opt10 = AddSubPart(New BradatroRadioPartClass(0, game.Data.UncertaintyOn, "", OwnBitmap, 380, uncertaintyY, False), 380, uncertaintyY, 35, 35, 1)
+        DrawMod.DrawTextColouredBradatro(windowobj, "UNCERTAINTY", game.BradatroFont5, 430, uncertaintyY + 8, Color.White, False)
 
         prev = -1
         ' Variants 0 to 5 sit in a column at x 580 and 6 to 11 in a column at x 780, 40 pixels

@@ -120,6 +120,24 @@ Public Class ScreenTests
     End Sub
 
     <Fact>
+    Public Sub SetupWithTheShroudRowsStillTogglesUncertainty()
+        Started()
+        Dim g As GameClass = DrawMod.TGame
+        g.Data = NewGame().Data
+        g.Data.RuleVar(353) = 0 ' SHROUD and SHROUD PEEK are offered
+        Dim w As New IntroWindowClass2(g)
+        Dim boxes As New List(Of Point)
+        For i As Integer = 0 To w.SubPartCounter
+            If TypeOf w.SubPartList(i) Is BradatroRadioPartClass Then boxes.Add(New Point(w.SubPartX(i) + 17, w.SubPartY(i) + 17))
+        Next
+        Dim was As Boolean = g.Data.UncertaintyOn
+        For Each p As Point In boxes
+            w.HandleMouseClick(p.X, p.Y, 1)
+        Next
+        Assert.NotEqual(was, g.Data.UncertaintyOn)
+    End Sub
+
+    <Fact>
     Public Sub EndTurnOnThePlayScreenPassesTheTurnToTheNextRegime()
         Dim f As Form1 = SetupShown()
         Dim g As GameClass = DrawMod.TGame
