@@ -10,8 +10,9 @@ Partial Public Class EventRelatedClass
     ''' <summary>
     ''' Hands every non-sea hex not owned by toregnr to toregnr; areaslot -1 selects all hexes,
     ''' otherwise only hexes whose AreaCode(areaslot) equals areacode. Enemy units there are removed
-    ''' when unitstoareacode is -1, moved towards hexes with that code when it is above -1, and
-    ''' switched to toregnr when it is below -1. Allied or own units always stay.
+    ''' when unitstoareacode is -1, moved towards hexes with that code still held by the hex's old
+    ''' owner when it is above -1, and switched to toregnr when it is below -1. Allied or own units
+    ''' always stay.
     ''' </summary>
     Sub ExecJoinArea(ByVal areaslot As Integer, ByVal areacode As Integer, ByVal toregnr As Integer, ByVal unitstoareacode As Integer, ByVal datastring As String)
 
@@ -95,7 +96,7 @@ Partial Public Class EventRelatedClass
                             For i = 0 To game.Data.MapObj(game.EditObj.EventMap).MapWidth
                                 For j = 0 To game.Data.MapObj(game.EditObj.EventMap).MapHeight
                                     If areaslot > -1 AndAlso game.Data.MapObj(game.EditObj.EventMap).HexObj(i, j).AreaCode(areaslot) = unitstoareacode Then
-                                        If game.Data.MapObj(game.EditObj.EventMap).HexObj(i, j).Regime = game.Data.MapObj(game.EditObj.EventMap).HexObj(i, j).Regime Then
+                                        If game.Data.MapObj(game.EditObj.EventMap).HexObj(i, j).Regime = game.Data.MapObj(game.EditObj.EventMap).HexObj(x, y).Regime Then
                                             value = game.HandyFunctionsObj.Distance(x, y, game.EditObj.EventMap, i, j, game.EditObj.EventMap, 9999)
 
                                             ' Weight is distance plus 10 per unit already standing
@@ -115,8 +116,8 @@ Partial Public Class EventRelatedClass
                             ' weight must come first.
                             templist.Sort()
 
-                            ' With no hex carrying the target code there is nowhere to move units,
-                            ' so they are removed as in the -1 case.
+                            ' With no hex of the old owner carrying the target code there is nowhere
+                            ' to move units, so they are removed as in the -1 case.
                             If templist.Counter > -1 Then
                                 i = templist.Data1(0)
                                 j = templist.Data2(0)

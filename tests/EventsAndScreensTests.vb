@@ -168,6 +168,19 @@ Public Class EventsAndScreensTests
     End Sub
 
     <Fact>
+    Public Sub JoinAreaSendsFleeingUnitsToTheirOldOwnersHexes()
+        Dim g As GameClass = NewGame()
+        Dim u As Integer = AddTroops(g, 3, 3, 0, 10)
+        g.Data.MapObj(0).HexObj(3, 3).AreaCode(0) = 5 ' joined to regime 1
+        g.Data.MapObj(0).HexObj(4, 3).AreaCode(0) = 7 ' nearest target, but regime 1's
+        g.Data.MapObj(0).HexObj(1, 3).AreaCode(0) = 7 ' regime 0's
+        Dim ev As Integer = MessageScreensTests.AddExecEvent(g, 14, "0", "5", "1", "7") ' ExecJoinArea
+        g.EventRelatedObj.DoCheckSpecificEvent(ev)
+        Assert.Equal(1, g.Data.UnitObj(u).X)
+        Assert.Equal(3, g.Data.UnitObj(u).Y)
+    End Sub
+
+    <Fact>
     Public Sub ChangeUnitRegimeTakesTheUnitsOwnHex()
         Dim g As GameClass = NewGame()
         Dim u As Integer = AddTroops(g, 2, 3, 0, 10)
