@@ -689,9 +689,9 @@ Partial Public Class EventRelatedClass
                         valData5 = valData2 * valData4
                     End If
                     If k = 1 Then
-                        ' Rounds toward negative infinity, so -7/2 gives -4. A zero divisor gives
-                        ' an infinite or NaN quotient, and CInt throws OverflowException.
-                        valData5 = CInt(Math.Floor(valData2 / valData4))
+                        ' Rounds toward negative infinity, so -7/2 gives -4. A zero divisor is
+                        ' treated as 1, as SET TEMPVAR /= does, so 10/0 gives 10.
+                        valData5 = CInt(Math.Floor(valData2 / If(valData4 = 0, 1, valData4)))
                     End If
                     If k = 4 Then
                         valData5 = valData2 + valData4

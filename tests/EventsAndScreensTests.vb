@@ -181,6 +181,19 @@ Public Class EventsAndScreensTests
     End Sub
 
     <Fact>
+    Public Sub LogicStringDivisionByAZeroValueLeavesTheLeftSide()
+        Dim g As GameClass = NewGame()
+        g.Data.AddStringList() ' flags
+        g.Data.AddStringList() ' values by name
+        With g.Data.StringListObj(1)
+            .AddCol(0, "Name")
+            .AddCol(1, "Value")
+            .AddRowWithData("towns", "0")
+        End With
+        Assert.Equal(10, g.EventRelatedObj.CheckLogicStringStart(g.Data.StringListObj(0).ID, g.Data.StringListObj(1).ID, "10/towns", 0))
+    End Sub
+
+    <Fact>
     Public Sub ChangeUnitRegimeTakesTheUnitsOwnHex()
         Dim g As GameClass = NewGame()
         Dim u As Integer = AddTroops(g, 2, 3, 0, 10)
