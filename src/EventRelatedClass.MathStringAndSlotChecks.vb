@@ -146,9 +146,9 @@ Partial Public Class EventRelatedClass
     Function CheckSqrt3(ByVal t1 As Integer, ByVal t2 As Integer, ByVal t3 As Integer, ByVal t4 As Integer) As Integer
         Dim f As Single
         Dim i As Integer
-        ' This is floating division, so a t2 of 0 gives an infinite or NaN value that throws when
-        ' converted. Example: 1, 16, 1, 100 gives 0.0625, then 0.25, then 25.
-        f = t1 / t2
+        ' A t2 of 0 is treated as 1, as SET TEMPVAR /= does, since the infinite or NaN quotient
+        ' would throw when converted. Example: 1, 16, 1, 100 gives 0.0625, then 0.25, then 25.
+        f = t1 / If(t2 = 0, 1, t2)
         For i = 1 To t3
             f = Math.Sqrt(f)
         Next i

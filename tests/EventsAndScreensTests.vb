@@ -194,6 +194,12 @@ Public Class EventsAndScreensTests
     End Sub
 
     <Fact>
+    Public Sub CheckSqrt3TreatsADivisorOf0As1()
+        Dim g As GameClass = NewGame()
+        Assert.Equal("2", g.EventRelatedObj.DoCheck(235, "16", "0", "2", "1")) ' 16 / 0, two square roots, times 1
+    End Sub
+
+    <Fact>
     Public Sub ChangeUnitRegimeTakesTheUnitsOwnHex()
         Dim g As GameClass = NewGame()
         Dim u As Integer = AddTroops(g, 2, 3, 0, 10)
