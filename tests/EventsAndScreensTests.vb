@@ -242,7 +242,7 @@ Public Class EventsAndScreensTests
     End Sub
 
     <Fact>
-    Public Sub CheckLibVarLandscapeInAnEventReadsTheNamedVariable()
+    Public Sub CheckLibVarLandscapeAndRoadInAnEventReadTheNamedVariable()
         Dim g As GameClass = NewGame()
         g.Data.AddLibrary()
         g.Data.LibraryObj(0).name = "Terrain"
@@ -250,27 +250,18 @@ Public Class EventsAndScreensTests
         With g.Data.LibVarObj(0)
             .type = NewEnums.LibVarType.Landscape : .name = "Cover" : .value = 7 : .instanceId.id = 0
         End With
+        g.Data.AddLibVar(0)
+        With g.Data.LibVarObj(1)
+            .type = NewEnums.LibVarType.Road : .name = "Speed" : .value = 4 : .instanceId.id = 0
+        End With
         Dim ev As Integer = MessageScreensTests.AddExecEvent(g, 0)
         With g.Data.EventObj(ev).CommandList(0)
             .Data(0, 0) = "2" : .Data(0, 1) = "173" ' CheckLibVarLandscape(0, "Terrain", "Cover")
             .Data(0, 4) = "4" : .Data(0, 5) = "0" : .Data(0, 7) = "8" : .Data(0, 8) = "Terrain" : .Data(0, 10) = "8" : .Data(0, 11) = "Cover"
         End With
         Assert.Equal("7", g.EventRelatedObj.GetItemValue2(ev, 0, 0))
-    End Sub
-
-    <Fact>
-    Public Sub CheckLibVarRoadInAnEventReadsTheNamedVariable()
-        Dim g As GameClass = NewGame()
-        g.Data.AddLibrary()
-        g.Data.LibraryObj(0).name = "Terrain"
-        g.Data.AddLibVar(0)
-        With g.Data.LibVarObj(0)
-            .type = NewEnums.LibVarType.Road : .name = "Speed" : .value = 4 : .instanceId.id = 0
-        End With
-        Dim ev As Integer = MessageScreensTests.AddExecEvent(g, 0)
         With g.Data.EventObj(ev).CommandList(0)
-            .Data(0, 0) = "2" : .Data(0, 1) = "177" ' CheckLibVarRoad(0, "Terrain", "Speed")
-            .Data(0, 4) = "4" : .Data(0, 5) = "0" : .Data(0, 7) = "8" : .Data(0, 8) = "Terrain" : .Data(0, 10) = "8" : .Data(0, 11) = "Speed"
+            .Data(0, 1) = "177" : .Data(0, 11) = "Speed" ' CheckLibVarRoad(0, "Terrain", "Speed")
         End With
         Assert.Equal("4", g.EventRelatedObj.GetItemValue2(ev, 0, 0))
     End Sub

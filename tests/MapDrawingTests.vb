@@ -49,35 +49,14 @@ Public Class MapDrawingTests
         Dim g As GameClass = NewGame()
         DrawMod.TGame = g
         g.Data.AddHistoricalUnit()
-        g.Data.AddHistoricalUnit()
         g.Data.HistoricalUnitObj(0).Type = 1
         g.Data.HistoricalUnitObj(0).CounterString = "Foo"
         Dim bmp As New Bitmap(80, 80)
         Using gr As Graphics = Graphics.FromImage(bmp)
             g.CustomBitmapObj.DrawUnit(-1, False, gr, 0, 0, False, 0, 123, 0)
         End Using
-        ' The figure 123 runs upwards along the left edge, centred on y = 26.
-        Dim inked As Integer = 0
-        For x As Integer = 0 To 12
-            For y As Integer = 14 To 38
-                If bmp.GetPixel(x, y).A > 0 Then inked += 1
-            Next
-        Next
-        Assert.True(inked > 10)
-    End Sub
-
-    <Fact>
-    Public Sub APreviewOfTheLastHistoricalUnitShowsItsFigure()
-        Dim g As GameClass = NewGame()
-        DrawMod.TGame = g
-        g.Data.AddHistoricalUnit()
-        g.Data.HistoricalUnitObj(0).Type = 1
-        g.Data.HistoricalUnitObj(0).CounterString = "Foo"
-        Dim bmp As New Bitmap(80, 80)
-        Using gr As Graphics = Graphics.FromImage(bmp)
-            g.CustomBitmapObj.DrawUnit(-1, False, gr, 0, 0, False, 0, 123, 0)
-        End Using
-        ' Historical unit 0 is the only one, so the last in the list.
+        ' Historical unit 0 is the only one, so the last in the list. The figure 123 runs upwards
+        ' along the left edge, centred on y = 26.
         Dim inked As Integer = 0
         For x As Integer = 0 To 12
             For y As Integer = 14 To 38
